@@ -1,0 +1,9 @@
+#Region "Cron"
+
+#Region "Job"
+Namespace Cron
+
+End Namespace
+#End Region
+
+#End Region

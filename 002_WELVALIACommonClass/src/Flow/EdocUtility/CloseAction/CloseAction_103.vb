@@ -1,0 +1,24 @@
+Namespace Flow.EdocUtility.CloseAction
+    ''' <summary>
+    ''' All close behaviour comes from CloseActionVac. This class adds only the constructor.
+    ''' </summary>
+    Public Class CloseAction_103
+        Inherits CloseActionVac
+
+#Region " Constructor "
+
+        Public Sub New(ByVal did As Integer)
+            MyBase.New(did)
+        End Sub
+
+#End Region
+
+#Region " Public "
+
+#End Region
+
+#Region " Private "
+#End Region
+
+    End Class
+End Namespace

@@ -1,0 +1,143 @@
+Imports Microsoft.VisualBasic
+Imports System.Data
+Imports WELVALIA.CommonClass.Db
+Imports System.Web
+Imports System.Configuration
+Imports WELVALIA.CommonClass.Utility
+
+Namespace Param
+''' <summary>
+''' Payment settings read through the Payment connection and cached in a shared table. ClientName
+''' and the named values below read Current, not this table.
+''' </summary>
+Public Class CurrentForPayment
+    Public Shared Read As Object
+
+    Public Shared ReadOnly Property CurrentAspxDirectory() As String
+        Get
+            Return IO.Directory.GetParent(HttpContext.Current.Request.PhysicalPath).FullName
+        End Get
+    End Property
+    Public Shared ReadOnly Property Response() As HttpResponse
+        Get
+            Return CurrentHttpContext.Response
+        End Get
+    End Property
+    Public Shared ReadOnly Property CurrentHttpContext() As HttpContext
+        Get
+            Return HttpContext.Current
+        End Get
+    End Property
+
+
+    Private Shared ht As Hashtable
+
+    ''' <summary>
+    ''' Loads the table on first use. An absent key returns the Integer 0, not Nothing.
+    ''' </summary>
+    Public Shared ReadOnly Property Application(ByVal key As String) As Object
+
+
+        Get
+            If ht Is Nothing Then
+                InitApplicationParam()
+            End If
+            If ht.ContainsKey(key) Then
+                Return ht.Item(key)
+            Else
+                Return 0
+            End If
+
+        End Get
+    End Property
+
+    Public Shared Sub InitApplicationParam()
+
+        '清空ht
+        ht = New Hashtable
+        Dim db As GenericDb = GenericDb.GetDbInstance()
+        db.NewCommand("Payment")
+        db.CommandText = "[WELVALIA.Payment.ConfigSetting_1]"
+        db.CommandType = CommandType.StoredProcedure
+
+        Dim dt As DataTable = db.GetDataTable("")
+        For i As Integer = 0 To dt.Rows.Count - 1
+            Dim k As String = dt.Rows(i).Item("pycfg_key").ToString()
+            ' A repeated key keeps the value from the later row.
+            If ht.ContainsKey(k) Then
+                ht.Item(k) = dt.Rows(i).Item("pycfg_value").ToString()
+            Else
+                ht.Add(k, dt.Rows(i).Item("pycfg_value").ToString())
+            End If
+            ' "WELVALIA.debug" only affects the rows read after it.
+            If IsDebug Then
+                EZFn.Write(k & "=" & dt.Rows(i).Item("pycfg_value").ToString())
+            End If
+        Next
+    End Sub
+    Public Shared ReadOnly Property IsDebug() As Boolean
+        Get
+            ' Or evaluates both operands, so this always triggers the load.
+            If ConfigurationManager.AppSettings("debug") = "1" _
+                       Or Application("WELVALIA.debug") = "1" Then
+                Return True
+            End If
+            Return False
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property ClientName() As String
+        Get
+            Return Current.Application("Lorvilix.ClientName")
+        End Get
+    End Property
+    Public Shared ReadOnly Property SystemUrl() As String
+        Get
+            Return Current.Application("SystemUrl")
+        End Get
+    End Property
+    Public Shared ReadOnly Property SystemName() As String
+        Get
+            Return Current.Application("SystemName")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' 個人資料管理人員 E-Mail
+    ''' </summary>
+    ''' <value></value>
+    Public Shared ReadOnly Property PersonnelEmail() As String
+        Get
+            Return Current.Application("Personnel.Email")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' 個人資料管理人員 姓名
+    ''' </summary>
+    ''' <value></value>
+    Public Shared ReadOnly Property PersonnelName() As String
+        Get
+            Return Current.Application("Personnel.Name")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' SMS smtp
+    ''' </summary>
+    ''' <value></value>
+    Public Shared ReadOnly Property SmsSmtp() As String
+        Get
+            Return Current.Application("sms_smtp")
+        End Get
+    End Property
+
+
+    Public Shared ReadOnly Property MaxUploadSize() As Integer
+        Get
+            Return Current.Application("MaxUploadSize")
+        End Get
+    End Property
+
+End Class
+End Namespace

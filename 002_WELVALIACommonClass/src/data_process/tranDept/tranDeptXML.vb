@@ -1,0 +1,82 @@
+Imports Microsoft.VisualBasic
+Imports System.IO
+Imports System.Xml
+
+Namespace data_process.tranDept
+Public Class tranDeptXML
+    Inherits tranDeptBase
+    Private doc As XmlDocument
+    Public Overrides Function Load(ByVal file As System.IO.Stream) As Boolean
+        Try
+            doc = New XmlDocument()
+            doc.Load(file)
+            If arr Is Nothing Then
+                arr = New ArrayList()
+                ' Only dept elements directly under the root are read.
+                Dim nodes As XmlNodeList = doc.DocumentElement.SelectNodes("child::dept")
+                For i As Integer = 0 To nodes.Count - 1
+                    arr.Add(New XMLDeptNode(nodes(i)))
+                Next
+            End If
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+End Class
+
+''' <summary>
+''' Each getter searches again on every call. descendant:: takes the first match at any depth, so a
+''' nested dept's value is read if this one lacks the element. A missing element makes InnerText
+''' throw. For name, depid or parent this happens in the constructor, and Load returns False.
+''' </summary>
+Public Class XMLDeptNode
+    Inherits DeptNodeBase
+    Public Sub New(ByVal node As XmlNode)
+        MyBase.New(node)
+    End Sub
+    ''' <summary>
+    ''' This field has no initializer, so the value Init sets from the base constructor is not reset
+    ''' afterwards.
+    ''' </summary>
+    Dim node As XmlNode
+    Protected Overrides Sub Init(ByVal obj As Object)
+        Me.node = obj
+    End Sub
+    Public Overrides ReadOnly Property Name() As String
+        Get
+            Return node.SelectSingleNode("descendant::name").InnerText.Trim(space)
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Depid() As String
+        Get
+            Return node.SelectSingleNode("descendant::depid").InnerText.Trim(space)
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Parent() As String
+        Get
+            Return node.SelectSingleNode("descendant::parent").InnerText.Trim(space)
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Tel() As String
+        Get
+            Return node.SelectSingleNode("descendant::tel").InnerText.Trim(space)
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Fax() As String
+        Get
+            Return node.SelectSingleNode("descendant::fax").InnerText.Trim(space)
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Email() As String
+        Get
+            Return node.SelectSingleNode("descendant::email").InnerText.Trim(space)
+        End Get
+    End Property
+    Public Overrides ReadOnly Property Address() As String
+        Get
+            Return node.SelectSingleNode("descendant::address").InnerText.Trim(space)
+        End Get
+    End Property
+End Class
+End Namespace

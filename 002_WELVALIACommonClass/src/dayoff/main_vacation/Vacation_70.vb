@@ -1,0 +1,72 @@
+Namespace dayoff.main_vacation
+
+    '勞動節補休
+    Public Class Vacation_70 : Inherits VacationBase
+
+        ''' <summary>
+        ''' With customizing on and at least one limit row, usage and entitlement both come from the
+        ''' limit. Otherwise they come from the rule, and only when sdatetime lies in the rule's
+        ''' date window.
+        ''' </summary>
+        Public Overrides Function CountVacation(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As Date, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
+            Dim ret As New VacationReturn(user_info.DayMins)
+            If (vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0) Then '有勾休假設定，而且大於0筆時
+                ret.UsedMins = Utility.ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, vacation_info.VacationLimit.Sdate, vacation_info.VacationLimit.Edate)
+            Else '沒有時 計算
+                ' Outside the rule window usage is never looked up, so UsedMins stays 0.
+                If Utility.TimeCalculate.DatetimeBetween(sdatetime, vacation_info.Rule.Sdate, vacation_info.Rule.Edate) Then
+                    ret.UsedMins = Utility.ProcessUtility.GetUsedMins(vacation_info, user_info, sdatetime)(0)
+                Else '不在內
+                    ret.HaveMins = 0
+                End If
+            End If
+
+            If (vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0) Then '有勾
+                ret.HaveMins = vacation_info.VacationLimit.Days * user_info.DayMins
+            Else
+                ' When NotEnough holds, days come from GetSpecialDays keyed by arrival month and
+                ' day. Both paths scale days by DayMins, e.g. 2 days with 480 DayMins gives 960.
+                If NotEnough(user_info, vacation_info, sdatetime) Then '入職未滿時數
+                    ret.HaveMins = WELVALIA.CommonClass.humanly.HumanlyUtility.GetSpecialDays(user_info.Postid, vacation_info.Vacation.Vaid, user_info.Arrdate.Month, user_info.Arrdate.Day) * user_info.DayMins
+                    Utility.EZFn.DeBugWrite("勞動節補休 年資不足:" & ret.HaveMins)
+                Else '計算 700*當從時間在規則值內
+                    If Utility.TimeCalculate.DatetimeBetween(sdatetime, vacation_info.Rule.Sdate, vacation_info.Rule.Edate) Then
+                        ret.HaveMins = vacation_info.Rule.Days * user_info.DayMins
+                        Utility.EZFn.DeBugWrite("勞動節補休 假別設定的規則:" & ret.HaveMins)
+                    Else
+                        ret.HaveMins = 0
+                    End If
+                End If
+            End If
+
+            ret.Append("已休：" & ret.UsedString)
+            ret.Append("尚有：" & ret.RestString)
+            ' The over line is shown only for leave types with Still set, and only once the
+            ' balance is negative.
+            If (vacation_info.Vacation.Still) Then
+                If (ret.OriginalRestMins < 0) Then
+                    ret.Append("超請：" & ret.OverString)
+                End If
+            End If
+
+            Return ret
+        End Function
+
+
+        Protected Overrides Function NotEnough(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As Date) As Boolean
+
+            Utility.EZFn.DeBugWrite(" vacation_info.Vacation.IsSpecial=" & vacation_info.Vacation.IsSpecial)
+            Utility.EZFn.DeBugWrite(" user_info.IsSpecial=" & user_info.IsSpecial)
+            Utility.EZFn.DeBugWrite(" user_info.AcrossYear=" & user_info.AcrossYear)
+
+            If (vacation_info.Vacation.IsSpecial And user_info.IsSpecial And Not user_info.AcrossYear) Then
+                Return True
+            End If
+            Return False
+
+        End Function
+
+
+    End Class
+
+End Namespace

@@ -1,0 +1,23 @@
+Namespace dayoff.main_vacation
+
+    '特休假 改寫2009-05-08
+    Public Class Vacation_72 : Inherits VacationBase
+
+        ''' <summary>
+        ''' The holder computes both totals for this user and date. Only the remaining line is
+        ''' appended, with no used or over lines.
+        ''' </summary>
+        Public Overrides Function CountVacation(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As Date, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
+            Dim ret As New VacationReturn(user_info.DayMins)
+            Dim instance As New WELVALIA.CommonClass.hum_userest.UserestHolder_72(user_info.Uid, sdatetime, vacation_info)
+
+            ret.HaveMins = instance.Total
+            ret.UsedMins = instance.UsedRest
+
+            ret.Append("尚有：" & ret.RestString)
+            Return ret
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,23 @@
+Namespace dayoff.main_vacation
+
+    '舊資取補假 改寫@2009-04-22
+    Public Class Vacation_76 : Inherits VacationBase
+
+        ''' <summary>
+        ''' The holder supplies entitlement and usage. Only the remaining line is appended, so
+        ''' overdrawn balances show as negative rest.
+        ''' </summary>
+        Public Overrides Function CountVacation(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As Date, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
+            Dim ret As New VacationReturn(user_info.DayMins)
+            Dim instance As New WELVALIA.CommonClass.hum_userest.UserestHolder_76(user_info.Uid, sdatetime, vacation_info)
+
+            ret.HaveMins = instance.Total
+            ret.UsedMins = instance.UsedRest
+
+            ret.Append("尚有：" & ret.RestString)
+            Return ret
+        End Function
+
+    End Class
+
+End Namespace

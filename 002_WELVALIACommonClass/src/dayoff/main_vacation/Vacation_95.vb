@@ -1,0 +1,22 @@
+Namespace dayoff.main_vacation
+
+    Public Class Vacation_95 : Inherits VacationBase
+
+        ''' <summary>
+        ''' The holder supplies Total and UsedRest. Only the remaining line is appended, never used
+        ''' or over lines.
+        ''' </summary>
+        Public Overrides Function CountVacation(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As Date, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
+            Dim ret As New VacationReturn(user_info.DayMins)
+            Dim instance As New WELVALIA.CommonClass.hum_userest.UserestHolder_95(user_info.Uid, sdatetime, vacation_info)
+
+            ret.HaveMins = instance.Total
+            ret.UsedMins = instance.UsedRest
+
+            ret.Append("尚有：" & ret.RestString)
+            Return ret
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,16 @@
+Imports System
+Imports System.Collections
+
+Namespace dayoff.range
+''' <summary>
+''' Adds nothing to RangeCheck. Every check and limit comes from that base class.
+''' </summary>
+Public Class RangeCheck_31
+    Inherits RangeCheck
+    Sub New(ByVal vacation_info As ClassVacationData, ByVal user_info As ClassUserData, ByVal Sdatetime As Date, ByVal Edatetime As Date, _
+                  ByVal detail As NoteDetail, ByVal input_from As appl.dayoff.IInputArea, ByVal pg As System.Web.UI.Page, ByVal selectedSigntimeList As ArrayList)
+        MyBase.New(vacation_info, user_info, Sdatetime, Edatetime, detail, input_from, pg, selectedSigntimeList)
+    End Sub
+
+End Class
+End Namespace

@@ -1,0 +1,67 @@
+Imports WELVALIA.CommonClass.Db
+
+Namespace dayoff.range
+
+    ''' <summary>
+    ''' Outcome of a range check. A new instance starts as not passed, with Flag 0 and empty
+    ''' Information.
+    ''' </summary>
+    Public Class RangeReturn
+        Public m_flag As Integer
+        Public Pass As Boolean
+        Public Information As String
+        Public m_totalHourInfo As String
+        Private Shared __ht As Hashtable
+
+        Public Property Flag() As Integer
+            Get
+                Return m_flag
+            End Get
+            Set(ByVal value As Integer)
+                m_flag = value
+            End Set
+        End Property
+
+        Public Property TotalHourInfo() As String
+            Get
+                Return m_totalHourInfo
+            End Get
+            Set(ByVal value As String)
+                m_totalHourInfo = value
+            End Set
+        End Property
+
+        Public Sub New()
+            Flag = 0
+            Pass = False
+            Information = ""
+        End Sub
+
+        ''' <summary>
+        ''' The code-to-text table is loaded on first use and shared by all instances. A duplicate
+        ''' humrs_code makes Add throw.
+        ''' </summary>
+        Public Shared ReadOnly Property Message(ByVal index As Integer) As String
+            Get
+                If __ht Is Nothing Then
+                    __ht = New Hashtable
+                    Dim gd As GenericDb = GenericDb.GetDbInstance()
+                    gd.NewCommand("humanly")
+                    gd.CommandText = "[WELVALIA.CommonClass.dayoff.range.RangeReturn_1]"
+                    gd.CommandType = CommandType.StoredProcedure
+                    Dim dt As DataTable = gd.GetDataTable("")
+                    For Each dr As DataRow In dt.Rows
+                        __ht.Add(dr("humrs_code"), dr("humrs_name"))
+                    Next
+                End If
+
+                ' An unknown code returns a generated "not defined" text instead of throwing.
+                If Not __ht.ContainsKey(index) Then
+                    Return "Error code " & index & " not defined!"
+                Else
+                    Return __ht(index)
+                End If
+            End Get
+        End Property
+    End Class
+End Namespace
