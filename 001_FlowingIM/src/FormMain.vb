@@ -346,7 +346,7 @@ Public Class FormMain
     Private Sub mnuexit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuexit.Click
 
         Me.WindowState = FormWindowState.Minimized '最小化視窗
-        Me.Close() '關閉視窗
+        Me.Dispose() '關閉視窗 (Close would be cancelled under Mono, whose WindowState reads Minimized only once the window manager has acted)
 
     End Sub
 

@@ -1,44 +1,95 @@
-''' <summary>Drives FormMain as its user would: the ini beside the program, the handlers of its controls.</summary>
+''' <summary>Drives FormMain as its user would: the ini beside the program, the handlers of its controls,
+''' and the portal stand-in on 127.0.0.1.</summary>
 Public Class FormHarness
     Implements IDisposable
 
     Public ReadOnly Form As FormMain
+    Public ReadOnly Portal As ServiceStandIn.Server
+    Public Balloons As New List(Of String)
     Public Shared ReadOnly IniPath As String = Path.Combine(Application.StartupPath, "ini", "Test.ini")
 
-    Public Sub New(ini As String)
+    ''' <summary>Starts the portal with the given rows of portal.tsv, writes the ini and makes the window.</summary>
+    Public Sub New(portalRows As String, Optional account As String = "tester", Optional password As String = "secret",
+                   Optional getPersonID As String = "0")
+        Portal = New ServiceStandIn.Server(FreePort(), Path.Combine(Path.GetTempPath(), "portal-" & Guid.NewGuid().ToString("N")))
+        PortalData = portalRows
         Directory.CreateDirectory(Path.GetDirectoryName(IniPath))
-        File.WriteAllText(IniPath, ini)
+        File.WriteAllText(IniPath, Ini(PortalUrl, account, password, getPersonID))
         Form = New FormMain()
+        Dim tray As NotifyIcon = Control("NotifyIcon1")
+        AddHandler tray.BalloonTipShown, Sub() Balloons.Add(tray.BalloonTipText)
     End Sub
 
-    Public Shared Function Ini(portal As String, Optional account As String = "", Optional password As String = "",
-                               Optional idletime As String = "60", Optional getPersonID As String = "0") As String
-        Return "[info]" & vbLf & "formmaintext=Flowing IM" & vbLf & "isUrlVisible=1" & vbLf & "isAccountVisible=1" & vbLf &
-            "isPasswordVisible=1" & vbLf & "isIdleTimeVisible=1" & vbLf & "portalurl=" & portal & vbLf &
-            "account=" & account & vbLf & "password=" & password & vbLf & "idletime=" & idletime & vbLf &
-            "getPersonID=" & getPersonID & vbLf
+    Public ReadOnly Property PortalUrl As String
+        Get
+            Return "http://127.0.0.1:" & Portal.Port
+        End Get
+    End Property
+
+    Public WriteOnly Property PortalData As String
+        Set(value As String)
+            File.WriteAllText(Path.Combine(Portal.DataDir, "portal.tsv"), value.Replace("|", vbTab))
+        End Set
+    End Property
+
+    Public Shared Function Ini(portal As String, account As String, password As String, getPersonID As String) As String
+        Return String.Join(vbLf, "[info]", "formmaintext=Flowing IM", "isUrlVisible=1", "isAccountVisible=1",
+            "isPasswordVisible=1", "isIdleTimeVisible=1", "portalurl=" & portal, "account=" & account,
+            "password=" & password, "idletime=60", "getPersonID=" & getPersonID) & vbLf
     End Function
 
-    ''' <summary>Calls a handler or method of FormMain by name.</summary>
-    Public Function [Call](name As String, ParamArray args As Object()) As Object
-        Dim m = GetType(FormMain).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
-        Return m.Invoke(Form, args)
+    Public Shared Function FreePort() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Return port
     End Function
 
-    Public Sub Handler(name As String)
-        [Call](name, Form, EventArgs.Empty)
+    ''' <summary>Calls a handler of FormMain by name, as its control or timer would.</summary>
+    Public Sub Handler(name As String, Optional e As EventArgs = Nothing)
+        GetType(FormMain).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, {Form, If(e, EventArgs.Empty)})
     End Sub
 
-    ''' <summary>A control of the designer (Friend WithEvents) by name.</summary>
+    ''' <summary>A control or field of FormMain by name.</summary>
     Public Function Control(name As String) As Object
-        Return GetType(FormMain).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Form)
+        Dim p = GetType(FormMain).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic)
+        If p IsNot Nothing Then Return p.GetValue(Form)
+        Return GetType(FormMain).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Form)
     End Function
 
     Public Function Text(name As String) As String
         Return Control(name).Text
     End Function
 
+    Public Sub Fill(url As String, account As String, password As String, idletime As String)
+        Control("tb_portalurl").Text = url
+        Control("tb_account").Text = account
+        Control("tb_password").Text = password
+        Control("tb_idletime").Text = idletime
+    End Sub
+
+    ''' <summary>Lets the window system deliver what is pending, until the condition holds or time runs out.</summary>
+    Public Shared Sub Pump(until As Func(Of Boolean), Optional ms As Integer = 3000)
+        Dim stopAt = Date.Now.AddMilliseconds(ms)
+        Do
+            Application.DoEvents()
+            If until() Then Return
+            Threading.Thread.Sleep(20)
+        Loop While Date.Now < stopAt
+    End Sub
+
+    ''' <summary>Is the window on the screen? Asks the X server (Mono's Form.Visible stays False after a restore).</summary>
+    Public Function OnScreen() As Boolean
+        Dim info As New Diagnostics.ProcessStartInfo("xwininfo", "-id " & Form.Handle.ToInt64()) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p = Diagnostics.Process.Start(info)
+            Return p.StandardOutput.ReadToEnd().Contains("Map State: IsViewable")
+        End Using
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
-        Form.Dispose()
+        If Not Form.IsDisposed Then Form.Dispose()
+        Portal.Dispose()
+        Directory.Delete(Portal.DataDir, True)
     End Sub
 End Class

@@ -1,0 +1,41 @@
+Public Class PersonIdTests
+    ' IM6: with getPersonID=1 the program asks the portal for the Windows user's id number at start-up
+    ' and writes it to C:\BRIVATOR (a file of that name in the working folder under Mono). It runs as
+    ' the Linux account OA\tester, whose name has the Windows form DOMAIN\user.
+    <Fact>
+    Public Sub StartUpWritesTheWindowsUsersIdNumber()
+        Using h As New FormHarness("user|tester|secret|A123456789" & vbLf, getPersonID:="1")
+            Dim work = Path.Combine(Path.GetTempPath(), "im6-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(work)
+            File.Copy(Environment.GetEnvironmentVariable("XAUTHORITY"), Path.Combine(work, "Xauthority"))
+            Run("chmod", "-R a+rwX " & work)
+            Dim exe = GetType(FormMain).Assembly.Location
+            Dim ini = Path.Combine(Path.GetDirectoryName(exe), "ini", "Test.ini")
+            Dim shipped = File.ReadAllText(ini)
+            File.Copy(FormHarness.IniPath, ini, True)
+            Dim start As New Diagnostics.ProcessStartInfo("runuser", String.Format(
+                "-u OA\\tester -- env HOME={0} XAUTHORITY={0}/Xauthority DISPLAY={1} mono {2}", work, Environment.GetEnvironmentVariable("DISPLAY"), exe)) With {
+                .UseShellExecute = False, .WorkingDirectory = work, .RedirectStandardError = True}
+            Using program = Diagnostics.Process.Start(start)
+                Dim saved = Path.Combine(work, "C:\BRIVATOR")
+                Dim stopAt = Date.Now.AddSeconds(30)
+                While Not File.Exists(saved) AndAlso Date.Now < stopAt AndAlso Not program.HasExited
+                    Threading.Thread.Sleep(200)
+                End While
+                Threading.Thread.Sleep(300)
+                saved = If(File.Exists(saved), File.ReadAllText(saved), "")
+                Run("pkill", "-KILL -u OA\\tester")
+                File.WriteAllText(ini, shipped)
+                Directory.Delete(work, True)
+                Assert.True("A123456789" = saved, program.StandardError.ReadToEnd())
+                Assert.Contains("GET /Portal_service_user.php?session_id=", File.ReadAllText(Path.Combine(h.Portal.DataDir, "requests.log")))
+            End Using
+        End Using
+    End Sub
+
+    Private Shared Sub Run(file As String, args As String)
+        Using p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(file, args) With {.UseShellExecute = False})
+            p.WaitForExit()
+        End Using
+    End Sub
+End Class
