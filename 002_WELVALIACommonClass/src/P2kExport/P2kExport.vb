@@ -3,7 +3,6 @@ Imports System.Text
 Imports System.Data
 Imports WELVALIA.CommonClass.CardLog
 Imports WELVALIA.CommonClass.Db
-Imports WELVALIA.CommonClass.Db.SqlClientDb
 Imports WELVALIA.CommonClass.Param
 Imports WELVALIA.CommonClass.Utility
 Imports WELVALIA.CommonClass.hum_classset

@@ -22,7 +22,7 @@ Public Class DataTableUtility
     Public Sub New(ByVal dbn As String, ByVal tbn As String)
         DataBaseName = dbn
         TableName = tbn
-        Dim db As WELVALIA.CommonClass.Db.GenericDb = WELVALIA.CommonClass.Db.GenericDb.GetDbInstance()
+        Dim db As Global.WELVALIA.CommonClass.Db.GenericDb = Global.WELVALIA.CommonClass.Db.GenericDb.GetDbInstance()
         db.NewCommand(DataBaseName)
         ' WHERE 1=0 returns no rows but still gives the column names and types. The table name is
         ' concatenated into the SQL, not parameterized.
@@ -51,7 +51,7 @@ Public Class DataTableUtility
             End If
         Next
 
-        Dim db As WELVALIA.CommonClass.Db.GenericDb = WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
+        Dim db As Global.WELVALIA.CommonClass.Db.GenericDb = Global.WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
         db.NewCommand(DataBaseName)
         db.CommandText = QueryString.ToString()
         db.CommandType = CommandType.Text
@@ -81,7 +81,7 @@ Public Class DataTableUtility
             End If
         Next
 
-        Dim db As WELVALIA.CommonClass.Db.GenericDb = WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
+        Dim db As Global.WELVALIA.CommonClass.Db.GenericDb = Global.WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
         db.NewCommand(DataBaseName)
         db.CommandText = QueryString.ToString()
         db.CommandType = CommandType.Text
@@ -110,7 +110,7 @@ Public Class DataTableUtility
             End If
         Next
 
-        Dim db As WELVALIA.CommonClass.Db.GenericDb = WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
+        Dim db As Global.WELVALIA.CommonClass.Db.GenericDb = Global.WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
         db.NewCommand(DataBaseName)
         db.CommandText = QueryString.ToString()
         db.CommandType = CommandType.Text
@@ -140,7 +140,7 @@ Public Class DataTableUtility
         QueryString.Append(" VALUES ")
         QueryString.Append("(" & colValue.Substring(0, colValue.Length - 2) & ")")
 
-        Dim db As WELVALIA.CommonClass.Db.GenericDb = WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
+        Dim db As Global.WELVALIA.CommonClass.Db.GenericDb = Global.WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(SingleDBType, SingleDbString)
         db.NewCommand(DataBaseName)
         db.CommandText = QueryString.ToString()
         db.CommandType = CommandType.Text
@@ -180,7 +180,7 @@ Public Class DataTableUtility
         Return paramName
     End Function
 
-    Private Sub AddQueryParams(ByVal db As WELVALIA.CommonClass.Db.GenericDb)
+    Private Sub AddQueryParams(ByVal db As Global.WELVALIA.CommonClass.Db.GenericDb)
         For Each paramName As String In QueryParams.Keys
             db.ParametersAdd(paramName, QueryParams(paramName))
         Next

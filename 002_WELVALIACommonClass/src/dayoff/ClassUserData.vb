@@ -2,7 +2,6 @@ Imports Microsoft.VisualBasic
 Imports System
 Imports System.Data
 
-Imports WELVALIA.CommonClass.Db.GenericDb
 Namespace dayoff
     ''' <summary>
     ''' Holds one employee's data row, loaded by internal number or staff number. Most properties

@@ -29,7 +29,7 @@ Namespace CPA.CPABT
             Dim dt As New DataTable
 
             ' This connects with the p2k app setting instead of the default connection.
-            db = GenericDb.GetDbInstance(Db.DbType.SqlClient, ConfigurationManager.AppSettings.Get("p2k"))
+            db = GenericDb.GetDbInstance(Global.WELVALIA.CommonClass.Db.DbType.SqlClient, ConfigurationManager.AppSettings.Get("p2k"))
             db.NewCommand("CPA")
             db.CommandType = CommandType.Text
             Dim str As New System.Text.StringBuilder
