@@ -1,6 +1,6 @@
 Imports WELVALIA.CommonClass.Db
 Imports WELVALIA.CommonClass.HC
-Imports WELVALIA.CommonClass.Locale
+Imports WELVALIA.CommonClassLocale
 Imports WELVALIA.CommonClass.Utility
 
 Namespace Cron.DailyCron

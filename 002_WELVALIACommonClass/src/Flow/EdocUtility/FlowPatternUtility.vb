@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.Db
 
 Imports System.Web
 
-Imports WELVALIA.CommonClass.Locale
+Imports WELVALIA.CommonClassLocale
 
 
 Namespace Flow.EdocUtility
