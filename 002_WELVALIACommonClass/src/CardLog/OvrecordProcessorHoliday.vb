@@ -105,7 +105,7 @@ Public Class OvrecordProcessorHolidayCPU
         Dim tmpDiffspan As TimeSpan
         ' Minutes of tolerance around the approved start and end, read from
         ' OverAppl.OverTimeRange.
-        Dim twelveMidnight As Integer = Param.Current("OverAppl.OverTimeRange")
+        Dim twelveMidnight As Integer = Param.Current.Application("OverAppl.OverTimeRange")
 
         For Each row As DataRow In DayCardLog.Rows
             tmpCrdDatetime = row.Item("crdcl_signtime")
@@ -158,7 +158,7 @@ Public Class OvrecordProcessorHolidayLORSAREX
 
     Protected ReadOnly Property FsuInstordLevel() As String
         Get
-            Return Param.Current("Expense.fsu_instordLevel")
+            Return Param.Current.Application("Expense.fsu_instordLevel")
         End Get
     End Property
 

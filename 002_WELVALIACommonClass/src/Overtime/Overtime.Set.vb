@@ -313,7 +313,7 @@ Namespace Overtime
         Protected ReadOnly Property OvertimeSetMaxHoursMonth() As Integer
             Get
                 ' Throws FormatException when the parameter is not an integer.
-                Return Integer.Parse(WELVALIA.CommonClass.Param.Current("OverProjectAppl.OvertimeSetMaxHoursMonth"))
+                Return Integer.Parse(WELVALIA.CommonClass.Param.Current.Application("OverProjectAppl.OvertimeSetMaxHoursMonth"))
             End Get
         End Property
 
@@ -334,7 +334,7 @@ Namespace Overtime
                 End If
 
 
-                If Param.Current("OverProjectAppl.ShowOvertimeExpenseRule") = "1" Then
+                If Param.Current.Application("OverProjectAppl.ShowOvertimeExpenseRule") = "1" Then
                     desc.Append("<br>")
                     desc.Append(String.Format(DescFormatAddmt, Me.Daymt.ToString, Me.Holmt.ToString, Me.Monthmt.ToString))
                 End If
@@ -351,7 +351,7 @@ Namespace Overtime
         ''' </summary>
         Protected ReadOnly Property DescFormatAppl() As String
             Get
-                Return IIf(Param.CurrentShow("ProjectApplPeriod.DescFormatAppl", HttpContext.Current.Session("language")) = "0", "平日申請{0}小時 假日申請{1}小時 每月申請上限{2}小時", Param.CurrentShow("ProjectApplPeriod.DescFormatAppl", HttpContext.Current.Session("language")))
+                Return IIf(Param.CurrentShow.Application("ProjectApplPeriod.DescFormatAppl", HttpContext.Current.Session("language")) = "0", "平日申請{0}小時 假日申請{1}小時 每月申請上限{2}小時", Param.CurrentShow.Application("ProjectApplPeriod.DescFormatAppl", HttpContext.Current.Session("language")))
             End Get
         End Property
 
@@ -361,14 +361,14 @@ Namespace Overtime
         ''' </summary>
         Protected ReadOnly Property DescFormatAddmt() As String
             Get
-                Return IIf(Param.CurrentShow("ProjectApplPeriod.DescFormatAddmt", HttpContext.Current.Session("language")) = "0", "平日加班費{0}小時 假日加班費{1}小時 每月加班費上限{2}小時", Param.CurrentShow("ProjectApplPeriod.DescFormatAddmt", HttpContext.Current.Session("language")))
+                Return IIf(Param.CurrentShow.Application("ProjectApplPeriod.DescFormatAddmt", HttpContext.Current.Session("language")) = "0", "平日加班費{0}小時 假日加班費{1}小時 每月加班費上限{2}小時", Param.CurrentShow.Application("ProjectApplPeriod.DescFormatAddmt", HttpContext.Current.Session("language")))
             End Get
         End Property
 
         Protected ReadOnly Property DescFormatApplMaxHourMonth() As String
             Get
                 '每月申請上限不受{0} hour限制
-                Return IIf(Param.CurrentShow("ProjectApplPeriod.DescFormatApplMaxHourMonth", HttpContext.Current.Session("language")) = "0", "每月申請上限不受{0}小時限制", Param.CurrentShow("ProjectApplPeriod.DescFormatApplMaxHourMonth", HttpContext.Current.Session("language")))
+                Return IIf(Param.CurrentShow.Application("ProjectApplPeriod.DescFormatApplMaxHourMonth", HttpContext.Current.Session("language")) = "0", "每月申請上限不受{0}小時限制", Param.CurrentShow.Application("ProjectApplPeriod.DescFormatApplMaxHourMonth", HttpContext.Current.Session("language")))
             End Get
         End Property
     End Class

@@ -26,7 +26,7 @@ Namespace Overtime
                 ' lookup, so the special postcode list never applies to it.
                 If vaid = 3 Then
                     '出差有設定
-                    Return Integer.Parse(Param.Current("OndutyAppl.AddatUnit"))
+                    Return Integer.Parse(Param.Current.Application("OndutyAppl.AddatUnit"))
                 End If
 
                 Dim cud As New dayoff.ClassUserData(uid)
@@ -35,14 +35,14 @@ Namespace Overtime
                 ' pieces of the setting.
                 If SpecialAddatUnitPostcodeHashTable.Contains(cud.Postid.ToString) Then
                     WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("SpecialAddatUnitPostcode包含 cud.Postid:" & cud.Postid)
-                    Return Integer.Parse(Param.Current("OverAppl.SpecialAddatUnit"))
+                    Return Integer.Parse(Param.Current.Application("OverAppl.SpecialAddatUnit"))
                 Else
                     WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("SpecialAddatUnitPostcode不包含 cud.Postid:" & cud.Postid)
                 End If
 
                 ' Each unit setting must hold integer text, or Integer.Parse throws
                 ' FormatException.
-                Return Integer.Parse(Param.Current("OverAppl.AddatUnit"))
+                Return Integer.Parse(Param.Current.Application("OverAppl.AddatUnit"))
             End Get
         End Property
 
@@ -78,8 +78,8 @@ Namespace Overtime
 
         Public Shared ReadOnly Property SpecialAddatUnitPostcode() As String
             Get
-                If Param.Current("OverAppl.SpecialAddatUnitPostcode") IsNot String.Empty Then
-                    Return Param.Current("OverAppl.SpecialAddatUnitPostcode")
+                If Param.Current.Application("OverAppl.SpecialAddatUnitPostcode") IsNot String.Empty Then
+                    Return Param.Current.Application("OverAppl.SpecialAddatUnitPostcode")
                 End If
 
                 Return String.Empty
@@ -92,8 +92,8 @@ Namespace Overtime
         ''' </summary>
         Public Shared ReadOnly Property SpecialAddatUnitRoundMax() As Integer
             Get
-                If Param.Current("OverAppl.SpecialAddatUnitRoundMax") IsNot String.Empty Then
-                    Return Param.Current("OverAppl.SpecialAddatUnitRoundMax")
+                If Param.Current.Application("OverAppl.SpecialAddatUnitRoundMax") IsNot String.Empty Then
+                    Return Param.Current.Application("OverAppl.SpecialAddatUnitRoundMax")
                 End If
 
                 ' Fallback limit. With it, the exact-minute rule only affects spans over 9999
@@ -114,7 +114,7 @@ Namespace Overtime
                 ' Divisor for the meal-time check. It must parse as Double and must not be 0: d
                 ' Mod 0 gives NaN, which never equals 0, so every non-negative input would fail
                 ' the unit test.
-                Return Double.Parse(Param.Current("OverAppl.DinnerUnit"))
+                Return Double.Parse(Param.Current.Application("OverAppl.DinnerUnit"))
             End Get
         End Property
 
@@ -450,9 +450,9 @@ Namespace Overtime
             ' cut toward zero: 2.5 × 1.5 = 3.75 gives 3.
             Dim OvertimeRatio As Double
             Dim Fix As Double
-            OvertimeRatio = Double.Parse(Param.Current("Expense.OvertimeRatio"))
+            OvertimeRatio = Double.Parse(Param.Current.Application("Expense.OvertimeRatio"))
 
-            If Param.Current("Expense.OvertimeFloor") = "1" Then
+            If Param.Current.Application("Expense.OvertimeFloor") = "1" Then
                 Fix = Microsoft.VisualBasic.Fix(h * OvertimeRatio)
                 Return Fix
             End If

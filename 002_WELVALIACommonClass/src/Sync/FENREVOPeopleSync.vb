@@ -20,7 +20,7 @@ Namespace Sync
 
         Public IsMail As Boolean = False
 
-        Private assistantcodes() As String = Param.Application("AssistantCode").ToString.Split(",")
+        Private assistantcodes() As String = Param.Current.Application("AssistantCode").ToString.Split(",")
 
         Public Sub New()
             Dim database As Db.GenericDb = Db.GenericDb.GetDbInstance
@@ -154,9 +154,9 @@ Namespace Sync
         Private Sub SetSystemDn(ByVal dr As DataRow)
             Dim database As Db.GenericDb = Db.GenericDb.GetDbInstance
             database.NewCommand("WELVALIA")
-            database.CommandText = "Update people_ldap set dn = @__dn, sysdnlevel = " & ToSysLevel(Department.Item(Param.Application("sysdepid").ToString())).ToString & " where id = @__id "
+            database.CommandText = "Update people_ldap set dn = @__dn, sysdnlevel = " & ToSysLevel(Department.Item(Param.Current.Application("sysdepid").ToString())).ToString & " where id = @__id "
             database.CommandType = System.Data.CommandType.Text
-            database.ParametersAdd("@__dn", CStr("cn=" & WorkId.Item(dr("WORKID").ToString) & "," & Department.Item(Param.Application("sysdepid").ToString())))
+            database.ParametersAdd("@__dn", CStr("cn=" & WorkId.Item(dr("WORKID").ToString) & "," & Department.Item(Param.Current.Application("sysdepid").ToString())))
             database.ParametersAdd("@__id", dr("IDNO").ToString)
             database.ExecuteNonQuery()
         End Sub
@@ -236,8 +236,8 @@ Namespace Sync
 
         Private Sub SendMail()
             Dim mailsend As Mail.MailSender = New Mail.MailSender(True)
-            mailsend.SetFrom(Param.Application("SystemName").ToString(), Param.PersonnelEmail)
-            mailsend.AddSendTo(Param.PersonnelEmail)
+            mailsend.SetFrom(Param.Current.Application("SystemName").ToString(), Param.Current.PersonnelEmail)
+            mailsend.AddSendTo(Param.Current.PersonnelEmail)
             mailsend.Subject = Date.Now.ToString("yyyy-MM-dd HH:mm") & "人員資料同步"
             mailsend.MailBody = GetNewWorkerText & GetOffWorkerText
             mailsend.Send()

@@ -15,7 +15,7 @@ Namespace hum_wkrecord
             Get
                 ' Integer.Parse throws if the setting is not a number, and UpdateLeaveEmpcode
                 ' reads this outside its Try.
-                Return Integer.Parse(Param.Application("Empcode.LeaveEmpcode"))
+                Return Integer.Parse(Param.Current.Application("Empcode.LeaveEmpcode"))
             End Get
         End Property
 
@@ -219,7 +219,7 @@ Namespace hum_wkrecord
         Public Shared ReadOnly Property GenerateWkrecordIncludeScheduled() As Integer
             Get
                 Dim val As Integer
-                If Integer.TryParse(Param.Application("GenerateWkrecord.IsScheduled"), val) Then
+                If Integer.TryParse(Param.Current.Application("GenerateWkrecord.IsScheduled"), val) Then
                     Return val
                 Else
                     Return 0

@@ -13,7 +13,7 @@ Public MustInherit Class EdocMultiRoleCustomPropertyBase
     Private Shared Orgaznize As String
     Private Shared Ht As Hashtable
     Shared Sub New()
-        Orgaznize = Param.Application("DayoffBasePage.EdocMultiRoleCustomPropertyOrganize")
+        Orgaznize = Param.Current.Application("DayoffBasePage.EdocMultiRoleCustomPropertyOrganize")
         Ht = New Hashtable
     End Sub
 

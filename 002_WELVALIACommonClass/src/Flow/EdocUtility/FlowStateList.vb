@@ -85,7 +85,7 @@ Public Class FlowStateList
         ' Only non-General stage types are handled here; General stages take signers through
         ' AddRole.
         If stateType = StateTypes.General Then Return
-        Dim isFlowStateRoleNameByApplicant As Boolean = CBool(Param.Application("MultiAgent.FlowStateRoleNameByApplicant"))
+        Dim isFlowStateRoleNameByApplicant As Boolean = CBool(Param.Current.Application("MultiAgent.FlowStateRoleNameByApplicant"))
         For i As Integer = 0 To Count - 1
             If Items(i).IsClose() Then Continue For
             If Not Items(i).IsStateType(stateType) Then Continue For

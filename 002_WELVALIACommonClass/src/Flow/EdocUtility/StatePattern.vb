@@ -121,7 +121,7 @@ Public Class StateStruct
         Get
             ' A role counts as a system role when its department equals the application setting
             ' sysdepid.
-            If m_Row("eiprl_depid") = param.Application("sysdepid") Then
+            If m_Row("eiprl_depid") = param.Current.Application("sysdepid") Then
                 Return True
             End If
             Return False
@@ -222,7 +222,7 @@ Public Class Statistic
 
         If Not IsAgentedApplVisible() Then
             ' Val returns 0 for a setting with no leading number.
-            database.ParametersAdd("@__CPUnumber", Val(CommonClass.param.Application("Flow.CPUnumber")))
+            database.ParametersAdd("@__CPUnumber", Val(CommonClass.param.Current.Application("Flow.CPUnumber")))
 
         End If
 
@@ -248,7 +248,7 @@ Public Class Statistic
     End Function
 
     Public Shared Function IsAgentedApplVisible() As Boolean
-        If param.Application("Flow.IsAgentedApplVisible") = "1" Then
+        If param.Current.Application("Flow.IsAgentedApplVisible") = "1" Then
             Return True
         End If
         Return False

@@ -90,7 +90,7 @@ Namespace Flow.Sign
         ''' Returns True only when the setting is exactly the text "1". Any other value gives False.
         ''' </summary>
         Public Shared Function IsAgentedApplVisible() As Boolean
-            If Param.Application("Flow.IsAgentedApplVisible") = "1" Then
+            If Param.Current.Application("Flow.IsAgentedApplVisible") = "1" Then
                 Return True
             End If
 
@@ -237,7 +237,7 @@ Namespace Flow.Sign
         ''' Integer.Parse throws if the setting is missing or is not a number.
         ''' </summary>
         Private Shared Function GetSdate() As DateTime
-            Dim sdate As DateTime = DateTime.Today.AddMonths(-Integer.Parse(Param.Application("DashBoard.ExpenseLimit")))
+            Dim sdate As DateTime = DateTime.Today.AddMonths(-Integer.Parse(Param.Current.Application("DashBoard.ExpenseLimit")))
             Return New DateTime(sdate.Year, sdate.Month, 1)
         End Function
     End Class

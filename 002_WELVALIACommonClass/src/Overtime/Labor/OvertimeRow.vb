@@ -1,4 +1,4 @@
-Imports WELVALIA.CommonClass.Locale
+Imports WELVALIA.CommonClassLocale
 
 Namespace Overtime.Labor
 
@@ -100,12 +100,12 @@ Namespace Overtime.Labor
             m_HolidayHours = 0 '初始化
 
             ' Integer.Parse throws if the parameter is missing or not numeric.
-            Dim HolidayNumber As Object = Integer.Parse(WELVALIA.CommonClass.Param.Current("LaborLaw.HolidayNumber"))
+            Dim HolidayNumber As Object = Integer.Parse(WELVALIA.CommonClass.Param.Current.Application("LaborLaw.HolidayNumber"))
 
             ' With MinHolAt = 1 the holiday hours are a floor of HolidayNumber: with 8 as the
             ' number, 3 worked hours count as 8 holiday hours, while 10 hours stay 10. Otherwise
             ' they are capped: 10 hours give 8 holiday hours and 2 left for the bands.
-            If WELVALIA.CommonClass.Param.Current("LaborLaw.MinHolAt") = 1 Then
+            If WELVALIA.CommonClass.Param.Current.Application("LaborLaw.MinHolAt") = 1 Then
                 If m_IfHoliday = True Then
                     If AddmtHours <= HolidayNumber Then
                         '加班小時小於國假法定時間則 all in 國假里

@@ -189,31 +189,31 @@ Namespace Overtime.OvertimeInventory
         ''' </summary>
         Shared ReadOnly Property RangeA() As Integer
             Get
-                Return Param.Current("LaborLaw.RangeA")
+                Return Param.Current.Application("LaborLaw.RangeA")
             End Get
         End Property
 
         Shared ReadOnly Property RangeATimes() As Double
             Get
-                Return Param.Current("LaborLaw.RangeATimes")
+                Return Param.Current.Application("LaborLaw.RangeATimes")
             End Get
         End Property
 
         Shared ReadOnly Property RangeB() As Integer
             Get
-                Return Param.Current("LaborLaw.RangeB")
+                Return Param.Current.Application("LaborLaw.RangeB")
             End Get
         End Property
 
         Shared ReadOnly Property RangeBTimes() As Double
             Get
-                Return Param.Current("LaborLaw.RangeBTimes")
+                Return Param.Current.Application("LaborLaw.RangeBTimes")
             End Get
         End Property
 
         Shared ReadOnly Property RangeCTimes() As Double
             Get
-                Return Param.Current("LaborLaw.RangeCTimes")
+                Return Param.Current.Application("LaborLaw.RangeCTimes")
             End Get
         End Property
 
@@ -222,7 +222,7 @@ Namespace Overtime.OvertimeInventory
         ''' </summary>
         Shared ReadOnly Property NoTaxBound() As Integer
             Get
-                Return Param.Current("LaborLaw.NoTaxBound")
+                Return Param.Current.Application("LaborLaw.NoTaxBound")
             End Get
         End Property
 

@@ -32,7 +32,7 @@ Namespace dayoff.range
             Me.ResultValue.Pass = False
 
 
-            Dim PostID As String = Param.Application("appl.RangeCheck20Postid")
+            Dim PostID As String = Param.Current.Application("appl.RangeCheck20Postid")
             ' The setting is wrapped in "|" on both sides so the lookup on "|postid|" matches
             ' whole entries only. For example, "3|12" becomes "|3|12|", so post 1 does not match
             ' inside "12".
@@ -394,7 +394,7 @@ Namespace dayoff.range
                 '當事後申請日期超要求時
                 '例如:3天作假限制，當我2014/08/07時，請了2014/08/03號的假，就會符合條件
 
-                If (Param.Application("DayOff.OverdueContainHoliday") = "0" Or OverdueContainHoliday()) Then '不含假日
+                If (Param.Current.Application("DayOff.OverdueContainHoliday") = "0" Or OverdueContainHoliday()) Then '不含假日
 
                     ' "Or" always calls OverdueContainHoliday, even when the setting is "0".
                     Dim sql As GenericDb = GenericDb.GetDbInstance
@@ -552,7 +552,7 @@ Namespace dayoff.range
                 Dim L_RangeCheck As String
 
                 '系統稽核 vac 重疊單
-                L_RangeCheck = Param.Application("VacationRange.RangeCheck" & vacation_info.Vacation.Vaid.ToString)
+                L_RangeCheck = Param.Current.Application("VacationRange.RangeCheck" & vacation_info.Vacation.Vaid.ToString)
 
                 '在攤丑員工大會前，壘加如下假單重複申請檢查
                 '                    1 婚假
@@ -595,7 +595,7 @@ Namespace dayoff.range
         Public ReadOnly Property LimitMode() As Boolean
             Get
                 ' Only a setting equal to 1 enables limit mode.
-                If Param.Application("RangeCheck_25.LimitMode") = 1 Then Return True
+                If Param.Current.Application("RangeCheck_25.LimitMode") = 1 Then Return True
                 Return False
             End Get
         End Property
@@ -604,12 +604,12 @@ Namespace dayoff.range
         Public ReadOnly Property LimitValue() As Integer
             Get
                 ' The setting is converted implicitly, so a non-numeric value throws here.
-                Return Param.Application("RangeCheck_25.LimitValue")
+                Return Param.Current.Application("RangeCheck_25.LimitValue")
             End Get
         End Property
         Public ReadOnly Property PostCodeList() As String
             Get
-                Return Param.Application("RangeCheck.PostCodeList")
+                Return Param.Current.Application("RangeCheck.PostCodeList")
             End Get
         End Property
         Public Function InPostCodeList(ByVal postcode As Integer) As Boolean

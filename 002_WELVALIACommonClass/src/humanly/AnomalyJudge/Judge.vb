@@ -10,7 +10,7 @@ Namespace humanly.AnomalyJudge
 
         Private Shared ReadOnly Property Mode() As String
             Get
-                Return Param.Application("WkrecordClassset.Mode")
+                Return Param.Current.Application("WkrecordClassset.Mode")
             End Get
         End Property
         ''' <summary>

@@ -99,8 +99,8 @@ Namespace Flow.EdocUtility.CloseAction
                         ' The failing address is removed so that only the administrators receive
                         ' the second send.
                         se.ClearSendTo()
-                        se.AddSendTo(Param.Current("admin_mail"))
-                        se.AddSendTo(Param.Current("Personnel.Email"))
+                        se.AddSendTo(Param.Current.Application("admin_mail"))
+                        se.AddSendTo(Param.Current.Application("Personnel.Email"))
                         ' If this send also fails, the outer Catch logs it and the log line below
                         ' is skipped.
                         se.Send()
@@ -149,8 +149,8 @@ Namespace Flow.EdocUtility.CloseAction
                             se.Subject = "[原收件者信箱位址無法寄達]-" & dr("name") & "-" & dr("email") & " " & Me.MailTitleSigner
                             se.MailBody = Me.EmailTemplateSigner.ToString() + ex.ToString()
                             se.ClearSendTo()
-                            se.AddSendTo(Param.Current("admin_mail"))
-                            se.AddSendTo(Param.Current("Personnel.Email"))
+                            se.AddSendTo(Param.Current.Application("admin_mail"))
+                            se.AddSendTo(Param.Current.Application("Personnel.Email"))
                             se.Send()
                         End If
                         CronUtility.Log(Me.GetType().FullName, "[原收件者信箱位址無法寄達]-" & dr("name") & "-" & dr("email") & ex.ToString())
@@ -178,7 +178,7 @@ Namespace Flow.EdocUtility.CloseAction
         Protected Overrides ReadOnly Property EmailTemplate() As StringTemplate
             Get
                 If m_tpl Is Nothing Then
-                    m_tpl = StringTemplated.FromFile(Param.Current("ApplicationPath") & "Tpl", "CronFlow_apply", "")
+                    m_tpl = StringTemplated.FromFile(Param.Current.Application("ApplicationPath") & "Tpl", "CronFlow_apply", "")
                 End If
                 Return m_tpl
             End Get
@@ -187,7 +187,7 @@ Namespace Flow.EdocUtility.CloseAction
         Protected Overridable ReadOnly Property EmailTemplateSigner() As StringTemplate
             Get
                 If m_tplSigner Is Nothing Then
-                    m_tplSigner = StringTemplated.FromFile(Param.Current("ApplicationPath") & "Tpl", "CronFlow_applySigner", "")
+                    m_tplSigner = StringTemplated.FromFile(Param.Current.Application("ApplicationPath") & "Tpl", "CronFlow_applySigner", "")
                 End If
                 Return m_tplSigner
             End Get

@@ -77,7 +77,7 @@ Namespace Flow.EdocUtility.CloseAction
         ReadOnly Property IsShowCancel() As String
             Get
                 ' True only when the config value equals 1.
-                If Param.Current("CancelAppl.IsShowCancel") = 1 Then
+                If Param.Current.Application("CancelAppl.IsShowCancel") = 1 Then
                     Return True '寄給審核者的通知會顯示取消請假項目
                 End If
                 Return False
@@ -182,7 +182,7 @@ Namespace Flow.EdocUtility.CloseAction
         Private ReadOnly Property EmailTemplate() As StringTemplate
             Get
                 If m_tpl Is Nothing Then
-                    m_tpl = StringTemplated.FromFile(Param.Current("ApplicationPath") & "Tpl", "CancelApplCronFlow_closed", "")
+                    m_tpl = StringTemplated.FromFile(Param.Current.Application("ApplicationPath") & "Tpl", "CancelApplCronFlow_closed", "")
                 End If
                 Return m_tpl
             End Get

@@ -64,7 +64,7 @@ Namespace Flow.EdocUtility.CloseAction
         ''' per row, in row order. A query error in a notice's constructor stops the remaining rows.
         ''' </summary>
         Private Sub ProcessProgressNotice(ByVal dt As DataTable)
-            If Param.Current("Flow.CancelApplProgressNotice") = "0" Then
+            If Param.Current.Application("Flow.CancelApplProgressNotice") = "0" Then
                 '以system config參數(Flow.CancelApplProgressNotice)控制輸出時機是否為[案件撤銷結案] (0:撤銷過程通知既有流程 / 1:撤銷結案)
                 Exit Sub '--寄給參與流程會簽者
             End If

@@ -187,7 +187,7 @@ Public MustInherit Class ActionBase
     Protected ReadOnly Property IsSignContinueInstord() As Boolean
         Get
             ' The setting is read on every access, and only the exact value "1" turns it on.
-            If param.Application("ReadyForSign.IsSignContinueInstord") = "1" Then
+            If param.Current.Application("ReadyForSign.IsSignContinueInstord") = "1" Then
                 Return True
             End If
             Return False
