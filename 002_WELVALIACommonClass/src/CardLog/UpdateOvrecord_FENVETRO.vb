@@ -8,7 +8,7 @@ Namespace CardLog
         Private iAddmt As Integer
         Private iAddat As Integer
 
-        Public Overrides Function Update(ByVal obj As Overtime.HumNoteOvertime) As Integer
+        Public Overrides Function Update(ByVal obj As HumNoteOvertime) As Integer
             Dim oDb As Db.GenericDb = db.GenericDb.GetDbInstance
             oDb.NewCommand("humanly")
             oDb.CommandText = ("[WELVALIA.CommonClass.CardLog.UpdateOvrecord_2]")
@@ -45,7 +45,7 @@ Namespace CardLog
         ''' <summary>
         ''' Returns obj.Addat minus a break that depends on the post type from GetPostType.
         ''' </summary>
-        Protected Function GetAddat(ByVal obj As Overtime.HumNoteOvertime) As Integer
+        Protected Function GetAddat(ByVal obj As HumNoteOvertime) As Integer
             Dim postType As String = GetPostType(obj.Uid)
             Dim HumClasssetStructInstanceValue As hum_classset.HumClasssetStruct = hum_classset.HumClasssetSingleton.GetHumClassset(obj.Uid, obj.WkrecordDate)
             Dim HumClasssetWrapInstanceValue As hum_classset.HumClasssetStructWrap = New hum_classset.HumClasssetStructWrap(HumClasssetStructInstanceValue, obj.WkrecordDate)

@@ -5,10 +5,10 @@ Namespace CardLog
     ''' </summary>
     Public Class UpdateOvrecord_Velsarix
         Inherits UpdateOvrecordBase
-        Protected HumNoteOvertimeValue As Overtime.HumNoteOvertime
+        Protected HumNoteOvertimeValue As HumNoteOvertime
         Private PostIdListValue As ArrayList = New ArrayList
 
-        Public Overrides Function Update(ByVal obj As WELVALIA.CommonClass.Overtime.HumNoteOvertime) As Integer
+        Public Overrides Function Update(ByVal obj As WELVALIA.CommonClass.CardLog.HumNoteOvertime) As Integer
             Dim oDb As db.GenericDb = db.GenericDb.GetDbInstance
             oDb.NewCommand("humanly")
             oDb.CommandText = "[WELVALIA.CommonClass.CardLog.UpdateOvrecordVelsarix_1]" 'UpdateOvrecord改為以院人服編為計算、儲存單位
@@ -25,7 +25,7 @@ Namespace CardLog
             Return oDb.ExecuteNonQuery
         End Function
 
-        Protected Overridable Function CalAddmt(ByVal obj As Overtime.HumNoteOvertime) As Integer
+        Protected Overridable Function CalAddmt(ByVal obj As HumNoteOvertime) As Integer
             ' Must be set before GetCota, which reads the uid, vaid and date from this field.
             HumNoteOvertimeValue = obj
             ' The post id list is rebuilt from the application setting on every call.

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.dayoff
 Imports WELVALIA.CommonClass.hum_wkrecord
 Imports WELVALIA.CommonClass.hum_classset
-Imports WELVALIA.CommonClass.Anomaly
+Imports WELVALIA.CommonClass.humanly.Anomaly
 Imports WELVALIA.CommonClass.Utility
 Namespace humanly
 ''' <summary>

@@ -1,6 +1,6 @@
 Imports WELVALIA.CommonClass.Param
 Imports WELVALIA.CommonClass.Utility
-Imports WELVALIA.CommonClass.Anomaly
+Imports WELVALIA.CommonClass.humanly.Anomaly
 
 Namespace humanly
 ''' <summary>

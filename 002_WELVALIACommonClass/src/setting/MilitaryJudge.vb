@@ -38,8 +38,8 @@ Namespace setting
         Private m_Delimiter As String = "<br />"
         Protected p_Year As Integer
         Private m_Info As New StringBuilder
-        Protected m_RestRules As humanly.SpecificHumRules
-        Protected people As humanly.PeopleLdapClass
+        Protected m_RestRules As setting.SpecificHumRules
+        Protected people As setting.PeopleLdapClass
         Protected rest_months As Integer
         Protected rest_days As Double
         Private m_Active As Integer
@@ -59,7 +59,7 @@ Namespace setting
                 ' The text shows months as years and months, so t = 29 prints 2 years 5 months.
                 Me.AppendRestMonthsInfo(WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("BeginningPublicPositionDay") & " ~ " & WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("SettleAccount") & " = " & Math.Floor(t / 12) & WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("Year") & (t Mod 12) & WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("Month") & " = " & HumanlyUtility.DbAutoDate(people.Initialempdate) & " ~ " & HumanlyUtility.DbAutoDate(PtrDate))
             Else
-                Dim infos As New humanly.InterruptConfigs(people.Uid)
+                Dim infos As New setting.InterruptConfigs(people.Uid)
                 t = t + ArrTimeMonth
                 Me.AppendRestMonthsInfo(WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("RegisterDay") & " ~ " & WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("SettleAccount") & " = " & Math.Floor(t / 12) & WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("Year") & (t Mod 12) & WELVALIA.CommonClassLocale.LocaleManager.GetMidResource("setting").GetString("Month") & " = " & HumanlyUtility.DbAutoDate(people.Arrdate) & " ~ " & HumanlyUtility.DbAutoDate(PtrDate))
                 For i As Integer = 0 To infos.Count - 1
@@ -103,10 +103,10 @@ Namespace setting
             m_Active = 1
 
         End Sub
-        Public Sub SetRestRules(ByVal rule As humanly.SpecificHumRules)
+        Public Sub SetRestRules(ByVal rule As setting.SpecificHumRules)
             Me.m_RestRules = rule
         End Sub
-        Public Sub SetPeople(ByVal people As humanly.PeopleLdapClass)
+        Public Sub SetPeople(ByVal people As setting.PeopleLdapClass)
             Me.people = people
         End Sub
 

@@ -15,12 +15,12 @@ Namespace Flow.EdocUtility
         ''' Takes the raw integer so stored values can be passed directly. Only 2 (Urgent) gets a
         ''' colour, so Self and Common both stay white.
         ''' </summary>
-        Public Shared Function CooperationGetBackColorByPriority(ByVal priority As Integer) As Drawing.Color
+        Public Shared Function CooperationGetBackColorByPriority(ByVal priority As Integer) As System.Drawing.Color
             Select Case priority
                 Case PriorityTypes.Urgent
-                    Return Drawing.Color.LightPink
+                    Return System.Drawing.Color.LightPink
                 Case Else
-                    Return Drawing.Color.White
+                    Return System.Drawing.Color.White
             End Select
         End Function
 

@@ -44,7 +44,7 @@ Namespace Global.WELVALIA.RallaVelService
             MyBase.New
             ' The endpoint comes from application settings, so changing the setting redirects
             ' every call made by this client.
-            Me.Url = Global.WELVALIA.CommonClass.My.MySettings.Default.CommonClass_RallaVelService_User
+            Me.Url = Global.WELVALIA.MySettings.Default.CommonClass_RallaVelService_User
             ' Only a localhost URL on port 1024 or above turns on default credentials
             ' automatically. Any other URL leaves the base class default.
             If (Me.IsLocalFileSystemWebService(Me.Url) = true) Then

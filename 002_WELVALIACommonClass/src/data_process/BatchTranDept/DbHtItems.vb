@@ -180,7 +180,7 @@ Public Class DbHtItems
     ''' <summary>
     ''' Returns Nothing when depid is unknown.
     ''' </summary>
-    Default Private ReadOnly Property Parent(ByVal depid As String) As DbDeptNode
+    Default Public ReadOnly Property Parent(ByVal depid As String) As DbDeptNode
         Get
             If Items(depid) IsNot Nothing Then
                 Return Items(Items(depid).Parent)

@@ -412,7 +412,7 @@ Namespace data_process.tranPerson
         ''' <summary>
         ''' Returns Nothing for an unknown key. The callers here only pass keys taken from ht.
         ''' </summary>
-        Private Default ReadOnly Property Items(ByVal key As String) As DbPersonNode
+        Public Default ReadOnly Property Items(ByVal key As String) As DbPersonNode
             Get
                 If ht.ContainsKey(key) Then
                     Return CType(ht(key), DbPersonNode)

@@ -18,7 +18,7 @@ Namespace dayoff.main_vacation
         ''' the leave rule's period. The result carries a used line, a rest line and, when allowed,
         ''' an overuse line.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
 
             Dim obj As New VacationReturn(user_info.DayMins)
             EZFn.DeBugWrite("vacation_info.Vacation.HaveCustomize=" & vacation_info.Vacation.HaveCustomize)
@@ -100,7 +100,7 @@ Namespace dayoff.main_vacation
         ''' YmSickUsed supplies both used and allowed minutes, so the period rules live there and
         ''' not in this class.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
             Dim ymUsed As New YmSickUsed(user_info, vacation_info, sdatetime)
             obj.UsedMins = ymUsed.UsedMins
@@ -125,7 +125,7 @@ Namespace dayoff.main_vacation
         ''' <summary>
         ''' Only the used text is shown; HaveMins is set but no rest or overuse line is appended.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
             Dim ymUsed As New YmSickUsed(user_info, vacation_info, sdatetime)
             obj.UsedMins = ymUsed.UsedMins
@@ -146,7 +146,7 @@ Namespace dayoff.main_vacation
         ''' Counts usage over the service year that starts on the arrival month and day, not over
         ''' the calendar year.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
             ' The service year is the one whose anniversary has already been reached on sdatetime.
             Dim year As Integer = GetAvdayYear(sdatetime, user_info.Arrdate)
@@ -200,7 +200,7 @@ Namespace dayoff.main_vacation
         ''' When Master is 51, usage counts summer and winter leave together, each within its own
         ''' rule period. The allowance still comes only from this leave's own rule.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
 
             Dim obj As New VacationReturn(user_info.DayMins)
             '寒/暑 Rule
@@ -281,7 +281,7 @@ Namespace dayoff.main_vacation
         ''' <summary>
         ''' Mirror of Vacation_50 for winter leave: when Master is 50, summer usage is added in.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
 
             Dim obj As New VacationReturn(user_info.DayMins)
             Dim summerVacation As New ClassVacationData(50, user_info.Uid)
@@ -333,7 +333,7 @@ Namespace dayoff.main_vacation
         ''' Unlike its siblings, the allowance is not tied to sdatetime lying inside the rule
         ''' period, and no rest line is shown.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As ClassUserData, ByVal vacation_info As ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
 
             If vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0 Then
@@ -426,7 +426,7 @@ Namespace dayoff.main_vacation
         ''' Plain rule-based leave: the allowance is the rule's days, but only while sdatetime lies
         ''' in the rule period. Vacation_57, Vacation_44 and Vacation_45 reuse this.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
             If vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0 Then
                 obj.UsedMins = ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, vacation_info.VacationLimit.Sdate, vacation_info.VacationLimit.Edate)
@@ -469,7 +469,7 @@ Namespace dayoff.main_vacation
         ''' Without a personal limit, special staff get the special-days table and everyone else
         ''' gets Rule.Limit days.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
             If vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0 Then
                 obj.UsedMins = ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, vacation_info.VacationLimit.Sdate, vacation_info.VacationLimit.Edate)
@@ -542,7 +542,7 @@ Namespace dayoff.main_vacation
         ''' Both figures come from UserestHolder_66 for the term containing sdatetime; only the rest
         ''' line is shown.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
             Dim edu_obj As WELVALIA.CommonClass.hum_userest.UserestHolder_66 = New WELVALIA.CommonClass.hum_userest.UserestHolder_66(user_info.Uid, sdatetime, vacation_info)
 
@@ -564,7 +564,7 @@ Namespace dayoff.main_vacation
         ''' Usage is counted over the half-year from GetPeriodByLimitType, while the allowance still
         ''' depends on the rule's own period.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
 
             Dim obj As New VacationReturn(user_info.DayMins)
             ' Both bounds are computed even when a personal limit makes them unused.
@@ -604,7 +604,7 @@ Namespace dayoff.main_vacation
         ''' <summary>
         ''' Same allowance logic as Vacation_58, but it grants Rule.Days rather than Rule.Limit.
         ''' </summary>
-        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.VacationReturn
+        Public Overrides Function CountVacation(ByVal user_info As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal vacation_info As WELVALIA.CommonClass.dayoff.ClassVacationData, ByVal sdatetime As System.DateTime, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea) As WELVALIA.CommonClass.dayoff.main_vacation.VacationReturn
             Dim obj As New VacationReturn(user_info.DayMins)
 
             If vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0 Then

@@ -637,7 +637,7 @@ Namespace dayoff.range
             Return True
         End Function
 
-        Public Overridable Function GetSignTimeRecords(ByVal signtime As Date, ByVal userInfoValue As WELVALIA.CommonClass.ClassUserData, ByVal type As RangeType) As Integer
+        Public Overridable Function GetSignTimeRecords(ByVal signtime As Date, ByVal userInfoValue As WELVALIA.CommonClass.dayoff.ClassUserData, ByVal type As RangeType) As Integer
             Dim range_sdate As New Date(0), range_edate As New Date(0)
             Dim i As Integer
 

@@ -1,6 +1,6 @@
 Imports System.Web
 Imports WELVALIA.CommonClass.Utility
-Imports WELVALIA.CommonClass.dayoff.SeasonCheck
+Imports WELVALIA.CommonClass.dayoff.range.SeasonCheck
 
 Namespace dayoff.range
 ''' <summary>

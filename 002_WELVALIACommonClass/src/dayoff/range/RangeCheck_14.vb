@@ -1,5 +1,5 @@
 Imports WELVALIA.CommonClass.Utility
-Imports WELVALIA.CommonClass.dayoff.SeasonCheck
+Imports WELVALIA.CommonClass.dayoff.range.SeasonCheck
 
 Namespace dayoff.range
 ''' <summary>

@@ -12,7 +12,7 @@ Public Class RangeCheck_7
 
     Public Sub New(ByVal vacation_info As ClassVacationData, _
                ByVal user_info As ClassUserData, ByVal Sdatetime As Date, ByVal Edatetime As Date, _
-               ByVal detail As WELVALIA.CommonClass.NoteDetail, _
+               ByVal detail As WELVALIA.CommonClass.dayoff.range.NoteDetail, _
                ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea, _
                ByVal pg As System.Web.UI.Page, _
                ByVal selectedSigntimeList As ArrayList)

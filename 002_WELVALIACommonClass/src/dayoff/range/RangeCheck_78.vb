@@ -16,13 +16,13 @@ Public Class RangeCheck_78
 
     Public Sub New(ByVal vacation_info As ClassVacationData, _
                    ByVal user_info As ClassUserData, ByVal Sdatetime As Date, ByVal Edatetime As Date, _
-                   ByVal detail As WELVALIA.CommonClass.NoteDetail, _
+                   ByVal detail As WELVALIA.CommonClass.dayoff.range.NoteDetail, _
                    ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea, _
                    ByVal pg As System.Web.UI.Page, _
                    ByVal selectedSigntimeList As ArrayList)
         MyBase.New(vacation_info, user_info, Sdatetime, Edatetime, detail, input_from, pg, selectedSigntimeList)
     End Sub
-    Public Overrides Function Check() As WELVALIA.CommonClass.RangeReturn
+    Public Overrides Function Check() As WELVALIA.CommonClass.dayoff.range.RangeReturn
         Dim result As New RangeReturn
 
         ' Or evaluates both sides, so Rule must not be Nothing even when Haverule is false.

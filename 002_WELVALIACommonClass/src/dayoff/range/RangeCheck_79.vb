@@ -12,7 +12,7 @@ Public Class RangeCheck_79
 
     Public Sub New(ByVal vacation_info As ClassVacationData, _
                 ByVal user_info As ClassUserData, ByVal Sdatetime As Date, ByVal Edatetime As Date, _
-                ByVal detail As WELVALIA.CommonClass.NoteDetail, _
+                ByVal detail As WELVALIA.CommonClass.dayoff.range.NoteDetail, _
                 ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea, _
                 ByVal pg As System.Web.UI.Page, _
                 ByVal selectedSigntimeList As ArrayList)
@@ -20,7 +20,7 @@ Public Class RangeCheck_79
 
     End Sub
 
-    Public Overrides Function Check() As WELVALIA.CommonClass.RangeReturn
+    Public Overrides Function Check() As WELVALIA.CommonClass.dayoff.range.RangeReturn
         Dim result As New RangeReturn
 
         If Not (vacation_info.Vacation.Haverule) Or vacation_info.Rule.Count = 0 Then

@@ -12,7 +12,7 @@ Public Class RangeCheck_81
         MyBase.New(vacation_info, user_info, Sdatetime, Edatetime, overtimeset, overtimeCharge, applMinsSameDayObj)
     End Sub
 
-    Public Overrides Function Check() As WELVALIA.CommonClass.RangeReturn
+    Public Overrides Function Check() As WELVALIA.CommonClass.dayoff.range.RangeReturn
         Dim result As New RangeReturn
 
         ' A disabled overtime setting stops the check with flag 27 before any base check runs.

@@ -1,0 +1,24 @@
+Namespace data_process.tranDept
+''' <summary>
+''' A department file (CSV or XML) read into nodes: Load fills arr, and the nodes are handed on by
+''' index to the checks and the staging (DbHtItems).
+''' </summary>
+Public MustInherit Class tranDeptBase
+    Protected arr As ArrayList
+
+    Public MustOverride Function Load(ByVal file As IO.Stream) As Boolean
+
+    Default Public ReadOnly Property Items(ByVal index As Integer) As DeptNodeBase
+        Get
+            Return arr(index)
+        End Get
+    End Property
+
+    ''' <summary>Load must run first, or arr is Nothing.</summary>
+    Public ReadOnly Property Count() As Integer
+        Get
+            Return arr.Count
+        End Get
+    End Property
+End Class
+End Namespace
