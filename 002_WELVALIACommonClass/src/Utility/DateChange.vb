@@ -111,7 +111,7 @@ Namespace Utility
           Return New AnnoDomini(str_datetime)
         Case Datetype.MinGuoYear
           Return New MinGuoYear(str_datetime)
-        Case Datetype.MinGuoYearWithTime
+        Case Datetype.MinGuoYearTime
           Return New MinGuoYear(str_datetime, "")
         Case Else
           Return Nothing

@@ -181,7 +181,7 @@ Namespace setting
         ''' <value></value>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property WorkTimeToNow(ByVal year As Integer) As Integer
+        Default Public ReadOnly Property WorkTimeToNow(ByVal year As Integer) As Integer
             Get
                 ' Every branch ends at today's month and day moved into the given year, e.g. one
                 ' year back gives Now.AddYears(-1). The count runs from initialempdate to that

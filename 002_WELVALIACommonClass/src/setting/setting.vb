@@ -263,7 +263,7 @@ Namespace setting
 
             End If
             ' The key was just ensured, so this lookup never falls back to post 0.
-            Me.Item(postid).AddRule(row)
+            Me.Items(postid).AddRule(row)
         End Sub
         Public ReadOnly Property Count() As Integer
             Get

@@ -223,7 +223,7 @@ Namespace dayoff.range
             Dim ResultValue As New RangeReturn
             ' Computed before the rule check below, so Rule.Days is read even when the vacation
             ' has no rules.
-            Dim Cstoptime As DateTime = Me(Sdate, LimitTypes.days, vacation_info.Rule.Days, 0, vacation_info)
+            Dim Cstoptime As DateTime = Me.GetDeadLine(Sdate, LimitTypes.days, vacation_info.Rule.Days, 0, vacation_info)
 
 
             If vacation_info.Vacation.Haverule = False Or vacation_info.Rule.Count = 0 Then

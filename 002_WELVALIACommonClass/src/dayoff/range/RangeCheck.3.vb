@@ -499,6 +499,10 @@ Namespace dayoff.range
 
 #End Region
 
+        Public Function GetDeadLine(ByVal sdate As Date, ByVal type As LimitTypes, ByVal limit As Integer, ByVal MarryingDeadlineDeduct As Integer, ByVal vacation_info As ClassVacationData) As Date
+            Return CDate(LimitDate(sdate, type, limit, MarryingDeadlineDeduct, vacation_info))
+        End Function
+
         Public ReadOnly Property LimitDate(ByVal sdate As Date, ByVal type As LimitTypes, ByVal limit As Integer, ByVal MarryingDeadlineDeduct As Integer, ByVal vacation_info As ClassVacationData) As String
             Get
                 ''----按假別統一設定日期, 計算期限日

@@ -207,7 +207,7 @@ Namespace dayoff.range
 			End If
 
 			Dim startOfMonth, endOfMonth As Date
-			ProcessUtility.GetRange(startOfMonth, endOfMonth, Sdatetime.Date, dayoff.code.RangeType.MonthLimit, 1, 12)
+			ProcessUtility.GetRange(startOfMonth, endOfMonth, Sdatetime.Date, RangeType.MonthLimit, 1, 12)
 			' The month bounds come from GetRange, and this cap is also given in hours.
 			If GetMonthUsedMins(startOfMonth, endOfMonth) + ApplMins > (overtimeset.Month * 60) Then
 				re.Flag = 30

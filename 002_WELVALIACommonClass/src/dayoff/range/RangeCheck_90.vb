@@ -27,7 +27,7 @@ Public Class RangeCheck_90
             Dim final As DateTime = DateTime.Now()
             ' Counts from Sdatetime shifted by the range type's integer value in months, up to
             ' Sdatetime. This is re-queried on every read.
-            Dim usedTotal As Integer = ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, Me.Sdatetime.AddMonths(CInt(vacation_info.Rule.Type)), Me.Sdatetime)
+            Dim usedTotal As Integer = Utility.ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, Me.Sdatetime.AddMonths(CInt(vacation_info.Rule.Type)), Me.Sdatetime)
             Return usedTotal
         End Get
     End Property

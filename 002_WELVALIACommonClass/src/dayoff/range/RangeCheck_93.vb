@@ -21,7 +21,7 @@ Public Class RangeCheck_93
     Public Overrides Function GetSignTimeRecords(ByVal signtime As Date, ByVal userInfoValue As ClassUserData, ByVal type As RangeType) As Integer
         Dim s As DateTime = New DateTime(0)
         Dim e As DateTime = New DateTime(0)
-        If ProcessUtility.GetRange(s, e, signtime, type, userInfoValue.Smonth, userInfoValue.Emonth) Then
+        If Utility.ProcessUtility.GetRange(s, e, signtime, type, userInfoValue.Smonth, userInfoValue.Emonth) Then
             ' MonthLimit counts with procedure RangeCheck_62_2 and every other type uses
             ' RangeCheck_93_1. Both take the uid and the period bounds filled by GetRange.
             If (type = RangeType.MonthLimit) Then

@@ -31,6 +31,27 @@ Namespace dayoff.range
             End Set
         End Property
 
+        ''' <summary>
+        ''' Names for the Flag codes, the same numbers other checks set as literals (13 over the
+        ''' limit, 14 no rule, 50 over the limit but still saved, ...). Message(Flag) gives the text.
+        ''' </summary>
+        Public Enum Flags
+            PASS = 1
+            BaseTimeError = 5
+            ZeroMins = 7
+            LessThanMinimumMins = 8
+            OverBeforeDays = 9
+            Overlimit = 13
+            RuleLost = 14
+            WithoutReference = 15
+            OutOfRange = 17
+            Formatfail = 19
+            InvalidRelation = 20
+            WithoutReferenceNote = 21
+            InvalidReferenceNote = 22
+            Shortage = 50
+        End Enum
+
         Public Sub New()
             Flag = 0
             Pass = False

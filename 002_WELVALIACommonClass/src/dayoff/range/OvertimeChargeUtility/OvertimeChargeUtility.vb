@@ -152,13 +152,15 @@ Namespace dayoff.range.OvertimeChargeUtility
         End Function
 
         ''' <summary>
-        ''' CheckApplied takes the carry from the caller's htCota; the other two modes query the
+        ''' CheckApplied takes the carry from the caller's htCota; the other modes query the
         ''' stored overtime records.
         ''' </summary>
         Public Enum ApplyStatuss As Integer
             Issuance = 1
             CheckApply = 2
             CheckApplied = 3
+            Apply = 4
+            Updating = 5
         End Enum
     End Class
 
