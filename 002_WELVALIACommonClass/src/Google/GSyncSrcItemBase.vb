@@ -24,6 +24,9 @@ Namespace Google
             Add = 1
             [Mod] = 2
             Done = 9
+            ReadyForAdd = Add
+            ReadyForDelete = Del
+            ReadyForModify = [Mod]
         End Enum
 
 

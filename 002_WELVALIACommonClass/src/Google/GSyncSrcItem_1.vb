@@ -58,7 +58,7 @@ Namespace Google
         End Function
 
         Protected Overridable Function SyncAdd() As Boolean
-            Dim localeEventEntry1 As New EventEntry
+            Dim localeEventEntry1 As New Global.Google.GData.Calendar.EventEntry
 
             ' The title is the vacation name, a space, then the verify name. SyncMod builds it the
             ' same way.
@@ -77,7 +77,7 @@ Namespace Google
             localeEventEntry1.Times.Add(eventWhen)
 
             Dim insertUri As Uri = New Uri(RowTargetUri)
-            Dim insertedEntry As EventEntry = ServiceValue.Insert(insertUri, localeEventEntry1)
+            Dim insertedEntry As Global.Google.GData.Calendar.EventEntry = ServiceValue.Insert(insertUri, localeEventEntry1)
 
             ' If the status update fails after the insert, the event stays in the calendar and the
             ' row keeps its earlier status.
@@ -95,7 +95,7 @@ Namespace Google
                 Dim eq As New EventQuery()
                 eq.Uri = New Uri(RowTargetUri + "/" + RowEventId)
                 Dim ef As EventFeed = ServiceValue.Query(eq)
-                For Each entry As EventEntry In ef.Entries
+                For Each entry As Global.Google.GData.Calendar.EventEntry In ef.Entries
                     If entry.EventId = RowEventId Then
                         entry.Delete()
                     End If
@@ -123,9 +123,9 @@ Namespace Google
             Dim ef As EventFeed = ServiceValue.Query(eq)
             Dim batchRequest As New AtomFeed(ef)
 
-            For Each entry As EventEntry In ef.Entries
+            For Each entry As Global.Google.GData.Calendar.EventEntry In ef.Entries
                 If entry.EventId = RowEventId Then
-                    Dim batchEntry As EventEntry = entry
+                    Dim batchEntry As Global.Google.GData.Calendar.EventEntry = entry
                     batchEntry.Title.Text = HumNoteDetailClassValue.HumVacationVal.Name & " " & HumNoteDetailClassValue.HumVerifyVal.Name
                     batchEntry.Content.Content = HumNoteDetailClassValue.WorkContent
                     ' Every location and time on the matched event is replaced with the single
@@ -146,7 +146,7 @@ Namespace Google
 
             Dim batchResult As EventFeed = ServiceValue.Batch(batchRequest, New Uri(ef.Batch))
 
-            For Each entry As EventEntry In batchResult.Entries
+            For Each entry As Global.Google.GData.Calendar.EventEntry In batchResult.Entries
                 ' Any result other than 200 or 201 fails the method before the row is marked Done.
                 ' If no event matched, the batch is empty and the row is still marked Done.
                 If entry.BatchData.Status.Code = 200 OrElse entry.BatchData.Status.Code = 201 Then

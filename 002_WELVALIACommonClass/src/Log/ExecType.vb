@@ -17,5 +17,7 @@ Namespace Log
         Logout = 10
         Print = 11
         Email = 12
+        ' An IM sent to a signer; stored as Add, as the SMS notice logs the same event under 54014.
+        EmployeeID_Write = Add
     End Enum
 End Namespace

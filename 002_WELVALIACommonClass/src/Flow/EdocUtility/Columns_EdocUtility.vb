@@ -59,6 +59,8 @@ Namespace Flow.EdocUtility
         BusinessUndertaker = 7 ' 承辦人
         BusinessHead = 8    '經辦單位主管
         ProjectChairMan = 9 '專案審查會主委
+        Creator = Filler    ' the creator fills the form (EdocMultiRole sets m_Creator as Filler)
+        Uid = Applicant     ' the applicant's own uid (EdocMultiRole sets m_Uid as Applicant)
     End Enum
 End Namespace
 

@@ -56,7 +56,7 @@ Namespace Flow.EdocUtility
             Dim cudSigner As ClassUserData
             ' The signer is resolved from fsu_uid, and that user's Email is used as the IM target
             ' account.
-            cudSigner = New ClassUserData(row("fsu_uid"))
+            cudSigner = New ClassUserData(CInt(row("fsu_uid")))
 
             '驗證SSL認證
             System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateCertificate

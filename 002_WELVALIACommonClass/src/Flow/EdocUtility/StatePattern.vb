@@ -53,7 +53,7 @@ Public Class StatePattern
     ''' The index is zero-based. An index below 0 or at Count or above throws
     ''' ArgumentOutOfRangeException.
     ''' </summary>
-    Default Public ReadOnly Property Items(ByVal index As Integer) As StateStruct
+    Default Public ReadOnly Property Item(ByVal index As Integer) As StateStruct
         Get
             Return CType(m_StateArray(index), StateStruct)
         End Get

@@ -9,7 +9,7 @@ Public Class VarsList
     Dim m_List As Hashtable = New Hashtable
     Dim m_NameKeys As ArrayList = New ArrayList
     ''' <summary>
-    ''' Shared by every instance as a "not found" marker, and Items detects it by reference. Its Val
+    ''' Shared by every instance as a "not found" marker, and Item detects it by reference. Its Val
     ''' is Nothing, and AddParam never writes to it because it only updates stored keys.
     ''' </summary>
     Private Shared NullVarItem As New VarItem(Nothing)
@@ -33,7 +33,7 @@ Public Class VarsList
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Default Public ReadOnly Property Items(ByVal name As String, ByVal roleid As Integer) As VarItem
+    Default Public ReadOnly Property Item(ByVal name As String, ByVal roleid As Integer) As VarItem
         Get
             Dim key As String
             key = GetKey(name, roleid)

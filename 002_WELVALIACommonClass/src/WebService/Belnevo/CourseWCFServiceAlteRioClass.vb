@@ -29,7 +29,7 @@ Namespace WebService.Belnevo
         ''' instance must not serve two requests at once. Dates are sent as yyyy-MM-dd-HH-mm-ss,
         ''' using hyphens only and a 24-hour clock, so each date stays a single path segment.
         ''' </summary>
-        Default Public ReadOnly Property GetArrangeCourseCode(ByVal account As String, ByVal sdatetime As Date, ByVal edatetime As Date) As String
+        Public ReadOnly Property GetArrangeCourseCode(ByVal account As String, ByVal sdatetime As Date, ByVal edatetime As Date) As String
             Get
                 ' The path must be set before the read below, since that read takes no path of its
                 ' own.

@@ -221,6 +221,18 @@ Namespace WebService.PowerProcess
       End Get
     End Property
     ''' <summary>
+    ''' 取得所屬單位(依parentLevel往上層)副主管角色裡成員的UserID，以逗號分隔
+    ''' </summary>
+    Public ReadOnly Property UnitMinusManagerUser(ByVal parentLevel As Integer) As String
+      Get
+        Dim roleId As String = UnitMinusManagerRoleId(parentLevel)
+        If roleId.Length = 0 Then
+          Return String.Empty
+        End If
+        Return String.Join(",", OrganizationServiceClass.GetInstance().DoGetUserFromRole(PowerProcessServiceClass.BPMEngineHost, roleId))
+      End Get
+    End Property
+    ''' <summary>
     ''' 取得所屬單位(依parentLevel往上層)中擔任主管的角色代碼(排除副職)
     ''' </summary>
     Public ReadOnly Property UnitManagerRoleId(ByVal parentLevel As Integer) As String

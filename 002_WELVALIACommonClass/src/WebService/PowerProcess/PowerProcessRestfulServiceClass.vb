@@ -44,7 +44,7 @@ Namespace WebService.PowerProcess
     ''' <summary>
     ''' 回傳給 JSON格式的webservice結果
     ''' </summary>
-    Default Public ReadOnly Property ResponseJson(ByVal encode As Text.Encoding) As String
+    Default Public ReadOnly Property Items(ByVal encode As Text.Encoding) As String
       Get
         ' Every read makes a new request. A failure is logged and returns an empty string, so
         ' callers cannot tell an error from an empty body.

@@ -512,4 +512,11 @@ Namespace WebService.PowerProcess
         End Property
     End Class
 
+    ''' <summary>
+    ''' Codes of IsWorkIdCanCheckIn besides 1 (may apply) and 0 (organization data not found).
+    ''' </summary>
+    Public Enum UserActiveCheck
+        Returned_back_WorkId_is_null = -1
+    End Enum
+
 End Namespace

@@ -47,7 +47,7 @@ Namespace Flow.EdocUtility.CloseAction
             ' The last row is taken as the new employment record and the row before it as the old
             ' one, so this relies on the list's order.
             dt = RegistrationUtility.GetJobRecordListByDid(m_Did)
-            wkridNew = New ClassUserData((dt.Rows(dt.Rows.Count - 1)("regjb_uid")))
+            wkridNew = New ClassUserData(CInt(dt.Rows(dt.Rows.Count - 1)("regjb_uid")))
 
             CronUtility.Log(Me.GetType.ToString, "出勤資料轉正 cudNew.Uid=" & wkridNew.Uid.ToString)
 

@@ -6,7 +6,7 @@ Namespace Flow.EdocUtility.CloseAction
 
 ''' <summary>
 ''' Leave note detail rows for one did, read from the "humanly" connection once in the constructor.
-''' Count and Items reflect that snapshot.
+''' Count and Item reflect that snapshot.
 ''' </summary>
 Public Class HumNotedetail
     Private m_Did As Integer
@@ -44,7 +44,7 @@ Public Class HumNotedetail
     ''' Returns the same NoteDetailData each time, repointed to the requested row, so an item kept
     ''' from an earlier call then reads the new row. An index outside 0 to Count-1 throws.
     ''' </summary>
-    Default Public ReadOnly Property Items(ByVal index As Integer) As NoteDetailData
+    Default Public ReadOnly Property Item(ByVal index As Integer) As NoteDetailData
         Get
             m_DetailData.Row = m_Dt.Rows(index)
             Return m_DetailData

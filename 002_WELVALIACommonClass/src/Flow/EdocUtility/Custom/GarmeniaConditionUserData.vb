@@ -41,7 +41,7 @@ Namespace Flow.EdocUtility.Custom
                 End If
                 EZFn.DeBugWrite("fi.FlowState.CurrentInstordFlowStateTypeId=" & fi.FlowState.CurrentInstordFlowStateTypeId.ToString)
                 ' Tests the state of the given instord, not the current step that is logged above.
-                If fi.FlowState(instord) <> 1 Then
+                If fi.FlowState.CurrentInstordFlowStateTypeId(instord) <> 1 Then
                     Return False
                 End If
 

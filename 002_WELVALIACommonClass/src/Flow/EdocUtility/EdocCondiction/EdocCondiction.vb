@@ -28,7 +28,7 @@ Namespace Flow.EdocUtility.EdocCondiction
             End Get
         End Property
 
-        Default Public ReadOnly Property Items(ByVal index As Integer) As CondictionItem
+        Default Public ReadOnly Property Item(ByVal index As Integer) As CondictionItem
             Get
                 If m_CurrentIndex <> index Then
                     m_CondictionItem.SetData(m_Dt.Rows(index))
