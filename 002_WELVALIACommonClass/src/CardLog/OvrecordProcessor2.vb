@@ -123,7 +123,7 @@ Namespace CardLog
             DebugWrite("TypeName=" & Me.GetType().Namespace & "." & Me.GetType().Name)
             If Not HaveAttend() Then
                 DebugWrite("HaveAttend()=False 未有簽到退卡")
-                Log("OvrecordProcessor2", "HaveAttend()=False 未有簽到退卡")
+                Cron.CronUtility.Log("OvrecordProcessor2", "HaveAttend()=False 未有簽到退卡")
                 Return False
             End If
 

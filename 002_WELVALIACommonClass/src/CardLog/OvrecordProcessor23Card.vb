@@ -46,7 +46,7 @@ Namespace CardLog
 
         Protected Overrides Function HaveAttend() As Boolean
             If Not Wkrecord.HaveData Then
-                Log("OvrecordProcessor23Card", "Wkrecord.HaveData()=False 未有簽到退卡")
+                Cron.CronUtility.Log("OvrecordProcessor23Card", "Wkrecord.HaveData()=False 未有簽到退卡")
                 Return False
             End If
 

@@ -289,7 +289,7 @@ Namespace P2k2Export
 
                     Return New WkrecordExport
 
-                Case ExportType.VacationMonthlyStat
+                Case ExportType.VacationStatistics
 
                     Return New VacationMonthlyStat
 

@@ -412,10 +412,10 @@ Namespace P2kExport
         Public Shared Function GetInstance(ByVal type As ExportType) As P2kExportBase
 
             Select Case type
-                Case type.overtimeexport : Return New OvertimeExport
-                Case type.vacationexport : Return New VacationExport
-                Case type.wkrecordexport : Return New WkrecordExport
-                Case type.VcMonthlyExport : Return New VacationMonthlyStat
+                Case type.Overtime : Return New OvertimeExport
+                Case type.Vacation : Return New VacationExport
+                Case type.Wkrecord : Return New WkrecordExport
+                Case type.VacationStatistics : Return New VacationMonthlyStat
                 Case Else
                     Throw New Exception("無此型態匯出")
             End Select

@@ -67,7 +67,7 @@ Public Class ExportApplyImcomeData
         m_Str.Append(GetSpeicifyNumSpace(8))
         m_Str.Append(TaxunitDnumberValue)
         m_Str.Append("1")
-        m_Str.Append(StringUtility.TransStringLenLimitFillStrByAscii(" ", CurrentPlant.Name, 36, StringDirections.LEFT))
+        m_Str.Append(StringUtility.TransStringLenLimitFillStrByAscii(" ", CurrentForPayment.ClientName, 36, StringDirections.LEFT))
         m_Str.Append(StringUtility.TransStringLenLimitFillStrByAscii(" ", TaxadministrationAddressValue, 52, StringDirections.LEFT))
         m_Str.Append(vbNewLine)
 
@@ -161,7 +161,7 @@ Public Class ExportApplyImcomeData
         fs.Close()
 
         Dim mailer As New MailSender(True)
-        mailer.SetFrom(CurrentPersonnel.Name, CurrentPersonnel.EMail)
+        mailer.SetFrom(CurrentForPayment.PersonnelName, CurrentForPayment.PersonnelEmail)
         mailer.AddSendTo(CurrentForPayment.Application("ExportMonthSalaryEmail"))
         mailer.Subject = FileName & "薪津存款轉帳作業"
         mailer.MailBody = ""

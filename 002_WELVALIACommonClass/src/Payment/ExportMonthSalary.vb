@@ -197,7 +197,7 @@ Public Class ExportMonthSalary
         fs.Close()
 
         Dim mailer As New MailSender(True)
-        mailer.SetFrom(CurrentPersonnel.Name, CurrentPersonnel.EMail)
+        mailer.SetFrom(CurrentForPayment.PersonnelName, CurrentForPayment.PersonnelEmail)
         mailer.AddSendTo(CurrentForPayment.Application("ExportMonthSalaryEmail"))
         mailer.Subject = FileName & "薪津存款轉帳作業"
         mailer.MailBody = ""

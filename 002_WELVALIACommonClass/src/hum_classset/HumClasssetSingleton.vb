@@ -31,7 +31,7 @@ Namespace hum_classset
 		Me.ht = New Hashtable
 	End Sub
 
-	Default Public ReadOnly Property Singleton(ByVal classid As Integer) As HumClasssetStruct
+	Default Public ReadOnly Property Item(ByVal classid As Integer) As HumClasssetStruct
 		Get
 			If ht.ContainsKey(classid) = False Then
 				ht.Add(classid, New HumClasssetStruct(classid))
@@ -45,10 +45,10 @@ Namespace hum_classset
 		''' The classid is looked up on every call; uids resolving to the same classid share one
 		''' cached struct.
 		''' </summary>
-		Default Public ReadOnly Property Singleton(ByVal uid As Integer, ByVal dated As DateTime) As HumClasssetStruct
+		Default Public ReadOnly Property Item(ByVal uid As Integer, ByVal dated As DateTime) As HumClasssetStruct
 			Get
 				If Param.Current.IsDebug Then EZFn.Write("uid: " & uid & " dated: " & dated)
-				Return Singleton(HumanlyUtility.GetClasssetid(uid, dated))
+				Return Item(HumanlyUtility.GetClasssetid(uid, dated))
 			End Get
 		End Property
 

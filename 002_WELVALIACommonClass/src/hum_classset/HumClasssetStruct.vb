@@ -978,7 +978,7 @@ Public Class HumClasssetStructWrap
         End Get
     End Property
 
-    ReadOnly Property MinusEl(ByVal uid As Integer, ByVal classetSdt As DateTime, ByVal wkrecordSdt As DateTime) As Integer
+    Default ReadOnly Property MinusEl(ByVal uid As Integer, ByVal classetSdt As DateTime, ByVal wkrecordSdt As DateTime) As Integer
         Get
             EZFn.DeBugWrite("uid=" & uid)
             EZFn.DeBugWrite("classetSdt=" & classetSdt.ToString("yyyy-MM-dd HH:mm"))

@@ -55,6 +55,7 @@ Namespace humanly
             LackSignOut = 17
             LateLeaveEarly = 18
             LackOfCompletedForm = 19
+            Abnormal = 1    ' stored codes above it are anomalies (Ok and Initialize are not)
 
         End Enum
 

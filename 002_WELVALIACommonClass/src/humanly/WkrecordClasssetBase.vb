@@ -298,11 +298,11 @@ Namespace humanly
         ''' takes the finished wrap.
         ''' </summary>
         Public Overridable Sub Initialize(ByVal dr As DataRow)
-            Initialize()
+            MyBase.Initialize()
             Me.dr = dr
-            UserDataValue = New ClassUserData(dr("humwr_uid"))
+            UserDataValue = New ClassUserData(CInt(dr("humwr_uid")))
             m_Wkrecord = New HumWkrecordStruct(dr)
-            m_Classset = New HumClasssetStructWrap(New HumClasssetStruct(dr("humcs_id")), m_Wkrecord.Day)
+            m_Classset = New HumClasssetStructWrap(New HumClasssetStruct(CInt(dr("humcs_id"))), m_Wkrecord.Day)
             m_CheckObj = SpotCheckStatus.CheckStatusHash(Wkrecord.StatusCheckId)
             p_ClasssetSchedule = New ClasssetSchedule(dr("humwr_uid"), Me.m_Classset)
         End Sub
@@ -311,7 +311,7 @@ Namespace humanly
         ''' Same order as the DataRow overload, but dr stays Nothing, so HaveData is false.
         ''' </summary>
         Public Overridable Sub Initialize(ByVal userData As ClassUserData, ByVal wkRecordClassset As HumWkrecordStruct, ByVal hcs As HumClasssetStruct)
-            Initialize()
+            MyBase.Initialize()
             UserDataValue = userData
             m_Wkrecord = wkRecordClassset
             m_Classset = New HumClasssetStructWrap(hcs, m_Wkrecord.Day)
@@ -1037,7 +1037,7 @@ Namespace humanly
                 ' later HumNoteDetail caller then see those same rows.
                 Dim ia As Integer = ExtraHours()
                 If ia > 0 Then
-                    Return CType(ia, AbnormalStatus)
+                    Return CType(ia, Anomaly.AbnormalStatus)
                 End If
             End If
 
@@ -1045,7 +1045,7 @@ Namespace humanly
             If Param.Current.Application("AwayAppl.ShowAwayAttend") = 1 Then '請從Param.asp取值 
                 Dim iu As Integer = AwayAttend()
                 If iu > 0 Then
-                    Return CType(iu, AbnormalStatus)
+                    Return CType(iu, Anomaly.AbnormalStatus)
                 End If
             End If
 

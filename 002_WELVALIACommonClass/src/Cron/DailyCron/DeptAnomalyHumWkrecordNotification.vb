@@ -130,7 +130,7 @@ Public Class DeptAnomalyHumWkrecordNotification
                 ' Rows above AbnormalStatus.Abnormal skip the WkrecordClassset check: with
                 ' IsPastAbnormalStatus they are kept unchanged, otherwise they are dropped when a
                 ' real arrdate falls after date.
-                If humwr_abnormalstatus > AbnormalStatus.Abnormal Then
+                If humwr_abnormalstatus > Anomaly.AbnormalStatus.Abnormal Then
                     If _isPast Then
                         dta.ImportRow(Dt.Rows(i))
                         Continue For
@@ -231,7 +231,7 @@ Public Class DeptAnomalyHumWkrecordNotification
 
             If _isRef Then
 
-                If humwr_abnormalstatus > AbnormalStatus.Abnormal Then
+                If humwr_abnormalstatus > Anomaly.AbnormalStatus.Abnormal Then
                     If _isPast Then
                         dta.ImportRow(Dt.Rows(i))
                         Continue For

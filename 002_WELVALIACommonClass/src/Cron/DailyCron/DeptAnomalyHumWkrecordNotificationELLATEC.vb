@@ -75,7 +75,7 @@ Public Class DeptAnomalyHumWkrecordNotificationELLATEC
     Public Overrides Sub SendMail()
         Dim dtRoleMember As DataTable = GetRoleMember()
 
-        Log(Me.GetType().ToString(), "dtRoleMember.count=" & dtRoleMember.Rows.Count)
+        Cron.CronUtility.Log(Me.GetType().ToString(), "dtRoleMember.count=" & dtRoleMember.Rows.Count)
         For Each dr As DataRow In dtRoleMember.Rows
             ' This must be set before the subject is built, because Sdate and Edate read it.
             RoleName = dr("eiprc_name")
@@ -131,7 +131,7 @@ Public Class DeptAnomalyHumWkrecordNotificationELLATEC
 
             strBodyContent = GetMailBodyTemplate(plname, sbBody.ToString, "")
             If Not WELVALIA.CommonClass.Utility.Mail.MailSender.IsAddressValid(to_email) Then
-                Log(Me.GetType().ToString(), "收件者：" & plname & "之mail：" & IIf(String.IsNullOrEmpty(to_email), "IsNullOrEmpty", to_email) & "無效")
+                Cron.CronUtility.Log(Me.GetType().ToString(), "收件者：" & plname & "之mail：" & IIf(String.IsNullOrEmpty(to_email), "IsNullOrEmpty", to_email) & "無效")
             Else
                 If strBodyContent.Length = 0 Then
                     Continue For
@@ -158,7 +158,7 @@ Public Class DeptAnomalyHumWkrecordNotificationELLATEC
                     mailsend.Send()
                 Catch ex As Exception
                     ' A failed send is logged, and the loop continues with the next recipient.
-                    Log(Me.GetType().ToString(), ex.ToString)
+                    Cron.CronUtility.Log(Me.GetType().ToString(), ex.ToString)
                 End Try
             End If
         Next

@@ -62,8 +62,8 @@ Public Class DeptAnomalyHumWkrecordNotificationLORSAREXOutside
                     Dim name As String = GetData(drData, "name")
                     Dim strDate As String = GetData(drData, "date")
                     Dim strWeek As String = GetData(drData, "week")
-                    Log(Me.GetType().ToString(), "strDate = " & strDate)
-                    Log(Me.GetType().ToString(), "strWeek = " & strWeek)
+                    Cron.CronUtility.Log(Me.GetType().ToString(), "strDate = " & strDate)
+                    Cron.CronUtility.Log(Me.GetType().ToString(), "strWeek = " & strWeek)
                     Dim humcs_name As String = GetData(drData, "humcs_name")
                     Dim humwr_amst As String = GetData(drData, "humwr_amst")
                     Dim humwr_pmet As String = GetData(drData, "humwr_pmet")
@@ -102,7 +102,7 @@ Public Class DeptAnomalyHumWkrecordNotificationLORSAREXOutside
 
                 ' An empty or invalid address is logged, and that member gets no mail.
                 If Not WELVALIA.CommonClass.Utility.Mail.MailSender.IsAddressValid(to_email) Then
-                    Log(Me.GetType().ToString(), "收件者：" & plname & "之mail：" & IIf(String.IsNullOrEmpty(to_email), "IsNullOrEmpty", to_email) & "無效")
+                    Cron.CronUtility.Log(Me.GetType().ToString(), "收件者：" & plname & "之mail：" & IIf(String.IsNullOrEmpty(to_email), "IsNullOrEmpty", to_email) & "無效")
                 Else
 
                     strSubject = Sdate & "~" & Edate & " " & LocaleManager.GetMidResource("Cron").GetString("AbnormalAttendanceNotice")
@@ -123,10 +123,10 @@ Public Class DeptAnomalyHumWkrecordNotificationLORSAREXOutside
                     ' A failed send is caught and logged, so the remaining members are still
                     ' mailed.
                     Try
-                        Log(Me.GetType().ToString(), "sbBody = " & sbBody.ToString)
+                        Cron.CronUtility.Log(Me.GetType().ToString(), "sbBody = " & sbBody.ToString)
                         mailsend.Send()
                     Catch ex As Exception
-                        Log(Me.GetType().ToString(), strBodyContent)
+                        Cron.CronUtility.Log(Me.GetType().ToString(), strBodyContent)
                     End Try
                 End If
             End If
@@ -145,7 +145,7 @@ Public Class DeptAnomalyHumWkrecordNotificationLORSAREXOutside
             Dim strBodyContent As String = GetMailBodyTemplate(name, sbAllMember.ToString, "")
             Dim strSubject As String
             If Not WELVALIA.CommonClass.Utility.Mail.MailSender.IsAddressValid(to_email) Then
-                Log(Me.GetType().ToString(), "收件者：" & name & "之mail：" & IIf(String.IsNullOrEmpty(to_email), "IsNullOrEmpty", to_email) & "無效")
+                Cron.CronUtility.Log(Me.GetType().ToString(), "收件者：" & name & "之mail：" & IIf(String.IsNullOrEmpty(to_email), "IsNullOrEmpty", to_email) & "無效")
             Else
                 Dim dateStart As DateTime = Today
                 dateStart = New DateTime(dateStart.Year, 1, 1)
@@ -167,7 +167,7 @@ Public Class DeptAnomalyHumWkrecordNotificationLORSAREXOutside
                 Try
                     mailsend.Send()
                 Catch ex As Exception
-                    Log(Me.GetType().ToString(), strBodyContent)
+                    Cron.CronUtility.Log(Me.GetType().ToString(), strBodyContent)
                 End Try
             End If
         Next

@@ -159,6 +159,8 @@ Namespace dayoff.range.OvertimeChargeUtility
             Issuance = 1
             CheckApply = 2
             CheckApplied = 3
+            Apply = Issuance          ' recording the granted minutes of a note (UpdateOvrecord_3)
+            Updating = CheckApply     ' checking a new or changed application (RangeCheckOvertimeBase)
         End Enum
     End Class
 
