@@ -3,7 +3,7 @@ Imports Mono.Data.Sqlite
 ''' <summary>
 ''' The T-SQL that the repository's statements use and SQLite lacks: getdate(), isnull(...),
 ''' dateadd/datediff(part, ...), TOP n, scope_identity(), db..table and db.dbo.table across
-''' databases, dbo.table.
+''' databases, dbo.table, and text joined with + beside a string literal ('%' + @name + '%').
 ''' </summary>
 Public NotInheritable Class TSql
     Private Const Stamp As String = "yyyy-MM-dd HH:mm:ss.fff"
@@ -18,7 +18,10 @@ Public NotInheritable Class TSql
     End Sub
 
     Public Shared Function Translate(sql As String, connection As StandInConnection) As String
-        Dim s As String = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
+        ' Each string literal is taken whole, so a + inside one is left alone.
+        Dim s As String = Regex.Replace(sql, "('(?:[^']|'')*')(\s*\+)?|\+(?=\s*')",
+                                        Function(m) If(m.Groups(1).Success, m.Groups(1).Value & If(m.Groups(2).Success, " ||", ""), "||"))
+        s = Regex.Replace(s, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\bscope_identity\s*\(\s*\)", "last_insert_rowid()", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\b(dateadd|datediff)\s*\(\s*(\w+)\s*,", "$1('$2',", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\[?\b(\w+)\]?\.(?:\[?dbo\]?)?\.\[?(\w+)\]?",

@@ -521,7 +521,7 @@ Namespace humanly
                 ' and DbAutoDatetime convert for any value other than 0, so a third datetype value
                 ' gives different results in those methods than in this one.
                 If CInt(WELVALIA.CommonClass.Param.Current.Application("datetype")) = 1 Then
-                    Return DateChange.Change(Date.Today.ToString("yyyy-MM-dd"), Datetype.AnnoDomini).ToString
+                    Return DateChange.Change(Date.Today.ToString("yyyy-MM-dd"), Datetype.AnnoDomini).DateStr
                 Else
                     Return Date.Today.ToString("yyyy-MM-dd")
                 End If
@@ -529,7 +529,7 @@ Namespace humanly
                 ' An explicit mode overrides the application setting. "1" forces the conversion,
                 ' and any other non-empty mode forces plain yyyy-MM-dd.
                 If mode = "1" Then
-                    Return DateChange.Change(Date.Today.ToString("yyyy-MM-dd"), Datetype.AnnoDomini).ToString
+                    Return DateChange.Change(Date.Today.ToString("yyyy-MM-dd"), Datetype.AnnoDomini).DateStr
                 Else
                     Return Date.Today.ToString("yyyy-MM-dd")
                 End If
