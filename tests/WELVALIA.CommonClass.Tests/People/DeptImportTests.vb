@@ -14,6 +14,11 @@ Namespace People
 
         ''' <summary>The page: load the upload, key the nodes by depid, stage them, then run the import.</summary>
         Private Shared Function Import(file As tranDeptBase, upload As Stream, Optional existing As Object()() = Nothing) As DbHtItems
+            Stage(file, upload, existing)
+            Return New DbHtItems(42)
+        End Function
+
+        Private Shared Sub Stage(file As tranDeptBase, upload As Stream, Optional existing As Object()() = Nothing)
             Assert.True(file.Load(upload))
             Dim items As New HtItems()
             For i = 0 To file.Count - 1
@@ -24,8 +29,7 @@ Namespace People
             Next
             StagedRows("WELVALIA.CommonClass.data_process.tranDept.DbHtItems_1", Staging, "eiptd_", "name", "depid", "parent", "tel", "fax", "email", "address")
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.data_process.tranDept.DbHtItems_2", "depid TEXT, dn TEXT", If(existing, {}))
-            Return New DbHtItems(42)
-        End Function
+        End Sub
 
         Private Shared Function Inserted() As DataTable
             Return StandIn.Exec("WELVALIA", "SELECT * FROM [" & Insert & "] ORDER BY sysdnlevel")
@@ -48,6 +52,15 @@ Namespace People
             Assert.Equal({"加入成功", "加入成功", "加入成功"}, Column(result.ResultDataTable, "process_status"))
             ' The staging rows are cleared once the departments are in.
             Assert.Equal(1, StandIn.Exec("WELVALIA", "SELECT * FROM [WELVALIA.humanly.data_process.tranDept_3]").Rows.Count)
+        End Sub
+
+        ' The batch department transfer's import reads the same staging and builds the same chain.
+        <Fact>
+        Public Sub BatchTransferImportBuildsTheSameChain()
+            Stage(New tranDeptCSV(), File("name,depid,parent,tel,fax,email,address", "業務部,B,A,,,,", "總公司,A,A,,,,"))
+            Dim result As New data_process.BatchTranDept.DbHtItems(42)
+            Assert.Equal({"ou=A,o=welvalia", "ou=B,ou=A,o=welvalia"}, Column(Inserted(), "dn"))
+            Assert.Equal({"加入成功", "加入成功"}, Column(result.ResultDataTable, "process_status"))
         End Sub
 
         ' A repeated depid closes both records: they are staged with their error and not inserted.

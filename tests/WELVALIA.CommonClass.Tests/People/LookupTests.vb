@@ -13,7 +13,7 @@ Namespace People
         End Sub
 
         ' A value read from the procedure on its own database; a missing one gives the type's default,
-        ' "" where the lookup swallows the failure; dates come back as yyyy-MM-dd.
+        ' "" where the lookup swallows the failure; dates come back as yyyy-MM-dd; a dn's level counts its ou= parts.
         <Fact>
         Public Sub SingleValues()
             StandIn.Rows("WELVALIA", H & "18", "name TEXT, uid INTEGER", {"王小明", 7})
@@ -31,6 +31,8 @@ Namespace People
             Assert.Equal(7, PeopleLdapUtility.GetUidFromWorkid("E001"))
             Assert.Equal(0, PeopleLdapUtility.GetUidFromWorkid("E404"))
             Assert.Equal("", PeopleLdapUtility.GetDepartmentNameFromUserId(8))
+            StandIn.Rows("WELVALIA", H & "9", "dn TEXT, uid INTEGER", {"cn=7,ou=B,ou=A,o=x", 7})
+            Assert.Equal(2, ProcessUtility.GetDnLevel(7))
         End Sub
 
         ' Yes/no lookups: only a 1 from the procedure (or a count above 0) says yes.
