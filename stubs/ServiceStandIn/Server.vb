@@ -40,7 +40,23 @@ Public Class Server
         End SyncLock
         Dim page As String = request.Url.AbsolutePath
         Dim query As Dictionary(Of String, String) = RawQuery(request.RawUrl)
+        ' A REST service takes the rest of its path as arguments: it is found by its root.
+        page = If({"/bpm/rest/", "/acadWCF/Tran.svc/"}.FirstOrDefault(Function(root) page.StartsWith(root)), page)
         Select Case page
+            Case "/bpm/services/OrganizationService"
+                Soap.Answer(context, Function(c) PowerProcess.Organization(DataDir, c))
+            Case "/bpm/services/PowerProcessService"
+                Soap.Answer(context, Function(c) PowerProcess.Process(DataDir, c))
+            Case "/bpm/rest/"
+                Reply(context, 200, "application/json", PowerProcess.Feed(DataDir, request.Url.AbsolutePath))
+            Case "/acadWCF/Tran.svc"
+                Soap.Answer(context, Function(c) Course.Operation(DataDir, c))
+            Case "/acadWCF/Tran.svc/"
+                Reply(context, 200, "application/xml", Course.Rest(DataDir, request.Url.AbsolutePath))
+            Case "/Flowing/WebService/EdocService.asmx"
+                Flowing.Answer(context, DataDir)
+            Case "/YM/WSMailAccount.asmx"
+                Soap.Answer(context, Function(c) MailAccount.Operation(DataDir, c))
             Case "/im/Portal_service_im.php"
                 Reply(context, 200, "text/javascript", Portal.ImService(DataDir, query))
             Case "/Portal_service_user.php"
