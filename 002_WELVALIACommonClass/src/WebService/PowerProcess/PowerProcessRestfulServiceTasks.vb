@@ -128,15 +128,11 @@ Namespace WebService.PowerProcess
                 tasksDataRow("fsu_content") = ""
                 tasksDataRow("fsu_signname") = PowerProcessServiceClass.CodeListBPMAC("Yes")
 
-                ' The feed gives milliseconds since 1970-01-01 UTC. Multiplying by 10000 turns
-                ' them into ticks, but DateTime counts ticks from year 1, so the value first lands
-                ' in year 1. AddHours(8) then applies a fixed UTC+8 offset and AddYears(1969)
-                ' moves the date to 1970. For 0 ms: 0001-01-01 00:00 becomes 0001-01-01 08:00,
-                ' then 1970-01-01 08:00. Nothing here catches an error, so a time that is not a
-                ' number makes Long.Parse throw out of the constructor.
-                Dim instanceStartTimeUnixString As New DateTime(Long.Parse(GetJasonKeyValue("instanceStartTime", tasksAry.Item(i))) * 10000L)
+                ' The feed gives milliseconds since 1970-01-01 UTC, and AddHours(8) applies a
+                ' fixed UTC+8 offset. For 0 ms: 1970-01-01 08:00. Nothing here catches an error,
+                ' so a time that is not a number makes Long.Parse throw out of the constructor.
+                Dim instanceStartTimeUnixString As DateTime = New DateTime(1970, 1, 1).AddMilliseconds(Long.Parse(GetJasonKeyValue("instanceStartTime", tasksAry.Item(i))))
                 instanceStartTimeUnixString = instanceStartTimeUnixString.AddHours(8)
-                instanceStartTimeUnixString = instanceStartTimeUnixString.AddYears(1969)
                 tasksDataRow("process_ftime") = instanceStartTimeUnixString.ToString("yyyy-MM-dd HH:mm:ss")
 
                 If GetJasonKeyValue("instanceStarterID", tasksAry.Item(i)) <> GetJasonKeyValue("instanceStarterAgentID", tasksAry.Item(i)) Then
@@ -224,11 +220,10 @@ Namespace WebService.PowerProcess
                         tasksDataRow("fsu_content") = ""
                         tasksDataRow("fsu_signname") = PowerProcessServiceClass.CodeListBPMAC("Yes")
 
-                        ' Same conversion as the first applicant row: milliseconds to ticks, a
-                        ' fixed eight-hour offset, then a shift from year 1 to 1970.
-                        Dim instanceStartTimeUnixString As New DateTime(Long.Parse(GetJasonKeyValue("instanceStartTime", taskHistoryStringAry.Item(i))) * 10000L)
+                        ' Same conversion as the first applicant row: milliseconds since 1970, a
+                        ' fixed eight-hour offset.
+                        Dim instanceStartTimeUnixString As DateTime = New DateTime(1970, 1, 1).AddMilliseconds(Long.Parse(GetJasonKeyValue("instanceStartTime", taskHistoryStringAry.Item(i))))
                         instanceStartTimeUnixString = instanceStartTimeUnixString.AddHours(8)
-                        instanceStartTimeUnixString = instanceStartTimeUnixString.AddYears(1969)
                         tasksDataRow("process_ftime") = instanceStartTimeUnixString.ToString("yyyy-MM-dd HH:mm:ss")
 
                         If (GetJasonKeyValue("instanceStarterID", taskHistoryStringAry.Item(i)) <> GetJasonKeyValue("instanceStarterAgentID", taskHistoryStringAry.Item(i))) Then
@@ -357,9 +352,8 @@ Namespace WebService.PowerProcess
                     dataRowTasks("fsu_signname") = PowerProcessServiceClass.CodeListBPMAC(GetJasonKeyValue("customAction", taskHistoryStringAry.Item(i)))
                     ' Same conversion, here from taskEndTime. It runs even for WF_X, whose time is
                     ' then discarded.
-                    Dim instanceStartTimeUnixString As New DateTime(Long.Parse(GetJasonKeyValue("taskEndTime", taskHistoryStringAry.Item(i))) * 10000L)
+                    Dim instanceStartTimeUnixString As DateTime = New DateTime(1970, 1, 1).AddMilliseconds(Long.Parse(GetJasonKeyValue("taskEndTime", taskHistoryStringAry.Item(i))))
                     instanceStartTimeUnixString = instanceStartTimeUnixString.AddHours(8)
-                    instanceStartTimeUnixString = instanceStartTimeUnixString.AddYears(1969)
                     '轉交處理
                     If (GetJasonKeyValue("customAction", taskHistoryStringAry.Item(i)) = "WF_X") Then
                         dataRowTasks("process_ftime") = String.Empty
