@@ -3,6 +3,7 @@ Imports WELVALIA.CommonClass.LdapUtility
 Namespace Integrations
     ' I07: the LDAP wrapper on a real directory: OpenLDAP's slapd on 127.0.0.1:3890, started by slapd.sh
     ' in this folder (suffix dc=welvalia,dc=test). Each test works in an organisational unit of its own.
+    ' The settings give no account: the directory takes anonymous writes (see slapd.sh for why).
     Public Class LdapTests
         Implements IDisposable
         Private Const Suffix As String = "dc=welvalia,dc=test"
@@ -16,7 +17,7 @@ Namespace Integrations
                 Throw New InvalidOperationException("No LDAP server on 127.0.0.1:3890: start it with tests/WELVALIA.CommonClass.Tests/Integrations/slapd.sh", ex)
             End Try
             StandIn.Reset()
-            StandIn.Settings("Ldap.Server", "127.0.0.1:3890", "Ldap.UserName", "cn=admin," & Suffix, "Ldap.Password", "secret")
+            StandIn.Settings("Ldap.Server", "127.0.0.1:3890", "Ldap.UserName", "", "Ldap.Password", "")
             ' Mono's DirectoryEntries.Add leaves the object class to the caller, so each new entry is given it.
             Add(New LdapWrap(Suffix), Unit, "organizationalUnit")
             Add(New LdapWrap(Suffix), Unit.Replace("ou=t", "ou=left"), "organizationalUnit")

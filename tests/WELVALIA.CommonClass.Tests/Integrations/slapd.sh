@@ -2,6 +2,9 @@
 # Starts OpenLDAP's slapd (Debian packages slapd and ldap-utils) on 127.0.0.1:3890 for the LDAP
 # wrapper's tests: an empty directory dc=welvalia,dc=test, administrator cn=admin,dc=welvalia,dc=test
 # with password "secret", its files in a folder of its own (default: $TMPDIR/welvalia-slapd).
+# Anonymous clients may write too: under Mono, closing an entry bound with a name sends an unbind that
+# races the LDAP client's reader thread and now and then brings the runtime down, so the tests bind
+# anonymously.
 # Usage: slapd.sh [start|stop] [folder]. Starting again while it runs gives a fresh, empty directory.
 set -euo pipefail
 action=${1:-start}
@@ -17,6 +20,7 @@ fi
 
 rm -rf "$dir" && mkdir -p "$dir/db"
 cat > "$dir/slapd.conf" <<CONF
+allow update_anon
 include /etc/ldap/schema/core.schema
 include /etc/ldap/schema/cosine.schema
 include /etc/ldap/schema/inetorgperson.schema
@@ -29,6 +33,7 @@ suffix "$suffix"
 rootdn "cn=admin,$suffix"
 rootpw secret
 directory $dir/db
+access to * by * write
 CONF
 slapd -f "$dir/slapd.conf" -h "$url"
 for _ in $(seq 50); do
