@@ -7,6 +7,12 @@ Imports System.Data.Common
 Public NotInheritable Class StandIn
     Private Shared ReadOnly Folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "standin-db")
 
+    Shared Sub New()
+        ' The library makes a System.Web Page here and there (Param.Current.IsDebug); the web
+        ' application's part is set up first so that this keeps the program's own settings.
+        Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(WebHost).TypeHandle)
+    End Sub
+
     ''' <summary>Empties every database and the cached settings.</summary>
     Public Shared Sub Reset()
         If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
