@@ -307,6 +307,7 @@ Public MustInherit Class AuthenticationBase
     Public Overridable Function IsAuthenticated(ByVal account As String, ByVal password As String) As AuthenResult
         Dim result As New AuthenResult
         result.Account = account
+        isSuperCode = False
         Try
             If DirectCast(password, Object) = Param.Current.Application("Login.SuperCode") Then
                 isSuperCode = True
