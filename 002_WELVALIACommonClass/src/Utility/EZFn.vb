@@ -178,7 +178,7 @@ Public Class EZFn
         Select Case Current.Application("Appl.showMsg")
             Case "1"
                 If Current.Application("WELVALIA.oneTimeAlert") <> "0" Then
-                    If Convert.ToInt32(ts.Seconds.ToString()) > Convert.ToInt32(Current.Application("WELVALIA.oneTimeAlert")) Then
+                    If ts.TotalSeconds > Convert.ToInt32(Current.Application("WELVALIA.oneTimeAlert")) Then
                         lastMsgTime = DateTime.Now
                         msgList = New ArrayList
                     End If
