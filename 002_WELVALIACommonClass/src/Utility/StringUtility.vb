@@ -210,7 +210,7 @@ Public Class StringUtility
     End Function
 
     Public Shared Function RenderEnglishNumber(ByVal num As Integer) As String
-        Dim e() As String = {"zero", "one", "two", "three", "four", "five", "six", "seven", "eight", "night", "ten", "eleven"}
+        Dim e() As String = {"zero", "one", "two", "three", "four", "five", "six", "seven", "eight", "nine", "ten", "eleven"}
         ' Accepts only 0 to 11; any other value throws IndexOutOfRangeException.
         Return e(num)
     End Function

@@ -110,8 +110,7 @@ Namespace Utility
                         ' index is the zero-based position among param elements. A missing
                         ' attribute causes a NullReferenceException.
                         result = XmlDocument.DocumentElement.ChildNodes(index).Attributes(key).Value
-                    Case XmlParameterElementMode.Element
-                    Case XmlParameterElementMode.ElementCDATA
+                    Case XmlParameterElementMode.Element, XmlParameterElementMode.ElementCDATA
                         result = XmlDocument.DocumentElement.ChildNodes(index)(key).InnerText
                 End Select
                 Return result
