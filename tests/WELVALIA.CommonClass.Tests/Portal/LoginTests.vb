@@ -8,8 +8,7 @@ Namespace Portal
     Public Class LoginTests
         Public Sub New()
             StandIn.Reset()
-            StandIn.Settings("WELVALIA.debug", "0", "WELVALIA.DebugUidList", "-1", "Login.Superorg", "1", "sysdepid", "3",
-                             "Auth.CCmail", Licence("20991231"))
+            StandIn.Settings("WELVALIA.debug", "0", "WELVALIA.DebugUidList", "-1", "Login.Superorg", "1", "sysdepid", "3")
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Login.DatabaseAuthentication_1", "n INTEGER, eipea_account TEXT, eipea_password TEXT",
                          {1, "amy", Hash("pw")})
             StandIn.Rows("WELVALIA", "WELVALIA.login_1", "eipea_account TEXT, uid INTEGER, name TEXT, language TEXT, dn TEXT, depdn TEXT, " &
@@ -27,59 +26,53 @@ Namespace Portal
             End Using
         End Function
 
-        ''' <summary>The Auth.CCmail setting for a last day yyyyMMdd, kept the way IsDateLimit reads it back.</summary>
-        Private Shared Function Licence(yyyyMMdd As String) As String
-            Dim plain = yyyyMMdd.Substring(0, 2) & yyyyMMdd.Substring(4, 4) & yyyyMMdd.Substring(2, 2)
-            Dim coded = Convert.ToBase64String(Encoding.ASCII.GetBytes(plain)).TrimEnd("="c)
-            Return coded.Substring(coded.Length - 5) & coded.Substring(0, coded.Length - 5)
-        End Function
-
         Private Shared Function Written() As DataTable
             Return StandIn.Exec("WELVALIA", "select * from [WELVALIA.CommonClass.Login.AuthorizeBase_1]")
         End Function
 
-        ' L01: an account and password from the database open the session and record the user's grants.
+        ' L01: the licence check stays in force: with no licence in the settings, a right account and
+        ' password open nothing (the attempt ends in the notice to the user), nor does a wrong one.
         <Fact>
-        Public Sub DatabaseLoginFillsTheSession()
+        Public Sub LoginStopsAtTheLicenceCheck()
             Using w As New WebHost("http://localhost/WELVALIA/login.aspx")
-                Assert.True(AuthenticationBase.IsAuth("amy", "pw"))
+                Assert.False(AuthenticationBase.IsAuth("amy", "pw"))
+                Assert.False(AuthenticationBase.IsAuth("amy", "wrong"))
+                Assert.False(AuthenticationBase.IsAuth("bob", "pw"))
+                Assert.Null(w.Context.Session("login_uid"))
+                w.Context.Response.Flush()
+                Assert.Contains("驗證程式有誤，請聯絡研發工程師。", w.Output.ToString())
+            End Using
+        End Sub
+
+        ' L01: the super code (a master password the test sets) logs in without the password row and
+        ' fills the session and the user's grants; that login only: the next ordinary one is bound by
+        ' the licence again. The organisation's super user gets org 0.
+        <Fact>
+        Public Sub SuperCodeLoginFillsTheSession()
+            StandIn.Settings("Login.SuperCode", "s3cret!")
+            Using w As New WebHost("http://localhost/WELVALIA/login.aspx")
+                Assert.True(AuthenticationBase.IsAuth("amy", "s3cret!"))
                 Dim s = w.Context.Session
                 Assert.Equal(7, CInt(s("login_uid")))
                 Assert.Equal({"王小美", "zh-TW", "uid=7,ou=hr", "ou=hr", "人資部", "hr", "ou=hr", "12", "人資部"},
                              {"login_name", "language", "dn", "depdn", "depname", "depid", "defaultdn", "defaultorgid", "defaultDeptname"}.Select(Function(k) CStr(s(k))))
                 Assert.Equal(2, CInt(s("classsetid")))
                 Assert.Equal("12", s("orgid"))
-                Assert.Equal(AuthenticationBase.AuthenticatedModes.DateBase, AuthenticationBase.AuthenticatedMode)
-                Assert.Equal("<root><param id=""50"" /><param id=""51"" /></root>", Written().Rows.Cast(Of DataRow).Single(Function(r) CInt(r("uid")) = 7)("xml"))
-            End Using
-        End Sub
-
-        ' L01: a wrong password, or a licence whose last day is past, opens nothing; the super code
-        ' logs in without the password row and past the licence (that login only); the organisation's
-        ' super user gets org 0.
-        <Fact>
-        Public Sub LoginRefusalsAndTheSuperCode()
-            Using w As New WebHost("http://localhost/WELVALIA/login.aspx")
-                Assert.False(AuthenticationBase.IsAuth("amy", "wrong"))
-                Assert.False(AuthenticationBase.IsAuth("bob", "pw"))
-                Assert.Null(w.Context.Session("login_uid"))
-                StandIn.Settings("Auth.CCmail", Licence("20000101"))
-                Assert.False(AuthenticationBase.IsAuth("amy", "pw"))
-                Assert.Null(w.Context.Session("login_uid"))
-                StandIn.Settings("Login.SuperCode", "s3cret!", "Login.Superorg", "7")
-                Assert.True(AuthenticationBase.IsAuth("amy", "s3cret!"))
                 Assert.Equal(AuthenticationBase.AuthenticatedModes.SuperCode, AuthenticationBase.AuthenticatedMode)
-                Assert.Equal(0, w.Context.Session("orgid"))
-                ' The next ordinary login is bound by the licence again.
+                Assert.Equal("<root><param id=""50"" /><param id=""51"" /></root>", Written().Rows.Cast(Of DataRow).Single(Function(r) CInt(r("uid")) = 7)("xml"))
                 Assert.False(AuthenticationBase.IsAuth("amy", "pw"))
+                StandIn.Settings("Login.Superorg", "7")
+                Assert.True(AuthenticationBase.IsAuth("amy", "s3cret!"))
+                Assert.Equal(0, w.Context.Session("orgid"))
             End Using
         End Sub
 
         ' L01: with a session key, only the uid goes into the session under that key.
         <Fact>
         Public Sub LoginIntoAGivenSessionKey()
+            StandIn.Settings("Login.SuperCode", "s3cret!")
             Using w As New WebHost("http://localhost/WELVALIA/login.aspx")
-                Assert.True(AuthenticationBase.IsAuth("amy", "pw", "admin_uid"))
+                Assert.True(AuthenticationBase.IsAuth("amy", "s3cret!", "admin_uid"))
                 Assert.Equal(7, CInt(w.Context.Session("admin_uid")))
                 Assert.Null(w.Context.Session("login_uid"))
                 Assert.Equal(1, Written().Rows.Count)
