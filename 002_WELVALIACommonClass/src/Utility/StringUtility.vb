@@ -136,9 +136,9 @@ Public Class StringUtility
     Public Shared Function TransStringLenLimitFillStrByAscii(ByVal fillStr As String, ByVal theString As String, ByVal limitLen As Integer, Optional ByVal direction As StringDirections = StringDirections.LEFT) As String
         Dim str As String = TransStringLenLimitByAscii(theString, limitLen, direction)
         Dim sb As New StringBuilder
-        ' Padding is counted against the UTF-16 byte length, two bytes per character: "ab" with
-        ' limitLen 6 gets fillStr twice.
-        For i As Integer = System.Text.Encoding.Unicode.GetBytes(str).Length + 1 To limitLen
+        ' Padding is counted in the same Encoding.Default bytes as the cut: "ab" with limitLen 6
+        ' gets fillStr four times.
+        For i As Integer = System.Text.Encoding.Default.GetBytes(str).Length + 1 To limitLen
             sb.Append(fillStr)
         Next
         Return str + sb.ToString
