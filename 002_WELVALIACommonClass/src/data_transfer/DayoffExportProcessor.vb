@@ -40,10 +40,12 @@ Namespace data_transfer
 				Return False
 			End If
 
+			Dim written As Integer = 0
 			For i As Integer = 0 To dt.Rows.Count - 1
-				' Rows where Isvacation is true are left out. The serial below comes from the row
-				' index, so a skipped row leaves a gap in the numbering.
+				' Rows where Isvacation is true are left out; the serial and the trailer count only
+				' the rows written.
 				If Not humanly.HumanlyUtility.Isvacation(dt.Rows(i)("uid"), dt.Rows(i)("humnd_date")) Then
+					written += 1
 					'數字1:辦公機關代號  5
 					'空白  
 					'數字2:休假人筆數流水號 5
@@ -61,7 +63,7 @@ Namespace data_transfer
 					m_Str.Append("D")
 					m_Str.Append(" ")
 					'數字2:休假人筆數流水號 5
-					m_Str.Append((i + 1).ToString("00000"))
+					m_Str.Append(written.ToString("00000"))
 					m_Str.Append(" ")
 					m_Str.Append(Param.Current.Application("DataTransfer.YMOfficialCode"))
 					m_Str.Append(" ")
@@ -89,10 +91,10 @@ Namespace data_transfer
 				End If
 			Next
 
-			' The trailer count is dt.Rows.Count and no newline follows it.
+			' The trailer count is the number of D rows and no newline follows it.
 			m_Str.Append("T")
 			m_Str.Append(" ")
-			m_Str.Append(dt.Rows.Count.ToString("00000"))
+			m_Str.Append(written.ToString("00000"))
 
 
 			Return True
