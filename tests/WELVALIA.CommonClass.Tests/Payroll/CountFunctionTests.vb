@@ -87,14 +87,19 @@ Namespace Payroll
             Assert.Equal(1400, New CountFunction("D1").GetHealthInsurance(Salary, pykf, 2))
         End Sub
 
-        ' CalcMonthlyPayment: one item at a time from the page's extra info, dependants and taxable amount.
+        ' CalcMonthlyPayment: one item at a time from the page's extra info (read through ClassExtraInfo),
+        ' dependants and taxable amount.
         <Fact>
         Public Sub CalcMonthlyPaymentComputesTheNamedItem()
+            StandIn.Rows("Payment", "WELVALIA.CommonClass.Payment.ClassExtraInfo_1", "uid INT, pyei_idno TEXT, pyei_retirePercent INT, pyei_haveRetire INT, " &
+                         "pyei_haveCarrer INT, pyei_haveLabour INT, pyei_haveOccup INT, pyei_haveAddInsure INT", {8, "B123456789", 6, 0, 1, 0, 0, 1})
+            Dim info As New ClassExtraInfo(8)
             Dim extra As New DataTable()
             For Each c In {"havecarrer", "retirePercent", "haveLabor", "haveOccup", "haveAddInsure"}
                 extra.Columns.Add(c)
             Next
-            extra.Rows.Add("1", "6", "0", "0", "1")
+            extra.Rows.Add(info.HaveCarrer, info.RetirePercent, info.HaveLabour, info.HaveOccup, info.HaveAddInsure)
+            Assert.Equal("無法找到人員資料uid: 99", Assert.Throws(Of Exception)(Function() New ClassExtraInfo(99)).Message)
             Dim cf As New CountFunction(8, "D1")
             Dim arrived = New Date(Date.Now.Year, Date.Now.Month, 10)
             Dim calc = Function(item As String) cf.CalcMonthlyPayment(Salary, item, StandIn.Exec("Payment", "select * from [WELVALIA.Payment.Kinsfolk_2] where uid = 7"), extra, arrived, 50000, 0)
