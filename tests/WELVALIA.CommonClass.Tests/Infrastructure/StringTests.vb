@@ -38,7 +38,7 @@ Namespace Infrastructure
         ' the checks, lists for IronPython and split lists.
         <Fact>
         Public Sub TextHelpers()
-            Assert.Equal({"abcd", "cdef", "ab**"}, {StringUtility.TransStringLenLimitByAscii("abcdef", 4), StringUtility.TransStringLenLimitByAscii("abcdef", 4, StringDirections.RIGHT),
+            Assert.Equal({"abcd", "cdef", "ab****"}, {StringUtility.TransStringLenLimitByAscii("abcdef", 4), StringUtility.TransStringLenLimitByAscii("abcdef", 4, StringDirections.RIGHT),
                                                     StringUtility.TransStringLenLimitFillStrByAscii("*", "ab", 6)})
             Assert.Equal("\'41\'0a", StringUtility.GetRtfCode("A" & vbLf))
             Assert.Equal({"ac(d)", "abc"}, {StringUtility.DeleteBrackets("a(b)c(d)"), StringUtility.DeleteBrackets("abc")})
