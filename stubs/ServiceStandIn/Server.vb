@@ -45,6 +45,8 @@ Public Class Server
                 Reply(context, 200, "text/javascript", Portal.ImService(DataDir, query))
             Case "/Portal_service_user.php"
                 Reply(context, 200, "text/plain", Portal.UserService(DataDir, query))
+            Case "/portal_server.php"
+                Reply(context, 200, "text/xml", RallaVel.Service(DataDir, request))
             Case Else
                 Reply(context, 404, "text/plain", "no service at " & page)
         End Select

@@ -1,0 +1,236 @@
+Imports WELVALIA.CommonClass.Flow.EdocUtility
+Imports WELVALIA.CommonClass.Flow.EdocUtility.SignAction
+Imports WELVALIA.CommonClass.Flow.EdocUtility.CloseAction
+
+Namespace Workflow
+    ' F03, F04, F05: acting on a document, the flow's plug-in programmes and the close actions.
+    Public Class ActionTests
+        Private Const Did As Integer = 9005
+        Private Const Result As String = "did INTEGER, uid INTEGER, instord INTEGER, valid INTEGER, isClose INTEGER, nextInstord INTEGER"
+
+        Public Sub New()
+            ' The portal is told of every close (BRIMETOR); the applicant hears of approvals, the
+            ' earlier signers of cancels, the current signers of rejects.
+            FlowHost.Reset("CloseActionCustomBas.Orgaznize", "BRIMETOR")
+            FlowHost.Restart(GetType(CloseActionCustomBase))
+            FlowHost.StartPortal()
+            FlowHost.SeedClosing(Did, 1, 2, 4)
+        End Sub
+
+        Private Shared Function Closes() As String
+            Return String.Join(",", FlowHost.PortalCalls().Where(Function(c) c(0) = "updateFlowStat" AndAlso c(2) = Did.ToString()).Select(Function(c) c(1)))
+        End Function
+
+        Private Shared Function MailedTo() As String
+            Return String.Join(",", Mailbox.Messages().Select(Function(m) Text.RegularExpressions.Regex.Match(m.Header("To"), "[\w.]+@[\w.]+").Value))
+        End Function
+
+        ' F03 and F05: each action through its procedure; a close runs the close actions with the
+        ' action's own close code and tells the people the pattern names for that kind of ending.
+        <Theory>
+        <InlineData("Action_2", "EdocAction_2", 1, True, "2", "ben@example.com")>
+        <InlineData("Action_3", "EdocAction_3", 1, True, "3", "cai@example.com")>
+        <InlineData("Action_3", "EdocAction_3", 0, True, "", "")>
+        <InlineData("Action_3", "EdocAction_3", 5, False, "", "")>
+        <InlineData("Action_4", "EdocAction_4", 1, True, "", "")>
+        <InlineData("Action_5", "EdocAction_6", 1, True, "5", "amy@example.com")>
+        <InlineData("Action_8", "Action_8_1", 1, True, "8", "cai@example.com")>
+        <InlineData("Action_13", "EdocAction_13", 1, True, "", "")>
+        <InlineData("Action_13", "EdocAction_13", 2, False, "", "")>
+        Public Sub ScalarActions(action As String, proc As String, value As Integer, expected As Boolean, closeCode As String, told As String)
+            Dim name = If(proc.StartsWith("Action_"), "WELVALIA.CommonClass.Flow.EdocUtility.SignAction." & proc, "WELVALIA.CommonClass.Flow.Edoc." & proc)
+            StandIn.Rows("edoc", name, "r INTEGER, did INTEGER, uid INTEGER", {value, Did, 601})
+            Assert.Equal(expected, ActionBase.GetObject(action).Action(Did, 601, 2, "ok"))
+            Assert.Equal(closeCode, Closes())
+            Assert.Equal(told, MailedTo())
+        End Sub
+
+        ' F03 and F05: the actions that sign (view, agree and its variants) close the document with
+        ' their close code when the procedure says it is closed.
+        <Theory>
+        <InlineData("Action_0", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
+        <InlineData("Action_1", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
+        <InlineData("Action_15", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
+        <InlineData("Action_7", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_8", "7")>
+        <InlineData("Action_9", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_9_1", "9")>
+        <InlineData("Action_11", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
+        Public Sub SigningActionsClose(action As String, proc As String, closeCode As String)
+            StandIn.Rows("edoc", proc, Result, {Did, 601, 2, 1, 1, 0})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_11_1", "r INTEGER, did INTEGER", {1, Did})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_11_2", "r INTEGER, did INTEGER", {1, Did})
+            Assert.True(ActionBase.GetObject(action).Action(Did, 601, 2, "ok"))
+            Assert.Equal(closeCode, Closes())
+            Assert.Equal("amy@example.com", MailedTo())
+        End Sub
+
+        ' F03 and F06: agreeing signs on through the next stage while it is the same signer's
+        ' (ReadyForSign.IsSignContinueInstord), then the next approver is mailed (on its own thread).
+        <Fact>
+        Public Sub AgreeSignsOnAndNotifiesTheNextApprover()
+            StandIn.Settings("ReadyForSign.IsSignContinueInstord", "1")
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", Result, {Did, 601, 2, 1, 0, 3}, {Did, 601, 3, 1, 0, 4})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_1", "did INTEGER, instord INTEGER, uid INTEGER", {Did, 3, 601})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_2", "r INTEGER, did INTEGER, instord INTEGER", {1, Did, 4})
+            FlowHost.SeedEntering(Did, 4, 1, 604, "Dan", "dan@example.com")
+            FlowHost.SeedEntering(Did, 3, 1, 601, "Ann", "ann@example.com")
+
+            Assert.True(ActionBase.Action_1(Did, 601, 2, "ok"))
+
+            Assert.True(FlowHost.WaitFor(Function() Mailbox.Messages().Count > 0))
+            Dim mail = Mailbox.Messages().Single()
+            Assert.Contains("dan@example.com", mail.Header("To"))
+            Assert.Equal("[電子簽核]=特休=待簽核通知，申請人：Amy:經理", mail.Subject)
+            Assert.Contains("Amy 的 特休 申請（文號 9005）已送達「經理」", mail.Body)
+            Assert.Equal("", Closes())
+        End Sub
+
+        ' F03: agreeing is refused when a checked away type's marker ($visa<row>$) is already in the
+        ' document; a type is checked when all bits of its id are in the form's flag.
+        <Theory>
+        <InlineData("$visa2$", False)>
+        <InlineData("$visa1$", True)>
+        Public Sub AgreeChecksTheVisaMarkers(marker As String, signs As Boolean)
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {Did, "flag", "5"})
+            StandIn.Rows("humanly", "WELVALIA.CommonControl.appl.away_appl.AwayApplType_radio_1", "humat_vaid INTEGER, humat_id INTEGER", {8, 1}, {8, 2}, {8, 4})
+            StandIn.Rows("edoc", "WELVALIA.CommonControl.flow.FlowViewer_2", "flowid INTEGER, fvw_content TEXT", {Did, "<p>" & marker & "</p>"})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", Result, {Did, 601, 2, 1, 0, 0})
+            Assert.Equal(signs, ActionBase.Action_1(Did, 601, 2, "ok"))
+        End Sub
+
+        ' F03: when the stage the procedure names is not in a valid state, the document moves on to
+        ' the next valid stage, whose signers are told.
+        <Fact>
+        Public Sub RatioAgreeSkipsAnInvalidStage()
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_9_1", Result, {Did, 601, 2, 1, 0, 3})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_4", "next INTEGER, did INTEGER, instord INTEGER", {5, Did, 3})
+            FlowHost.SeedEntering(Did, 5, 1, 605, "Eve", "eve@example.com")
+            Assert.True(ActionBase.GetObject("Action_9").Action(Did, 601, 2, "ok"))
+            Dim moved = FlowHost.Written("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_3").Rows(0)
+            Assert.Equal({CLng(Did), 5L}, {moved("did"), moved("instord")})
+            Assert.True(FlowHost.WaitFor(Function() MailedTo() = "eve@example.com"))
+        End Sub
+
+        ' F03: assigning (Action_12) needs a role and acts as the session's logged-in user.
+        <Fact>
+        Public Sub AssignActsAsTheLoggedInUser()
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_12", "r INTEGER, did INTEGER, assignerUid INTEGER, assignerRoleId INTEGER, uid INTEGER", {1, Did, 601, 70, 777})
+            Using New WebHost("http://localhost/WELVALIA/flow/sign.aspx", "login_uid", 777)
+                Assert.False(ActionBase.GetObject("Action_12").Action(Did, 601, 2, "ok"))
+                Assert.True(ActionBase.GetObject("Action_12").Action(Did, 601, 2, "ok", 70))
+                Assert.False(ActionBase.GetObject("Action_12").Action(Did, 601, 2, "ok", 71))
+            End Using
+        End Sub
+
+        ' F03: batch signing tries the stage's actions in order until one succeeds; an unknown
+        ' action name is logged and thrown; Action(did, actionId) reports the procedure's answer.
+        <Fact>
+        Public Sub BatchTriesTheStagesActions()
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase_1", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 13}, {Did, 2, 4}, {Did, 2, 99})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_4", "r INTEGER, did INTEGER", {1, Did})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase_3", "r INTEGER, did INTEGER, actionId INTEGER", {1, Did, 3})
+            Assert.True(ActionBase.Action_Batch(Did, 601, 2, "ok"))
+            Assert.False(ActionBase.ActionReject_Batch(Did, 601, 2, "ok"))
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase_2", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 99})
+            Assert.ThrowsAny(Of TypeLoadException)(Function() ActionBase.ActionReject_Batch(Did, 601, 2, "ok"))
+            Assert.Contains("Action_99", FlowHost.Logged("WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase.GetObject()"))
+            Assert.True(ActionBase.Action(Did, 3))
+            Assert.False(ActionBase.Action(Did, 2))
+        End Sub
+
+        ' F04: the programmes registered for the document run with the signing stage; those marked
+        ' last run only when the document closes; one that fails or cannot be loaded is logged and
+        ' the others still run; a document with none reports False.
+        <Theory>
+        <InlineData(0, "stage:9005/2/601")>
+        <InlineData(1, "stage:9005/2/601,close:9005/2/601")>
+        Public Sub FlowProgrammesRun(isClose As Integer, ran As String)
+            Dim dll = GetType(RecordingProgramme).Assembly.Location
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.FlowExec_1",
+                         "did INTEGER, exc_id INTEGER, exc_patternid INTEGER, exc_instord INTEGER, exc_isLast INTEGER, exc_dllPath TEXT, exc_programmeType TEXT",
+                         {Did, 1, 12, 2, 0, dll, GetType(FailingProgramme).FullName}, {Did, 2, 12, 2, 0, dll, GetType(RecordingProgramme).FullName},
+                         {Did, 3, 12, 3, 0, dll, GetType(RecordingProgramme).FullName}, {Did, 4, 12, 9, 1, dll, GetType(ClosingProgramme).FullName},
+                         {Did, 5, 12, 2, 0, "no/such.dll", "X"})
+            RecordingProgramme.Ran.Clear()
+            Assert.True(New FlowExec(Did, 2, isClose, 601).ExecProgramme())
+            Assert.Equal(ran, String.Join(",", RecordingProgramme.Ran))
+            Dim log = FlowHost.Logged(GetType(FlowExec).FullName)
+            Assert.Contains("no/such.dll", log)
+            Assert.Contains("stage programme failed", log)
+            Assert.False(New FlowExec(Did + 1, 2, isClose, 601).ExecProgramme())
+        End Sub
+
+        ' F05 and F06: a close with code 2 on a leave-type pattern (CloseActionVac) runs on its own
+        ' thread and hands the owner's pending stages to their deputies, who are mailed.
+        <Fact>
+        Public Sub CloseHandsPendingStagesToDeputies()
+            StandIn.Settings("WELVALIA.debug", "0", "UpdateAgent.Mode", "0")
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT", {Did, 23, ""})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseActionBase_2", "owner INTEGER, did INTEGER", {501, Did})
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.hum_agent.AutoTransfer.StateUidItem_6",
+                         "ouid INTEGER, fsu_serial INTEGER, fsu_did INTEGER, fsu_instord INTEGER, fsu_uid INTEGER, fsu_roleid INTEGER, fsu_ftime TEXT, fst_stime TEXT, fsu_ouid INTEGER, fsu_osigntype INTEGER, flow_uid INTEGER, fst_typeid INTEGER",
+                         {501, 77, 9006, 2, 501, 0, Nothing, "2027-03-01 09:00", 501, 0, 400, 0})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_agent.AutoTransfer.StateUidItem_1", "agent INTEGER, uid INTEGER", {601, 501})
+            FlowHost.SeedEntering(9006, 2, 1, 601, "Ann", "ann@example.com")
+
+            CloseActionBase.Execute(Did, 2)
+
+            Assert.True(FlowHost.WaitFor(Function() Mailbox.Messages().Count > 0))
+            Dim moved = FlowHost.Written("edoc", "WELVALIA.CommonClass.hum_agent.AutoTransfer.StateUidItem_5").Rows(0)
+            Assert.Equal({77L, 601L}, {moved("serial"), moved("uid")})
+            Dim mail = Mailbox.Messages().Single()
+            Assert.Contains("ann@example.com", mail.Header("To"))
+            Assert.Equal("[電子簽核]=特休=代理移轉待簽核通知，申請人：Amy:經理", mail.Subject)
+            Assert.Equal("2", Closes())
+        End Sub
+
+        ' F05: cancelling a leave (CloseAction_54) runs each annulled document's own close action,
+        ' tells the earlier signers, and clears the annulled notes and note details.
+        <Fact>
+        Public Sub CancelLeaveClearsTheAnnulledNotes()
+            StandIn.Settings("CloseActionCustomBas.Orgaznize", "Other", "Flow.CancelApplProgressNotice", "1")
+            FlowHost.Restart(GetType(CloseActionCustomBase))
+            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT",
+                         {Did, 54, ""}, {9101, 99, "WELVALIA.CommonClass"}, {9102, 0, ""}, {9103, 0, ""})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_54_1", "did INTEGER, humand_did INTEGER, humand_table TEXT",
+                         {Did, 9101, "hum_note"}, {Did, 9102, "hum_notedetail"}, {Did, 9103, "hum_notedetail"})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CancelApplCloseNotice_1", "flow_id INTEGER, fid INTEGER", {Did, 9101}, {Did, 9102}, {Did, 9103})
+            For Each annulled In {9101, 9102, 9103}
+                FlowHost.SeedClosing(annulled, 0, 0, 0)
+            Next
+
+            CloseActionBase.Execute(Did, 1)
+
+            Assert.Equal("<root><param id=""9101"" /></root>", FlowHost.Written("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_54_2").Rows(0)("xml"))
+            Assert.Equal("<root><param id=""9102"" /><param id=""9103"" /></root>", FlowHost.Written("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_54_3").Rows(0)("xml"))
+            Assert.Equal("ben@example.com,ben@example.com,ben@example.com", MailedTo())
+            Assert.Empty(FlowHost.PortalCalls())
+        End Sub
+    End Class
+
+    ''' <summary>Flow programmes as a plug-in assembly registers them; they note where they ran.</summary>
+    Public Class RecordingProgramme
+        Inherits FlowExecBase
+        Public Shared ReadOnly Property Ran As List(Of String)
+            Get
+                If AppDomain.CurrentDomain.GetData("flow-programmes") Is Nothing Then AppDomain.CurrentDomain.SetData("flow-programmes", New List(Of String))
+                Return CType(AppDomain.CurrentDomain.GetData("flow-programmes"), List(Of String))
+            End Get
+        End Property
+
+        Public Overrides Function Action(did As Integer, instord As Integer, signerUid As Integer) As Boolean
+            Ran.Add(String.Format("{0}:{1}/{2}/{3}", If(TypeOf Me Is ClosingProgramme, "close", "stage"), did, instord, signerUid))
+            Return True
+        End Function
+    End Class
+
+    Public Class ClosingProgramme
+        Inherits RecordingProgramme
+    End Class
+
+    Public Class FailingProgramme
+        Inherits FlowExecBase
+        Public Overrides Function Action(did As Integer, instord As Integer, signerUid As Integer) As Boolean
+            Throw New InvalidOperationException("stage programme failed")
+        End Function
+    End Class
+End Namespace
