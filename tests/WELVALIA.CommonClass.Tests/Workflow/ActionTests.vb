@@ -38,7 +38,7 @@ Namespace Workflow
         <InlineData("Action_13", "EdocAction_13", 1, True, "", "")>
         <InlineData("Action_13", "EdocAction_13", 2, False, "", "")>
         Public Sub ScalarActions(action As String, proc As String, value As Integer, expected As Boolean, closeCode As String, told As String)
-            Dim name = If(proc.StartsWith("Action_"), "WELVALIA.CommonClass.Flow.EdocUtility.SignAction." & proc, "WELVALIA.CommonClass.Flow.Edoc." & proc)
+            Dim name = If(proc.StartsWith("Action_"), EU & "SignAction." & proc, ED & proc)
             StandIn.Rows("edoc", name, "r INTEGER, did INTEGER, uid INTEGER", {value, Did, 601})
             Assert.Equal(expected, ActionBase.GetObject(action).Action(Did, 601, 2, "ok"))
             Assert.Equal(closeCode, Closes())
@@ -48,16 +48,16 @@ Namespace Workflow
         ' F03 and F05: the actions that sign (view, agree and its variants) close the document with
         ' their close code when the procedure says it is closed.
         <Theory>
-        <InlineData("Action_0", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
-        <InlineData("Action_1", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
-        <InlineData("Action_15", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
-        <InlineData("Action_7", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_8", "7")>
-        <InlineData("Action_9", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_9_1", "9")>
-        <InlineData("Action_11", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "1")>
+        <InlineData("Action_0", ED & "EdocAction_1", "1")>
+        <InlineData("Action_1", ED & "EdocAction_1", "1")>
+        <InlineData("Action_15", ED & "EdocAction_1", "1")>
+        <InlineData("Action_7", ED & "EdocAction_8", "7")>
+        <InlineData("Action_9", EU & "SignAction.Action_9_1", "9")>
+        <InlineData("Action_11", ED & "EdocAction_1", "1")>
         Public Sub SigningActionsClose(action As String, proc As String, closeCode As String)
             StandIn.Rows("edoc", proc, Result, {Did, 601, 2, 1, 1, 0})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_11_1", "r INTEGER, did INTEGER", {1, Did})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_11_2", "r INTEGER, did INTEGER", {1, Did})
+            StandIn.Rows("edoc", EU & "SignAction.Action_11_1", "r INTEGER, did INTEGER", {1, Did})
+            StandIn.Rows("edoc", EU & "SignAction.Action_11_2", "r INTEGER, did INTEGER", {1, Did})
             Assert.True(ActionBase.GetObject(action).Action(Did, 601, 2, "ok"))
             Assert.Equal(closeCode, Closes())
             Assert.Equal("amy@example.com", MailedTo())
@@ -68,9 +68,9 @@ Namespace Workflow
         <Fact>
         Public Sub AgreeSignsOnAndNotifiesTheNextApprover()
             StandIn.Settings("ReadyForSign.IsSignContinueInstord", "1")
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", Result, {Did, 601, 2, 1, 0, 3}, {Did, 601, 3, 1, 0, 4})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_1", "did INTEGER, instord INTEGER, uid INTEGER", {Did, 3, 601})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_2", "r INTEGER, did INTEGER, instord INTEGER", {1, Did, 4})
+            StandIn.Rows("edoc", ED & "EdocAction_1", Result, {Did, 601, 2, 1, 0, 3}, {Did, 601, 3, 1, 0, 4})
+            StandIn.Rows("edoc", ED & "EdocActionBase_1", "did INTEGER, instord INTEGER, uid INTEGER", {Did, 3, 601})
+            StandIn.Rows("edoc", ED & "EdocActionBase_2", "r INTEGER, did INTEGER, instord INTEGER", {1, Did, 4})
             FlowHost.SeedEntering(Did, 4, 1, 604, "Dan", "dan@example.com")
             FlowHost.SeedEntering(Did, 3, 1, 601, "Ann", "ann@example.com")
 
@@ -90,10 +90,10 @@ Namespace Workflow
         <InlineData("$visa2$", False)>
         <InlineData("$visa1$", True)>
         Public Sub AgreeChecksTheVisaMarkers(marker As String, signs As Boolean)
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {Did, "flag", "5"})
+            StandIn.Rows("edoc", EU & "VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {Did, "flag", "5"})
             StandIn.Rows("humanly", "WELVALIA.CommonControl.appl.away_appl.AwayApplType_radio_1", "humat_vaid INTEGER, humat_id INTEGER", {8, 1}, {8, 2}, {8, 4})
             StandIn.Rows("edoc", "WELVALIA.CommonControl.flow.FlowViewer_2", "flowid INTEGER, fvw_content TEXT", {Did, "<p>" & marker & "</p>"})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", Result, {Did, 601, 2, 1, 0, 0})
+            StandIn.Rows("edoc", ED & "EdocAction_1", Result, {Did, 601, 2, 1, 0, 0})
             Assert.Equal(signs, ActionBase.Action_1(Did, 601, 2, "ok"))
         End Sub
 
@@ -101,11 +101,11 @@ Namespace Workflow
         ' the next valid stage, whose signers are told.
         <Fact>
         Public Sub RatioAgreeSkipsAnInvalidStage()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.Action_9_1", Result, {Did, 601, 2, 1, 0, 3})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_4", "next INTEGER, did INTEGER, instord INTEGER", {5, Did, 3})
+            StandIn.Rows("edoc", EU & "SignAction.Action_9_1", Result, {Did, 601, 2, 1, 0, 3})
+            StandIn.Rows("edoc", ED & "EdocActionBase_4", "next INTEGER, did INTEGER, instord INTEGER", {5, Did, 3})
             FlowHost.SeedEntering(Did, 5, 1, 605, "Eve", "eve@example.com")
             Assert.True(ActionBase.GetObject("Action_9").Action(Did, 601, 2, "ok"))
-            Dim moved = FlowHost.Written("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocActionBase_3").Rows(0)
+            Dim moved = FlowHost.Written("edoc", ED & "EdocActionBase_3").Rows(0)
             Assert.Equal({CLng(Did), 5L}, {moved("did"), moved("instord")})
             Assert.True(FlowHost.WaitFor(Function() MailedTo() = "eve@example.com"))
         End Sub
@@ -113,7 +113,7 @@ Namespace Workflow
         ' F03: assigning (Action_12) needs a role and acts as the session's logged-in user.
         <Fact>
         Public Sub AssignActsAsTheLoggedInUser()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_12", "r INTEGER, did INTEGER, assignerUid INTEGER, assignerRoleId INTEGER, uid INTEGER", {1, Did, 601, 70, 777})
+            StandIn.Rows("edoc", ED & "EdocAction_12", "r INTEGER, did INTEGER, assignerUid INTEGER, assignerRoleId INTEGER, uid INTEGER", {1, Did, 601, 70, 777})
             Using New WebHost("http://localhost/WELVALIA/flow/sign.aspx", "login_uid", 777)
                 Assert.False(ActionBase.GetObject("Action_12").Action(Did, 601, 2, "ok"))
                 Assert.True(ActionBase.GetObject("Action_12").Action(Did, 601, 2, "ok", 70))
@@ -125,14 +125,14 @@ Namespace Workflow
         ' action name is logged and thrown; Action(did, actionId) reports the procedure's answer.
         <Fact>
         Public Sub BatchTriesTheStagesActions()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase_1", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 13}, {Did, 2, 4}, {Did, 2, 99})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_4", "r INTEGER, did INTEGER", {1, Did})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase_3", "r INTEGER, did INTEGER, actionId INTEGER", {1, Did, 3})
+            StandIn.Rows("edoc", EU & "SignAction.ActionBase_1", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 13}, {Did, 2, 4}, {Did, 2, 99})
+            StandIn.Rows("edoc", ED & "EdocAction_4", "r INTEGER, did INTEGER", {1, Did})
+            StandIn.Rows("edoc", EU & "SignAction.ActionBase_3", "r INTEGER, did INTEGER, actionId INTEGER", {1, Did, 3})
             Assert.True(ActionBase.Action_Batch(Did, 601, 2, "ok"))
             Assert.False(ActionBase.ActionReject_Batch(Did, 601, 2, "ok"))
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase_2", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 99})
+            StandIn.Rows("edoc", EU & "SignAction.ActionBase_2", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 99})
             Assert.ThrowsAny(Of TypeLoadException)(Function() ActionBase.ActionReject_Batch(Did, 601, 2, "ok"))
-            Assert.Contains("Action_99", FlowHost.Logged("WELVALIA.CommonClass.Flow.EdocUtility.SignAction.ActionBase.GetObject()"))
+            Assert.Contains("Action_99", FlowHost.Logged(EU & "SignAction.ActionBase.GetObject()"))
             Assert.True(ActionBase.Action(Did, 3))
             Assert.False(ActionBase.Action(Did, 2))
         End Sub
@@ -145,7 +145,7 @@ Namespace Workflow
         <InlineData(1, "stage:9005/2/601,close:9005/2/601")>
         Public Sub FlowProgrammesRun(isClose As Integer, ran As String)
             Dim dll = GetType(RecordingProgramme).Assembly.Location
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.FlowExec_1",
+            StandIn.Rows("edoc", EU & "FlowExec_1",
                          "did INTEGER, exc_id INTEGER, exc_patternid INTEGER, exc_instord INTEGER, exc_isLast INTEGER, exc_dllPath TEXT, exc_programmeType TEXT",
                          {Did, 1, 12, 2, 0, dll, GetType(FailingProgramme).FullName}, {Did, 2, 12, 2, 0, dll, GetType(RecordingProgramme).FullName},
                          {Did, 3, 12, 3, 0, dll, GetType(RecordingProgramme).FullName}, {Did, 4, 12, 9, 1, dll, GetType(ClosingProgramme).FullName},
@@ -164,8 +164,8 @@ Namespace Workflow
         <Fact>
         Public Sub CloseHandsPendingStagesToDeputies()
             StandIn.Settings("WELVALIA.debug", "0", "UpdateAgent.Mode", "0")
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT", {Did, 23, ""})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseActionBase_2", "owner INTEGER, did INTEGER", {501, Did})
+            StandIn.Rows("edoc", EU & "CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT", {Did, 23, ""})
+            StandIn.Rows("edoc", EU & "CloseAction.CloseActionBase_2", "owner INTEGER, did INTEGER", {501, Did})
             StandIn.Rows("edoc", "WELVALIA.CommonClass.hum_agent.AutoTransfer.StateUidItem_6",
                          "ouid INTEGER, fsu_serial INTEGER, fsu_did INTEGER, fsu_instord INTEGER, fsu_uid INTEGER, fsu_roleid INTEGER, fsu_ftime TEXT, fst_stime TEXT, fsu_ouid INTEGER, fsu_osigntype INTEGER, flow_uid INTEGER, fst_typeid INTEGER",
                          {501, 77, 9006, 2, 501, 0, Nothing, "2027-03-01 09:00", 501, 0, 400, 0})
@@ -189,19 +189,19 @@ Namespace Workflow
         Public Sub CancelLeaveClearsTheAnnulledNotes()
             StandIn.Settings("CloseActionCustomBas.Orgaznize", "Other", "Flow.CancelApplProgressNotice", "1")
             FlowHost.Restart(GetType(CloseActionCustomBase))
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT",
+            StandIn.Rows("edoc", EU & "CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT",
                          {Did, 54, ""}, {9101, 99, "WELVALIA.CommonClass"}, {9102, 0, ""}, {9103, 0, ""})
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_54_1", "did INTEGER, humand_did INTEGER, humand_table TEXT",
+            StandIn.Rows("humanly", EU & "CloseAction.CloseAction_54_1", "did INTEGER, humand_did INTEGER, humand_table TEXT",
                          {Did, 9101, "hum_note"}, {Did, 9102, "hum_notedetail"}, {Did, 9103, "hum_notedetail"})
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CancelApplCloseNotice_1", "flow_id INTEGER, fid INTEGER", {Did, 9101}, {Did, 9102}, {Did, 9103})
+            StandIn.Rows("humanly", EU & "CloseAction.CancelApplCloseNotice_1", "flow_id INTEGER, fid INTEGER", {Did, 9101}, {Did, 9102}, {Did, 9103})
             For Each annulled In {9101, 9102, 9103}
                 FlowHost.SeedClosing(annulled, 0, 0, 0)
             Next
 
             CloseActionBase.Execute(Did, 1)
 
-            Assert.Equal("<root><param id=""9101"" /></root>", FlowHost.Written("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_54_2").Rows(0)("xml"))
-            Assert.Equal("<root><param id=""9102"" /><param id=""9103"" /></root>", FlowHost.Written("humanly", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_54_3").Rows(0)("xml"))
+            Assert.Equal("<root><param id=""9101"" /></root>", FlowHost.Written("humanly", EU & "CloseAction.CloseAction_54_2").Rows(0)("xml"))
+            Assert.Equal("<root><param id=""9102"" /><param id=""9103"" /></root>", FlowHost.Written("humanly", EU & "CloseAction.CloseAction_54_3").Rows(0)("xml"))
             Assert.Equal("ben@example.com,ben@example.com,ben@example.com", MailedTo())
             Assert.Empty(FlowHost.PortalCalls())
         End Sub

@@ -12,7 +12,7 @@ Namespace Workflow
             FlowHost.Reset("sysdepid", "1")
             ' The applicant 501 (dept D1, dn ou=sales,o=w) and the pattern 12 (not signed first).
             StandIn.Rows("edoc", "WELVALIA.flow.flow_editor.flow_template_edit_1", "patternid INTEGER, ptn_isSignFirst INTEGER", {12, 0})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_3", "uid INTEGER, roleclassid INTEGER, dn TEXT, sysdnlevel INTEGER, depid TEXT",
+            StandIn.Rows("edoc", EU & "Edoc_3", "uid INTEGER, roleclassid INTEGER, dn TEXT, sysdnlevel INTEGER, depid TEXT",
                          {501, 7, "ou=sales,o=w", 2, "D1"})
         End Sub
 
@@ -34,14 +34,14 @@ Namespace Workflow
         ' pattern says.
         <Fact>
         Public Sub CommitWritesTheStagesAndSigners()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.Edoc_3", Stages,
+            StandIn.Rows("edoc", ED & "Edoc_3", Stages,
                          Stage(1, StateTypes.Uid), Stage(2, StateTypes.General, "1", 0, 1, ext:="P", checksum:=50),
                          Stage(3, StateTypes.General, roleid:=80, condtype:=1), Stage(4, StateTypes.Agent), Stage(5, StateTypes.GeneralReplace, roleid:=80))
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_2", "sysroleclassid INTEGER, eiprl_id INTEGER", {70, 700})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_4", "roleid INTEGER, eiprm_uid INTEGER", {700, 601}, {700, 501}, {700, 602}, {80, 801})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.Edoc_2", "instord INTEGER, cdtp_op TEXT, cdtp_key TEXT, cdtp_value TEXT, cdtp_group INTEGER",
+            StandIn.Rows("edoc", EU & "Edoc_2", "sysroleclassid INTEGER, eiprl_id INTEGER", {70, 700})
+            StandIn.Rows("edoc", EU & "Edoc_4", "roleid INTEGER, eiprm_uid INTEGER", {700, 601}, {700, 501}, {700, 602}, {80, 801})
+            StandIn.Rows("edoc", ED & "Edoc_2", "instord INTEGER, cdtp_op TEXT, cdtp_key TEXT, cdtp_value TEXT, cdtp_group INTEGER",
                          {2, ">", "days", "3", 0}, {3, ">", "days", "10", 0})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_1", "did INTEGER, uid INTEGER, flow_state TEXT, flow_state_uid TEXT",
+            StandIn.Rows("edoc", EU & "Edoc_1", "did INTEGER, uid INTEGER, flow_state TEXT, flow_state_uid TEXT",
                          {9001, 501,
                           Xml("instord=""1"" isClose=""0"" isValid=""1"" extminimum=""1""", "instord=""2"" isClose=""0"" isValid=""1"" extminimum=""1.5""",
                               "instord=""3"" isClose=""1"" isValid=""0"" extminimum=""0""", "instord=""4"" isClose=""0"" isValid=""1"" extminimum=""1""",
@@ -62,9 +62,9 @@ Namespace Workflow
 
         ''' <summary>The variables the condition scripts know and a pattern function (the template is built once per process).</summary>
         Friend Shared Sub SeedPython()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.EdocCondiction.PythonTemplate_1", "varl_name TEXT", {"days"}, {"nlevel"}, {"listNlevel"})
+            StandIn.Rows("edoc", EU & "EdocCondiction.PythonTemplate_1", "varl_name TEXT", {"days"}, {"nlevel"}, {"listNlevel"})
             StandIn.Rows("edoc", "WELVALIA.flow.flow_editor.VarList_1", "vn_name TEXT", {"vaid"})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.EdocCondiction.PythonTemplate_2", "fn TEXT, patternId INTEGER",
+            StandIn.Rows("edoc", EU & "EdocCondiction.PythonTemplate_2", "fn TEXT, patternId INTEGER",
                          {"def atLeast(n, m):" & vbLf & "    return n >= m", 12})
         End Sub
 
@@ -77,19 +77,19 @@ Namespace Workflow
         Public Sub MultiRoleCommitChecksEachRole()
             SeedPython()
             StandIn.Settings("Flow.SignFirstVaidList", "3,8")
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.Edoc_3", Stages,
+            StandIn.Rows("edoc", ED & "Edoc_3", Stages,
                          Stage(1, StateTypes.Applicant), Stage(2, StateTypes.General, "1", 0, mode:=1, script:="return atLeast(nlevel, 2) and vaid == -9", ext:="P", checksum:=100),
                          Stage(3, StateTypes.Agent), Stage(4, StateTypes.Witness))
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_2", "dn TEXT, sysdnlevel INTEGER, sysroleclassid INTEGER, eiprl_id INTEGER",
+            StandIn.Rows("edoc", EU & "Edoc_2", "dn TEXT, sysdnlevel INTEGER, sysroleclassid INTEGER, eiprl_id INTEGER",
                          {"ou=sales,o=w", 1, 70, 700}, {"ou=it,o=w", 1, 70, 710})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_4", "roleid INTEGER, eiprm_uid INTEGER", {700, 601}, {710, 611})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.EdocMultiRole_1", "did INTEGER, flow_state TEXT, flow_state_uid TEXT",
+            StandIn.Rows("edoc", EU & "Edoc_4", "roleid INTEGER, eiprm_uid INTEGER", {700, 601}, {710, 611})
+            StandIn.Rows("edoc", EU & "EdocMultiRole_1", "did INTEGER, flow_state TEXT, flow_state_uid TEXT",
                          {9002, Xml("instord=""1"" isClose=""0"" isValid=""1"" extminimum=""1""", "instord=""2"" isClose=""0"" isValid=""1"" extminimum=""1""",
                                     "instord=""3"" isClose=""0"" isValid=""1"" extminimum=""1""", "instord=""4"" isClose=""1"" isValid=""0"" extminimum=""1"""),
                           Xml("ApplicantRoleId=""0"" instord=""1"" uid=""501"" roleid=""0""", "ApplicantRoleId=""0"" instord=""2"" uid=""601"" roleid=""700""",
                               "ApplicantRoleId=""0"" instord=""3"" uid=""603"" roleid=""0""")})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {9002, "vaidReal", "8"})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_1", "did INTEGER, uid INTEGER, instord INTEGER, valid INTEGER, isClose INTEGER, nextInstord INTEGER",
+            StandIn.Rows("edoc", EU & "VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {9002, "vaidReal", "8"})
+            StandIn.Rows("edoc", ED & "EdocAction_1", "did INTEGER, uid INTEGER, instord INTEGER, valid INTEGER, isClose INTEGER, nextInstord INTEGER",
                          {9002, 502, 0, 1, 0, 2})
 
             Dim e As New EdocMultiRole(501, 12, 502)
@@ -101,6 +101,24 @@ Namespace Workflow
             Assert.Equal(EdocStatus.Success, result.Status)
             Assert.Equal(9002, result.Did)
             Assert.True(e.SignFirst())
+        End Sub
+
+        ' F01: the organisation's hook on a multi-role form (DayoffBasePage.EdocMultiRoleCustomPropertyOrganize,
+        ' else the standard one); Belnevo checks lessons only for teachers on the leave pages.
+        <Theory>
+        <InlineData("Belnevo", "EdocMultiRoleCustomProperty_Belnevo")>
+        <InlineData("Other", "EdocMultiRoleCustomProperty_Standard")>
+        Public Sub MultiRoleHookByOrganisation(organize As String, hook As String)
+            StandIn.Settings("DayoffBasePage.EdocMultiRoleCustomPropertyOrganize", organize)
+            FlowHost.Restart(GetType(EdocMultiRoleCustomPropertyBase))
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, id TEXT, eippc_name TEXT", {501, "A1", "職員"}, {502, "B2", "專任教師"})
+            Dim e As New EdocMultiRole(501, 12, 501)
+            Dim custom = EdocMultiRoleCustomPropertyBase.GetInstance()
+            Assert.Equal(hook, custom.GetType().Name)
+            Using w As New WebHost("http://localhost/WELVALIA/humanly/appl/dayoff/moff_appl.aspx?pno=1")
+                Assert.True(custom.SetCustomProperty(e, w.Page(), New dayoff.ClassUserData(501), New dayoff.range.NoteDetail(), "/WELVALIA/humanly/appl/dayoff/moff_appl.aspx?pno=1"))
+                Assert.True(custom.SetCustomProperty(e, w.Page(), New dayoff.ClassUserData(502), New dayoff.range.NoteDetail(), "/WELVALIA/other.aspx"))
+            End Using
         End Sub
 
         ' F02: the comparison operators of stored conditions; numbers compare as numbers, an unknown
@@ -152,10 +170,10 @@ Namespace Workflow
         End Sub
 
         Private Shared Sub SeedRules()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.DefaultSign_1", "fdfs_uid INTEGER, patternId INTEGER, fdfs_id INTEGER, fdfs_instord INTEGER",
+            StandIn.Rows("edoc", EU & "DefaultSign_1", "fdfs_uid INTEGER, patternId INTEGER, fdfs_id INTEGER, fdfs_instord INTEGER",
                          {501, 12, 41, 2}, {501, 12, 42, 3}, {501, 12, 43, 4})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.DefaultSign_2", "did INTEGER, instord INTEGER, fsu_uid INTEGER", {9003, 2, 601}, {9003, 3, 602})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.DefaultSignDetail_1", "fdfsd_master INTEGER, fdfsd_type INTEGER, fdfsd_uid INTEGER",
+            StandIn.Rows("edoc", EU & "DefaultSign_2", "did INTEGER, instord INTEGER, fsu_uid INTEGER", {9003, 2, 601}, {9003, 3, 602})
+            StandIn.Rows("edoc", EU & "DefaultSignDetail_1", "fdfsd_master INTEGER, fdfsd_type INTEGER, fdfsd_uid INTEGER",
                          {41, 0, 701}, {41, 0, 702}, {42, 1, 801}, {42, 1, 802}, {43, 0, 901})
         End Sub
 
@@ -165,9 +183,9 @@ Namespace Workflow
         <Fact>
         Public Sub DefaultSignAppliesTheRules()
             SeedRules()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_10", "r INTEGER, did INTEGER, uid INTEGER, instord INTEGER, toInstord INTEGER, uidXml TEXT, isAction10AllowCheck TEXT",
+            StandIn.Rows("edoc", ED & "EdocAction_10", "r INTEGER, did INTEGER, uid INTEGER, instord INTEGER, toInstord INTEGER, uidXml TEXT, isAction10AllowCheck TEXT",
                          {1, 9003, 601, 2, 3, Xml("value=""701""", "value=""702"""), "false"})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.DefaultSign_3", "r INTEGER, did INTEGER, instord INTEGER, changeUid INTEGER", {1, 9003, 3, 801})
+            StandIn.Rows("edoc", EU & "DefaultSign_3", "r INTEGER, did INTEGER, instord INTEGER, changeUid INTEGER", {1, 9003, 3, 801})
             Dim rules As New DefaultSign(12, 501, 9003)
             Assert.True(rules.HaveChangeSigner())
             Assert.True(rules.HaveChangeSignerInstord(3))
@@ -181,7 +199,7 @@ Namespace Workflow
         Public Sub DefaultSignFailureCancelsTheDocument()
             SeedRules()
             FlowHost.SeedClosing(9003, 0, 1, 0)
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.Edoc.EdocAction_2", "r INTEGER, did INTEGER, uid INTEGER, instord INTEGER, content TEXT", {1, 9003, 501, 0, "fail"})
+            StandIn.Rows("edoc", ED & "EdocAction_2", "r INTEGER, did INTEGER, uid INTEGER, instord INTEGER, content TEXT", {1, 9003, 501, 0, "fail"})
             Assert.False(New DefaultSign(12, 501, 9003).Action())
             Assert.Contains("amy@example.com", Mailbox.Messages().Single().Header("To"))
         End Sub
@@ -212,7 +230,7 @@ Namespace Workflow
         <Fact>
         Public Sub DeptHeadGroupsManagersByLevel()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, name TEXT", {501, "Amy"})
-            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Flow.EdocUtility.DeptHead_1", "uid INTEGER, eiprm_uid INTEGER, sysdnlevel INTEGER, eiprc_ismng TEXT",
+            StandIn.Rows("WELVALIA", EU & "DeptHead_1", "uid INTEGER, eiprm_uid INTEGER, sysdnlevel INTEGER, eiprc_ismng TEXT",
                          {501, 601, 2, "1"}, {501, 602, 2, "0"}, {501, 603, 1, "1"})
             Dim heads As New DeptHead(501)
             Assert.Equal({601}, heads(2).Select(Function(h) h.Uid).ToArray())
@@ -224,8 +242,8 @@ Namespace Workflow
         ' number of "ou=" in the dn).
         <Fact>
         Public Sub RoleLookups()
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_4", "roleid INTEGER, eiprm_uid INTEGER", {700, 601}, {700, 602}, {710, 611})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.Edoc_2", "dn TEXT, sysdnlevel INTEGER, sysroleclassid INTEGER, eiprl_id INTEGER",
+            StandIn.Rows("edoc", EU & "Edoc_4", "roleid INTEGER, eiprm_uid INTEGER", {700, 601}, {700, 602}, {710, 611})
+            StandIn.Rows("edoc", EU & "Edoc_2", "dn TEXT, sysdnlevel INTEGER, sysroleclassid INTEGER, eiprl_id INTEGER",
                          {"ou=sales,ou=hq,o=w", 2, 70, 700})
             Assert.Equal({601, 602}, Flow.Role.RoleUtility.GetRoleUid(700).Cast(Of Object).Select(Function(u) CInt(u)).ToArray())
             Assert.Equal({601, 602}, Edoc.GetRoleUid(700).Cast(Of Object).Select(Function(u) CInt(u)).ToArray())

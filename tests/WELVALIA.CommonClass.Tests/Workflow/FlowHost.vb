@@ -1,4 +1,10 @@
 Namespace Workflow
+    ''' <summary>The prefixes of the flow procedures' names.</summary>
+    Friend Module Procedures
+        Public Const EU As String = "WELVALIA.CommonClass.Flow.EdocUtility."
+        Public Const ED As String = "WELVALIA.CommonClass.Flow.Edoc."
+    End Module
+
     ''' <summary>
     ''' The hosts' part for the workflow jobs: the settings the flow code reads, the RallaVel portal
     ''' stand-in (SOAP, on 127.0.0.1), the SMS gateway's record, and waiting for work that the code
@@ -17,7 +23,7 @@ Namespace Workflow
             Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(GetType(WebHost).TypeHandle)
             StandIn.Reset()
             Mailbox.Reset()
-            StandIn.Settings({"WELVALIA.debug", "1", "Cron.debug", "0", "Resource.DirName", "", "ApplicationPath", Base,
+            StandIn.Settings({"WELVALIA.debug", "1", "WELVALIA.DebugUidList", "-1", "Cron.debug", "0", "Resource.DirName", "", "ApplicationPath", Base,
                               "SystemUrl", "http://hr.example/", "SystemName", "HR", "Personnel.Name", "HR office",
                               "Personnel.Email", "hr@example.com", "admin_mail", "admin@example.com", "Flow.CPUnumber", "0",
                               "RallaVel.WebServiceUrl", "http://127.0.0.1:" & Port & "/portal_server.php"}.Concat(settings).ToArray())
@@ -66,13 +72,13 @@ Namespace Workflow
         ''' earlier (Ben) and current (Cai) signers.
         ''' </summary>
         Public Shared Sub SeedClosing(did As Integer, approval As Integer, cancel As Integer, reject As Integer)
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseNotice_1",
+            StandIn.Rows("edoc", EU & "CloseAction.CloseNotice_1",
                          "did INTEGER, vacation_name TEXT, range TEXT, reason TEXT, place TEXT, ct_name TEXT, email TEXT, name TEXT, fvw_content TEXT, language TEXT",
                          {did, "特休", "2027-03-01~2027-03-02", "旅遊", "台北", "核准", "amy@example.com", "Amy", "<a href=""/WELVALIA/common/tmp_file_download.aspx?id=1"">file</a>", "zh-TW"})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseNotice_4",
+            StandIn.Rows("edoc", EU & "CloseAction.CloseNotice_4",
                          "did INTEGER, fpa_approvalNotifyNum INTEGER, fpa_cancelNotifyNum INTEGER, fpa_rejectNotifyNum INTEGER", {did, approval, cancel, reject})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseNotice_2", "did INTEGER, name TEXT, email TEXT", {did, "Ben", "ben@example.com"})
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseNotice_3", "did INTEGER, name TEXT, email TEXT", {did, "Cai", "cai@example.com"})
+            StandIn.Rows("edoc", EU & "CloseAction.CloseNotice_2", "did INTEGER, name TEXT, email TEXT", {did, "Ben", "ben@example.com"})
+            StandIn.Rows("edoc", EU & "CloseAction.CloseNotice_3", "did INTEGER, name TEXT, email TEXT", {did, "Cai", "cai@example.com"})
             StandIn.Rows("edoc", "WELVALIA.CommonControl.flow.FlowViewer_1",
                          "did INTEGER, fst_name TEXT, name TEXT, eiprc_name TEXT, eiprl_name TEXT, stp_name TEXT, fsu_content TEXT, fsu_ftime TEXT, fsu_signname TEXT",
                          {did, "主管", "Ben", "經理", "業務部", "簽核", "同意<ok>", "2027-02-20 10:00", "同意"})
@@ -80,7 +86,7 @@ Namespace Workflow
 
         ''' <summary>Who is told when the document enters a stage, and how (1 mail, 2 SMS, 3 IM).</summary>
         Public Shared Sub SeedEntering(did As Integer, instord As Integer, noticeid As Integer, uid As Integer, name As String, email As String, Optional phone As String = "")
-            StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.EnterNotice_1",
+            StandIn.Rows("edoc", EU & "EnterNotice_1",
                          "did INTEGER, instord INTEGER, fsn_noticeid INTEGER, fsu_uid INTEGER, name TEXT, email TEXT, cellPhone TEXT, language TEXT, " &
                          "applicant_name TEXT, fsn_did INTEGER, vacation_name TEXT, fst_name TEXT, fvw_content TEXT, range TEXT",
                          {did, instord, noticeid, uid, name, email, phone, "zh-TW", "Amy", did, "特休", "經理", "<p>請假單</p>", "2027-03-01~2027-03-02"})
