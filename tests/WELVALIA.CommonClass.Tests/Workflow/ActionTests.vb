@@ -5,8 +5,13 @@ Imports WELVALIA.CommonClass.Flow.EdocUtility.CloseAction
 Namespace Workflow
     ' F03, F04, F05: acting on a document, the flow's plug-in programmes and the close actions.
     Public Class ActionTests
+        Implements IDisposable
         Private Const Did As Integer = 9005
         Private Const Result As String = "did INTEGER, uid INTEGER, instord INTEGER, valid INTEGER, isClose INTEGER, nextInstord INTEGER"
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            FlowHost.Forget()
+        End Sub
 
         Public Sub New()
             ' The portal is told of every close (BRIMETOR); the applicant hears of approvals, the
@@ -137,6 +142,25 @@ Namespace Workflow
             Assert.False(ActionBase.Action(Did, 2))
         End Sub
 
+        ' F03: transfer (EdocAction_7) and added signers (EdocAction_10, or _11 with a serial); signers
+        ' added before the current stage are told at once.
+        <Fact>
+        Public Sub TransferAndAddedSigners()
+            StandIn.Rows("edoc", ED & "EdocAction_7", "r INTEGER, did INTEGER, fromGroup INTEGER, toGroup INTEGER", {1, Did, 2, 1})
+            StandIn.Rows("edoc", ED & "EdocAction_10", "r INTEGER, did INTEGER, toInstord INTEGER, uidXml TEXT", {1, Did, 1, "<root><param value=""611"" /></root>"})
+            StandIn.Rows("edoc", ED & "EdocAction_11", "r INTEGER, did INTEGER, apserial TEXT", {1, Did, "AP-1"})
+            FlowHost.SeedEntering(Did, 1, 1, 611, "Ivy", "ivy@example.com")
+            Dim uids As New Utility.XmlParameter("root")
+            uids.AddParam()
+            uids.AddParamValue("value", "611")
+            Assert.True(EdocAction.Action_6(Did, 601, 2, 2, 1))
+            Assert.False(EdocAction.Action_6(Did, 601, 2, 2, 3))
+            Assert.True(EdocAction.Action_10(Did, 601, 2, 1, uids, New Utility.XmlParameter("root"), New Flow.flow_editor.ExeUrlStruct, "ok"))
+            Assert.True(FlowHost.WaitFor(Function() MailedTo() = "ivy@example.com"))
+            Assert.True(EdocAction.Action_10(Did, 601, 2, 3, New Utility.XmlParameter("root"), New Utility.XmlParameter("root"), New Flow.flow_editor.ExeUrlStruct, "ok", True, "AP-1"))
+            Assert.False(EdocAction.Action_10(Did, 601, 2, 3, uids, New Utility.XmlParameter("root"), New Flow.flow_editor.ExeUrlStruct, "ok"))
+        End Sub
+
         ' F04: the programmes registered for the document run with the signing stage; those marked
         ' last run only when the document closes; one that fails or cannot be loaded is logged and
         ' the others still run; a document with none reports False.
@@ -181,6 +205,29 @@ Namespace Workflow
             Assert.Contains("ann@example.com", mail.Header("To"))
             Assert.Equal("[電子簽核]=特休=代理移轉待簽核通知，申請人：Amy:經理", mail.Subject)
             Assert.Equal("2", Closes())
+        End Sub
+
+        ' F05: an approved re-employment moves attendance to the newest employment record: a work
+        ' record for each day since its report date, the old record's later days removed;
+        ' CloseAction_94 also marks the person working in the mail system (Registration.dll,
+        ' which this host lacks: the failure is logged and the move goes on).
+        <Theory>
+        <InlineData(94, "更新Portal就職狀態失敗")>
+        <InlineData(97, "CloseAction_97 Action Id=1")>
+        Public Sub ReEmploymentMovesAttendance(pattern As Integer, logged As String)
+            StandIn.Settings("CloseActionCustomBas.Orgaznize", "Other")
+            FlowHost.Restart(GetType(CloseActionCustomBase))
+            StandIn.Rows("edoc", EU & "CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT", {Did, pattern, ""})
+            StandIn.Rows("edoc", EU & "FlowInstance_3", "did INTEGER, flow_uid INTEGER", {Did, 501})
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, id TEXT, arrdate DATETIME", {501, "A1", "2020-01-01"}, {701, "A1", Date.Today})
+            StandIn.Rows("Registration", "WELVALIA.CommonClass.Registration.RegistrationUtility_1", "did INTEGER, regjb_uid INTEGER", {Did, 501}, {Did, 701})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_wkrecord.WkrecordUtility_2", "r INTEGER, uid INTEGER", {1, 701})
+            CloseActionBase.Execute(Did, 1)
+            Dim log = FlowHost.Logged("WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_" & pattern)
+            Assert.Contains(logged, log)
+            Assert.Contains("出勤資料轉正 cudNew.Uid=701", log)
+            Assert.Contains("humwr_date=" & Date.Today, log)
+            Assert.Contains("出勤資料轉正 cudOld.Uid=501", log)
         End Sub
 
         ' F05: cancelling a leave (CloseAction_54) runs each annulled document's own close action,

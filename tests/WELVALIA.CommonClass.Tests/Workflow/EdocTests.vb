@@ -4,9 +4,14 @@ Namespace Workflow
     ' F01, F02, F11, F12: submitting a document into its approval flow, the stage conditions, the
     ' default-signer rules and the role lookups.
     Public Class EdocTests
+        Implements IDisposable
         Private Const Stages As String = "sttpt_instord INTEGER, sttpt_typeid INTEGER, sttpt_patternid INTEGER, sttpt_name TEXT, sttpt_isClose TEXT, " &
             "eiprl_depid TEXT, sttpt_roleid INTEGER, eiprl_id INTEGER, eiprl_roleclassid INTEGER, sttpt_exttype TEXT, sttpt_extchecksum INTEGER, " &
             "sttpt_condtype INTEGER, sttpt_group INTEGER, sttpt_mode INTEGER, sttpt_script TEXT, sttpt_isCreateValid TEXT"
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            FlowHost.Forget()
+        End Sub
 
         Public Sub New()
             FlowHost.Reset("sysdepid", "1")

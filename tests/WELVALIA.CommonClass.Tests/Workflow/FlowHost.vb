@@ -57,6 +57,15 @@ Namespace Workflow
             t.TypeInitializer.Invoke(Nothing, Nothing)
         End Sub
 
+        ''' <summary>After a test: the choices read once per process are made again with no settings, as a fresh host.</summary>
+        Public Shared Sub Forget()
+            StandIn.Reset()
+            For Each t In {GetType(Flow.EdocUtility.CloseAction.CloseActionCustomBase), GetType(Flow.EdocUtility.EnterNoticeSMSAPIBase),
+                           GetType(Flow.EdocUtility.DefaultSignInsertBase), GetType(Flow.EdocUtility.EdocMultiRoleCustomPropertyBase)}
+                Restart(t)
+            Next
+        End Sub
+
         ''' <summary>Waits for work done on a background thread; False after 20 s.</summary>
         Public Shared Function WaitFor(done As Func(Of Boolean)) As Boolean
             For i = 1 To 200

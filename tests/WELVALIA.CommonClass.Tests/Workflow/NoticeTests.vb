@@ -7,7 +7,12 @@ Namespace Workflow
     ' F06 and F07: telling the next approver (mail, SMS, IM) and the closing, filing and
     ' cancellation notices.
     Public Class NoticeTests
+        Implements IDisposable
         Private Const Did As Integer = 9007
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            FlowHost.Forget()
+        End Sub
 
         Public Sub New()
             FlowHost.Reset("EnterNotice.SMSAPI", "HiNetSMS", "EnterNotice.SMSServerIP", "10.0.0.5", "EnterNotice.SMSServerPort", "8000",
