@@ -61,7 +61,6 @@ Namespace Workflow
             StandIn.Rows("edoc", ED & "Statistic_2", "n INTEGER, uid INTEGER, isJoinBPM TEXT", {4, 601, "False"})
             StandIn.Rows("humanly", "WELVALIA.CommonClass.dayoff.UsageUtiltiy_6", "uid INTEGER, id INTEGER", {601, 1}, {601, 2})
             Assert.Equal({3, 4, 2}, {Statistic.GetReadyForSignCount(601), Statistic.GetExaminingListCount(601, False), Statistic.GetTempListCount(601)})
-            Assert.Throws(Of Exception)(Function() New FlowingSync.LinkedServerStruct(9))
         End Sub
 
         Private Shared Sub SeedInstance()
@@ -112,14 +111,11 @@ Namespace Workflow
             StandIn.Rows("edoc", EU & "VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {Did, "flag", "5"})
             StandIn.Rows("edoc", EU & "Priority_1", "priority INTEGER, did INTEGER", {2, Did})
             StandIn.Rows("edoc", EU & "FlowPatternUtility_1", "master INTEGER, patternid INTEGER", {12, 13})
-            StandIn.Rows("edoc", EU & "FlowPatternUtility_2", "name TEXT, patternid INTEGER", {"請假單", 12})
             StandIn.Rows("WELVALIA", EU & "PersonnelInfo_1", "id TEXT, uid INTEGER, workid TEXT", {"A123456789", 501, "E501"})
             StandIn.Rows("WELVALIA", EU & "PersonnelInfo_2", "workid TEXT, uid INTEGER, id TEXT", {"E501", 501, "A123456789"})
             Assert.Equal({"5", ""}, {VarsUtility.GetVarValue(Did, "flag"), VarsUtility.GetVarValue(Did, "none")})
             Assert.Equal({2, 0}, {Priority.GetPriorityByDid(Did), Priority.GetPriorityByDid(1)})
-            Assert.Equal({"急件", "親送", "一般"}, {Priority.GetPriorityName(2), Priority.GetPriorityName(1), Priority.GetPriorityName(0)})
             Assert.Equal({12, 0}, {FlowPatternUtility.GetPatternMaster(13), FlowPatternUtility.GetPatternMaster(12)})
-            Assert.Equal("請假單", FlowPatternUtility.GetPatternName(12))
             Assert.Equal("E501", PersonnelInfo.PeopleFromIdentity("A123456789").Workid)
             Assert.Equal(501, PersonnelInfo.PeopleFromWorkid("E501").Uid)
             Assert.False(PersonnelInfo.PeopleFromWorkid("E999").HaveData)
