@@ -309,10 +309,15 @@ Namespace hum_userest
                     userestList.Add(38)
                     userestList.Add(66)
                     userestList.Add(72)
+                    userestList.Add(74)
                     userestList.Add(76)
                     userestList.Add(78)
                     userestList.Add(84)
                     userestList.Add(95)
+                    userestList.Add(80)
+                    userestList.Add(109)
+                    userestList.Add(110)
+                    userestList.Add(111)
                 End If
 
                 Return userestList.Contains(vaid)

@@ -545,6 +545,15 @@ Namespace dayoff.range
         Private m_Year As Integer
         Private m_Sdate As Date
         Private m_Edate As Date
+
+        Public Sub New(ByVal vacation_info As ClassVacationData, ByVal user_info As ClassUserData, ByVal Sdatetime As Date, ByVal Edatetime As Date, ByVal detail As NoteDetail, ByVal input_from As WELVALIA.CommonClass.appl.dayoff.IInputArea, ByVal pg As System.Web.UI.Page, ByVal selectedSigntimeList As ArrayList)
+            MyBase.New(vacation_info, user_info, Sdatetime, Edatetime, detail, input_from, pg, selectedSigntimeList)
+            ' The service year holding the start, as Vacation_49 counts it.
+            m_Year = -1
+            m_Sdate = New Date(AvdayYear, user_info.Arrdate.Month, user_info.Arrdate.Day)
+            m_Edate = m_Sdate.AddYears(1).AddDays(1).AddSeconds(-1)
+        End Sub
+
         Public Overrides Function Check() As RangeReturn
             Dim rr As New RangeReturn
 
