@@ -124,7 +124,6 @@ Namespace Leave
         <Fact>
         Public Sub EntitlementsBySeniority()
             Dim anniversary = Date.Today.AddDays(10)
-            StandIn.Exec("WELVALIA", "delete from [WELVALIA.CommonControl.dayoff.user_1]")
             LeaveHost.Person(anniversary.AddYears(-9))
             LeaveHost.LeaveType(49, "特休")
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.dayoff.DayoffUtility_1", "uid INTEGER, eiprd_year INTEGER, eiprd_days REAL, eiprd_reserv REAL, eiprd_planday REAL, eiprd_usepay REAL",
@@ -134,7 +133,6 @@ Namespace Leave
             Assert.Equal(13, Apply(49, Day(3), Day(3, 17))(0).Flag)
             Assert.Equal(32, Apply(49, Day(9), Day(11, 12))(0).Flag)
 
-            StandIn.Exec("WELVALIA", "delete from [WELVALIA.CommonControl.dayoff.user_1]")
             LeaveHost.Person(Date.Today, emptime:=0, postid:=3)
             LeaveHost.LeaveType(12, "新進特休", special:="1")
             LeaveHost.Rule(12, 7, RangeType.YearLimit)
@@ -143,18 +141,32 @@ Namespace Leave
             Assert.Equal(13, Apply(12, Day(3), Day(6, 17))(1).Flag)
         End Sub
 
-        ' Every leave type whose rules have their own class is checked by it, by its id; the others
-        ' by RangeCheck_12.
+        ' Each leave type whose rules, entitlement or comp-time records have a class of their own
+        ' reaches it by its id; the others reach the common one.
         <Fact>
-        Public Sub EveryLeaveTypeReachesItsRules()
+        Public Sub EveryLeaveTypeReachesItsRulesByItsId()
+            Dim types = GetType(RangeCheckParent).Assembly.GetTypes()
+            Dim ids = Function(prefix As String, base As Type) types.Where(Function(x) x.IsSubclassOf(base) AndAlso Text.RegularExpressions.Regex.IsMatch(x.Name, "^" & prefix & "\d+$")).
+                                                                      Select(Function(x) Tuple.Create(Integer.Parse(x.Name.Substring(prefix.Length)), x)).ToList()
             Using w As New WebHost("http://localhost/DayoffAppl.aspx", "language", "zh-TW")
                 Dim user As New ClassUserData(Uid)
-                For Each t In GetType(RangeCheckParent).Assembly.GetTypes().Where(Function(x) x.IsSubclassOf(GetType(RangeCheckParent)) AndAlso Text.RegularExpressions.Regex.IsMatch(x.Name, "^RangeCheck_\d+$"))
-                    Dim vaid = Integer.Parse(t.Name.Substring(11))
-                    Dim check = RangeCheckUtility.GetRangeCheck(New ClassVacationData(vaid, Uid), user, Day(3), Day(3, 17), New NoteDetail(), New InputArea(), w.Page(), New ArrayList())
-                    Assert.Same(t, check.GetType())
+                Dim check = Function(vaid As Integer) RangeCheckUtility.GetRangeCheck(New ClassVacationData(vaid, Uid), user, Day(3), Day(3, 17), New NoteDetail(), New InputArea(), w.Page(), New ArrayList()).GetType()
+                Assert.Equal(76, ids("RangeCheck_", GetType(RangeCheckParent)).Count)
+                For Each t In ids("RangeCheck_", GetType(RangeCheckParent))
+                    Assert.Same(t.Item2, check(t.Item1))
                 Next
-                Assert.IsType(Of RangeCheck_12)(RangeCheckUtility.GetRangeCheck(New ClassVacationData(999, Uid), user, Day(3), Day(3, 17), New NoteDetail(), New InputArea(), w.Page(), New ArrayList()))
+                Assert.Same(GetType(RangeCheck_12), check(999))
+                For Each t In ids("RangeCheck_", GetType(RangeCheckOvertimeBase))
+                    Assert.Same(t.Item2, RangeCheckUtility.GetOvertimeRangeCheck(New ClassVacationData(t.Item1, Uid), user, Day(3, 18), Day(3, 20), New WELVALIA.CommonClass.Overtime.OvertimeSet(1), 0).GetType())
+                Next
+                For Each t In ids("Vacation_", GetType(main_vacation.VacationBase))
+                    Assert.Same(t.Item2, main_vacation.VacationUtility.Op(t.Item1).GetType())
+                Next
+                Assert.Same(GetType(main_vacation.Vacation_0), main_vacation.VacationUtility.Op(999).GetType())
+                For Each t In ids("UserestHolder_", GetType(WELVALIA.CommonClass.hum_userest.IUserestHolder)).Where(Function(x) x.Item1 <> 0)
+                    Assert.Same(t.Item2, WELVALIA.CommonClass.hum_userest.IUserestHolder.GetInstance(t.Item1, Uid, Day(3), New ClassVacationData(t.Item1, Uid)).GetType())
+                Next
+                Assert.Equal("<root></root>", WELVALIA.CommonClass.hum_userest.IUserestHolder.GetInstance(12, Uid, Day(3), New ClassVacationData(12, Uid)).GenerateHumUseRest(60))
             End Using
         End Sub
     End Class

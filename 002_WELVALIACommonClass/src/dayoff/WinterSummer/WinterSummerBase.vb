@@ -48,7 +48,7 @@ Public MustInherit Class WinterSummerBase
 
   ''' <summary>
   ''' The class is chosen by appending the "WinterSummer.Mode" setting to "WinterSummer". If the
-  ''' setting is missing or names no type, WinterVacationYm is used. The chosen type needs a public
+  ''' setting is missing or names no type, WinterSummerYm is used. The chosen type needs a public
   ''' constructor taking (Integer, Double, Date, ClassUserData) in that order, or CreateInstance
   ''' throws.
   ''' </summary>
@@ -57,7 +57,7 @@ Public MustInherit Class WinterSummerBase
     Try
       t = Type.GetType("WELVALIA.CommonClass.dayoff.WinterSummer.WinterSummer" & Current.Application("WinterSummer.Mode").ToString, True)
     Catch ex As Exception
-      t = Type.GetType("WELVALIA.CommonClass.dayoff.WinterSummer.WinterVacationYm", True)
+      t = Type.GetType("WELVALIA.CommonClass.dayoff.WinterSummer.WinterSummerYm", True)
     End Try
 
     Dim arg() As Object = New Object() {vaid, days, arrdate, userInfo}
