@@ -25,7 +25,7 @@ Public Class OvrecordItem
 
     Public Overrides ReadOnly Property Uid() As Int32
         Get
-            Return 1
+            Return CType((m_Row("humnt_uid")), Int32)
         End Get
     End Property
 
