@@ -16,7 +16,7 @@ Namespace VacationLimit
             dbHandler.NewCommand("humanly")
             dbHandler.CommandType = CommandType.StoredProcedure
             dbHandler.CommandText = "[WELVALIA.CommonClass.VacationLimit.VaclimitRoleClasses_1]"
-            dbHandler.ParametersAdd("@__masterid ", masterid)
+            dbHandler.ParametersAdd("@__masterid", masterid)
             Dim dt As DataTable = dbHandler.GetDataTable("")
             For Each dr As DataRow In dt.Rows
                 RoleClasses.Add(dr("humvlc_roleclassid").ToString(), dr("eiprc_name").ToString())
@@ -141,7 +141,7 @@ Namespace VacationLimit
             dbHandler.NewCommand("humanly")
             dbHandler.CommandType = CommandType.StoredProcedure
             dbHandler.CommandText = "[WELVALIA.CommonClass.VacationLimit.VaclimitVacations_1]"
-            dbHandler.ParametersAdd("@__masterid ", masterid)
+            dbHandler.ParametersAdd("@__masterid", masterid)
             Dim dt As DataTable = dbHandler.GetDataTable("")
             For Each dr As DataRow In dt.Rows
                 Vacations.Add(dr("humvl_vaid").ToString(), dr("humva_name").ToString())
