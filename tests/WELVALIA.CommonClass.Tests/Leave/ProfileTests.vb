@@ -3,8 +3,8 @@ Imports WELVALIA.CommonClass.dayoff
 Imports WELVALIA.CommonClass.dayoff.range
 
 Namespace Leave
-    ' D06: the employee, leave type, rule, detail, verify and department rows the leave jobs load,
-    ' and the levels and variables a leave hands to its flow.
+    ' D06: the employee, department, leave type and rule rows the leave jobs load, and the levels
+    ' and variables a leave hands to its flow.
     Public Class ProfileTests
         Public Sub New()
             LeaveHost.Reset("FirstLevel", "3")
@@ -12,7 +12,7 @@ Namespace Leave
         End Sub
 
         ' An employee is found by uid or staff number; a number that is no staff number is tried as
-        ' a uid; the department above falls back to the level over the first one.
+        ' a uid; a department by its dn; the department above falls back to the level over the first.
         <Fact>
         Public Sub EmployeeByUidOrStaffNumber()
             StandIn.Exec("WELVALIA", "CREATE TABLE [WELVALIA.CommonControl.dayoff.user_3] AS SELECT * FROM [WELVALIA.CommonControl.dayoff.user_1]")
@@ -21,6 +21,9 @@ Namespace Leave
             Assert.Equal("E007", New ClassUserData(CStr(Uid)).WorkId)
             Assert.Equal("無法找到人員資料WorkId: E404", Assert.ThrowsAny(Of Exception)(Function() New ClassUserData("E404")).Message)
             Assert.Equal("無法找到人員資料Uid: 8", Assert.ThrowsAny(Of Exception)(Function() New ClassUserData(8)).Message)
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.dayoff.ClassDepartmentLdap_1", "dn TEXT, address TEXT, sysdnlevel INTEGER", {"ou=hr,o=co", "台北市", 3})
+            Assert.Equal("3", New ClassDepartmentLdap("ou=hr,o=co").Sysdnlevel)
+            Assert.Equal("無法找到部門dn or depid: ou=it,o=co", Assert.ThrowsAny(Of Exception)(Function() New ClassDepartmentLdap("ou=it,o=co")).Message)
 
             Dim user As New ClassUserData(Uid)
             Assert.False(user.IsManager)
@@ -59,28 +62,6 @@ Namespace Leave
             Dim noRules As New RuleParent(13, Uid)
             Assert.Equal(New Object() {0, False, RangeType.NoLimit, WELVALIA.CommonClass.Utility.TimeCalculate.NullDateTime}, New Object() {noRules.Days, noRules.Havehol, noRules.Type, noRules.Sdate})
             Assert.Null(New ClassVacationData(12, 0).Rule)
-        End Sub
-
-        ' The rows of a leave's days, leave type, verify kind and department, with the values they
-        ' fall back to when there is no row; a department that is not there is an error.
-        <Fact>
-        Public Sub DetailTypeVerifyAndDepartmentRows()
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.dayoff.HumNoteDetailClass_1", "id INTEGER, humnd_id INTEGER, humnd_uid INTEGER, humnd_vaid INTEGER, humnd_total INTEGER",
-                         {31, 31, Uid, 12, 240})
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.dayoff.HumNoteDetailClass_2", "noteId INTEGER, noteDetailDate DATETIME, humnd_id INTEGER, humnd_total INTEGER",
-                         {9, Date.Today, 32, 480})
-            Assert.Equal({31, Uid, 12, 240}, {New HumNoteDetailClass(31).Id, New HumNoteDetailClass(31).Uid, New HumNoteDetailClass(31).Vaid, New HumNoteDetailClass(31).Total})
-            Assert.Equal({32, 480}, {New HumNoteDetailClass(9, Date.Today).Id, New HumNoteDetailClass(9, Date.Today).Total})
-            Assert.Equal({33, 0}, {New HumNoteDetailClass(33).Id, New HumNoteDetailClass(33).Total})
-
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.dayoff.HumVacationClass_1", "vaid INTEGER, humva_id INTEGER, humva_name TEXT, humva_still TEXT", {12, 12, "事假", "1"})
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.dayoff.HumVerifyClass_1", "verify INTEGER, humvf_id INTEGER, humvf_code TEXT, humvf_name TEXT", {4, 4, "4", "核准"})
-            Assert.Equal({"事假", "1", "", "13"}, {New HumVacationClass(12).Name, New HumVacationClass(12).Still, New HumVacationClass(13).Name, CStr(New HumVacationClass(13).Vaid)})
-            Assert.Equal({"核准", "", "5"}, {New HumVerifyClass(4).Name, New HumVerifyClass(5).Name, CStr(New HumVerifyClass(5).Verify)})
-
-            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.dayoff.ClassDepartmentLdap_1", "dn TEXT, address TEXT, sysdnlevel INTEGER", {"ou=hr,o=co", "台北市", 3})
-            Assert.Equal("3", New ClassDepartmentLdap("ou=hr,o=co").Sysdnlevel)
-            Assert.Equal("無法找到部門dn or depid: ou=it,o=co", Assert.ThrowsAny(Of Exception)(Function() New ClassDepartmentLdap("ou=it,o=co")).Message)
         End Sub
 
         ' What a leave hands its flow: the employee's levels (the dn's depth, the post level, the

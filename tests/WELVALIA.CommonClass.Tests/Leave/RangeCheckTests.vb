@@ -136,9 +136,9 @@ Namespace Leave
             LeaveHost.Person(Date.Today, emptime:=0, postid:=3)
             LeaveHost.LeaveType(12, "新進特休", special:="1")
             LeaveHost.Rule(12, 7, RangeType.YearLimit)
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_8", "postid INTEGER, humsr_month" & Date.Today.ToString("MM") & " REAL", {3, 3})
-            Assert.Equal(1, Apply(12, Day(3), Day(5, 17))(1).Flag)
-            Assert.Equal(13, Apply(12, Day(3), Day(6, 17))(1).Flag)
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_8", "postid INTEGER, humsr_month" & Date.Today.ToString("MM") & " REAL", {3, 0.5})
+            Assert.Equal(1, Apply(12, Day(3), Day(3, 12))(1).Flag)
+            Assert.Equal(13, Apply(12, Day(3), Day(3, 17))(1).Flag)
         End Sub
 
         ' Each leave type whose rules, entitlement or comp-time records have a class of their own
