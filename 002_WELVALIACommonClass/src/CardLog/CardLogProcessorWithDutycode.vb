@@ -96,6 +96,7 @@ Public Class CardLogProcessorWithDutycode
         ' Each slot keeps a minimum or a maximum, so row order only decides which door is kept
         ' when two swipes share a time.
         For Each row As DataRow In dt.Rows
+            CardLogHt.Add((CardLogHt.Count + 1).ToString, row("crdcl_signtime"))
             AddItem(row)
         Next
         MyBase.DebugPrint("with dutycode")

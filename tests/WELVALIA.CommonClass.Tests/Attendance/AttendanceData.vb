@@ -45,7 +45,7 @@ Namespace Attendance
         Public Shared Sub SeedShift(ParamArray changes As String())
             Dim r = ShiftRow(changes)
             Dim cols = "classid INTEGER, " & String.Join(", ", r.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName & If(c.DataType Is GetType(Integer), " INTEGER", " TEXT")))
-            StandIn.Rows("humanly", Db & "hum_classset.HumClasssetStruct_1", cols, {r("humcs_id")}.Concat(r.ItemArray).ToArray())
+            StandIn.Rows("humanly", Db & "hum_classset.HumClasssetStruct_1", cols, New Object()() {{r("humcs_id")}.Concat(r.ItemArray).ToArray()})
         End Sub
 
         ''' <summary>
@@ -61,6 +61,46 @@ Namespace Attendance
                 "WholeAnomalyNotific.IsRefAbnormalStatus", "0", "CardLogProcessor.OvrecordMethodTemplate", "OvrecordMethodTemplateBase"}
             all.AddRange(pairs)
             StandIn.Settings(all.ToArray())
+        End Sub
+
+        ''' <summary>
+        ''' A person (uid) on the day shift: the staff row, the shift id and card count the day's
+        ''' lookups return, the spot-check and anomaly names. The two name tables are loaded once
+        ''' per process by the library, so their caches are emptied as a restart would.
+        ''' </summary>
+        Public Shared Sub Person(uid As Integer, day As Date, Optional cardnum As Integer = 15)
+            SeedShift()
+            Dim shift = ShiftRow()
+            Dim values As New List(Of Object) From {uid, New Date(2020, 1, 1), "uid=" & uid & ",ou=hr", 1, "0"}
+            values.AddRange(shift.ItemArray)
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, arrdate DATETIME, dn TEXT, postid INTEGER, isSchedule TEXT, " &
+                String.Join(", ", shift.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)), values.ToArray())
+            StandIn.Rows("humanly", Db & "humanly.HumanlyUtility_2", "classsetid INTEGER, uid INTEGER, dated DATETIME", {1, uid, day.Date})
+            StandIn.Rows("humanly", Db & "humanly.HumanlyUtility_3", "cardnum INTEGER, uid INTEGER, dated DATETIME", {cardnum, uid, day.Date})
+            StandIn.Rows("humanly", "WELVALIA.CommonControl.data_transfer.hum_spotcheck.CheckStatus_1", "humss_id INTEGER, humss_name TEXT, humss_checkstate INTEGER",
+                         {0, "未點檢", 0}, {1, "點檢正常", 0})
+            StandIn.Rows("humanly", Db & "humanly.Anomaly_2", "humab_code INTEGER, humab_name TEXT", {1, "正常"}, {3, "上午未簽到"}, {7, "遲到"}, {8, "早退"}, {9, "上午時數不足"})
+            For Each t In {GetType(WELVALIA.CommonClass.humanly.SpotCheckStatus), GetType(WELVALIA.CommonClass.humanly.Anomaly)}
+                For Each f In t.GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Where(Function(x) x.FieldType Is GetType(Hashtable))
+                    f.SetValue(Nothing, Nothing)
+                Next
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The day's work record as the record procedure returns it (hum_wkrecord with the shift's
+        ''' cross flags): punch times "HH:mm" or "", minutes worked and on leave per half day.
+        ''' </summary>
+        Public Shared Sub Record(uid As Integer, day As Date, punches As String(), aminps As Integer, pminps As Integer,
+                                 Optional amoutps As Integer = 0, Optional pmoutps As Integer = 0, Optional cardnum As Integer = 15, Optional ssid As Integer = 0)
+            Dim slots = punches.Select(Function(p) If(p = "", "", day.ToString("yyyy-MM-dd ") & p & ":00")).ToArray()
+            StandIn.Rows("humanly", Db & "hum_wkrecord.HumWkrecordStruct_1",
+                "uid INTEGER, day DATETIME, humwr_id INTEGER, humwr_uid INTEGER, humwr_date DATETIME, humwr_classset INTEGER, humcs_id INTEGER, " &
+                "humwr_amst TEXT, humwr_amet TEXT, humwr_pmst TEXT, humwr_pmet TEXT, humwr_amstseat TEXT, humwr_ametseat TEXT, humwr_pmstseat TEXT, humwr_pmetseat TEXT, " &
+                "humwr_aminps INTEGER, humwr_pminps INTEGER, humwr_amoutps INTEGER, humwr_pmoutps INTEGER, humwr_cardnum INTEGER, humwr_ssid INTEGER, " &
+                "humwr_abnormalstatus INTEGER, humwr_isSchedule TEXT, arrdate DATETIME, humcs_ametCross INTEGER, humcs_pmstCross INTEGER, humcs_pmetCross INTEGER",
+                {uid, day.Date, uid * 1000 + day.Day, uid, day.Date, 1, 1, slots(0), slots(1), slots(2), slots(3), "", "", "", "",
+                 aminps, pminps, amoutps, pmoutps, cardnum, ssid, 0, "0", New Date(2020, 1, 1), 0, 0, 0})
         End Sub
     End Class
 End Namespace
