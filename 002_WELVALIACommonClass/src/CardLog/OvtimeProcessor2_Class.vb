@@ -14,6 +14,9 @@ Namespace CardLog
             Dim UnionAmstHour As Integer = Param.Current.Application("CardLogProcessor.UnionAmstHour")
             Dim UnionPmetHour As Integer = Param.Current.Application("CardLogProcessor.UnionPmetHour")
             Dim dt As DataTable = RangeCardLog(0)
+            If dt.Rows.Count = 0 Then
+                Return False
+            End If
 
             DebugPrint("OvrecordProcessor2_GARMENIA")
             DebugPrint("TotalminSignt : " & dt.Rows(0)("TotalminSignt"))
@@ -25,9 +28,6 @@ Namespace CardLog
             DebugPrint("minSignt : " & dt.Rows(0)("minSignt"))
             DebugPrint("maxSignt : " & dt.Rows(0)("maxSignt"))
 
-            If dt.Rows.Count = 0 Then
-                Return False
-            End If
             '========加班時段,上班在簽到之前幾小時========
             If p_Classset.AmstDatetime >= OverTimeObject.Sdatetime Then  '如果是上班之前開始的加班
                 DebugPrint("在上班之前開始的加班")

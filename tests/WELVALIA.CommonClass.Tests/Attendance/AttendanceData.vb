@@ -80,11 +80,23 @@ Namespace Attendance
             StandIn.Rows("humanly", "WELVALIA.CommonControl.data_transfer.hum_spotcheck.CheckStatus_1", "humss_id INTEGER, humss_name TEXT, humss_checkstate INTEGER",
                          {0, "未點檢", 0}, {1, "點檢正常", 0})
             StandIn.Rows("humanly", Db & "humanly.Anomaly_2", "humab_code INTEGER, humab_name TEXT", {1, "正常"}, {3, "上午未簽到"}, {7, "遲到"}, {8, "早退"}, {9, "上午時數不足"})
+            Restart()
+        End Sub
+
+        ''' <summary>
+        ''' What the library loads once per process, loaded again as a restarted host would: the
+        ''' spot-check and anomaly names, and the organisation's grant rule read from the settings.
+        ''' </summary>
+        Public Shared Sub Restart()
+            Const Statics = Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic
             For Each t In {GetType(WELVALIA.CommonClass.humanly.SpotCheckStatus), GetType(WELVALIA.CommonClass.humanly.Anomaly)}
-                For Each f In t.GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Where(Function(x) x.FieldType Is GetType(Hashtable))
+                For Each f In t.GetFields(Statics).Where(Function(x) x.FieldType Is GetType(Hashtable))
                     f.SetValue(Nothing, Nothing)
                 Next
             Next
+            Dim addat = GetType(WELVALIA.CommonClass.CardLog.HumNoteOvertimeAddatBase)
+            addat.GetField("Orgaznize", Statics).SetValue(Nothing, CStr(WELVALIA.CommonClass.Param.Current.Application("OvertimeAddatBase.Orgaznize")))
+            addat.GetField("Ht", Statics).SetValue(Nothing, New Hashtable())
         End Sub
 
         ''' <summary>
