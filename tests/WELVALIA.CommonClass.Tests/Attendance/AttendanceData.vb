@@ -104,9 +104,9 @@ Namespace Attendance
         ''' cross flags): punch times "HH:mm" or "", minutes worked and on leave per half day.
         ''' </summary>
         Public Shared Sub Record(uid As Integer, day As Date, punches As String(), aminps As Integer, pminps As Integer,
-                                 Optional amoutps As Integer = 0, Optional pmoutps As Integer = 0, Optional cardnum As Integer = 15, Optional ssid As Integer = 0)
+                                 Optional amoutps As Integer = 0, Optional pmoutps As Integer = 0, Optional cardnum As Integer = 15, Optional ssid As Integer = 0, Optional proc As String = "hum_wkrecord.HumWkrecordStruct_1")
             Dim slots = punches.Select(Function(p) If(p = "", "", day.ToString("yyyy-MM-dd ") & p & ":00")).ToArray()
-            StandIn.Rows("humanly", Db & "hum_wkrecord.HumWkrecordStruct_1",
+            StandIn.Rows("humanly", Db & proc,
                 "uid INTEGER, day DATETIME, humwr_id INTEGER, humwr_uid INTEGER, humwr_date DATETIME, humwr_classset INTEGER, humcs_id INTEGER, " &
                 "humwr_amst TEXT, humwr_amet TEXT, humwr_pmst TEXT, humwr_pmet TEXT, humwr_amstseat TEXT, humwr_ametseat TEXT, humwr_pmstseat TEXT, humwr_pmetseat TEXT, " &
                 "humwr_aminps INTEGER, humwr_pminps INTEGER, humwr_amoutps INTEGER, humwr_pmoutps INTEGER, humwr_cardnum INTEGER, humwr_ssid INTEGER, " &

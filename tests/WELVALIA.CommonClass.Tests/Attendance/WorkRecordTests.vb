@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports WELVALIA.CommonClass.CardLog
 
 Namespace Attendance
@@ -41,6 +42,25 @@ Namespace Attendance
             Assert.Equal({"1", "245", "240", "D1"}, {r("classset").ToString(), r("aminps").ToString(), r("pminps").ToString(), r("amstseat").ToString()})
             Dim status = StandIn.Exec("humanly", "select abnormalstatus from [" & P & "CardLogProcessorBase_5] where uid = 7").Rows(0)(0)
             Assert.Equal(1L, status)
+        End Sub
+
+        ' The batch: every person-day with unprocessed punches, and with IsRefAbnormalStatus the
+        ' flagged records, is built once; the punches read are then marked processed.
+        <Fact>
+        Public Sub UpdateWkrecordBuildsEachPunchedDayAndMarksThePunches()
+            AttendanceData.Settings("WholeAnomalyNotific.IsRefAbnormalStatus", "1", "UpdateWkrecord.ProcessHumwkrecordMaxCount", "10", "UpdateWkrecord.ProcessHumWkrecordPreDays", "3")
+            For Each uid In {7, 8, 9}
+                AttendanceData.Person(uid, Day)
+            Next
+            Punches("07:55", "17:05")
+            StandIn.Rows("dcard", P & "DistinctCardlog_1", "crdcl_serial INTEGER, crdcl_uid INTEGER, crdcl_signtime DATETIME",
+                         {101, 7, Day.AddHours(7.9)}, {102, 7, Day.AddHours(17.1)}, {103, 8, Day.AddHours(8)})
+            StandIn.Rows("humanly", P & "DistinctCardlog_3", "humwr_uid INTEGER, humwr_date DATETIME", {9, Day}, {7, Day})
+
+            Assert.Equal(1, CardLogUtility.UpdateWkrecord())
+            Assert.Equal({7L, 8L, 9L}, StandIn.Exec("humanly", "select uid from [" & P & "CardLogProcessorBase_2] order by uid").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+            Dim xml = StandIn.Exec("dcard", "select xml from [" & P & "DistinctCardlog_2]").Rows(0)(0).ToString()
+            Assert.Equal(3, Regex.Matches(xml, "crdcl_serial=""10[123]""").Count)
         End Sub
 
         ' Every processor the setting CardLogProcessor.Wkrecord can name is reached by that name;
