@@ -307,8 +307,8 @@ Public Class UpdateOvrecord_EVVOTEC
         db.ParametersAdd("@__humor_noteid", humor_noteid)
         db.ParametersAdd("@__uid", uid)
         Dim dt As DataTable = db.GetDataTable("")
-        EZFn.DeBugWrite("dt.Rows(0)(0)=" & dt.Rows(0)(0).ToString)
         If dt.Rows.Count > 0 AndAlso dt.Rows(0)(0) < 30 Then
+            EZFn.DeBugWrite("dt.Rows(0)(0)=" & dt.Rows(0)(0).ToString)
             Return True
         Else
             Return False

@@ -35,6 +35,29 @@ Namespace Attendance
             Return StandIn.Exec("humanly", "select * from [" & P & proc & "] order by noteid")
         End Function
 
+        ''' <summary>
+        ''' What the customer writers read besides the note: the note and post tables their SQL
+        ''' queries, the overtime set of the note's source (4 granted / 2 paid hours a day) and 200
+        ''' minutes already granted that day.
+        ''' </summary>
+        Private Shared Sub WriterData()
+            StandIn.Exec("humanly", "create table hum_note (humnt_id, humnt_vaid, humnt_uid, humnt_sd, humnt_ed, humnt_flag, humnt_sdatetime, humnt_edatetime, humnt_from, humnt_allow)")
+            StandIn.Exec("humanly", "insert into hum_note values (501, 1, 7, '2026-12-07', '2026-12-07', 0, '2026-12-07 17:30:00', '2026-12-07 19:30:00', 2, 0)")
+            StandIn.Exec("humanly", "create table hum_ovrecord (humor_noteid, humor_addmt, humor_addat)")
+            StandIn.Exec("WELVALIA", "create table people_ldap (uid, overtimeset, postid)")
+            StandIn.Exec("WELVALIA", "insert into people_ldap values (7, 2, 1)")
+            StandIn.Exec("WELVALIA", "create table postcode (eippc_id, eippc_code)")
+            StandIn.Exec("WELVALIA", "insert into postcode values (1, 'P1')")
+            StandIn.Rows("humanly", AttendanceData.Db & "Overtime.OvertimeSet_1", "id INTEGER, humos_id INTEGER, humos_day INTEGER, humos_month INTEGER, humos_daymt INTEGER, " &
+                         "humos_monthmt INTEGER, humos_master INTEGER, humos_type INTEGER, humos_labourLawCount INTEGER, humos_holmt INTEGER", {2, 2, 4, 46, 2, 46, 0, 0, 0, 12})
+            StandIn.Rows("humanly", P & "UpdateOvrecord_LORSAREX_1", "n INTEGER, uid INTEGER, sdate DATETIME", {200, 7, Day}, {1000, 7, New Date(2026, 12, 1)})
+        End Sub
+
+        ''' <summary>The exception the overtime step logged, if any.</summary>
+        Private Shared Function Failure() As String
+            Return String.Join(" ", StandIn.Exec("WELVALIA", "select info from [WELVALIA.CronService.CronBase_1] where info like 'exception:%'").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString().Split(ChrW(10))(0)))
+        End Function
+
         Private Shared Function Count(proc As String) As Integer
             If StandIn.Exec("humanly", "select name from sqlite_master where name = @p0", P & proc).Rows.Count = 0 Then Return 0
             Return Written(proc).Rows.Count
@@ -79,7 +102,7 @@ Namespace Attendance
                 AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
                 Note(501, "17:30-19:30")
                 Punches("07:55#1", "17:25#4", "19:40#5")
-                Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), name & String.Join(vbLf, StandIn.Exec("WELVALIA", "select info from [WELVALIA.CronService.CronBase_1]").Rows.Cast(Of DataRow).Select(Function(x) x(0).ToString())))
+                Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), name & " " & Failure())
                 Assert.Equal(name & " 1", name & " " & (Count("UpdateOvrecord_1") + Count("OvrecordProcessorBase_2")))
             Next
             Finally
@@ -128,20 +151,40 @@ Namespace Attendance
 
         ' The writer is picked by UpdateOvrecord.Type: "Flag" takes the note's flag (1, money: paid
         ' minutes too), a name takes UpdateOvrecord_name (Water doubles the grant for the sources in
-        ' Overtime.SpOvertimeLaw), an unknown name the plain writer.
+        ' Overtime.SpOvertimeLaw, LORSAREX grants no more than the day's limit leaves: 240 - 200),
+        ' an unknown name the plain writer.
         <Theory>
         <InlineData("Flag", 0, "UpdateOvrecord_1", "120/")>
         <InlineData("Flag", 1, "UpdateOvrecord_2", "120/120")>
         <InlineData("Water", 0, "UpdateOvrecordVelsarix_1", "240/0")>
+        <InlineData("LORSAREX", 0, "UpdateOvrecord_2", "40/0")>
         <InlineData("NoSuchWriter", 0, "UpdateOvrecord_1", "120/")>
         Public Sub TheSettingPicksTheWriter(type As String, flag As Integer, proc As String, granted As String)
             Settings("UpdateOvrecord.Type", type, "Overtime.SpOvertimeLaw", "1|2")
             AttendanceData.Person(7, Day)
             AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
             Note(501, "17:30-19:30", flag:=flag)
+            WriterData()
             Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day))
             Dim r = Written(proc).Rows(0)
             Assert.Equal(granted, r("addat").ToString() & "/" & If(r.Table.Columns.Contains("addmt"), r("addmt").ToString(), ""))
+        End Sub
+
+        ' Every writer UpdateOvrecord.Type can name is reached by that name and writes the note.
+        <Fact>
+        Public Sub TheSettingReachesEveryWriter()
+            Dim names = GetType(UpdateOvrecordBase).Assembly.GetTypes().Where(Function(t) t.IsSubclassOf(GetType(UpdateOvrecordBase))).Select(Function(t) t.Name.Substring(15)).ToList()
+            Assert.Equal(14, names.Count)
+            For Each name In names
+                StandIn.Reset()
+                Settings("UpdateOvrecord.Type", name)
+                AttendanceData.Person(7, Day)
+                AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
+                Note(501, "17:30-19:30")
+                WriterData()
+                Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), name & " " & Failure())
+                Assert.Equal(name & " 1", name & " " & {"UpdateOvrecord_1", "UpdateOvrecord_2", "UpdateOvrecordVelsarix_1", "UpdateOvrecordZALVIRIO_1"}.Sum(Function(t) Count(t)))
+            Next
         End Sub
     End Class
 End Namespace
