@@ -1,37 +1,25 @@
 Namespace Attendance
     ''' <summary>
-    ''' The attendance hosts' data: a shift definition (the columns of hum_classset) and the
-    ''' settings the card-log jobs read, as the tests give them.
+    ''' The attendance hosts' data as the tests give it: a shift, a person on it, the day's work
+    ''' record and the settings the card-log jobs read.
     ''' </summary>
     Public NotInheritable Class AttendanceData
         Public Const Db As String = "WELVALIA.CommonClass."
 
         ''' <summary>A day shift 08:00-12:00 / 13:00-17:00, flexible by 30 minutes, all four punches.</summary>
-        Public Shared Function ShiftValues() As Dictionary(Of String, Object)
-            Dim v As New Dictionary(Of String, Object)
-            For Each pair In ("humcs_id=1;humcs_name=Day;humcs_code=D;humcs_amst=08:00;humcs_amet=12:00;humcs_pmst=13:00;humcs_pmet=17:00;" &
-                "humcs_elamst=08:30;humcs_elamet=12:30;humcs_elpmst=13:30;humcs_elpmet=17:30;" &
-                "humcs_ntamst=08:00;humcs_ntamet=12:00;humcs_ntpmst=13:00;humcs_ntpmet=17:00;" &
-                "humcs_amstSignStart=06:00;humcs_ametSignStart=11:00;humcs_pmstSignStart=12:00;humcs_signstart=06:00;humcs_signend=23:00;" &
-                "humcs_aminps=240;humcs_pminps=240;humcs_ntaminps=240;humcs_ntpminps=240;humcs_cardnum=15;humcs_havebuff=0;humcs_isToElpmet=0;" &
-                "humcs_showException=1;humcs_amstextend=0;humcs_pmetextend=0;humcs_ametRange=60;humcs_pmstRange=60;humcs_dayoffRangeMode=0").Split(";"c)
-                Dim kv = pair.Split("="c)
-                Dim n As Integer
-                v(kv(0)) = If(Integer.TryParse(kv(1), n) AndAlso Not kv(1).Contains(":"), CObj(n), kv(1))
-            Next
-            For Each c In {"amet", "pmst", "pmet", "elamst", "elamet", "elpmst", "elpmet", "ntamst", "ntamet", "ntpmst", "ntpmet"}
-                v("humcs_" & c & "Cross") = 0
-            Next
-            v("humcs_goCross") = 0
-            Return v
-        End Function
+        Private Const DayShift As String = "humcs_id=1;humcs_name=Day;humcs_code=D;humcs_amst=08:00;humcs_amet=12:00;humcs_pmst=13:00;humcs_pmet=17:00;" &
+            "humcs_elamst=08:30;humcs_elamet=12:30;humcs_elpmst=13:30;humcs_elpmet=17:30;humcs_ntamst=08:00;humcs_ntamet=12:00;humcs_ntpmst=13:00;humcs_ntpmet=17:00;" &
+            "humcs_amstSignStart=06:00;humcs_ametSignStart=11:00;humcs_pmstSignStart=12:00;humcs_signstart=06:00;humcs_signend=23:00;humcs_goCross=0;" &
+            "humcs_aminps=240;humcs_pminps=240;humcs_ntaminps=240;humcs_ntpminps=240;humcs_cardnum=15;humcs_havebuff=0;humcs_isToElpmet=0;" &
+            "humcs_showException=1;humcs_amstextend=0;humcs_pmetextend=0;humcs_ametRange=60;humcs_pmstRange=60;humcs_dayoffRangeMode=0;" &
+            "humcs_ametCross=0;humcs_pmstCross=0;humcs_pmetCross=0;humcs_elamstCross=0;humcs_elametCross=0;humcs_elpmstCross=0;humcs_elpmetCross=0;" &
+            "humcs_ntamstCross=0;humcs_ntametCross=0;humcs_ntpmstCross=0;humcs_ntpmetCross=0"
 
-        ''' <summary>The shift as a row, with "name=value" pairs overriding the day shift.</summary>
+        ''' <summary>The shift as a row (the columns of hum_classset), with "name=value" pairs changing the day shift.</summary>
         Public Shared Function ShiftRow(ParamArray changes As String()) As DataRow
-            Dim v = ShiftValues()
-            For Each o In changes
-                Dim kv = o.Split("="c)
-                Dim n As Integer
+            Dim v As New Dictionary(Of String, Object)
+            For Each pair In DayShift.Split(";"c).Concat(changes)
+                Dim kv = pair.Split("="c), n As Integer
                 v(kv(0)) = If(Integer.TryParse(kv(1), n), CObj(n), kv(1))
             Next
             Dim t As New DataTable()
@@ -41,12 +29,9 @@ Namespace Attendance
             Return t.Rows.Add(v.Values.ToArray())
         End Function
 
-        ''' <summary>Stores the shift where HumClasssetStruct(classid) reads it.</summary>
-        Public Shared Sub SeedShift(ParamArray changes As String())
-            Dim r = ShiftRow(changes)
-            Dim cols = "classid INTEGER, " & String.Join(", ", r.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName & If(c.DataType Is GetType(Integer), " INTEGER", " TEXT")))
-            StandIn.Rows("humanly", Db & "hum_classset.HumClasssetStruct_1", cols, New Object()() {{r("humcs_id")}.Concat(r.ItemArray).ToArray()})
-        End Sub
+        Private Shared Function Columns(r As DataRow) As String
+            Return String.Join(", ", r.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName & If(c.DataType Is GetType(Integer), " INTEGER", " TEXT")))
+        End Function
 
         ''' <summary>
         ''' The settings every attendance job reads; "key", "value" pairs add to or replace them.
@@ -69,12 +54,10 @@ Namespace Attendance
         ''' per process by the library, so their caches are emptied as a restart would.
         ''' </summary>
         Public Shared Sub Person(uid As Integer, day As Date, Optional cardnum As Integer = 15)
-            SeedShift()
             Dim shift = ShiftRow()
-            Dim values As New List(Of Object) From {uid, New Date(2020, 1, 1), "uid=" & uid & ",ou=hr", 1, "0"}
-            values.AddRange(shift.ItemArray)
-            StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, arrdate DATETIME, dn TEXT, postid INTEGER, isSchedule TEXT, " &
-                String.Join(", ", shift.Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)), values.ToArray())
+            StandIn.Rows("humanly", Db & "hum_classset.HumClasssetStruct_1", "classid INTEGER, " & Columns(shift), New Object() {1}.Concat(shift.ItemArray).ToArray())
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, arrdate DATETIME, dn TEXT, postid INTEGER, isSchedule TEXT, " & Columns(shift),
+                         New Object() {uid, New Date(2020, 1, 1), "uid=" & uid & ",ou=hr", 1, "0"}.Concat(shift.ItemArray).ToArray())
             StandIn.Rows("humanly", Db & "humanly.HumanlyUtility_2", "classsetid INTEGER, uid INTEGER, dated DATETIME", {1, uid, day.Date})
             StandIn.Rows("humanly", Db & "humanly.HumanlyUtility_3", "cardnum INTEGER, uid INTEGER, dated DATETIME", {cardnum, uid, day.Date})
             StandIn.Rows("humanly", "WELVALIA.CommonControl.data_transfer.hum_spotcheck.CheckStatus_1", "humss_id INTEGER, humss_name TEXT, humss_checkstate INTEGER",
@@ -87,7 +70,7 @@ Namespace Attendance
         ''' What the library loads once per process, loaded again as a restarted host would: the
         ''' spot-check and anomaly names, and the organisation's grant rule read from the settings.
         ''' </summary>
-        Public Shared Sub Restart()
+        Private Shared Sub Restart()
             Const Statics = Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic
             For Each t In {GetType(WELVALIA.CommonClass.humanly.SpotCheckStatus), GetType(WELVALIA.CommonClass.humanly.Anomaly)}
                 For Each f In t.GetFields(Statics).Where(Function(x) x.FieldType Is GetType(Hashtable))

@@ -25,6 +25,18 @@ Namespace Attendance
                 {7, id, 7, Day, s, e, CInt((e - s).TotalMinutes), money, allow, 0, 2, origin, 2, flag, 1})
         End Sub
 
+        ''' <summary>
+        ''' Uid 7's day on the day shift (07:55 to the evening punch, 245 + 240 minutes) and its note
+        ''' 501, under the settings given.
+        ''' </summary>
+        Private Shared Sub OvertimeDay(settingPairs As String(), Optional pmet As String = "19:40", Optional span As String = "17:30-19:30",
+                                       Optional cardnum As Integer = 15, Optional flag As Integer = 0, Optional meal As Integer = 0)
+            Settings(settingPairs)
+            AttendanceData.Person(7, Day, cardnum)
+            AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", pmet}, 245, 240, cardnum:=cardnum)
+            Note(501, span, flag:=flag, money:=meal)
+        End Sub
+
         ''' <summary>The day's punches "HH:mm#dutycode" as the overtime punch query returns them.</summary>
         Private Shared Sub Punches(ParamArray times As String())
             StandIn.Rows("dcard", P & "OvrecordProcessor2_2", "uid INTEGER, crdcl_signtime DATETIME, crdcl_doorid TEXT, crdcl_dutycode INTEGER",
@@ -72,10 +84,7 @@ Namespace Attendance
         ' to grant is written as handled with nothing granted.
         <Fact>
         Public Sub UpdateOvrecordWritesActualInOutAndGrantedMinutes()
-            Settings()
-            AttendanceData.Person(7, Day)
-            AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
-            Note(501, "17:30-19:30")
+            OvertimeDay({})
             Note(502, "18:00-20:00", origin:=2)
 
             Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day))
@@ -97,10 +106,7 @@ Namespace Attendance
             Try
             For Each name In names
                 StandIn.Reset()
-                Settings("CardLogProcessor.OvrecordMethodTemplate", name)
-                AttendanceData.Person(7, Day)
-                AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
-                Note(501, "17:30-19:30")
+                OvertimeDay({"CardLogProcessor.OvrecordMethodTemplate", name})
                 Punches("07:55#1", "17:25#4", "19:40#5")
                 Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), name & " " & Failure())
                 Assert.Equal(name & " 1", name & " " & (Count("UpdateOvrecord_1") + Count("OvrecordProcessorBase_2")))
@@ -120,10 +126,7 @@ Namespace Attendance
         <InlineData(15, True, "09:00-12:00", "09:00 12:00 180/180")>
         <InlineData(15, False, "06:00-08:00", "07:55 08:00 5/0")>
         Public Sub TheBaseTemplateRoutesEachNote(cardnum As Integer, holiday As Boolean, span As String, expected As String)
-            Settings()
-            AttendanceData.Person(7, Day, cardnum)
-            AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240, cardnum:=cardnum)
-            Note(501, span)
+            OvertimeDay({}, span:=span, cardnum:=cardnum)
             Punches("08:50#1", "12:20#8")
             If holiday Then StandIn.Rows("humanly", AttendanceData.Db & "humanly.HumanlyUtility_72", "v INTEGER, uid INTEGER, date DATETIME", {1, 7, Day})
             Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day))
@@ -139,11 +142,7 @@ Namespace Attendance
         <InlineData("19:40", 60, "OverAppl.EatFlag=1", "160/90")>
         <InlineData("19:40", 0, "OvertimeAddatBase.Orgaznize=BRATAREX", "160/0")>
         Public Sub TheGrantFollowsTheOvertimeRules(pmet As String, meal As Integer, setting As String, minutes As String)
-            Settings(If(setting = "", {}, setting.Split("="c)))
-            AttendanceData.Restart()
-            AttendanceData.Person(7, Day)
-            AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", pmet}, 245, 240)
-            Note(501, "17:30-19:30", money:=meal)
+            OvertimeDay(If(setting = "", {}, setting.Split("="c)), pmet:=pmet, meal:=meal)
             StandIn.Rows("edoc", P & "HumNoteOvertimeAddat_BRATAREX_1", "fsu_signtime DATETIME, humntId INTEGER", {Day.AddHours(18), 501})
             Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day))
             Assert.EndsWith(minutes, InOut(Written("UpdateOvrecord_1").Rows(0)))
@@ -160,10 +159,7 @@ Namespace Attendance
         <InlineData("LORSAREX", 0, "UpdateOvrecord_2", "40/0")>
         <InlineData("NoSuchWriter", 0, "UpdateOvrecord_1", "120/")>
         Public Sub TheSettingPicksTheWriter(type As String, flag As Integer, proc As String, granted As String)
-            Settings("UpdateOvrecord.Type", type, "Overtime.SpOvertimeLaw", "1|2")
-            AttendanceData.Person(7, Day)
-            AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
-            Note(501, "17:30-19:30", flag:=flag)
+            OvertimeDay({"UpdateOvrecord.Type", type, "Overtime.SpOvertimeLaw", "1|2"}, flag:=flag)
             WriterData()
             Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day))
             Dim r = Written(proc).Rows(0)
@@ -177,10 +173,7 @@ Namespace Attendance
             Assert.Equal(14, names.Count)
             For Each name In names
                 StandIn.Reset()
-                Settings("UpdateOvrecord.Type", name)
-                AttendanceData.Person(7, Day)
-                AttendanceData.Record(7, Day, {"07:55", "12:01", "13:00", "19:40"}, 245, 240)
-                Note(501, "17:30-19:30")
+                OvertimeDay({"UpdateOvrecord.Type", name})
                 WriterData()
                 Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), name & " " & Failure())
                 Assert.Equal(name & " 1", name & " " & {"UpdateOvrecord_1", "UpdateOvrecord_2", "UpdateOvrecordVelsarix_1", "UpdateOvrecordZALVIRIO_1"}.Sum(Function(t) Count(t)))
