@@ -3,7 +3,8 @@ Imports Mono.Data.Sqlite
 ''' <summary>
 ''' The T-SQL that the repository's statements use and SQLite lacks: getdate(), isnull(...),
 ''' dateadd/datediff(part, ...), TOP n, scope_identity(), db..table and db.dbo.table across
-''' databases, dbo.table.
+''' databases, dbo.table, INSERT without INTO, 'text'+column, the scope of a bare column on the left
+''' of a JOIN's ON clause, ORDER BY a column name of a UNION.
 ''' </summary>
 Public NotInheritable Class TSql
     Private Const Stamp As String = "yyyy-MM-dd HH:mm:ss.fff"
@@ -19,16 +20,36 @@ Public NotInheritable Class TSql
 
     Public Shared Function Translate(sql As String, connection As StandInConnection) As String
         Dim s As String = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "\binsert\s+(?!into\b)", "insert into ", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\bscope_identity\s*\(\s*\)", "last_insert_rowid()", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\b(dateadd|datediff)\s*\(\s*(\w+)\s*,", "$1('$2',", RegexOptions.IgnoreCase)
         s = Regex.Replace(s, "\[?\b(\w+)\]?\.(?:\[?dbo\]?)?\.\[?(\w+)\]?",
                           Function(m) connection.SchemaOf(m.Groups(1).Value) & ".[" & m.Groups(2).Value & "]")
         s = Regex.Replace(s, "(?<![\w.\]])\[?dbo\]?\.", "", RegexOptions.IgnoreCase)
+        ' SQL Server looks up a bare column of an ON clause among the tables joined so far, SQLite among
+        ' the whole FROM clause: a bare column of the aliased table just joined gets that alias.
+        s = Regex.Replace(s, "\bjoin\s+(?:(main|\[\w+\])\.)?\[?(\w+)\]?\s+(?!on\b)(\w+)\s+on\s+(\w+)(?=\s*=)",
+            Function(m) If(HasColumn(connection, If(m.Groups(1).Success, m.Groups(1).Value, "main"), m.Groups(2).Value, m.Groups(4).Value),
+                           m.Value.Substring(0, m.Groups(4).Index - m.Index) & m.Groups(3).Value & "." & m.Groups(4).Value, m.Value), RegexOptions.IgnoreCase)
+        ' String concatenation: 'text'+column.
+        s = Regex.Replace(s, "('[^']*')\s*\+", "$1||")
+        ' The ORDER BY of a UNION names the columns of its result.
+        Dim union = Regex.Match(s, "^(.*\bunion\b.*?)\border\s+by\s+([^()']*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If union.Success Then s = "select * from (" & union.Groups(1).Value & ") order by " & union.Groups(2).Value
         Dim top = Regex.Match(s, "\bselect\s+(distinct\s+)?top\s+(\d+)\s+", RegexOptions.IgnoreCase)
         If top.Success Then
             s = s.Remove(top.Index, top.Length).Insert(top.Index, "select " & top.Groups(1).Value).TrimEnd().TrimEnd(";"c) & " limit " & top.Groups(2).Value
         End If
         Return s
+    End Function
+
+    Private Shared Function HasColumn(connection As StandInConnection, schema As String, table As String, column As String) As Boolean
+        Using c As New SqliteCommand("PRAGMA " & schema & ".table_info([" & table & "])", connection.Inner), r = c.ExecuteReader()
+            While r.Read()
+                If String.Equals(CStr(r("name")), column, StringComparison.OrdinalIgnoreCase) Then Return True
+            End While
+        End Using
+        Return False
     End Function
 
     Friend Shared Function ToDate(value As Object) As Date
