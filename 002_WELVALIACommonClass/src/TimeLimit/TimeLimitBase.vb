@@ -60,7 +60,6 @@ Public MustInherit Class TimeLimitBase
         db.CommandText = "[WELVALIA.CommonClass.TimeLimit.TimeLimitBase_2]"
         db.CommandType = CommandType.StoredProcedure
         db.ParametersAdd("@__xml", xml.InnerXml)
-        db.ExecuteNonQuery()
         Return db.ExecuteNonQuery()
     End Function
 

@@ -166,10 +166,12 @@ Namespace hum_holiday
         Private Function SpecialProcess(ByVal type As HolidayType, ByVal month As Integer, ByVal day As Integer) As String
             Select Case type
                 Case HolidayType.LunarType
-                    ' A negative day counts back from the end of the lunar month in the year being
-                    ' built: in a 30-day month, day -1 gives 30 + (-1) + 1 = 30, the last day, and
-                    ' -2 gives 29.
-                    Dim th As Integer = Utility.Solar2Lunar.GetLunarMonthDays(__year, month) + day + 1
+                    ' A negative day counts back from the end of the lunar month as it falls in the
+                    ' year being built: in a 30-day month, day -1 gives 30 + (-1) + 1 = 30, the last
+                    ' day, and -2 gives 29. The months under way on 1 January (the 12th, whose last
+                    ' day is New Year's Eve) belong to the lunar year before.
+                    Dim jan1 As Utility.LunarBack = Utility.Solar2Lunar.GetLunarDate(New Date(__year, 1, 1))
+                    Dim th As Integer = Utility.Solar2Lunar.GetLunarMonthDays(If(month >= jan1.Month, jan1.Year, __year), month) + day + 1
                     Return month & "-" & th & "-0"
                 Case Else
                     Return ""

@@ -13,7 +13,7 @@ Namespace Cron.DailyCron
 ''' </summary>
 Public Class AssurenceDeadlineNotification
 
-    Private m_MonthStartDatetime As Date
+    Private m_MonthStartDatetime As Date = Date.Today
 
     Public Sub SendMessage()
         ' The window ends exactly one month after its start, and both ends count as inside, both

@@ -170,6 +170,8 @@ Namespace Cron.DailyCron
                     CronUtility.Log(Me.GetType().ToString(), "SendMail send to " & roileEmail & "  exception:" & ex.ToString() & " " & mailBody)
                 End Try
             Next
+            ' The year-to-date mails to the personnel clerks (15th and last day of the month only).
+            YearAbnormalSend()
         End Sub
 
         Private Function GetMailBodyTemplate(ByVal mailMember As String, ByVal mailBody As String, ByVal mailMemo As String, ByVal mailRange As String, ByVal objects As String) As String
