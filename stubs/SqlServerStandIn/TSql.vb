@@ -34,7 +34,7 @@ Public NotInheritable Class TSql
         ' String concatenation: 'text'+column.
         s = Regex.Replace(s, "('[^']*')\s*\+", "$1||")
         ' The ORDER BY of a UNION names the columns of its result.
-        Dim union = Regex.Match(s, "^(.*\bunion\b.*?)\border\s+by\s+([^()']*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Dim union = Regex.Match(s, "^(.*\bunion\b.*?)\border\s+by\s+([\w\s,]+)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If union.Success Then s = "select * from (" & union.Groups(1).Value & ") order by " & union.Groups(2).Value
         Dim top = Regex.Match(s, "\bselect\s+(distinct\s+)?top\s+(\d+)\s+", RegexOptions.IgnoreCase)
         If top.Success Then
