@@ -4,6 +4,7 @@ Namespace CronJobs
     ' The scheduler's attendance mails C04, C10 and C12 (with its customer variants) and the day
     ' rules they rest on. A rule tied to today's date is checked against the day the test runs.
     Public Class AttendanceJobsTests
+        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
         Private Const F As String = "yyyy-MM-dd"
         Private Shared ReadOnly Today As Date = Date.Today
         Private Shared ReadOnly IsMonday As Boolean = Today.DayOfWeek = DayOfWeek.Monday
@@ -11,6 +12,10 @@ Namespace CronJobs
 
         ' The attendance record columns the anomaly rules read, for the staff of CronHost.Staff.
         Private Const Wkrecord As String = "humwr_uid INTEGER, humwr_date DATETIME, humwr_amst TEXT, humwr_amet TEXT, humwr_pmst TEXT, humwr_pmet TEXT, humwr_abnormalstatus INTEGER, humwr_ssid INTEGER, humwr_cardnum INTEGER, humcs_id INTEGER"
+
+        ' The notices (C04, C10) and their receivers as their procedures return them.
+        Private Const Notice As String = "human_id INTEGER, human_period INTEGER, human_holiday INTEGER, human_notifytype TEXT, human_notifyrange INTEGER, human_notifycategory INTEGER, human_abnormalOnly INTEGER", NoticeTo As String = "humnr_master INTEGER, plemail TEXT, pllang TEXT"
+        Private Const Daily As String = "humdan_id INTEGER, humdan_period INTEGER, humdan_holiday INTEGER, humdan_category INTEGER, humdan_sender TEXT, humdan_template TEXT", DailyTo As String = "humdan_id INTEGER, pluid INTEGER, plname TEXT, plemail TEXT, pllang TEXT"
 
         Private Class Probe
             Inherits AttendanceNotificationBase
@@ -37,23 +42,29 @@ Namespace CronJobs
             Next
         End Sub
 
+        ' The settings of C04 and C10: stored statuses trusted ("1") or not, no extra leave or sign columns.
+        Private Shared Function Notices(isRef As String, ParamArray more As String()) As CronHost
+            Return New CronHost({"WkrecordClassset.Mode", "0", "WholeAnomalyNotific.IsRefAbnormalStatus", isRef, "VacationInfo.ShowExtraVaidList", "",
+                "FormLeakInfo.IsShowFormLeakInfo", "0", "AttendanceInform.igoCross", "0"}.Concat(more).ToArray())
+        End Function
+
         ' C04: each configured notice due today is built by its NoticeTemplate class and mailed to its
         ' receivers; the subject tells the range (future, past or today) and its unit.
         <Fact>
         Public Sub AttendanceNoticeMailsEachDueNotice()
-            Using h As New CronHost("WkrecordClassset.Mode", "0", "WholeAnomalyNotific.IsRefAbnormalStatus", "1", "VacationInfo.ShowExtraVaidList", "", "FormLeakInfo.IsShowFormLeakInfo", "0", "AttendanceInform.igoCross", "0")
+            Using h = Notices("1")
                 CronHost.Staff()
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.DailyCron.AttendanceNotice_1", "human_id INTEGER, human_period INTEGER, human_holiday INTEGER, human_notifytype TEXT, human_notifyrange INTEGER, human_notifycategory INTEGER, human_abnormalOnly INTEGER",
+                StandIn.Rows("humanly", AN & "AttendanceNotice_1", Notice,
                     {1, 1, 0, "D", 3, 0, 0}, {2, 1, 0, "W", -1, 1, 1}, {3, 2, 0, "D", 1, 0, 0}, {4, 1, 0, "M", 0, 2, 0}, {5, 1, 0, "D", 1, 3, 0})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.DailyCron.AttendanceNotice_4", "humnr_master INTEGER, plemail TEXT, pllang TEXT",
+                StandIn.Rows("humanly", AN & "AttendanceNotice_4", NoticeTo,
                     {1, "boss@example.com", "zh-TW"}, {2, "boss@example.com", "zh-TW"}, {3, "boss@example.com", "zh-TW"}, {4, "boss@example.com", "zh-TW"})
                 Dim leave = "dlname TEXT, rcname TEXT, plname TEXT, humva_name TEXT, humnt_sd DATETIME, humnt_ed DATETIME, humnt_st TEXT, humnt_et TEXT, humnt_reason TEXT, humnt_place TEXT"
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.DailyCron.AttendanceNotice_10", "human_id INTEGER, " & leave,
+                StandIn.Rows("humanly", AN & "AttendanceNotice_10", "human_id INTEGER, " & leave,
                     {1, "IT", "Clerk", "Amy", "特休", Today.AddDays(1), Today.AddDays(2), "08:00", "17:00", "rest & relax", "home"}, {3, "IT", "Clerk", "Amy", "事假", Today, Today, "08:00", "12:00", "", ""})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.DailyCron.AttendanceNotice_14", "human_id INTEGER, dlname TEXT, rcname TEXT, plname TEXT, inps INTEGER, humcs_goCross INTEGER, " & Wkrecord,
+                StandIn.Rows("humanly", AN & "AttendanceNotice_14", "human_id INTEGER, dlname TEXT, rcname TEXT, plname TEXT, inps INTEGER, humcs_goCross INTEGER, " & Wkrecord,
                     {2, "IT", "Clerk", "Amy", 0, 0, 7, Today.AddDays(-2), "", "", "", "", 9, 0, 0, 1}, {2, "IT", "Clerk", "Amy", 480, 0, 7, Today.AddDays(-3), "", "", "", "", 1, 0, 0, 1})
                 StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_60", "humab_code INTEGER, humab_name TEXT", {9, "未刷卡"})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.DailyCron.AttendanceNotice_12", "human_id INTEGER, humnd_uid INTEGER, humnd_date DATETIME, " & leave,
+                StandIn.Rows("humanly", AN & "AttendanceNotice_12", "human_id INTEGER, humnd_uid INTEGER, humnd_date DATETIME, " & leave,
                     {4, 7, Today.AddDays(-6), "IT", "Clerk", "Amy", "補休", Today.AddDays(-6), Today.AddDays(-6), "09:00", "12:00", "", ""},
                     {4, 7, Today.AddDays(-5), "IT", "Clerk", "Amy", "病假", Today.AddDays(-5), Today.AddDays(-5), "09:00", "12:00", "", ""})
                 StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_5", "isvacation INTEGER, uid INTEGER, date DATETIME", {1, 7, Today.AddDays(-6)})
@@ -79,15 +90,15 @@ Namespace CronJobs
         ' personnel when unset; receivers without a valid address and notices without receivers are logged.
         <Fact>
         Public Sub DailyAttendanceNotificationMailsTheRecordsOfThePeriod()
-            Using h As New CronHost("WkrecordClassset.Mode", "0", "WholeAnomalyNotific.IsRefAbnormalStatus", "1", "VacationInfo.ShowExtraVaidList", "", "FormLeakInfo.IsShowFormLeakInfo", "0", "DailyNotice.ExtraSubject", "(請確認)")
+            Using h = Notices("1", "DailyNotice.ExtraSubject", "(請確認)")
                 CronHost.Staff()
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.DailyAttendanceNotification_1", "humdan_id INTEGER, humdan_period INTEGER, humdan_holiday INTEGER, humdan_category INTEGER, humdan_sender TEXT, humdan_template TEXT",
+                StandIn.Rows("humanly", DC & "DailyAttendanceNotification_1", Daily,
                     {1, 1, 0, 1, "9", "none"}, {2, 2, 0, 0, "0", ""}, {3, 1, 0, 0, "0", ""}, {4, 1, 1, 0, "0", ""})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.DailyAttendanceNotification_2", "humdan_id INTEGER, pluid INTEGER, plname TEXT, plemail TEXT, pllang TEXT",
+                StandIn.Rows("humanly", DC & "DailyAttendanceNotification_2", DailyTo,
                     {1, 20, "Boss", "boss@example.com", "zh-TW"}, {1, 21, "Nomail", "", "zh-TW"}, {2, 20, "Boss", "boss@example.com", "zh-TW"}, {4, 22, "Lead", "lead@example.com", "zh-TW"})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_6", "email TEXT, uid INTEGER", {"mgr@example.com", 9})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_18", "name TEXT, uid INTEGER", {"Manager", 9})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.DailyAttendanceNotification_3", "uid INTEGER, dlname TEXT, rcname TEXT, plname TEXT, inps INTEGER, " & Wkrecord,
+                StandIn.Rows("humanly", DC & "DailyAttendanceNotification_3", "uid INTEGER, dlname TEXT, rcname TEXT, plname TEXT, inps INTEGER, " & Wkrecord,
                     {20, "IT", "Clerk", "Amy", 0, 7, Today.AddDays(-1), "", "", "", "", 9, 0, 0, 1}, {20, "IT", "Clerk", "Amy", 480, 7, Today.AddDays(-2), "", "", "", "", 1, 0, 0, 1},
                     {20, "IT", "Clerk", "Amy", 0, 7, Today.AddDays(-3), "", "", "", "", 9, 1, 0, 1}, {22, "IT", "Clerk", "Amy", 480, 7, Today.AddDays(-4), "08:00", "", "", "17:00", 0, 0, 0, 1})
                 Call New DailyAttendanceNotification().Inform()
@@ -113,6 +124,35 @@ Namespace CronJobs
             End Using
         End Sub
 
+        ' C04 and C10 without stored statuses (WholeAnomalyNotific.IsRefAbnormalStatus 0): the records'
+        ' judge picks the abnormal ones (here spot checks), C10 also leaves out shifts that hide exceptions.
+        <Fact>
+        Public Sub AbnormalOnlyNoticesJudgeTheRecords()
+            Using h = Notices("0", "DailyNotice.ExtraSubject", "")
+                CronHost.Staff()
+                Dim cols = "human_id INTEGER, humdan_id INTEGER, uid INTEGER, dlname TEXT, rcname TEXT, plname TEXT, inps INTEGER, humcs_goCross INTEGER, humcs_showException INTEGER, " & Wkrecord
+                Dim rows = {New Object() {1, 1, 20, "IT", "Clerk", "Amy", 0, 0, 1, 7, Today.AddDays(-2), "", "", "", "", 9, 2, 0, 1},
+                            New Object() {1, 1, 20, "IT", "Clerk", "Ann", 0, 0, 0, 7, Today.AddDays(-3), "", "", "", "", 9, 2, 0, 1},
+                            New Object() {1, 1, 20, "IT", "Clerk", "Abe", 0, 0, 1, 7, Today.AddDays(-4), "", "", "", "", 9, 1, 0, 1}}
+                StandIn.Rows("humanly", AN & "AttendanceNotice_15", cols, rows)
+                StandIn.Rows("humanly", DC & "DailyAttendanceNotification_3", cols, rows)
+                StandIn.Rows("humanly", AN & "AttendanceNotice_1", Notice, {1, 1, 0, "D", -1, 1, 1})
+                StandIn.Rows("humanly", AN & "AttendanceNotice_4", NoticeTo, {1, "boss@example.com", "zh-TW"})
+                StandIn.Rows("humanly", DC & "DailyAttendanceNotification_1", Daily, {1, 1, 0, 1, "0", ""})
+                StandIn.Rows("humanly", DC & "DailyAttendanceNotification_2", DailyTo, {1, 20, "Boss", "boss@example.com", "zh-TW"})
+                Call New AttendanceNotice().Inform()
+                Call New DailyAttendanceNotification().Inform()
+                Dim mails = Mailbox.Messages()
+                Assert.Equal({Today.ToString(F) & " 出勤紀錄通知 - 過去1天", Today.AddDays(-1).ToString(F) & " 異常出勤紀錄通知"}, mails.Select(Function(m) m.Subject))
+                Assert.Contains("<td>Amy</td>", mails(0).Body)
+                Assert.Contains("<td>Ann</td>", mails(0).Body)
+                Assert.Contains("<td>點檢異常&nbsp;</td>", mails(0).Body)
+                Assert.Contains("<td>Amy</td>", mails(1).Body)
+                Assert.DoesNotContain("<td>Ann</td>", mails(1).Body)
+                Assert.All(mails, Sub(m) Assert.DoesNotContain("<td>Abe</td>", m.Body))
+            End Using
+        End Sub
+
         ' The department anomaly settings the C12 jobs read: 3 days back, level 2, punch times shown,
         ' stored statuses trusted and kept for past days.
         Private Shared Function Dept(ParamArray more As String()) As CronHost
@@ -125,7 +165,7 @@ Namespace CronJobs
 
         ' The anomaly rows of a department (dn), as DeptAnomalyHumWkrecordNotification_3 returns them.
         Private Shared Sub Anomalies(ParamArray rows As Object()())
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_3", Anomaly, rows)
+            StandIn.Rows("humanly", DC & "DeptAnomalyHumWkrecordNotification_3", Anomaly, rows)
         End Sub
 
         Private Shared Function Row(dn As String, uid As Integer, name As String, day As Date, examine As String) As Object()
@@ -142,7 +182,7 @@ Namespace CronJobs
         Public Sub DeptAnomalyHumWkrecordNotificationMailsEachManager()
             Using h = Dept()
                 Anomalies(Row("ou=it", 7, "Amy", Today.AddDays(-3), "遲到"), Row("ou=hr", 8, "Bob", Today.AddDays(-2), "未刷卡"))
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_1", "level INTEGER, dn TEXT, email TEXT, dlname TEXT, plname TEXT",
+                StandIn.Rows("WELVALIA", DC & "DeptAnomalyHumWkrecordNotification_1", "level INTEGER, dn TEXT, email TEXT, dlname TEXT, plname TEXT",
                     {2, "ou=it", "boss@example.com", "IT", "Boss"}, {2, "ou=hr", "bad", "HR", "Hr boss"}, {3, "ou=hr", "top@example.com", "HR", "Top"})
                 Call New DeptAnomalyHumWkrecordNotification().SendMail()
                 Dim m = Mailbox.Messages().Single()
@@ -164,11 +204,11 @@ Namespace CronJobs
                 CronHost.Staff()
                 Dim d = Today.AddDays(-3)
                 Dim cols = "dn TEXT, name TEXT, date TEXT, arrdate TEXT, examine TEXT, " & Wkrecord
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_3", cols,
+                StandIn.Rows("humanly", DC & "DeptAnomalyHumWkrecordNotification_3", cols,
                     {"ou=it", "Amy", d.ToString(F), "1900-01-01", "", 7, d, "", "", "", "", 9, 2, 0, 1},
                     {"ou=it", "Ann", d.ToString(F), d.AddDays(5).ToString(F), "", 7, d, "", "", "", "", 9, 2, 0, 1},
                     {"ou=it", "Abe", d.ToString(F), "1900-01-01", "", 7, d, "", "", "", "", 9, 1, 0, 1})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_2", "dn TEXT, name TEXT, " & Wkrecord,
+                StandIn.Rows("humanly", DC & "DeptAnomalyHumWkrecordNotification_2", "dn TEXT, name TEXT, " & Wkrecord,
                     {"ou=it", "Amy", 7, d, "", "", "", "", 9, 2, 0, 1})
                 Dim stored = New DeptAnomalyHumWkrecordNotification().GetAnomalyHumWkrecordData("ou=it")
                 Assert.Equal({"Amy"}, stored.Rows.Cast(Of DataRow).Select(Function(r) r("name")))
@@ -186,7 +226,7 @@ Namespace CronJobs
         Public Sub EllatecWindowFollowsTheRole()
             Using h = Dept()
                 Anomalies(Row("ou=it", 7, "Amy", Today.AddDays(-3), "遲到"), Row("ou=hr", 8, "Bob", Today.AddDays(-2), "未刷卡"))
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotificationELLATEC_1", "eiprc_name TEXT, dn TEXT, email TEXT, dlname TEXT, plname TEXT",
+                StandIn.Rows("WELVALIA", DC & "DeptAnomalyHumWkrecordNotificationELLATEC_1", "eiprc_name TEXT, dn TEXT, email TEXT, dlname TEXT, plname TEXT",
                     {"單位主管", "ou=it", "boss@example.com", "IT", "Boss"}, {"科組長主任", "ou=hr", "chief@example.com", "HR", "Chief"})
                 Call New DeptAnomalyHumWkrecordNotificationELLATEC().SendMail()
                 Dim mails = Mailbox.Messages()
@@ -210,8 +250,8 @@ Namespace CronJobs
                 StandIn.Exec("WELVALIA", "insert into people_ldap values (7, 'uid=amy,ou=it', 'Amy', 'amy@example.com', 1, 1), (5, 'uid=gone,ou=it', 'Gone', 'gone@example.com', 0, 1), (9, 'uid=hana,ou=hr', 'Hana', 'hana@example.com', 1, 1)")
                 StandIn.Exec("WELVALIA", "create table role (eiprl_id INTEGER, eiprl_name TEXT); create table role_member (eiprm_roleid INTEGER, eiprm_uid INTEGER); create table role_class (eiprc_id INTEGER, eiprc_name TEXT)")
                 StandIn.Exec("WELVALIA", "insert into role values (1, '人事承辦'); insert into role_member values (1, 9); insert into role_class values (1, '職員')")
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_LORSAREX_1", "dn TEXT, email TEXT, dlname TEXT, plname TEXT, rcname TEXT", {"ou=it", "boss@example.com", "IT", "Boss", "主管"})
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_1", "level INTEGER, dn TEXT, email TEXT, dlname TEXT, plname TEXT, rcname TEXT", {4, "ou=it", "boss@example.com", "IT", "Boss", "主管"})
+                StandIn.Rows("WELVALIA", DC & "DeptAnomalyHumWkrecordNotification_LORSAREX_1", "dn TEXT, email TEXT, dlname TEXT, plname TEXT, rcname TEXT", {"ou=it", "boss@example.com", "IT", "Boss", "主管"})
+                StandIn.Rows("WELVALIA", DC & "DeptAnomalyHumWkrecordNotification_1", "level INTEGER, dn TEXT, email TEXT, dlname TEXT, plname TEXT, rcname TEXT", {4, "ou=it", "boss@example.com", "IT", "Boss", "主管"})
                 StandIn.Rows("humanly", "WELVALIA.CommonControl.humanly.SearchResut_datagrid_1", "uid INTEGER, humva_name TEXT, humnd_sdatetime DATETIME, humnd_edatetime DATETIME, humvf_name TEXT",
                     {7, "特休", d.AddHours(13), d.AddHours(17), "核准"})
                 Call New DeptAnomalyHumWkrecordNotificationLORSAREX().SendMail()
@@ -236,7 +276,7 @@ Namespace CronJobs
         Public Sub LorsarexOutsideMailsOnReportDaysOnly()
             Using h = Dept()
                 Anomalies(Row("ou=it", 7, "Amy", Today.AddDays(-3), "遲到"))
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.DeptAnomalyHumWkrecordNotification_1", "level INTEGER, dn TEXT, email TEXT, dlname TEXT, plname TEXT, rcname TEXT", {2, "ou=it", "boss@example.com", "IT", "Boss", "主管"})
+                StandIn.Rows("WELVALIA", DC & "DeptAnomalyHumWkrecordNotification_1", "level INTEGER, dn TEXT, email TEXT, dlname TEXT, plname TEXT, rcname TEXT", {2, "ou=it", "boss@example.com", "IT", "Boss", "主管"})
                 StandIn.Exec("WELVALIA", "create table people_ldap (uid INTEGER, name TEXT, email TEXT); create table role (eiprl_id INTEGER, eiprl_name TEXT); create table role_member (eiprm_roleid INTEGER, eiprm_uid INTEGER)")
                 StandIn.Exec("WELVALIA", "insert into people_ldap values (9, 'Hana', 'hana@example.com'); insert into role values (1, '人事承辦'), (2, '人事主任'); insert into role_member values (1, 9), (2, 9)")
                 Call New DeptAnomalyHumWkrecordNotificationLORSAREXOutside().SendMail()

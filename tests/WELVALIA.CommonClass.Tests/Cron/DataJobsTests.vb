@@ -5,13 +5,14 @@ Imports WELVALIA.CommonClass.Cron.DailyCron
 Namespace CronJobs
     ' The scheduler's jobs that write data: C13, C18-C21, C23, C24, and C22's time-out reminders.
     Public Class DataJobsTests
+        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
 
         ' C13: every stored statement runs in turn; a failing one is logged and the rest still run.
         <Fact>
         Public Sub ExecSqlRunsTheStoredStatements()
             Using h As New CronHost()
                 StandIn.Exec("WELVALIA", "create table counter (n INTEGER)")
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.ExecSql_1", "eipes_sentence TEXT",
+                StandIn.Rows("WELVALIA", DC & "ExecSql_1", "eipes_sentence TEXT",
                     {"insert into counter values (1)"}, {"update nosuch set n = 1"}, {"update counter set n = n + 1"})
                 Call New ExecSql().Action()
                 Assert.Equal(2L, StandIn.Exec("WELVALIA", "select n from counter").Rows(0)(0))
@@ -40,7 +41,7 @@ Namespace CronJobs
         <Fact>
         Public Sub WorktimeCalculateWritesMonthsOfService()
             Using h As New CronHost()
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.WorktimeCalculate_1", "uid INTEGER, arrdate DATETIME", {7, New Date(2020, 3, 15)}, {8, Date.Today})
+                StandIn.Rows("WELVALIA", DC & "WorktimeCalculate_1", "uid INTEGER, arrdate DATETIME", {7, New Date(2020, 3, 15)}, {8, Date.Today})
                 WorktimeCalculate.Calculate()
                 Dim months = (Date.Today.Year - 2020) * 12 + Date.Today.Month - 3 + 1
                 Assert.Equal("<root><param uid=""7"" worktime=""" & months & """ /><param uid=""8"" worktime=""1"" /></root>",
@@ -185,7 +186,7 @@ Namespace CronJobs
             Using h As New CronHost("CronGroup.PostCodeList", postCodeList, "CronGroup.RestCalculateMode", "P1", "CronGroup.LimitMonth", "3", "DayOff.RestVaid", "3",
                                     "MonthPolicy.Mode", "0", "RoundPolicy.Mode", "floor", "RoundPolicy.Fraction", "2", "RoundPolicy.Days", "0.5", "WELVALIA.debug", "1"),
                   w As New WebHost("http://localhost/restcalculate.aspx")
-                StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Cron.DailyCron.WorktimeCalculate_1", "uid INTEGER, arrdate DATETIME", {7, New Date(2020, 3, 15)})
+                StandIn.Rows("WELVALIA", DC & "WorktimeCalculate_1", "uid INTEGER, arrdate DATETIME", {7, New Date(2020, 3, 15)})
                 Dim joined = New Date(2025, 6, 15)
                 StandIn.Rows("WELVALIA", "WELVALIA.humanly.setting." & proc, "mode TEXT, uid INTEGER, postid INTEGER, eippc_mode INTEGER, eipav_smonth INTEGER, haveinterrupt TEXT, initialempdate DATETIME, arrdate DATETIME, worktime INTEGER, militarytime INTEGER, reduceTime INTEGER, interruptBack DATETIME",
                     {"P1", 7, 5, 1, 1, "0", New Date(2020, 3, 15), New Date(2020, 3, 15), 80, 0, 0, New Date(1900, 1, 1)},

@@ -5,6 +5,7 @@ Namespace CronJobs
     ' The scheduler's daily mail jobs C01-C03, C05-C09, C11, C14-C17: each run from its entry point on
     ' the rows its procedures return; the mail is read back from the mail stand-in.
     Public Class MailJobsTests
+        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
         Private Shared ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
 
         ' C01: approved flows without a leave record since the checkpoint go to the handler; the
@@ -43,7 +44,7 @@ Namespace CronJobs
         <Fact>
         Public Sub AbroadApplNotificationMailsApplicantAndSigners()
             Using h As New CronHost("AbroadApplNotify.AheadDays", "3")
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.AbroadApplNotification_1", "humon_fid INTEGER, aheadDays INTEGER", {501, 3}, {502, 5})
+                StandIn.Rows("humanly", DC & "AbroadApplNotification_1", "humon_fid INTEGER, aheadDays INTEGER", {501, 3}, {502, 5})
                 StandIn.Rows("edoc", "WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseNotice_1", "did INTEGER, vacation_name TEXT, range TEXT, ct_name TEXT, email TEXT, name TEXT, fvw_content TEXT, language TEXT",
                     {501, "出國", "2027-03-01~2027-03-05", "簽核中", "amy@example.com", "Amy", "<p>to Tokyo</p>", "zh-TW"},
                     {502, "出國", "2027-04-01~2027-04-02", "簽核中", "bob@example.com", "Bob", "<p>to Rome</p>", "zh-TW"})
@@ -67,7 +68,7 @@ Namespace CronJobs
         <Fact>
         Public Sub AssurenceDeadlineNotificationMarksDatesInTheComingMonth()
             Using h As New CronHost()
-                StandIn.Rows("Car", "WELVALIA.CommonClass.Cron.DailyCron.AssurenceDeadlineNotification_2", "uid INTEGER, email TEXT, car_brand TEXT, car_plateno TEXT, car_carlicensedate DATETIME, car_changedate DATETIME, car_assure DATETIME",
+                StandIn.Rows("Car", DC & "AssurenceDeadlineNotification_2", "uid INTEGER, email TEXT, car_brand TEXT, car_plateno TEXT, car_carlicensedate DATETIME, car_changedate DATETIME, car_assure DATETIME",
                     {7, "amy@example.com", "Toyota", "AB-1234", Date.Today.AddDays(10), Date.Today.AddMonths(6), Date.Today.AddDays(40)},
                     {8, DBNull.Value, "Ford", "CD-1", Date.Today, Date.Today, Date.Today})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.PeopleLdap.PeopleLdapUtility_8", "uid INTEGER, language TEXT", {7, "zh-TW"}, {7, "en-US"})
@@ -89,8 +90,8 @@ Namespace CronJobs
         <Fact>
         Public Sub CarOilConsumeNotificationMailsUseAndBalance()
             Using h As New CronHost()
-                StandIn.Rows("Car", "WELVALIA.CommonClass.Cron.DailyCron.CarOilConsumeNotification_1", "uid INTEGER, email TEXT", {7, "amy@example.com"}, {8, ""})
-                StandIn.Rows("Car", "WELVALIA.CommonClass.Cron.DailyCron.CarOilConsumeNotification_2", "uid INTEGER, monthStartDatetime DATETIME, balanceMonthNum INTEGER, monthOilConsume REAL, yearBalanceCreditOil REAL",
+                StandIn.Rows("Car", DC & "CarOilConsumeNotification_1", "uid INTEGER, email TEXT", {7, "amy@example.com"}, {8, ""})
+                StandIn.Rows("Car", DC & "CarOilConsumeNotification_2", "uid INTEGER, monthStartDatetime DATETIME, balanceMonthNum INTEGER, monthOilConsume REAL, yearBalanceCreditOil REAL",
                     {7, New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(-1), 13 - Date.Today.Month, 42.5, 300})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_18", "name TEXT, uid INTEGER", {"Amy", 7})
                 Call New CarOilConsumeNotification().SendMessage()
@@ -104,7 +105,7 @@ Namespace CronJobs
 
         ' C06 and C09 read the same case details (sender, amounts, payments, sponsors) from the Cooperation database.
         Private Shared Sub CooperationCase()
-            StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationReportNotification_3", "PersonnelEmail TEXT, PersonnelName TEXT", {"coop@example.com", "Coop Office"})
+            StandIn.Rows("Cooperation", DC & "CooperationReportNotification_3", "PersonnelEmail TEXT, PersonnelName TEXT", {"coop@example.com", "Coop Office"})
             StandIn.Rows("Cooperation", "WELVALIA.CommonControl.Cooperation.CoCaseDetail_1", "cocc_id INTEGER, chairManName TEXT, cocc_roleclassName TEXT, projectDeptName TEXT, copf_name TEXT, cocc_name TEXT, cocc_sdate DATETIME, cocc_edate DATETIME, cocc_totalOverheads INTEGER, cocc_totalWages INTEGER, cocc_code1Num INTEGER, cocc_code2Num INTEGER, code1Item TEXT, code2Item TEXT",
                 {31, "Prof Lee", "教授", "EE", "NSC", "Smart grid", New Date(2026, 1, 1), New Date(2026, 12, 31), 1234567, 120000, 3, 4, "A", "B"})
             StandIn.Rows("Cooperation", "WELVALIA.CommonControl.Cooperation.CoCaseDetail_2", "codpd_master INTEGER, codpd_date DATETIME, codpd_notice TEXT, codpd_amount INTEGER", {31, New Date(2026, 6, 30), "first", 50000})
@@ -132,8 +133,8 @@ Namespace CronJobs
             Using h As New CronHost()
                 h.Folder(CronHost.Cooperation, "Cooperation/Resource")
                 CooperationCase()
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationCloseNotification_1", "cocc_id INTEGER", {31})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationCloseNotification_2", "coccId INTEGER, uid INT, teacherEmail TEXT",
+                StandIn.Rows("Cooperation", DC & "CooperationCloseNotification_1", "cocc_id INTEGER", {31})
+                StandIn.Rows("Cooperation", DC & "CooperationCloseNotification_2", "coccId INTEGER, uid INT, teacherEmail TEXT",
                     {31, 7, "lee@example.com"}, {31, 8, ""}, {31, 7, "other@example.com"})
                 Call New CooperationCloseNotification().CloseNotification()
                 Dim mails = Mailbox.Messages()
@@ -154,8 +155,8 @@ Namespace CronJobs
             Using h As New CronHost()
                 h.Folder(CronHost.Cooperation, "Cooperation/Resource")
                 CooperationCase()
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationReportNotification_1", "cocc_id INTEGER", {31})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationReportNotification_2", "coccId INTEGER, teacherName TEXT, teacherEmail TEXT, handleName TEXT, handleEmail TEXT",
+                StandIn.Rows("Cooperation", DC & "CooperationReportNotification_1", "cocc_id INTEGER", {31})
+                StandIn.Rows("Cooperation", DC & "CooperationReportNotification_2", "coccId INTEGER, teacherName TEXT, teacherEmail TEXT, handleName TEXT, handleEmail TEXT",
                     {31, "Prof Lee", "lee@example.com", "Clerk", "clerk@example.com"}, {31, "Prof Lee", "lee2@example.com", "Clerk Two", ""})
                 Call New CooperationReportNotification().ReportNotification()
                 Dim mails = Mailbox.Messages()
@@ -173,9 +174,9 @@ Namespace CronJobs
         Public Sub CooperationMeetingConclusionNotificationMailsTheMeetings()
             Using h As New CronHost()
                 h.Folder(CronHost.Cooperation, "Cooperation/Resource")
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.MeetingConclusionNotification_1", "copmcn_id INTEGER, copmcn_object TEXT", {5, "ou=ee"})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.MeetingConclusionNotification_2", "str_dn TEXT, email TEXT", {"ou=ee", "lee@example.com"}, {"ou=me", "wu@example.com"})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.MeetingConclusionNotification_3", "notificationId INTEGER, copmm_publicNum TEXT, copmm_name TEXT, copmm_sdtime DATETIME, copmm_place TEXT, copmm_chairMain INTEGER",
+                StandIn.Rows("Cooperation", DC & "MeetingConclusionNotification_1", "copmcn_id INTEGER, copmcn_object TEXT", {5, "ou=ee"})
+                StandIn.Rows("Cooperation", DC & "MeetingConclusionNotification_2", "str_dn TEXT, email TEXT", {"ou=ee", "lee@example.com"}, {"ou=me", "wu@example.com"})
+                StandIn.Rows("Cooperation", DC & "MeetingConclusionNotification_3", "notificationId INTEGER, copmm_publicNum TEXT, copmm_name TEXT, copmm_sdtime DATETIME, copmm_place TEXT, copmm_chairMain INTEGER",
                     {5, "M-1", "Kickoff", New Date(2026, 12, 1, 10, 0, 0), "Room 1", 7}, {6, "M-2", "Other", New Date(2026, 12, 2, 10, 0, 0), "Room 2", 7})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_18", "name TEXT, uid INTEGER", {"Amy", 7})
                 Call New CooperationMeetingConclusionNotification().MeetingConclusionNotification()
@@ -192,9 +193,9 @@ Namespace CronJobs
         Public Sub CooperationNscInstallmentNotificationSendsOneDigest()
             Using h As New CronHost()
                 h.Folder(CronHost.Cooperation, "Cooperation/Resource")
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationNscInstallmentNotification_4", "ReceiveEmail TEXT, ReceiveName TEXT", {"nsc@example.com", "NSC desk"})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationNscInstallmentNotification_1", "conc_id INTEGER", {41}, {42})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.CooperationNscInstallmentNotification_3", "concid INTEGER, conc_personname TEXT, conc_depName TEXT, conc_publicNum TEXT, conc_name TEXT, conc_sDate DATETIME, conc_eDate DATETIME, condpd_date DATETIME, condpd_amount INTEGER",
+                StandIn.Rows("Cooperation", DC & "CooperationNscInstallmentNotification_4", "ReceiveEmail TEXT, ReceiveName TEXT", {"nsc@example.com", "NSC desk"})
+                StandIn.Rows("Cooperation", DC & "CooperationNscInstallmentNotification_1", "conc_id INTEGER", {41}, {42})
+                StandIn.Rows("Cooperation", DC & "CooperationNscInstallmentNotification_3", "concid INTEGER, conc_personname TEXT, conc_depName TEXT, conc_publicNum TEXT, conc_name TEXT, conc_sDate DATETIME, conc_eDate DATETIME, condpd_date DATETIME, condpd_amount INTEGER",
                     {41, "Prof Lee", "EE", "NSC-1", "Grid", New Date(2026, 1, 1), New Date(2026, 12, 31), New Date(2026, 12, 20), 250000},
                     {42, "Prof Wu", "ME", "NSC-2", "Robot", New Date(2026, 2, 1), New Date(2027, 1, 31), New Date(2026, 12, 22), 1000})
                 Call New CooperationNscInstallmentNotification().NscInstallmentNotification()
@@ -225,9 +226,9 @@ Namespace CronJobs
             Using h As New CronHost()
                 StandIn.Rows("Report", "WELVALIA.Report.ReportCurrent_1", "repcfg_key TEXT, repcfg_value TEXT", {"mail", "repair@example.com"}, {"mailName", "Repair desk"})
                 WELVALIA.CommonClass.Param.ReportCurrent.InitApplicationParam()
-                StandIn.Rows("Report", "WELVALIA.CommonClass.Cron.DailyCron.ReportNotification_1", "email TEXT, uid INTEGER, depDn TEXT, processorType TEXT",
+                StandIn.Rows("Report", DC & "ReportNotification_1", "email TEXT, uid INTEGER, depDn TEXT, processorType TEXT",
                     {"amy@example.com", 7, "ou=it", "handle"}, {"bob@example.com", 8, "ou=it", "processor"}, {"amy@example.com", 7, "ou=it", "other"}, {DBNull.Value, 9, "", "handle"})
-                StandIn.Rows("Report", "WELVALIA.CommonClass.Cron.DailyCron.ReportNotification_2", "uid INTEGER, signerName TEXT, reprc_time DATETIME, repit_name TEXT, reprc_place TEXT, reprc_desc TEXT, repst_name TEXT, reprc_notes TEXT, reprc_person INTEGER",
+                StandIn.Rows("Report", DC & "ReportNotification_2", "uid INTEGER, signerName TEXT, reprc_time DATETIME, repit_name TEXT, reprc_place TEXT, reprc_desc TEXT, repst_name TEXT, reprc_notes TEXT, reprc_person INTEGER",
                     {7, "Bob", New Date(2026, 12, 1, 9, 30, 0), "Lamp", "Room 2", "broken", "open", DBNull.Value, 9}, {8, "Amy", New Date(2026, 12, 2, 8, 0, 0), "Door", "Hall", "stuck", "open", "urgent", 0})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_18", "name TEXT, uid INTEGER", {"Fixer", 9})
                 Call New ReportNotification().Process()
@@ -246,10 +247,10 @@ Namespace CronJobs
             Using h As New CronHost("AbroadReportMail.CC", "dean@example.com")
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, name TEXT, email TEXT", {7, "Amy", "amy@example.com"})
                 Dim cols = "date TEXT, name TEXT, sedate TEXT, place TEXT, mailsendto TEXT, uid TEXT, humon_id TEXT"
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.SeekAbroadReportNotice_3", cols,
+                StandIn.Rows("humanly", DC & "SeekAbroadReportNotice_3", cols,
                     {Today, "Amy", "2027-01-02~2027-01-09", "Tokyo", "amy@example.com", "7", "70"}, {"2000-01-01", "Amy", "x", "Oslo", "amy@example.com", "7", "69"})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.SeekAbroadReportNotice_1", cols, {"", "Amy", "2026-11-02~2026-11-09", "Paris", "amy@example.com", "7", "71"})
-                StandIn.Rows("humanly", "WELVALIA.CommonClass.Cron.DailyCron.SeekAbroadReportNotice_4", cols, {"", "Amy", "2026-10-02~2026-10-09", "Rome", "amy2@example.com", "7", "72"})
+                StandIn.Rows("humanly", DC & "SeekAbroadReportNotice_1", cols, {"", "Amy", "2026-11-02~2026-11-09", "Paris", "amy@example.com", "7", "71"})
+                StandIn.Rows("humanly", DC & "SeekAbroadReportNotice_4", cols, {"", "Amy", "2026-10-02~2026-10-09", "Rome", "amy2@example.com", "7", "72"})
                 Call New SeekAbroadReportNotice().SendAbrodadNotification()
                 Dim mails = Mailbox.Messages()
                 Assert.All(mails, Sub(m) Assert.Equal("[出國報告繳交通知]", m.Subject))
@@ -268,8 +269,8 @@ Namespace CronJobs
             Using h As New CronHost()
                 h.Folder(CronHost.Cooperation, "Cooperation/Resource")
                 Dim cols = "copsu_name TEXT, copst_stageName TEXT, copst_deadline DATETIME, copsu_uid INTEGER"
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.UpdateProgressNotification_1", cols, {"Amy", "Design", New Date(2026, 12, 18), 7})
-                StandIn.Rows("Cooperation", "WELVALIA.CommonClass.Cron.DailyCron.UpdateProgressNotification_2", cols, {"Amy", "Build", New Date(2026, 12, 14), 7})
+                StandIn.Rows("Cooperation", DC & "UpdateProgressNotification_1", cols, {"Amy", "Design", New Date(2026, 12, 18), 7})
+                StandIn.Rows("Cooperation", DC & "UpdateProgressNotification_2", cols, {"Amy", "Build", New Date(2026, 12, 14), 7})
                 StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_36", "email TEXT, uid INTEGER", {"amy@example.com", 7})
                 Call New SeekProjectUpdateProgressNotification().UpdateProgressNotification()
                 Dim mails = Mailbox.Messages()
@@ -285,8 +286,8 @@ Namespace CronJobs
         <Fact>
         Public Sub SendEcardMailsTheCard()
             Using h As New CronHost()
-                StandIn.Rows("ECARD", "WELVALIA.CommonClass.Cron.DailyCron.SendEcard_2", "ecdsd_receiveMail TEXT, ecdsd_id INTEGER", {"amy@example.com", 5})
-                StandIn.Rows("ECARD", "WELVALIA.CommonClass.Cron.DailyCron.SendEcard_1", "ecdsd_id INTEGER, ecdsm_sendName TEXT, ecdsm_imageId INTEGER, ecdsm_patternId INTEGER, ecdsm_receiver TEXT, ecdsm_content TEXT, ecdsm_sender TEXT, ecdsm_bodyFontSize INTEGER, ecdsm_subject TEXT",
+                StandIn.Rows("ECARD", DC & "SendEcard_2", "ecdsd_receiveMail TEXT, ecdsd_id INTEGER", {"amy@example.com", 5})
+                StandIn.Rows("ECARD", DC & "SendEcard_1", "ecdsd_id INTEGER, ecdsm_sendName TEXT, ecdsm_imageId INTEGER, ecdsm_patternId INTEGER, ecdsm_receiver TEXT, ecdsm_content TEXT, ecdsm_sender TEXT, ecdsm_bodyFontSize INTEGER, ecdsm_subject TEXT",
                     {5, "Bob", -1, 0, "Amy", "生日快樂 Happy birthday", "Bob", 14, "生日"})
                 Call New SendEcard().SendEcard()
                 Dim m = Mailbox.Messages().Single()
