@@ -346,6 +346,7 @@ Public Class FormMain
     Private Sub mnuexit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuexit.Click
 
         Me.WindowState = FormWindowState.Minimized '最小化視窗
+        Me.NotifyIcon1.Dispose() '移除圖示 (Mono's NotifyIcon doesn't join the components container that Dispose clears)
         Me.Dispose() '關閉視窗 (Close would be cancelled under Mono, whose WindowState reads Minimized only once the window manager has acted)
 
     End Sub

@@ -38,6 +38,26 @@ Public Class FormHarness
             "password=" & password, "idletime=60", "getPersonID=" & getPersonID) & vbLf
     End Function
 
+    ''' <summary>Copies the program and what it loads, with the given ini, into a new folder that every account
+    ''' may read and write (the checkout may be closed to other accounts), for a run of the program as a process.</summary>
+    Public Shared Function CopyProgram(ini As String) As String
+        Dim work = Path.Combine(Path.GetTempPath(), "im-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(work)
+        Run("cp", String.Format("-R ""{0}/."" ""{1}""", Path.GetDirectoryName(GetType(FormMain).Assembly.Location), work))
+        File.WriteAllText(Path.Combine(work, "ini", "Test.ini"), ini)
+        Run("chmod", "-R a+rwX " & work)
+        Return work
+    End Function
+
+    ''' <summary>Runs a command to its end and gives what it printed.</summary>
+    Public Shared Function Run(file As String, args As String) As String
+        Using p = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return output
+        End Using
+    End Function
+
     Public Shared Function FreePort() As Integer
         Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         l.Start()
@@ -81,10 +101,7 @@ Public Class FormHarness
 
     ''' <summary>Is the window on the screen? Asks the X server (Mono's Form.Visible stays False after a restore).</summary>
     Public Function OnScreen() As Boolean
-        Dim info As New Diagnostics.ProcessStartInfo("xwininfo", "-id " & Form.Handle.ToInt64()) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Using p = Diagnostics.Process.Start(info)
-            Return p.StandardOutput.ReadToEnd().Contains("Map State: IsViewable")
-        End Using
+        Return Run("xwininfo", "-id " & Form.Handle.ToInt64()).Contains("Map State: IsViewable")
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
