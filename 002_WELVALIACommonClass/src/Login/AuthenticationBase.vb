@@ -309,7 +309,7 @@ Public MustInherit Class AuthenticationBase
         result.Account = account
         isSuperCode = False
         Try
-            If DirectCast(password, Object) = Param.Current.Application("Login.SuperCode") Then
+            If password <> "" AndAlso password = TryCast(Param.Current.Application("Login.SuperCode"), String) Then
                 isSuperCode = True
                 result.IsAuth = True
             End If

@@ -78,7 +78,7 @@ Public MustInherit Class ExtAuthenticationBase
 
     Public Overridable Function IsExtAuthenticated(ByVal account As String, ByVal password As String) As Boolean
         Try
-            If DirectCast(password, Object) = Param.Current.Application("Login.SuperCode") Then
+            If password <> "" AndAlso password = TryCast(Param.Current.Application("Login.SuperCode"), String) Then
                 Return True
             End If
         Catch ex As Exception

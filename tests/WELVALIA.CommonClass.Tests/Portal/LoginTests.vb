@@ -67,6 +67,22 @@ Namespace Portal
             End Using
         End Sub
 
+        ' L01: with no super code set, "0" (what a missing setting reads as) and an empty password
+        ' are no super code, at the login or by single sign-on; nor is an empty one when the setting is empty.
+        <Fact>
+        Public Sub NoSuperCodeWithoutTheSetting()
+            Using w As New WebHost("http://localhost/WELVALIA/login.aspx")
+                For Each password In {"0", ""}
+                    Assert.False(AuthenticationBase.IsAuth("amy", password))
+                    Assert.False(ExtAuthenticationBase.IsAuth("amy", password))
+                Next
+                StandIn.Settings("Login.SuperCode", "")
+                Assert.False(AuthenticationBase.IsAuth("amy", ""))
+                Assert.False(ExtAuthenticationBase.IsAuth("amy", ""))
+                Assert.Null(w.Context.Session("login_uid"))
+            End Using
+        End Sub
+
         ' L01: with a session key, only the uid goes into the session under that key.
         <Fact>
         Public Sub LoginIntoAGivenSessionKey()
