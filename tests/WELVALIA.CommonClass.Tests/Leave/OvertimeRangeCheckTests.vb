@@ -61,6 +61,16 @@ Namespace Leave
             Assert.Equal(30, Apply(1, Day(-1, 18), Day(-1, 20)).Flag)
         End Sub
 
+        ' The month's total so far reads whole hours, then a dot and the minutes left over, if any.
+        <Theory>
+        <InlineData(90, "1.30")>
+        <InlineData(120, "2")>
+        Public Sub MonthTotalInHoursAndMinutes(minutes As Integer, total As String)
+            OvertimeSet(4, 8, 10)
+            Applied(minutes)
+            Assert.Equal("Amy " & Day(-1).ToString("MM") & "月 累計申請" & total & "小時<br>", Apply(1, Day(-1, 18), Day(-1, 19)).TotalHourInfo)
+        End Sub
+
         ' What an application meets before the hours: an overtime set, no duty that day, start and
         ' end on one shift day, a unit of half an hour, the filing window, no overlap with the
         ' shift when the set forbids it, nor with other overtime, leave or duty.

@@ -528,7 +528,7 @@ Public MustInherit Class RangeCheckOvertimeBase
       room.Flag = "30"   'already applied mins, over month mins
       Return room
     Else
-      Dim totalHour As Double = res / 60
+      Dim totalHour As Double = res \ 60
       Dim str = totalHour.ToString() & If(res Mod 60 > 0, "." & (res Mod 60).ToString(), "")
       ' The month is formatted with two digits, so month 3 prints as "03".
       room.TotalHourInfo = String.Concat(Humanly.HumanlyUtility.GetNameByUid(user_info.Uid).ToString, " ", DatePart(DateInterval.Month, monthStartDate).ToString("00"), "月 累計申請", str, "小時<br>")
@@ -988,7 +988,7 @@ Public MustInherit Class RangeCheckOvertimeBase
       room.Flag = "30"   'already applied mins, over month mins
       Return room
     Else
-      Dim totalHour As Double = res / 60
+      Dim totalHour As Double = res \ 60
       Dim str = totalHour.ToString() & If(res Mod 60 > 0, "." & (res Mod 60).ToString(), "")
       room.TotalHourInfo = String.Concat(Humanly.HumanlyUtility.GetNameByUid(user_info.Uid).ToString, " ", DatePart(DateInterval.Month, monthStartDate).ToString("00"), "月 累計申請", str, "小時<br>")
       If CheckMoney And IsCharge Then
