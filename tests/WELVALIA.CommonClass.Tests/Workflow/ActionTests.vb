@@ -142,6 +142,18 @@ Namespace Workflow
             Assert.False(ActionBase.Action(Did, 2))
         End Sub
 
+        ' F03: a stage that lists the ratio agree of the same department's role (14) agrees when
+        ' its procedure (Action_14_1) allows it, and not otherwise.
+        <Theory>
+        <InlineData(1, True)>
+        <InlineData(0, False)>
+        Public Sub BatchRatioAgreeOfTheSameDeptRole(allowed As Integer, agreed As Boolean)
+            StandIn.Rows("edoc", EU & "SignAction.ActionBase_1", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 14})
+            StandIn.Rows("edoc", EU & "SignAction.Action_14_1", "r INTEGER, did INTEGER, uid INTEGER, instord INTEGER", {allowed, Did, 601, 2})
+            StandIn.Rows("edoc", ED & "EdocAction_1", Result, {Did, 601, 2, 1, 0, 0})
+            Assert.Equal(agreed, ActionBase.Action_Batch(Did, 601, 2, "ok"))
+        End Sub
+
         ' F03: transfer (EdocAction_7) and added signers (EdocAction_10, or _11 with a serial); signers
         ' added before the current stage are told at once.
         <Fact>
