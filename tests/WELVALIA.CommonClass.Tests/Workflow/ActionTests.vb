@@ -103,16 +103,21 @@ Namespace Workflow
         End Sub
 
         ' F03: when the stage the procedure names is not in a valid state, the document moves on to
-        ' the next valid stage, whose signers are told.
-        <Fact>
-        Public Sub RatioAgreeSkipsAnInvalidStage()
-            StandIn.Rows("edoc", EU & "SignAction.Action_9_1", Result, {Did, 601, 2, 1, 0, 3})
+        ' the next valid stage, whose signers alone are told, once each.
+        <Theory>
+        <InlineData("Action_9", EU & "SignAction.Action_9_1")>
+        <InlineData("Action_7", ED & "EdocAction_8")>
+        Public Sub SigningSkipsAnInvalidStage(action As String, proc As String)
+            StandIn.Rows("edoc", proc, Result, {Did, 601, 2, 1, 0, 3})
             StandIn.Rows("edoc", ED & "EdocActionBase_4", "next INTEGER, did INTEGER, instord INTEGER", {5, Did, 3})
+            FlowHost.SeedEntering(Did, 3, 1, 603, "Ren", "ren@example.com")
             FlowHost.SeedEntering(Did, 5, 1, 605, "Eve", "eve@example.com")
-            Assert.True(ActionBase.GetObject("Action_9").Action(Did, 601, 2, "ok"))
+            Assert.True(ActionBase.GetObject(action).Action(Did, 601, 2, "ok"))
             Dim moved = FlowHost.Written("edoc", ED & "EdocActionBase_3").Rows(0)
             Assert.Equal({CLng(Did), 5L}, {moved("did"), moved("instord")})
-            Assert.True(FlowHost.WaitFor(Function() MailedTo() = "eve@example.com"))
+            Assert.True(FlowHost.WaitFor(Function() Mailbox.Messages().Count > 0))
+            Threading.Thread.Sleep(500)
+            Assert.Equal("eve@example.com", MailedTo())
         End Sub
 
         ' F03: assigning (Action_12) needs a role and acts as the session's logged-in user.

@@ -623,10 +623,6 @@ Namespace Flow.EdocUtility.SignAction
                     EnterNotice.Notice(did, _val)
                 End If
 
-                If _dt.Rows(0)("nextInstord") > 0 Then
-                    EnterNotice.Notice(did, _dt.Rows(0)("nextInstord"))
-                End If
-
                 If _dt.Rows(0)("isClose") = 1 Then
                     ' Close code 7 is used only when this method finishes the work itself.
                     CloseAction.CloseActionBase.Execute(did, 7)
