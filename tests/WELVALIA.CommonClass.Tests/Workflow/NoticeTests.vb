@@ -104,6 +104,18 @@ Namespace Workflow
             Assert.Contains("http://hr.example/WELVALIA/common/tmp_file_download.aspx?id=1", body)
         End Sub
 
+        ' F07: when only the signers are told (reject setting 6: earlier and current signers), their
+        ' mails carry the document's number, period and reason.
+        <Fact>
+        Public Sub ClosingNoticeToSignersOnly()
+            FlowHost.SeedClosing(Did, 0, 0, 6)
+            CloseNotice.NoticeApplicantAndProgress(Did, ActionBase.ActionTypes.Reject)
+            Dim mails = Mailbox.Messages()
+            Assert.Equal("ben@example.com,cai@example.com", String.Join(",", mails.Select(Function(m) Addresses(m))))
+            Assert.All(mails, Sub(m) Assert.Contains("（文號 9007）已結案：核准。", m.Body))
+            Assert.All(mails, Sub(m) Assert.Contains("期間：2027-03-01~2027-03-02　事由：旅遊", m.Body))
+        End Sub
+
         ' F07: without an address the applicant's closing notice goes to the administrators
         ' (CloseNotice.IsSendAdminMailAtException) and the miss is logged; otherwise nobody is mailed.
         <Theory>

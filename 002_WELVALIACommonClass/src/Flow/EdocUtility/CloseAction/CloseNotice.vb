@@ -210,8 +210,6 @@ Public Class CloseNotice
 
         ' Comparing Nothing to "" is True in VB, so an unset address also takes this branch.
         If Email = "" Or Email Is String.Empty Then
-            ' The template is sent as it stands, because its attributes are only set in the Else
-            ' branch.
             If IsSendAdminMailAtException Then
                 Mail.Subject = "[原收件者信箱位址無法寄達]-" & Me.Name & "-" & Me.Email & " " & Me.MailTitle
                 Mail.MailBody = Me.EmailTemplate.ToString
@@ -230,22 +228,6 @@ Public Class CloseNotice
             ' This is logged whether or not the admin mail was sent.
             CronUtility.Log(Me.GetType.FullName, "[原收件者信箱位址未設定]-" & Me.Name & "-" & Me.Email)
         Else
-            ' SetAttribute on an existing name adds a value instead of replacing it. Reset keeps
-            ' repeated calls from producing doubled fields.
-            EmailTemplate.Reset()
-            EmailTemplate.SetAttribute("SystemUrl", Param.Current.SystemUrl)
-            EmailTemplate.SetAttribute("SystemName", Param.Current.SystemName)
-            EmailTemplate.SetAttribute("Fid", Me.Fid.ToString)
-            EmailTemplate.SetAttribute("VacationName", Me.VacationName)
-            EmailTemplate.SetAttribute("CloseType", Me.CloseType)
-            EmailTemplate.SetAttribute("Content", Me.Content)
-            ' Viewer runs its query on every call, including the log line below.
-            EmailTemplate.SetAttribute("Viewer", Viewer(Me.Fid))
-            EmailTemplate.SetAttribute("Range", Me.Range)
-            EmailTemplate.SetAttribute("Reason", Me.Reason)
-
-            CronUtility.Log("CloseNotice", Viewer(Me.Fid))
-
             Mail.SetFrom(Param.Current.PersonnelName, Param.Current.PersonnelEmail)
             Mail.AddSendTo(Me.Name, Me.Email)
             Mail.Subject = Me.MailTitle
@@ -298,8 +280,6 @@ Public Class CloseNotice
                 Mail.SetFrom(Param.Current.PersonnelName, Param.Current.PersonnelEmail)
                 Mail.AddSendTo(dr("name"), dr("email"))
                 Mail.Subject = Me.MailTitle
-                ' Attributes are only set in InformApplicant. This body carries whatever that call
-                ' last left on the shared template of this instance.
                 Mail.MailBody = Me.EmailTemplate.ToString
                 Try
                     Mail.Send()
@@ -349,8 +329,6 @@ Public Class CloseNotice
                 Mail.SetFrom(Param.Current.PersonnelName, Param.Current.PersonnelEmail)
                 Mail.AddSendTo(dr("name"), dr("email"))
                 Mail.Subject = Me.MailTitle
-                ' Same shared template as ProgressNotice: the attributes come only from an earlier
-                ' InformApplicant on this instance.
                 Mail.MailBody = Me.EmailTemplate.ToString
                 Try
                     Mail.Send()
@@ -373,13 +351,25 @@ Public Class CloseNotice
     End Sub
 
     ''' <summary>
-    ''' Loaded once per instance from the "Tpl" folder under ApplicationPath and shared by every
-    ''' mail this instance sends.
+    ''' Loaded and filled once per instance from the "Tpl" folder under ApplicationPath and shared
+    ''' by every mail this instance sends.
     ''' </summary>
     Protected Overrides ReadOnly Property EmailTemplate() As Antlr.StringTemplate.StringTemplate
         Get
             If m_tpl Is Nothing Then
                 m_tpl = Utility.StringTemplated.FromFile(Param.Current.Application("ApplicationPath") & "Tpl", "CronFlow_closed", "")
+                m_tpl.SetAttribute("SystemUrl", Param.Current.SystemUrl)
+                m_tpl.SetAttribute("SystemName", Param.Current.SystemName)
+                m_tpl.SetAttribute("Fid", Me.Fid.ToString)
+                m_tpl.SetAttribute("VacationName", Me.VacationName)
+                m_tpl.SetAttribute("CloseType", Me.CloseType)
+                m_tpl.SetAttribute("Content", Me.Content)
+                ' Viewer runs its query on every call, including the log line below.
+                m_tpl.SetAttribute("Viewer", Viewer(Me.Fid))
+                m_tpl.SetAttribute("Range", Me.Range)
+                m_tpl.SetAttribute("Reason", Me.Reason)
+
+                CronUtility.Log("CloseNotice", Viewer(Me.Fid))
             End If
 
             Return m_tpl
