@@ -5,10 +5,7 @@ Namespace Integrations
     Public Class MailAccountTests
         Public Sub New()
             StandIn.Reset()
-            StandIn.Settings("Registration.ModuleDir", AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/modules/",
-                             "Registration.ModuleName", "Registration",
-                             "Registration.MailAccountServiceURL", Remote.Url("/YM/WSMailAccount.asmx"))
-            Remote.Data("ym.tsv", "mailbox|A123456789|A")
+            Remote.MailAccounts("mailbox|A123456789|A")
         End Sub
 
         ' I05: leaving sends "Y", working again "A"; an unknown person fails.

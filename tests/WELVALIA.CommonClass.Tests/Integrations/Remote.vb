@@ -26,6 +26,17 @@ Namespace Integrations
             IO.File.WriteAllLines(Path.Combine(Server.DataDir, file), rows.Select(Function(r) r.Replace("|", vbTab)))
         End Sub
 
+        ''' <summary>
+        ''' The Registration module (stubs/Registration, in modules/Registration/bin) and its
+        ''' mail-account service, holding the given rows of ym.tsv.
+        ''' </summary>
+        Public Shared Sub MailAccounts(ParamArray rows As String())
+            StandIn.Settings("Registration.ModuleDir", AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/modules/",
+                             "Registration.ModuleName", "Registration",
+                             "Registration.MailAccountServiceURL", Url("/YM/WSMailAccount.asmx"))
+            Data("ym.tsv", rows)
+        End Sub
+
         ''' <summary>The rows of a data file whose first field is kind (what a service wrote there), fields split by "|".</summary>
         Public Shared Function Rows(file As String, kind As String) As String()
             Return ServiceStandIn.Server.Rows(Server.DataDir, file, kind).Select(Function(r) String.Join("|", r)).ToArray()

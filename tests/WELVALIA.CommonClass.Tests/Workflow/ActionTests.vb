@@ -226,14 +226,15 @@ Namespace Workflow
 
         ' F05: an approved re-employment moves attendance to the newest employment record: a work
         ' record for each day since its report date, the old record's later days removed;
-        ' CloseAction_94 also marks the person working in the mail system (Registration.dll,
-        ' which this host lacks: the failure is logged and the move goes on).
+        ' CloseAction_94 also marks the person working again in the mail system (Registration.dll),
+        ' CloseAction_97 leaves the mail account alone.
         <Theory>
-        <InlineData(94, "更新Portal就職狀態失敗")>
-        <InlineData(97, "CloseAction_97 Action Id=1")>
-        Public Sub ReEmploymentMovesAttendance(pattern As Integer, logged As String)
+        <InlineData(94, "A")>
+        <InlineData(97, "Y")>
+        Public Sub ReEmploymentMovesAttendance(pattern As Integer, account As String)
             StandIn.Settings("CloseActionCustomBas.Orgaznize", "Other")
             FlowHost.Restart(GetType(CloseActionCustomBase))
+            Integrations.Remote.MailAccounts("mailbox|A1|Y")
             StandIn.Rows("edoc", EU & "CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT", {Did, pattern, ""})
             StandIn.Rows("edoc", EU & "FlowInstance_3", "did INTEGER, flow_uid INTEGER", {Did, 501})
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, id TEXT, arrdate DATETIME", {501, "A1", "2020-01-01"}, {701, "A1", Date.Today})
@@ -241,7 +242,7 @@ Namespace Workflow
             StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_wkrecord.WkrecordUtility_2", "r INTEGER, uid INTEGER", {1, 701})
             CloseActionBase.Execute(Did, 1)
             Dim log = FlowHost.Logged("WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_" & pattern)
-            Assert.Contains(logged, log)
+            Assert.Equal("mailbox|A1|" & account, Integrations.Remote.Rows("ym.tsv", "mailbox").Last())
             Assert.Contains("出勤資料轉正 cudNew.Uid=701", log)
             Assert.Contains("humwr_date=" & Date.Today, log)
             Assert.Contains("出勤資料轉正 cudOld.Uid=501", log)
