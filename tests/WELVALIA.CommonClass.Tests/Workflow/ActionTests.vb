@@ -103,16 +103,21 @@ Namespace Workflow
         End Sub
 
         ' F03: when the stage the procedure names is not in a valid state, the document moves on to
-        ' the next valid stage, whose signers are told.
-        <Fact>
-        Public Sub RatioAgreeSkipsAnInvalidStage()
-            StandIn.Rows("edoc", EU & "SignAction.Action_9_1", Result, {Did, 601, 2, 1, 0, 3})
+        ' the next valid stage, whose signers alone are told, once each.
+        <Theory>
+        <InlineData("Action_9", EU & "SignAction.Action_9_1")>
+        <InlineData("Action_7", ED & "EdocAction_8")>
+        Public Sub SigningSkipsAnInvalidStage(action As String, proc As String)
+            StandIn.Rows("edoc", proc, Result, {Did, 601, 2, 1, 0, 3})
             StandIn.Rows("edoc", ED & "EdocActionBase_4", "next INTEGER, did INTEGER, instord INTEGER", {5, Did, 3})
+            FlowHost.SeedEntering(Did, 3, 1, 603, "Ren", "ren@example.com")
             FlowHost.SeedEntering(Did, 5, 1, 605, "Eve", "eve@example.com")
-            Assert.True(ActionBase.GetObject("Action_9").Action(Did, 601, 2, "ok"))
+            Assert.True(ActionBase.GetObject(action).Action(Did, 601, 2, "ok"))
             Dim moved = FlowHost.Written("edoc", ED & "EdocActionBase_3").Rows(0)
             Assert.Equal({CLng(Did), 5L}, {moved("did"), moved("instord")})
-            Assert.True(FlowHost.WaitFor(Function() MailedTo() = "eve@example.com"))
+            Assert.True(FlowHost.WaitFor(Function() Mailbox.Messages().Count > 0))
+            Threading.Thread.Sleep(500)
+            Assert.Equal("eve@example.com", MailedTo())
         End Sub
 
         ' F03: assigning (Action_12) needs a role and acts as the session's logged-in user.
@@ -140,6 +145,18 @@ Namespace Workflow
             Assert.Contains("Action_99", FlowHost.Logged(EU & "SignAction.ActionBase.GetObject()"))
             Assert.True(ActionBase.Action(Did, 3))
             Assert.False(ActionBase.Action(Did, 2))
+        End Sub
+
+        ' F03: a stage that lists the ratio agree of the same department's role (14) agrees when
+        ' its procedure (Action_14_1) allows it, and not otherwise.
+        <Theory>
+        <InlineData(1, True)>
+        <InlineData(0, False)>
+        Public Sub BatchRatioAgreeOfTheSameDeptRole(allowed As Integer, agreed As Boolean)
+            StandIn.Rows("edoc", EU & "SignAction.ActionBase_1", "did INTEGER, instord INTEGER, fsa_actionid INTEGER", {Did, 2, 14})
+            StandIn.Rows("edoc", EU & "SignAction.Action_14_1", "r INTEGER, did INTEGER, uid INTEGER, instord INTEGER", {allowed, Did, 601, 2})
+            StandIn.Rows("edoc", ED & "EdocAction_1", Result, {Did, 601, 2, 1, 0, 0})
+            Assert.Equal(agreed, ActionBase.Action_Batch(Did, 601, 2, "ok"))
         End Sub
 
         ' F03: transfer (EdocAction_7) and added signers (EdocAction_10, or _11 with a serial); signers
@@ -209,14 +226,15 @@ Namespace Workflow
 
         ' F05: an approved re-employment moves attendance to the newest employment record: a work
         ' record for each day since its report date, the old record's later days removed;
-        ' CloseAction_94 also marks the person working in the mail system (Registration.dll,
-        ' which this host lacks: the failure is logged and the move goes on).
+        ' CloseAction_94 also marks the person working again in the mail system (Registration.dll),
+        ' CloseAction_97 leaves the mail account alone.
         <Theory>
-        <InlineData(94, "更新Portal就職狀態失敗")>
-        <InlineData(97, "CloseAction_97 Action Id=1")>
-        Public Sub ReEmploymentMovesAttendance(pattern As Integer, logged As String)
+        <InlineData(94, "A")>
+        <InlineData(97, "Y")>
+        Public Sub ReEmploymentMovesAttendance(pattern As Integer, account As String)
             StandIn.Settings("CloseActionCustomBas.Orgaznize", "Other")
             FlowHost.Restart(GetType(CloseActionCustomBase))
+            Integrations.Remote.MailAccounts("mailbox|A1|Y")
             StandIn.Rows("edoc", EU & "CloseAction.CloseActionBase_1", "did INTEGER, fpa_patternid INTEGER, fpa_assembly TEXT", {Did, pattern, ""})
             StandIn.Rows("edoc", EU & "FlowInstance_3", "did INTEGER, flow_uid INTEGER", {Did, 501})
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, id TEXT, arrdate DATETIME", {501, "A1", "2020-01-01"}, {701, "A1", Date.Today})
@@ -224,7 +242,7 @@ Namespace Workflow
             StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_wkrecord.WkrecordUtility_2", "r INTEGER, uid INTEGER", {1, 701})
             CloseActionBase.Execute(Did, 1)
             Dim log = FlowHost.Logged("WELVALIA.CommonClass.Flow.EdocUtility.CloseAction.CloseAction_" & pattern)
-            Assert.Contains(logged, log)
+            Assert.Equal("mailbox|A1|" & account, Integrations.Remote.Rows("ym.tsv", "mailbox").Last())
             Assert.Contains("出勤資料轉正 cudNew.Uid=701", log)
             Assert.Contains("humwr_date=" & Date.Today, log)
             Assert.Contains("出勤資料轉正 cudOld.Uid=501", log)
