@@ -63,6 +63,17 @@ Namespace People
             Assert.Equal({"加入成功", "加入成功"}, Column(result.ResultDataTable, "process_status"))
         End Sub
 
+        ' A department whose parent is neither in the file nor in the database is closed as NoSuchParent
+        ' with those under it; the rest of the file is imported.
+        <Fact>
+        Public Sub UnknownParentClosesItsBranch()
+            Dim result = Import(New tranDeptCSV(), File("name,depid,parent,tel,fax,email,address",
+                                                        "研發二組,Z,Y,,,,", "總公司,A,A,,,,", "研發一課,Y,X,,,,", "業務部,B,A,,,,"))
+            Assert.Equal({"ou=A,o=welvalia", "ou=B,ou=A,o=welvalia"}, Column(Inserted(), "dn"))
+            result.ResultDataTable.DefaultView.Sort = "eiptd_depid"
+            Assert.Equal({"加入成功", "加入成功", "NoSuchParent", "NoSuchParent"}, Column(result.ResultDataTable.DefaultView.ToTable(), "process_status"))
+        End Sub
+
         ' A repeated depid closes both records: they are staged with their error and not inserted.
         <Fact>
         Public Sub DuplicatedDepidsAreStagedButNotInserted()

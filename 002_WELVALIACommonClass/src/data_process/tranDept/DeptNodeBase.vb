@@ -82,12 +82,17 @@ Namespace data_process.tranDept
 	''' Wraps one staging row. Dn starts empty, so HaveDn is False until a DN is assigned.
 	''' </summary>
 	Public Class DbDeptNode
+		Inherits DeptNodeBase
 
 		Private row As DataRow
 		Private dn_str As String = ""
 
 		Public Sub New(ByVal row As DataRow)
-			Me.row = row
+			MyBase.New(row)
+		End Sub
+
+		Protected Overrides Sub Init(ByVal obj As Object)
+			row = obj
 		End Sub
 
 		''' <summary>
@@ -141,43 +146,43 @@ Namespace data_process.tranDept
 		''' These getters convert the column straight to String, so every eiptd_ column must be
 		''' non-null.
 		''' </summary>
-		Public ReadOnly Property Name() As String
+		Public Overrides ReadOnly Property Name() As String
 			Get
 				Return row("eiptd_name")
 			End Get
 		End Property
 
-		Public ReadOnly Property Depid() As String
+		Public Overrides ReadOnly Property Depid() As String
 			Get
 				Return row("eiptd_depid")
 			End Get
 		End Property
 
-		Public ReadOnly Property Parent() As String
+		Public Overrides ReadOnly Property Parent() As String
 			Get
 				Return row("eiptd_parent")
 			End Get
 		End Property
 
-		Public ReadOnly Property Tel() As String
+		Public Overrides ReadOnly Property Tel() As String
 			Get
 				Return row("eiptd_tel")
 			End Get
 		End Property
 
-		Public ReadOnly Property Fax() As String
+		Public Overrides ReadOnly Property Fax() As String
 			Get
 				Return row("eiptd_fax")
 			End Get
 		End Property
 
-		Public ReadOnly Property Email() As String
+		Public Overrides ReadOnly Property Email() As String
 			Get
 				Return row("eiptd_email")
 			End Get
 		End Property
 
-		Public ReadOnly Property Address() As String
+		Public Overrides ReadOnly Property Address() As String
 			Get
 				Return row("eiptd_address")
 			End Get
@@ -291,6 +296,10 @@ Namespace data_process.tranDept
 
 		Private Sub ParentFirstProcessDn()
 
+			' Each node hangs under its parent in this batch, so closing a node closes those under it.
+			For Each depid As String In ht.Keys
+				If Me(depid) IsNot Nothing Then Me(depid).AddChild(Items(depid))
+			Next
 			' ProcessNode changes ht_dn and node Dn values but never ht, so enumerating ht.Keys
 			' here stays valid.
 			For Each depid As String In ht.Keys
@@ -309,7 +318,7 @@ Namespace data_process.tranDept
                 Return
             End If
 
-            If Items(depid) Is Nothing Then
+            If Items(depid) Is Nothing OrElse Items(depid).IsClosed Then
                 Return
             End If
 
@@ -327,6 +336,12 @@ Namespace data_process.tranDept
                     ' "ou=B,ou=A,X".
                     Items(depid).Dn = "ou=" + depid + "," & ht_dn(Items(depid).Parent)
                     AddHtdnItem(depid, Items(depid).Dn)
+                ElseIf Me(depid) Is Nothing Then
+                    ' The parent is neither in the file nor in the database: this node and those
+                    ' under it are closed.
+                    Items(depid).SecondStatus = tranErrorCodeDept.NoSuchParent
+                    Items(depid).IsClosed = True
+                    Items(depid).SetChildrenClose()
                 Else
                     ' 否則該子的dn尚未產生
                     ProcessNode(Me(depid).Depid)
@@ -337,9 +352,12 @@ Namespace data_process.tranDept
         End Sub
 
 		Private Sub InsertIntoDepartmentLdap()
-			' Every loaded node is inserted, including one whose Dn is still empty.
+			' Every open node is inserted, including one whose Dn is still empty. A closed node gets
+			' its status instead.
 			For Each depid As String In ht.Keys
-				If Items(depid).InsertData(uid) > 0 Then
+				If Items(depid).IsClosed Then
+					DataTableStatus(depid, Items(depid).Status.ToString())
+				ElseIf Items(depid).InsertData(uid) > 0 Then
                     DataTableStatus(depid, "加入成功")
                 Else
                     DataTableStatus(depid, "加入失敗")
