@@ -22,6 +22,18 @@ Namespace People
             Assert.False(batch(0).IsClosed)
         End Sub
 
+        ' Batch department transfer's Main: a row of an unknown idno is closed by the idno step, one of an
+        ' unknown department by the department step, and ProcessPass closes the good one.
+        <Fact>
+        Public Sub BatchDeptTransferMainClosesEachRow()
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_3", "workid TEXT", {"A123456789"}, {"B223456789"})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_2", "vaid INTEGER", {1})
+            Dim batch As New BatchTranDeptBase.BatchTranDeptBase()
+            Assert.True(batch.Load(File("idno,deptid", "Z999999999,1", "B223456789,9", "A123456789,1")))
+            batch.Main()
+            Assert.Equal({True, True, True}, {batch(0).IsClosed, batch(1).IsClosed, batch(2).IsClosed})
+        End Sub
+
         ' Fuel data: date and zero-padded time make one timestamp; a bad date leaves it empty; a file
         ' without the plate column fails.
         <Fact>

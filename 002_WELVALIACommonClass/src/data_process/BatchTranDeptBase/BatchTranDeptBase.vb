@@ -56,7 +56,10 @@ Public Class BatchTranDeptBase
 
 
     Public Sub Main()
-
+        GetParam()
+        Processidno()
+        ProcessDeptid()
+        ProcessPass()
     End Sub
     ''' <summary>
     ''' Collects distinct idno and Deptid values from open nodes only; these feed the two lookups
