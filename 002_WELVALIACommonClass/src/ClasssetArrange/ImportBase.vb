@@ -137,8 +137,10 @@ Namespace ClasssetArrange
                 Catch ex As Exception
                     Exit Sub
                 End Try
-                ' An empty cell means no shift that day: no entry is made, and nothing is added to
-                ' ImportClassset.
+                ' Builds text such as "A01=D,,N;A02=N;" in file order: every day keeps its position,
+                ' an empty cell as an empty code.
+                If (i = 1) Then : ImportClassset &= p_Csv.Item(i.ToString) : Else : ImportClassset &= "," & p_Csv.Item(i.ToString) : End If
+                ' An empty cell means no shift that day: no entry is made.
                 If p_Csv.Item(i.ToString) = "" Then
                     Continue For
                 End If
@@ -163,9 +165,6 @@ Namespace ClasssetArrange
                 p_XmlParameter.AddParamValue("line", p_Csv.CurrentRecordIndex + 1, Utility.XmlParameterElementMode.Attribute)
                 p_XmlParameter.AddParamValue("position", i.ToString, Utility.XmlParameterElementMode.Attribute)
                 p_XmlParameter.AddParamValue("OrginalClassset", p_Csv.Item(i.ToString), Utility.XmlParameterElementMode.Attribute)
-
-                ' Builds text such as "A01=D,N,D;A02=N;" in file order.
-                If (i = 1) Then : ImportClassset &= p_Csv.Item(i.ToString) : Else : ImportClassset &= "," & p_Csv.Item(i.ToString) : End If
             Next i
             ImportClassset &= ";"
             Utility.EZFn.DeBugWrite("ImportClassset=" & ImportClassset)
@@ -326,7 +325,7 @@ Namespace ClasssetArrange
                 'workid=1,classsets
                 Dim list() As String = ImportClassset.Split(";")
                 For Each line As String In list
-                    If line.StartsWith(workid) Then
+                    If line.StartsWith(workid & "=") Then
                         'workid line foundit
                         Dim s As String = line.Remove(0, workid.Length + 1)
                         Dim splitedClasssets() As String = s.Split(",")

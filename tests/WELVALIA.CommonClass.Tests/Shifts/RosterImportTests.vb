@@ -53,6 +53,19 @@ Namespace Shifts
             Assert.Equal("無此班別排班權限：X(不存在的班別代碼)", answer.Rows(1)(4))
         End Sub
 
+        ' S01: an empty day keeps its position, so an unknown code after it is named from its own cell,
+        ' and the line of "A1" is not the line of "A10".
+        <Fact>
+        Public Sub UnknownCodeAfterAnEmptyDayIsNamed()
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.ClasssetArrange.ImportModeDept_2", "workid TEXT, cs1 INTEGER, dated TEXT, pos INTEGER, cs2 INTEGER, uid INTEGER",
+                         {"A1", 999999, "2026-2-3", 3, 999999, 9})
+            Dim roster = CType(ImportModeDept.GetInstance(2026, 2), ImportModeDept)
+            Assert.True(roster.Load(Csv("workid," & String.Join(",", Enumerable.Range(1, 28)) & vbCrLf &
+                                        "A10,D,N,N" & New String(","c, 25) & vbCrLf & "A1,D,,Q" & New String(","c, 25) & vbCrLf), 1))
+            roster.SetUid(9)
+            Assert.Equal("無此班別排班權限：Q(不存在的班別代碼)", roster.CheckUserPower().Rows(0)(1))
+        End Sub
+
         ' S01, per-date layout (readType 2): a header of shift codes, then one row per day of work ids.
         <Fact>
         Public Sub PerDateRosterGivesOneEntryPerWorkId()
