@@ -87,13 +87,14 @@ Namespace Integrations
             Return tasks.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"executorID", "name", "eiprl_name", "fst_name", "eiprc_name", "fsu_signname", "process_ftime", "stp_name", "fsu_content"}.Select(Function(c) r(c).ToString()))).ToArray()
         End Function
 
-        ' I01: a user's organisation data, managers and units come from the engine.
+        ' I01: a user's organisation data, managers and units come from the engine; the units run up to the top unit (level 1).
         <Fact>
         Public Sub OrgUserDataReadsTheOrganisation()
             Dim clerk As New OrgUserData("A05")
             Assert.Equal({"張專員", "薪資組", "薪資專員"}, {clerk.UserInfoValue.name, clerk.UnitInfoValue.name, clerk.RoleInfoValue.name})
             Assert.Equal("A02", clerk.UnitManagerUser)
             Assert.Equal("U3,U2,U1", clerk.AllParentUnitId)
+            Assert.Equal("U1", New OrgUserData("A01").AllParentUnitId)
         End Sub
 
         ' The manager is looked for upwards: past a unit without one, past the user's own managed unit, past an empty manager role.

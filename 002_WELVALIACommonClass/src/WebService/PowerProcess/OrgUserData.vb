@@ -310,17 +310,17 @@ Namespace WebService.PowerProcess
 
     ''' <summary>
     ''' Returns the user's unit first, then each parent up to the first unit at level 1 or below; a
-    ''' level-3 unit C gives "C,B,A". The own unit is appended before any level check.
+    ''' level-3 unit C gives "C,B,A", a level-1 unit A gives "A".
     ''' </summary>
     Public ReadOnly Property AllParentUnitId As String
       Get
         Dim sb As New Text.StringBuilder
         Dim currentUnitInfo As UnitInfo = UnitInfoValue
-        Do
+        Do While currentUnitInfo.unitLevel > 1
           sb.Append(currentUnitInfo.id)
           sb.Append(",")
           currentUnitInfo = OrganizationServiceClass.GetInstance().DoGetUnitInfo(PowerProcessServiceClass.BPMEngineHost, currentUnitInfo.parentUnit)
-        Loop While currentUnitInfo.unitLevel > 1
+        Loop
         ' The last unit is appended outside the loop, so the result has no trailing comma.
         sb.Append(currentUnitInfo.id)
 
