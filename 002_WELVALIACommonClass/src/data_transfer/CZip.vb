@@ -35,15 +35,13 @@ Namespace data_transfer
 				ozo.SetLevel(9)
 
 				Dim file2Compress As String = SourceFile
-				Dim oFile As New oFile(SourceFile)
 				Dim oReader As IO.FileStream = IO.File.OpenRead(file2Compress)
 				' The whole file is read into memory. An empty file gives a zero-length buffer. A
 				' file too long for an Integer-sized array throws, and the Catch logs it.
 				Dim bufferContent(oReader.Length - 1) As Byte
 				oReader.Read(bufferContent, 0, bufferContent.Length)
-				' The entry name is taken from oFile and keeps no folder. The source name must
-				' contain a dot, or oFile throws.
-				Dim tuper As New ICSharpCode.SharpZipLib.Zip.ZipEntry(oFile.FileName & "." & oFile.Exten)
+				' The entry name is the file's own name and keeps no folder.
+				Dim tuper As New ICSharpCode.SharpZipLib.Zip.ZipEntry(IO.Path.GetFileName(SourceFile))
 				tuper.DateTime = Date.Now
 				tuper.Size = oReader.Length
 				oReader.Close()

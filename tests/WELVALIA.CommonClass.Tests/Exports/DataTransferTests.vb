@@ -187,14 +187,14 @@ Namespace Exports
             Assert.True(zip.UnZipFile(folder & "dir.zip", folder & "out"))
             Assert.Equal({"甲", "乙"}, {File.ReadAllText(folder & "out/a.txt"), File.ReadAllText(folder & "out/sub/b.txt")})
 
-            ' A single file is named by its Windows path ("folder\name.ext"): the entry keeps the name alone.
-            Dim source = folder & "reports\salary.txt"
+            ' A single file in a nested folder, its name with two dots: the entry is its plain name, unzipped to the same bytes.
+            Directory.CreateDirectory(folder & "logs/2025")
+            Dim source = folder & "logs/2025/pay.2025.txt"
             File.WriteAllText(source, "薪資")
-            Assert.Equal({folder & "reports", "salary", "txt"}, {New oFile(source).Path, New oFile(source).FileName, New oFile(source).Exten})
             Assert.True(zip.ZipFile(source, folder & "one.zip"))
             Assert.True(zip.UnZipFile(folder & "one.zip", folder & "one"))
-            Assert.Equal({"salary.txt"}, Directory.GetFiles(folder & "one").Select(Function(f) Path.GetFileName(f)).ToArray())
-            Assert.Equal("薪資", File.ReadAllText(folder & "one/salary.txt"))
+            Assert.Equal({"pay.2025.txt"}, Directory.GetFiles(folder & "one").Select(Function(f) Path.GetFileName(f)).ToArray())
+            Assert.Equal(File.ReadAllBytes(source), File.ReadAllBytes(folder & "one/pay.2025.txt"))
 
             Assert.False(CZip.ZipDir(folder & "none", folder & "none.zip"))
             Assert.False(zip.ZipFile(folder & "none.txt", folder & "none.zip"))
