@@ -58,7 +58,9 @@ Public Class StandInCommand
     Private Function Build(write As Boolean) As SqliteCommand
         Dim c As New SqliteCommand() With {.Connection = m_Connection.Inner, .CommandTimeout = CommandTimeout}
         If CommandType <> CommandType.StoredProcedure Then
-            c.CommandText = TSql.Translate(CommandText, m_Connection)
+            ' execute(@x) runs the text that @x holds.
+            Dim execute As Match = Regex.Match(CommandText, "^\s*exec(?:ute)?\s*\(\s*(@\w+)\s*\)\s*$", RegexOptions.IgnoreCase)
+            c.CommandText = TSql.Translate(If(execute.Success, CStr(holder.Parameters(execute.Groups(1).Value).Value), CommandText), m_Connection)
             For Each p As SqliteParameter In holder.Parameters
                 c.Parameters.Add(Copy(p, p.ParameterName))
             Next
@@ -68,7 +70,7 @@ Public Class StandInCommand
         Dim columns As List(Of String) = ColumnsOf(table)
         If write Then
             If columns.Count = 0 Then
-                Run("CREATE TABLE " & table & " (_row INTEGER PRIMARY KEY AUTOINCREMENT)")
+                Run("CREATE TABLE IF NOT EXISTS " & table & " (_row INTEGER PRIMARY KEY AUTOINCREMENT)")
             End If
             Dim names As New List(Of String)
             For Each p As SqliteParameter In holder.Parameters

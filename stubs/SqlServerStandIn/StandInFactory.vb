@@ -9,7 +9,9 @@ Imports Mono.Data.Sqlite
 '   A query returns the rows whose columns equal each parameter that names a column (the parameter
 '   name without "@" and leading underscores); a missing table gives no rows. ExecuteNonQuery adds
 '   one row holding the parameters (making the table or its columns when missing) and returns 1.
-' - A text command runs as SQL after rewriting the T-SQL that SQLite lacks (see TSql.Translate).
+' - A text command runs as SQL after rewriting the T-SQL that SQLite lacks (see TSql.Translate);
+'   execute(@x) runs the text that @x holds. Creating a procedure makes its (empty) table, without
+'   running the body; dropping one drops its table if there is one.
 Public NotInheritable Class StandInFactory
     Inherits DbProviderFactory
 

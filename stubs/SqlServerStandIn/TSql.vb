@@ -5,7 +5,8 @@ Imports Mono.Data.Sqlite
 ''' dateadd/datediff(part, ...), TOP n, scope_identity(), db..table and db.dbo.table across
 ''' databases, dbo.table, text joined with + beside a string literal ('%' + @name + '%'), INSERT
 ''' without INTO, the scope of a bare column on the left of a JOIN's ON clause, ORDER BY a column
-''' name of a UNION.
+''' name of a UNION. A procedure's CREATE or DROP (the one after "if exists (...)") makes or drops
+''' the table that stands for it.
 ''' </summary>
 Public NotInheritable Class TSql
     Private Const Stamp As String = "yyyy-MM-dd HH:mm:ss.fff"
@@ -20,6 +21,14 @@ Public NotInheritable Class TSql
     End Sub
 
     Public Shared Function Translate(sql As String, connection As StandInConnection) As String
+        ' A procedure [X] is the table [X]: dropping it drops the table if there is one, creating it
+        ' makes the table empty; the body is not run.
+        Dim proc As Match = Regex.Match(sql, "^\s*(?:if\s+exists\s*\(.*\)\s*)?(create|drop)\s+proc(?:edure)?\s+(?:\[?dbo\]?\.)?(?:\[([^\]]+)\]|([^\s(]+))",
+                                        RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If proc.Success Then
+            Dim table As String = "[" & proc.Groups(2).Value & proc.Groups(3).Value & "]"
+            Return If(proc.Groups(1).Value.ToLowerInvariant() = "drop", "DROP TABLE IF EXISTS " & table, "CREATE TABLE " & table & " (_row INTEGER PRIMARY KEY AUTOINCREMENT)")
+        End If
         ' Each string literal is taken whole, so a + inside one is left alone.
         Dim s As String = Regex.Replace(sql, "('(?:[^']|'')*')(\s*\+)?|\+(?=\s*')",
                                         Function(m) If(m.Groups(1).Success, m.Groups(1).Value & If(m.Groups(2).Success, " ||", ""), "||"))

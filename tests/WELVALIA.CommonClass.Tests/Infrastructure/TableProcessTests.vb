@@ -58,6 +58,21 @@ Namespace Infrastructure
             Assert.Equal(0L, StandIn.Exec("StoredProManager", "select count(*) from StoredProcedure where class_name = 'Log.LogWriter' and serial = 1").Rows(0)(0))
         End Sub
 
+        ' U08: SQL run from its text; a procedure created (again, over the first) and dropped, which on
+        ' the stand-in leaves and removes its table.
+        <Fact>
+        Public Sub ProceduresAndSqlFromText()
+            EZFn.EvalSqlString("humanly", "update dbo.people set salary = isnull(salary, 0) + 1000 where id = 1")
+            Assert.Equal({"1:amy:53000", "2:bob:48000"}, People())
+            Dim tables = Function() StandIn.Exec("humanly", "select count(*) from sqlite_master where name = 'WELVALIA.Log.LogWriter_1'").Rows(0)(0)
+            EZFn.CreateProcedure("humanly", "[WELVALIA.Log.LogWriter_1]", " @id int as delete from people where id = @id")
+            EZFn.CreateProcedure("humanly", "[WELVALIA.Log.LogWriter_1]", " @id int as delete from people where id = @id")
+            Assert.Equal(1L, tables())
+            Assert.Equal(2, People().Length)
+            EZFn.DropProcedure("humanly", "[WELVALIA.Log.LogWriter_1]")
+            Assert.Equal(0L, tables())
+        End Sub
+
         ' U09: a program started without a window, its standard output read to the end.
         <Fact>
         Public Sub ExternalProgram()
