@@ -38,7 +38,7 @@ Public NotInheritable Class Mailbox
                 Body = String.Concat(content.Split({"--" & boundary.Groups(1).Value}, StringSplitOptions.None).Skip(1).
                     Where(Function(p) Not p.StartsWith("--")).Select(Function(p) New Message(p.TrimStart(ControlChars.Cr, ControlChars.Lf)).Body))
             Else
-                Body = Decode(If(Header("Content-Transfer-Encoding"), ""), content)
+                Body = Decode(If(Header("Content-Transfer-Encoding"), ""), content, If(Header("Content-Type"), "").StartsWith("application/octet-stream"))
             End If
         End Sub
 
@@ -60,9 +60,10 @@ Public NotInheritable Class Mailbox
                     If(m.Groups(2).Value.ToUpper() = "B", Convert.FromBase64String(m.Groups(3).Value), QBytes(m.Groups(3).Value.Replace("_", " ")))))
         End Function
 
-        Private Shared Function Decode(transfer As String, body As String) As String
+        ''' <summary>A file a job attaches (application/octet-stream, no charset) is read in Big5, as the bank reads it.</summary>
+        Private Shared Function Decode(transfer As String, body As String, file As Boolean) As String
             Select Case transfer.ToLowerInvariant()
-                Case "base64" : Return Encoding.UTF8.GetString(Convert.FromBase64String(body.Replace(vbCrLf, "")))
+                Case "base64" : Return If(file, StandIn.Big5, Encoding.UTF8).GetString(Convert.FromBase64String(body.Replace(vbCrLf, "")))
                 Case "quoted-printable" : Return Encoding.UTF8.GetString(QBytes(body.Replace("=" & vbCrLf, "")))
                 Case Else : Return body
             End Select

@@ -7,6 +7,12 @@ Imports System.Data.Common
 Public NotInheritable Class StandIn
     Private Shared ReadOnly Folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "standin-db")
 
+    ''' <summary>
+    ''' The users' ANSI code page, Big5 (950): the files they upload and the files the bank and the payroll
+    ''' system read are in it. The library's callers run under the Big5 locale, where it is Encoding.Default.
+    ''' </summary>
+    Public Shared ReadOnly Big5 As Encoding = Encoding.GetEncoding(950)
+
     Shared Sub New()
         ' The library makes a System.Web Page here and there (Param.Current.IsDebug); the web
         ' application's part is set up first so that this keeps the program's own settings.

@@ -25,7 +25,7 @@ Namespace CronJobs
         Public Sub UpdateEmailByCsvUpdatesEachLine()
             Const csv As String = "C:\inetpub\wwwroot\WELVALIA\Resource\email.csv"
             Using h As New CronHost()
-                File.WriteAllText(csv, "員工編號,電子郵件" & vbCrLf & "A007, amy@new.example.com" & vbCrLf & "B008,bob@new.example.com" & vbCrLf, Encoding.Default)
+                File.WriteAllText(csv, "員工編號,電子郵件" & vbCrLf & "A007, amy@new.example.com" & vbCrLf & "B008,bob@new.example.com" & vbCrLf, StandIn.Big5)
                 Try
                     Call New UpdateEmailByCsv().update()
                 Finally

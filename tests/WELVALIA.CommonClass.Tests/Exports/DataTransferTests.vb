@@ -22,7 +22,7 @@ Namespace Exports
         End Function
 
         Private Shared Function Upload(ParamArray lines As String()) As Stream
-            Return New MemoryStream(Encoding.Default.GetBytes(String.Join(vbCrLf, lines)))
+            Return New MemoryStream(StandIn.Big5.GetBytes(String.Join(vbCrLf, lines)))
         End Function
 
         ' X02: one "D" row per leave day that is not a day off, numbered in turn, and the "T" count of the "D" rows.
@@ -37,7 +37,7 @@ Namespace Exports
             Assert.True(export.ProcessAction(7, "1,2"))
             Assert.Equal("D 00001 37600 01 A123456789  01130510 A 1 " & vbCrLf & "D 00002 37600 01 A123456789  01130513 A 1 " & vbCrLf & "T 00002", export.GetResultString())
             export.SendMail()
-            Assert.Equal(export.GetResultString(), File.ReadAllText(folder & today & ".txt", Encoding.Default))
+            Assert.Equal(export.GetResultString(), File.ReadAllText(folder & today & ".txt", StandIn.Big5))
             Dim mail = Mailbox.Messages().Single()
             Assert.Equal(today & "甲鄉公所國旅卡休假匯出", mail.Subject)
             Assert.Contains("travel@example.com", mail.Header("To"))
@@ -68,7 +68,7 @@ Namespace Exports
                          "D 00002 37601 02 B223456789  01130430 D 1 " & vbCrLf & "D 00003 37601 02 C123456789  01130502 D 1 " & vbCrLf & "T 00003", esun.GetResultString())
             esun.SendMail()
             Assert.Equal("U01" & today & "01I.txt", esun.FileName)
-            Assert.Equal(esun.GetResultString(), File.ReadAllText(folder & esun.FileName, Encoding.Default))
+            Assert.Equal(esun.GetResultString(), File.ReadAllText(folder & esun.FileName, StandIn.Big5))
             Assert.Equal(today & "乙鄉公所國旅卡休假匯出", Mailbox.Messages().Last().Subject)
         End Sub
 

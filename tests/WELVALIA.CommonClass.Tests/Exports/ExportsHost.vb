@@ -20,20 +20,20 @@ Namespace Exports
 
         ''' <summary>
         ''' The web page's part of an export: a request whose response the export writes and ends; gives
-        ''' what the response wrote, its content type and its Content-Disposition.
+        ''' what the response wrote, its Content-Type with the charset it is sent in, and its Content-Disposition.
         ''' </summary>
         Function Download(export As Action) As (Text As String, Type As String, File As String)
             Using w As New WebHost("http://localhost/export.aspx", "login_uid", 1)
                 export()
                 Dim response = w.Context.Response
                 response.Flush()
-                Return (w.Output.ToString(), response.ContentType, response.Headers("Content-Disposition"))
+                Return (w.Output.ToString(), response.ContentType & "; charset=" & response.Charset, response.Headers("Content-Disposition"))
             End Using
         End Function
 
-        ''' <summary>Text right- or left-aligned in a width of system-encoding bytes, as the export files count widths.</summary>
+        ''' <summary>Text right- or left-aligned in a width of Big5 bytes, as the payroll system counts the export files' widths.</summary>
         Function Pad(text As String, width As Integer, Optional right As Boolean = True) As String
-            Dim spaces = Space(width - Encoding.Default.GetByteCount(text))
+            Dim spaces = Space(width - StandIn.Big5.GetByteCount(text))
             Return If(right, spaces & text, text & spaces)
         End Function
 

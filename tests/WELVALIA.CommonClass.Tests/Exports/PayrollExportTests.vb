@@ -28,8 +28,8 @@ Namespace Exports
             StandIn.Rows("humanly", "WELVALIA.CommonClass.P2kExport.OvertimeExport_1", "id TEXT, name TEXT, workid TEXT, humnt_vaid TEXT, humor_addin TEXT, humor_addout TEXT, humor_addat INT",
                          {"A123456789", "王大明", "E001", "5", "2024-05-03 18:00:00", "2024-05-03 20:00:00", 120})
             Dim got = Download(Sub() P2kExportBase.GetInstance(ExportType.Overtime).GetExport())
-            Assert.Equal(Csv("A123456789", Pad("王大明", 12), "      E001", "5", "1130503", "1130503", "1800", "2000", " 2", "  ", "       ", "") & vbCrLf, got.Text)
-            Assert.Equal(("text/plain", "attachment;filename=P2kExport.txt"), (got.Type, got.File))
+            Assert.Equal(Csv("A123456789", "      王大明", "      E001", "5", "1130503", "1130503", "1800", "2000", " 2", "  ", "       ", "") & vbCrLf, got.Text)
+            Assert.Equal(("text/plain; charset=big5", "attachment;filename=P2kExport.txt"), (got.Type, got.File))
 
             ' The leave total in days and hours of each person's own working day.
             Leave("WELVALIA.CommonClass.P2kExport.VacationExport_1", {"A123456789", "王大明", "E001", "03", "特休", #2024-05-06#, "08:30", "17:30", 600, 7, 1, "台北", 3, 0},
@@ -87,7 +87,7 @@ Namespace Exports
                 End Sub)
             Assert.Equal(Csv("B223456789", Pad("林美", 12, False), "E002      ", "06", Pad("產假", 8, False), "1130507", "1130507", "0800", "1700", "1.1    ", "0", Pad("高雄", 20, False), "1", "0") & vbCrLf &
                          Csv("C123456789", Pad("陳大", 12, False), "E002      ", "20", Pad("陪產", 8, False), "1130508", "1130508", "0800", "1700", "1.0    ", "1", Space(20), "0", "1") & vbCrLf, got.Text)
-            Assert.Equal(("text/plain", "attachment;filename=P2k2Export.txt"), (got.Type, got.File))
+            Assert.Equal(("text/plain; charset=big5", "attachment;filename=P2k2Export.txt"), (got.Type, got.File))
         End Sub
 
         ' The leave as UTF-8 XML, days and hours of an 8-hour day; the monthly statistics; the punches with the id.
@@ -102,7 +102,7 @@ Namespace Exports
                     export.GetExport(False)
                 End Sub)
             Assert.StartsWith("<?xml version=""1.0"" encoding=""UTF-8"" ?>" & vbCrLf & "<NewDataSet>" & vbCrLf & "<CPAPO15M>", got.Text)
-            Assert.Equal(("text/xml", "attachment;filename=P2k2Export.xml"), (got.Type, got.File))
+            Assert.Equal(("text/xml; charset=utf-8", "attachment;filename=P2k2Export.xml"), (got.Type, got.File))
             Dim record = XElement.Parse(got.Text.Substring(got.Text.IndexOf("<NewDataSet>"))).Element("CPAPO15M")
             Assert.Equal({"376", "A123456789", "王大明", "E001", "03", "1130506", "1130506", "0830", "1730", "1.2", "0", "", ""},
                          {"POORG", "POIDNO", "PONAME", "POCARD", "POVTYPE", "POVDATEB", "POVDATEE", "POVTIMEB", "POVTIMEE", "POVDAYS", "POHOLIDAY", "POTDATE", "POPLACE"}.Select(Function(n) record.Element(n).Value).ToArray())
@@ -126,7 +126,7 @@ Namespace Exports
             Assert.Equal("attachment;filename=WkrecordExport.txt", punches.File)
         End Sub
 
-        ' The statistics of leave by kind per person: a header of fixed widths, then the id or the employee number.
+        ' The statistics of leave by kind per person: a header of fixed widths that its Big5 names fill whole, then the id or the employee number.
         <Fact>
         Public Sub StatisticsWithIdOrEmployeeNumber()
             Dim kinds = {"事假", "病假", "休假", "公假", "喪假", "娩假", "其他假", "公差", "遲到", "早退", "曠職"}
@@ -135,11 +135,11 @@ Namespace Exports
             Dim values = String.Join(",", {"1.5", "0", "7", "0", "0", "0", "0", "2", "3", "0", "0"}.Select(Function(v) """" & v & """"))
             Dim byId = Lines(Download(Sub() StatisticsExport.StatisticsExportBase.GetInstance().GetExport(True)).Text)
             Assert.Equal("""112"",""A12345678 ""," & values, byId(1))
-            Assert.Equal({10, 12, 6, 6, 6, 6, 6, 6, 8, 6, 6, 6, 6}, byId(0).Split(","c).Select(Function(f) Encoding.Default.GetByteCount(f)).ToArray())
-            Assert.StartsWith("""考績", byId(0))
+            Dim header = Function(column As String) Csv({"考績年別", column}.Concat(kinds).ToArray())
+            Assert.Equal(header("身分證字號"), byId(0))
             Dim byNumber = Download(Sub() StatisticsExport.StatisticsExportBase.GetInstance().GetExport(False))
             Assert.Equal("""112"",""E001""," & values, Lines(byNumber.Text)(1))
-            Assert.Equal({10, 10}, Lines(byNumber.Text)(0).Split(","c).Take(2).Select(Function(f) Encoding.Default.GetByteCount(f)).ToArray())
+            Assert.Equal(header("員工編號"), Lines(byNumber.Text)(0))
             Assert.Equal("attachment;filename=StatisticsExport.txt", byNumber.File)
         End Sub
     End Class

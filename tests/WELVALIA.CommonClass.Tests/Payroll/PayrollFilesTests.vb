@@ -43,7 +43,7 @@ Namespace Payroll
 
             export.SendMail()
             Assert.Equal("R1305100001.txt", export.FileName)
-            Assert.Equal(text, File.ReadAllText(folder & "R1305100001.txt", Encoding.Default))
+            Assert.Equal(text, File.ReadAllText(folder & "R1305100001.txt", StandIn.Big5))
             Dim mail = Mailbox.Messages().Single()
             Assert.Equal("R1305100001.txt薪津存款轉帳作業", mail.Subject)
             Assert.Contains("bank@example.com", mail.Header("To"))
@@ -94,7 +94,7 @@ Namespace Payroll
                           Space(56) & Date.Now.ToString("MMdd"), ""}, Lines(text))
 
             export.SendMail()
-            Assert.Equal(text, File.ReadAllText(folder & "12345678", Encoding.Default))
+            Assert.Equal(text, File.ReadAllText(folder & "12345678", StandIn.Big5))
             Dim mail = Mailbox.Messages().Single()
             Assert.Equal("12345678薪津存款轉帳作業", mail.Subject)
             Assert.Contains("bank@example.com", mail.Header("To"))

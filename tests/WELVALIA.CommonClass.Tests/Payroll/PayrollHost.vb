@@ -33,9 +33,9 @@ Namespace Payroll
             Return text.Split({vbCrLf}, StringSplitOptions.None)
         End Function
 
-        ''' <summary>The width of a field as the files count it: bytes of the system encoding.</summary>
+        ''' <summary>The width of a field as the files count it: its bytes in Big5, the code page the bank reads.</summary>
         Function Bytes(text As String) As Integer
-            Return Encoding.Default.GetByteCount(text)
+            Return StandIn.Big5.GetByteCount(text)
         End Function
     End Module
 End Namespace

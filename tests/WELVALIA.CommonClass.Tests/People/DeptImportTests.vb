@@ -81,7 +81,7 @@ Namespace People
         Public Sub XmlDepartmentsJoinExistingParents()
             Dim dept = Function(name As String, depid As String, parent As String) _
                 "<dept><name>" & name & "</name><depid>" & depid & "</depid><parent>" & parent & "</parent><tel>1</tel><fax>2</fax><email>e@example.com</email><address>a</address></dept>"
-            Import(New tranDeptXML(), File("<root>" & dept("倉儲課", "W", "HQ") & dept("　", "X", "HQ") & "</root>"),
+            Import(New tranDeptXML(), File(Big5Xml & "<root>" & dept("倉儲課", "W", "HQ") & dept("　", "X", "HQ") & "</root>"),
                    {New Object() {"HQ", "ou=HQ,o=welvalia"}})
             Assert.Equal({"ou=W,ou=HQ,o=welvalia"}, Column(Inserted(), "dn"))
             Assert.Equal(CLng(tranErrorCodeDept.NameEmpty), StandIn.Exec("WELVALIA", "SELECT status FROM [" & Staging & "] WHERE depid = 'X'").Rows(0)(0))

@@ -10,10 +10,13 @@ Namespace People
             StandIn.Settings("WELVALIA.DebugUidList", "-1")
         End Sub
 
-        ''' <summary>An uploaded file of the given lines, in the encoding the imports read.</summary>
+        ''' <summary>An uploaded file of the given lines, in Big5 as the users save it.</summary>
         Function File(ParamArray lines As String()) As Stream
-            Return New MemoryStream(Encoding.Default.GetBytes(String.Join(vbCrLf, lines) & vbCrLf))
+            Return New MemoryStream(StandIn.Big5.GetBytes(String.Join(vbCrLf, lines) & vbCrLf))
         End Function
+
+        ''' <summary>An XML upload's declaration: saved in Big5, it names its encoding (XML without one is read as UTF-8).</summary>
+        Public Const Big5Xml As String = "<?xml version=""1.0"" encoding=""Big5""?>"
 
         ''' <summary>The values of one column, as text.</summary>
         Function Column(table As DataTable, name As String) As String()

@@ -78,7 +78,7 @@ Namespace People
             Dim person = "<person><id>C1</id><workid>E9</workid><name>陳</name><engname>Chen</engname><depid>D1</depid><postcode>P1</postcode>" &
                          "<rolecode>R1</rolecode><crkcode>C1</crkcode><arrdate>2024-05-01</arrdate><initialempdate>2024-05-01</initialempdate>" &
                          "<birth>1999-09-09</birth><tel>1</tel><email>c@example.com</email><gender>M</gender></person>"
-            Import(New tranPersonXML(), File("<root>" & person & "</root>"))
+            Import(New tranPersonXML(), File(Big5Xml & "<root>" & person & "</root>"))
             Assert.Equal({"E9"}, Column(Inserted(), "workid"))
         End Sub
     End Class

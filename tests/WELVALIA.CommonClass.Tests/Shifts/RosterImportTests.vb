@@ -20,7 +20,7 @@ Namespace Shifts
         End Sub
 
         Private Shared Function Csv(content As String) As IO.Stream
-            Return New IO.MemoryStream(Text.Encoding.Default.GetBytes(content))
+            Return New IO.MemoryStream(StandIn.Big5.GetBytes(content))
         End Function
 
         ' S01: the roster's days and people reach the checks and the import as the procedures expect
