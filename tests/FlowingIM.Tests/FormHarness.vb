@@ -101,7 +101,12 @@ Public Class FormHarness
 
     ''' <summary>Is the window on the screen? Asks the X server (Mono's Form.Visible stays False after a restore).</summary>
     Public Function OnScreen() As Boolean
-        Return Run("xwininfo", "-id " & Form.Handle.ToInt64()).Contains("Map State: IsViewable")
+        Return OnScreen(Form.Handle.ToInt64().ToString())
+    End Function
+
+    ''' <summary>Is the X window of that id on the screen?</summary>
+    Public Shared Function OnScreen(window As String) As Boolean
+        Return Run("xwininfo", "-id " & window).Contains("Map State: IsViewable")
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

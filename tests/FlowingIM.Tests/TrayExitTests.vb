@@ -14,7 +14,7 @@ Public Class TrayExitTests
                         FormHarness.Pump(Function() Geometry(panel)("WIDTH") >= 20, 10000)
                         If hidden Then
                             FormHarness.Run("xdotool", "windowminimize " & window)
-                            FormHarness.Pump(Function() Not FormHarness.Run("xwininfo", "-id " & window).Contains("IsViewable"))
+                            FormHarness.Pump(Function() Not FormHarness.OnScreen(window))
                         End If
                         Dim g = Geometry(panel)
                         Dim x = g("X") + g("WIDTH") \ 2, y = g("Y") + g("HEIGHT") \ 2
