@@ -70,17 +70,32 @@ End Namespace
 
 Namespace People
     ' P09: the card sync is started from a page (its constructor reads Session("login_uid")) and reads
-    ' openCardData through a SqlConnection of its own, which no setting can turn to the stand-in.
+    ' openCardData through a SqlConnection of its own, which App.config points at the TDS stand-in.
     Public Class CardSyncTests
+        Private Shared database As ServiceStandIn.Tds
+        Private Shared ReadOnly Folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "standin-card")
+
         <Fact>
-        Public Sub CardSyncGoesAsFarAsTheOutsideDatabase()
+        Public Sub CardSyncUpdatesOrInsertsEachCardAccount()
             Host.Reset()
-            Using host As New WebHost("http://localhost/dcard/sync.aspx", "login_uid", 7)
-                Dim sync As New FENREVOCardSync()
-                ' The setting names the stand-in's database, but a SqlConnection only talks to SQL Server.
-                Dim ex = Assert.Throws(Of SqlClient.SqlException)(Sub() sync.SyncCardAccount())
-                Assert.Contains("FENREVOCardSync.SyncCardAccount", ex.StackTrace)
+            Directory.CreateDirectory(Folder)
+            If database Is Nothing Then database = New ServiceStandIn.Tds(14330, Folder)
+            IO.File.WriteAllLines(Path.Combine(Folder, "openCardData.tsv"), {"employeesNo" & vbTab & "cardSerialHex", "E007" & vbTab & "0A1B2C3D", "E008" & vbTab & "0E0F1011", "E999" & vbTab & "DEADBEEF"})
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.PeopleLdap.PeopleLdapUtility_1", "uid INTEGER, workid TEXT", {7, "E007"}, {8, "E008"})
+            StandIn.Rows("dcard", "cardAccount", "crdca_id INTEGER, crdca_uid INTEGER", {31, 7})
+            StandIn.Rows("dcard", "WELVALIA.humanly.FENREVOCardDataSync_2", "crdca_uid INTEGER, id TEXT, uid INTEGER, name TEXT, depname TEXT, eiprc_name TEXT, postid INTEGER, tel TEXT, arrdate DATETIME",
+                         {8, "A8", 8, "李四", "人事室", "人事", 3, "1234", New Date(2020, 3, 1)})
+            Using host As New WebHost("http://localhost/dcard/sync.aspx", "login_uid", 5)
+                Call New FENREVOCardSync().SyncCardAccount()
             End Using
+            ' Uid 7 has an account: only its card number changes, with the session's user as admin.
+            Dim updated = StandIn.Exec("dcard", "SELECT * FROM [WELVALIA.humanly.FENREVOCardDataSync_3]").Rows.Cast(Of DataRow).Single()
+            Assert.Equal({"31", "0A1B2C3D", "5"}, {updated("crdca_id").ToString(), updated("crdca_cardid"), updated("crdca_admin").ToString()})
+            ' Uid 8 has none: one is made from the people data, valid from the arrival date for 100 years; E999 is no one.
+            Dim added = StandIn.Exec("dcard", "SELECT * FROM [WELVALIA.humanly.FENREVOCardDataSync_1]").Rows.Cast(Of DataRow).Single()
+            Assert.Equal({"A8", "8", "0E0F1011", "李四", "人事室", "人事", "3", "1234", "5"},
+                         {added("crdca_idno"), added("crdca_uid").ToString(), added("crdca_cardid"), added("crdca_name"), added("crdca_depname"), added("crdca_title"), added("crdca_postid").ToString(), added("crdca_phone"), added("crdca_admin").ToString()})
+            Assert.Equal({New Date(2020, 3, 1), New Date(2120, 3, 1)}, {CDate(added("crdca_sdate")), CDate(added("crdca_edate"))})
         End Sub
     End Class
 End Namespace
