@@ -49,13 +49,28 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C20: DebugLog writes only when Cron.debug is not "0" (it then asks WMI, which Mono lacks).
+        ' C20: DebugLog writes nothing when Cron.debug is "0".
         <Fact>
         Public Sub DebugLogIsOffWithCronDebugZero()
             Using h As New CronHost()
                 CronUtility.Log("Job", "plain")
                 CronUtility.DebugLog("Job", "debug")
                 Assert.Equal({"plain"}, CronHost.Log("Job"))
+            End Using
+        End Sub
+
+        ' C20: with Cron.debug on, the row starts with the machine's adapters as WMI lists them, then the text.
+        <Fact>
+        Public Sub DebugLogWritesTheMachinesAdapters()
+            Using h As New CronHost("Cron.debug", "1")
+                CronUtility.DebugLog("Job", "debug")
+                Dim m = Regex.Match(CronHost.Log("Job").Single(), "^ServiceMainchineInfo:ip\(([^)]+)\)\|mac\(([0-9A-F]{2}:){5}[0-9A-F]{2}\).*debug$")
+                Assert.True(m.Success, CronHost.Log("Job").Single())
+                ' An address of this machine: a socket can be bound to it.
+                Dim ip = Net.IPAddress.Parse(m.Groups(1).Value)
+                Using s As New Net.Sockets.Socket(ip.AddressFamily, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
+                    s.Bind(New Net.IPEndPoint(ip, 0))
+                End Using
             End Using
         End Sub
 
