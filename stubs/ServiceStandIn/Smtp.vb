@@ -3,34 +3,16 @@ Imports System.Net.Sockets
 ' Stand-in for the mail server: an SMTP listener on 127.0.0.1 that accepts every message (AUTH
 ' LOGIN/PLAIN accepted without a check) and writes each one, as received, to DIR/<n>.eml.
 Public Class Smtp
-    Implements IDisposable
-
-    Private ReadOnly listener As TcpListener
+    Inherits Listener
     Public ReadOnly MailDir As String
 
     Public Sub New(port As Integer, mailDir As String)
+        MyBase.New(port)
         Me.MailDir = mailDir
         Directory.CreateDirectory(mailDir)
-        listener = New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Threading.Thread(AddressOf Listen) With {.IsBackground = True}
-        t.Start()
     End Sub
 
-    Private Sub Listen()
-        Do
-            Dim client As TcpClient
-            Try
-                client = listener.AcceptTcpClient()
-            Catch ex As Exception
-                Return
-            End Try
-            Dim t As New Threading.Thread(Sub() Serve(client)) With {.IsBackground = True}
-            t.Start()
-        Loop
-    End Sub
-
-    Private Sub Serve(client As TcpClient)
+    Protected Overrides Sub Serve(client As TcpClient)
         Using stream As NetworkStream = client.GetStream(), reader As New StreamReader(stream, Encoding.ASCII), writer As New StreamWriter(stream, Encoding.ASCII) With {.NewLine = vbCrLf, .AutoFlush = True}
             writer.WriteLine("220 127.0.0.1 SMTP stand-in")
             Do
@@ -74,9 +56,5 @@ Public Class Smtp
                 End Select
             Loop
         End Using
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        listener.Stop()
     End Sub
 End Class

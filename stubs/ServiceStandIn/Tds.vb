@@ -7,33 +7,15 @@ Imports System.Text.RegularExpressions
 ' DIR/t.tsv (a header line naming the columns, then one row a line), read again on each batch; any
 ' other text gets an error, as there is no SQL engine behind it.
 Public Class Tds
-    Implements IDisposable
-
-    Private ReadOnly listener As TcpListener
+    Inherits Listener
     Private ReadOnly dataDir As String
 
     Public Sub New(port As Integer, dataDir As String)
+        MyBase.New(port)
         Me.dataDir = dataDir
-        listener = New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim t As New Threading.Thread(AddressOf Listen) With {.IsBackground = True}
-        t.Start()
     End Sub
 
-    Private Sub Listen()
-        Do
-            Dim client As TcpClient
-            Try
-                client = listener.AcceptTcpClient()
-            Catch ex As Exception
-                Return
-            End Try
-            Dim t As New Threading.Thread(Sub() Serve(client)) With {.IsBackground = True}
-            t.Start()
-        Loop
-    End Sub
-
-    Private Sub Serve(client As TcpClient)
+    Protected Overrides Sub Serve(client As TcpClient)
         Using stream As NetworkStream = client.GetStream(), owner As TcpClient = client
             Do
                 Dim type As Integer
@@ -161,9 +143,5 @@ Public Class Tds
             id += 1
             If last Then Return
         Loop
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        listener.Stop()
     End Sub
 End Class
