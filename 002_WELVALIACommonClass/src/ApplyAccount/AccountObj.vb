@@ -138,7 +138,7 @@ Namespace ApplyAccount
           Me.Uid = .ExecuteScalar
 
         Catch ex As Exception
-
+          Cron.CronUtility.Log("AccountObj.InsertPeopleLdap Fail", "exception:" & ex.ToString)
           Return -1
         End Try
 
@@ -169,7 +169,8 @@ Namespace ApplyAccount
           End If
         End With
       Catch ex As Exception
-        Cron.CronUtility.Log("AccountObj.InsertEmpAccount Fail", "Account:" & Me.Account.Trim & " exception:" & ex.ToString)
+        Cron.CronUtility.Log("AccountObj.InsertEmpAccount Fail", "Account:" & Me.Account & " exception:" & ex.ToString)
+        DeleteUid()
         Return 0
       End Try
     End Function
@@ -196,6 +197,7 @@ Namespace ApplyAccount
     Dim CheckResultValue As AccountCheckResults = AccountCheckResults.OK
 
     Public Function Check() As AccountCheckResults
+      CheckResultValue = AccountCheckResults.OK
       If IsAccountExist() Then
         CheckResultValue = AccountCheckResults.AccountExist
       End If

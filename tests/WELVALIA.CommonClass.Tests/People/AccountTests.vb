@@ -34,6 +34,8 @@ Namespace People
             Dim bob As New AccountObj() With {.Account = "bob"}
             Assert.Equal(AccountObj.AccountCheckResults.AccountExist, bob.Check())
             Assert.Equal("帳號已存在!", bob.CheckResult())
+            bob.Account = "dan"
+            Assert.Equal(AccountObj.AccountCheckResults.OK, bob.Check())   ' a check again after the name changed
             ' An account the procedure does not take removes the person just inserted.
             Dim carl As New AccountObj() With {.Uid = 8, .Account = "carl", .Password = "x"}
             Assert.Equal(0, carl.InsertEmpAcount())
