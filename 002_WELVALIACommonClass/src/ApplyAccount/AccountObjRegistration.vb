@@ -404,9 +404,9 @@ Namespace ApplyAccount
             db.CommandType = CommandType.StoredProcedure
             db.ParametersAdd("@__crdca_idno", Id)
             db.ParametersAdd("@__crdca_uid", Uid)
-            ' The card id is Id without its first character, whatever the second character is;
-            ' GetCardid is not used here. An empty Id throws ArgumentOutOfRangeException.
-            db.ParametersAdd("@__crdca_cardid", Id.Substring(1))
+            ' The card id comes from GetCardid, as in InsertBatchCardAccount. An Id shorter than
+            ' two characters throws ArgumentOutOfRangeException.
+            db.ParametersAdd("@__crdca_cardid", GetCardid(Id))
             db.ParametersAdd("@__crdca_name", Name)
             db.ParametersAdd("@__crdca_depname", "")
             db.ParametersAdd("@__crdca_title", "")
@@ -423,7 +423,7 @@ Namespace ApplyAccount
 
         ''' <summary>
         ''' Creates or replaces a card account for batch loading. Unlike InsertCardAccount, it sends
-        ''' PostId and Tel and derives the card id through GetCardid.
+        ''' PostId and Tel.
         ''' </summary>
         Public Function InsertBatchCardAccount() As Integer
             Dim db As GenericDb = GenericDb.GetDbInstance
