@@ -269,12 +269,12 @@ Public MustInherit Class CardLogProcessorBase
         db.ParametersAdd("@__pmoutps", HumNoteDetail.PmOutPs)
         db.ParametersAdd("@__abnormalstatus", 0)
 
-        ' If the write throws, the error is not rethrown and the abnormal status is not
+        ' If the write throws, the error is rethrown and the abnormal status is not
         ' recomputed.
         Try
             db.ExecuteNonQuery()
         Catch ex As System.Exception
-            Return
+            Throw
         End Try
         UpdateAbnormalStatus()
     End Sub
