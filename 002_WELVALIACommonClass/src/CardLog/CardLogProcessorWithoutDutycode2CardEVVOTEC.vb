@@ -39,10 +39,10 @@ Public Class CardLogProcessorWithoutDutycode2CardEVVOTEC : Inherits CardLogProce
         Return False
     End Function
     ''' <summary>
-    ''' Shadows hides the base method, so calls through a base-typed reference still run the base
+    ''' Overrides the base method, so calls through a base-typed reference run this
     ''' version.
     ''' </summary>
-    Protected Overridable Shadows Function AmetTest(ByVal row As DataRow) As Boolean
+    Protected Overrides Function AmetTest(ByVal row As DataRow) As Boolean
         If Not cardnum.NeedAmet And cardnum.IsHumClasssetCardNumEnable Then Return False
         If p_AttendAmet.IsClosed Then Return False
 
@@ -59,7 +59,7 @@ Public Class CardLogProcessorWithoutDutycode2CardEVVOTEC : Inherits CardLogProce
         Return False
     End Function
 
-    Protected Overridable Shadows Function PmstTest(ByVal row As DataRow) As Boolean
+    Protected Overrides Function PmstTest(ByVal row As DataRow) As Boolean
         If Not cardnum.NeedPmst And cardnum.IsHumClasssetCardNumEnable Then Return False
         If p_AttendPmst.IsClosed Then Return False
 
@@ -101,7 +101,7 @@ Public Class CardLogProcessorWithoutDutycode2CardEVVOTEC : Inherits CardLogProce
         '第三個條件且有上班卡且下班簽到時間大於上班的簽到時間
         If Not p_AttendAmst.HasValue And CardlogNumber > 1 Then
             EZFn.DeBugWrite("CardLogProcessorWithoutDutycode" & ".PmetTest" & ".p_AttendAmst.HasValue = False(沒有上班簽到，下班簽退就不用抓了。)")
-            Return True
+            Return False
         ElseIf Date.Compare(GetSigntime(row), p_AttendPmet.Datetime) > 0 And CardlogNumber > 1 Then
             Return True
         Else
