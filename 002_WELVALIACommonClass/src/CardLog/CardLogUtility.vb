@@ -220,8 +220,8 @@ Namespace CardLog
 
         ''' <summary>
         ''' Leave minutes for shifts whose segments may pass midnight. Every point is built on the
-        ''' current date, not on a date argument. addday shifts the leave start, and a same-day end,
-        ''' by whole days relative to the shift. The result is capped at DayMins.
+        ''' current date, not on a date argument. addday shifts the leave start and end by whole days
+        ''' relative to the shift. The result is capped at DayMins.
         ''' </summary>
         Public Shared Function GetDayMinutes_cross(ByVal ifHoliday As Boolean, ByVal starttime As String, ByVal endtime As String, ByVal class_info As IHumClassset, ByVal haveHol As Boolean, Optional ByVal addday As Integer = 0) As Integer
             Cron.CronUtility.DebugLog("CardLogUtility.GetDayMinutes_ifHoliday = ", ifHoliday.ToString())
@@ -289,10 +289,10 @@ Namespace CardLog
             Dim end_dt As DateTime
 
             ' Leave whose end time is earlier than its start is treated as ending on the day after
-            ' the base date.
+            ' its start.
             If TimeSpan.Parse(starttime).CompareTo(TimeSpan.Parse(endtime)) > 0 Then
                 '跨夜請假
-                end_dt = todayDate.AddDays(1).Date.Add(TimeSpan.Parse(endtime))
+                end_dt = todayDate.AddDays(addday + 1).Date.Add(TimeSpan.Parse(endtime))
             Else
                 end_dt = todayDate.AddDays(addday).Date.Add(TimeSpan.Parse(endtime))
             End If
@@ -309,7 +309,9 @@ Namespace CardLog
                     isAddMidRestTime = False
                 Else
                     '請假結束時間不在下午時段內才加計休息時間
-                    isAddMidRestTime = Not TimeCalculate.DatetimeBetween(end_dt, todayDate.Add(TimeSpan.Parse(class_info.CNtpmstSpan.ToString())), todayDate.Add(TimeSpan.Parse(class_info.CNtpmetSpan.ToString())))
+                    Dim pmetDate As DateTime = todayDate
+                    If TimeSpan.Parse(class_info.CNtamstSpan.ToString()).CompareTo(TimeSpan.Parse(class_info.CNtpmetSpan.ToString())) > 0 Then pmetDate = todayDate.AddDays(1)
+                    isAddMidRestTime = Not TimeCalculate.DatetimeBetween(end_dt, after_sdt, pmetDate.Add(TimeSpan.Parse(class_info.CNtpmetSpan.ToString())))
                 End If
                 WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("isAddMidRestTime=" & isAddMidRestTime)
                 If Not isAddMidRestTime Then
