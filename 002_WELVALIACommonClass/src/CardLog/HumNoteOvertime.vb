@@ -182,7 +182,7 @@ Public Class HumNoteOvertime
                 If Param.Current.Application("OverAppl.EatFlag") = "0" Then
                     checkHour = Overtime.OvertimeUtility.RoundToAddatUnit(Math.Min(ApplyMins, Me.Addt), Uid, Vaid)
                 Else
-                    checkHour = Overtime.OvertimeUtility.RoundToAddatUnit(Math.Min(ApplyMins, Me.Addt - EatTime), Uid, Vaid)
+                    checkHour = Overtime.OvertimeUtility.RoundToAddatUnit(Math.Max(Math.Min(ApplyMins, Me.Addt - EatTime), 0), Uid, Vaid)
                 End If
                 Utility.EZFn.DeBugWrite("checkHour=" & checkHour)
                 If Param.Current.Application("OverAppl.LateLeaveEarlyCheck") = "0" Then

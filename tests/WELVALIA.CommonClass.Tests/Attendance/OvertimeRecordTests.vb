@@ -140,6 +140,7 @@ Namespace Attendance
         <InlineData("19:10", 0, "", "130/120")>
         <InlineData("19:10", 0, "OverAppl.LateLeaveEarlyCheck=1", "130/90")>
         <InlineData("19:40", 60, "OverAppl.EatFlag=1", "160/90")>
+        <InlineData("17:10", 60, "OverAppl.EatFlag=1", "10/0")>      ' a meal longer than the minutes worked grants nothing, not less
         <InlineData("19:40", 0, "OvertimeAddatBase.Orgaznize=BRATAREX", "160/0")>
         Public Sub TheGrantFollowsTheOvertimeRules(pmet As String, meal As Integer, setting As String, minutes As String)
             OvertimeDay(If(setting = "", {}, setting.Split("="c)), pmet:=pmet, meal:=meal)
