@@ -192,7 +192,9 @@ Namespace CardLog
 
             ' Called for its side effect of filling RangeCardlogDt, whose row 0 the lines below
             ' read.
-            RangeCardLog(1)
+            If RangeCardLog(1).Rows.Count = 0 Then
+                Return False
+            End If
             EZFn.DeBugWrite("TotalminSignt:" & RangeCardlogDt.Rows(0)("TotalminSignt"))
             EZFn.DeBugWrite("TotalmaxSignt:" & RangeCardlogDt.Rows(0)("TotalmaxSignt"))
             EZFn.DeBugWrite("FrontminSignt:" & RangeCardlogDt.Rows(0)("FrontminSignt"))
@@ -205,7 +207,7 @@ Namespace CardLog
             ' RangeCardLog() runs again here with type 0 and replaces RangeCardlogDt, so this
             ' comparison and AftermaxSignt read the type-0 result. Equal earliest and latest times
             ' mean one distinct swipe, which fails.
-            If RangeCardLog().Rows.Count > 0 And RangeCardlogDt.Rows(0)("TotalminSignt") <> RangeCardlogDt.Rows(0)("TotalmaxSignt") Then
+            If RangeCardLog().Rows.Count > 0 AndAlso RangeCardlogDt.Rows(0)("TotalminSignt") <> RangeCardlogDt.Rows(0)("TotalmaxSignt") Then
                 OverTimeObject.OutDatetimeObject.SetValue(CType(RangeCardlogDt.Rows(0)("AftermaxSignt"), DateTime), "0")
             Else
                 EZFn.DeBugWrite("當日未有二筆刷卡紀錄,不用算了")
@@ -337,12 +339,13 @@ Namespace CardLog
                 While ts < newEntry.EdatetimeTimeSpan And cnt < inps
                     If EntreisTimeStampValue.Contains(ts) = False Then
                         cnt += 1
+                        EntreisTimeStampValue.Add(ts)
                     End If
                     Dim ts_plus As New TimeSpan(0, 1, 0)
                     ts = ts.Add(ts_plus)
                 End While
                 newEntry.Edatetime = newEntry.Sdatetime.AddMinutes(cnt)
-                AddEntry(newEntry)
+                EntriesValue.Add(newEntry)
                 Return cnt
             End Get
         End Property
@@ -375,15 +378,14 @@ Namespace CardLog
         End Property
         Public ReadOnly Property SdatetimeTimeSpan As TimeSpan
             Get
-                ' Keeps day of month, hour and minute only: seconds drop, month and year are
-                ' ignored, and a range crossing a month end has an end span below its start and
-                ' covers no minutes.
-                Return New TimeSpan(Me.Sdatetime.Day, Me.Sdatetime.Hour, Me.Sdatetime.Minute, 0)
+                ' Keeps whole minutes only: seconds drop, and the span counts from the start of
+                ' the calendar, so a range crossing a month end keeps its end above its start.
+                Return New TimeSpan(Me.Sdatetime.Ticks - Me.Sdatetime.Ticks Mod TimeSpan.TicksPerMinute)
             End Get
         End Property
         Public ReadOnly Property EdatetimeTimeSpan As TimeSpan
             Get
-                Return New TimeSpan(Me.Edatetime.Day, Me.Edatetime.Hour, Me.Edatetime.Minute, 0)
+                Return New TimeSpan(Me.Edatetime.Ticks - Me.Edatetime.Ticks Mod TimeSpan.TicksPerMinute)
             End Get
         End Property
     End Class

@@ -35,7 +35,9 @@ Namespace CardLog
             Dim signRage As Integer = 1
 
             ' Type 1 uses the vacation range hours for the first query.
-            RangeCardLog(signRage)
+            If RangeCardLog(signRage).Rows.Count = 0 Then
+                Return False
+            End If
             Utility.EZFn.DeBugWrite("TotalminSignt:" & RangeCardlogDt.Rows(0)("TotalminSignt"))
             Utility.EZFn.DeBugWrite("TotalmaxSignt:" & RangeCardlogDt.Rows(0)("TotalmaxSignt"))
             Utility.EZFn.DeBugWrite("FrontminSignt:" & RangeCardlogDt.Rows(0)("FrontminSignt"))
