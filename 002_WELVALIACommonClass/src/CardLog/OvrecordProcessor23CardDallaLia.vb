@@ -50,7 +50,7 @@ Namespace CardLog
             ' RangeCardLog(0) reruns the query with the normal range and replaces RangeCardlogDt.
             ' So the check and the clock-out below read that result, not the one used for the
             ' clock-in. At least two punches at different times are required.
-            If RangeCardLog(0).Rows.Count > 0 And RangeCardlogDt.Rows(0)("TotalminSignt") <> RangeCardlogDt.Rows(0)("TotalmaxSignt") Then
+            If RangeCardLog(0).Rows.Count > 0 AndAlso RangeCardlogDt.Rows(0)("TotalminSignt") <> RangeCardlogDt.Rows(0)("TotalmaxSignt") Then
                 OverTimeObject.OutDatetimeObject.SetValue(CDate(RangeCardlogDt.Rows(0)("AftermaxSignt")), "0")
             Else
                 Utility.EZFn.DeBugWrite("當日未有二筆刷卡紀錄,不用算了")
