@@ -243,17 +243,21 @@ Namespace CardLog
                         Utility.EZFn.DeBugWrite("p_Classset.PmetDatetime.AddHours(-1):" & p_Classset.PmetDatetime.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
                         ' For leave type 5, the punch search starts one hour before the shift end,
                         ' e.g. shift end 18:00 searches from 17:00. Other types search from the
-                        ' leave end.
+                        ' leave end, or from the shift end when there is no leave end.
                         Select Case strVaid
                             Case "5"
                                 signFirstTime = GetPmetSingFirstTime(p_Classset.PmetDatetime.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss"))
                             Case Else
-                                signFirstTime = GetPmetSingFirstTime(strNoteEdateTime)
+                                If strNoteEdateTime = "" Then
+                                    signFirstTime = GetPmetSingFirstTime(p_Classset.PmetDatetime.ToString("yyyy-MM-dd HH:mm:ss"))
+                                Else
+                                    signFirstTime = GetPmetSingFirstTime(strNoteEdateTime)
+                                End If
 
                         End Select
 
                     Else
-                        If (System.DateTime.Parse(strNoteEdateTime) < p_Classset.PmetDatetime) Then
+                        If (strNoteEdateTime = "" OrElse System.DateTime.Parse(strNoteEdateTime) < p_Classset.PmetDatetime) Then
                             signFirstTime = p_Classset.PmetDatetime
                         Else
                             signFirstTime = GetPmetSingFirstTime(p_Classset.PmetDatetime.ToString("yyyy-MM-dd HH:mm:ss"))
@@ -290,9 +294,9 @@ Namespace CardLog
                 DebugPrint("__inObj.Datetime：" & __inObj.Datetime)
 
 
-                ' Years up to 1900 count as "no value". The first four characters are the year
-                ' only when the current culture formats dates year first.
-                If Integer.Parse(__inObj.Datetime.ToString.Substring(0, 4)) > 1900 Then
+                ' Years up to 1900 count as "no value". The year is read from the date value
+                ' itself.
+                If __inObj.Datetime.Year > 1900 Then
                     ' A level of "-1" turns off the fsu time limit.
                     If FsuInstordLevel <> "-1" Then
                         Dim fTime As DateTime = FsuTime
@@ -313,7 +317,7 @@ Namespace CardLog
                     DebugPrint("__inObj.Datetime：" & __inObj.Datetime)
 
                     ' The clock-in is never earlier than the applied overtime start.
-                    If Integer.Parse(__inObj.Datetime.ToString.Substring(0, 4)) > 1900 AndAlso OverTimeObject.Sdatetime > __inObj.Datetime Then
+                    If __inObj.Datetime.Year > 1900 AndAlso OverTimeObject.Sdatetime > __inObj.Datetime Then
                         __inObj.Datetime = OverTimeObject.Sdatetime
                     End If
                 End If
@@ -396,7 +400,7 @@ Namespace CardLog
                     End If
 
                     Utility.EZFn.DeBugWrite("eDate=" & eDate)
-                    OverTimeObject.OutDatetimeObject.SetValue(Wkrecord.Pmet, "")
+                    OverTimeObject.OutDatetimeObject.SetValue(eDate, "")
                 Else
                     ' 下的班不是在晚上,設剛好結束
                     OverTimeObject.OutDatetimeObject.SetValue(OverTimeObject.Edatetime, "")
