@@ -68,7 +68,7 @@ Namespace CardLog
                 End If
 
                 '到勤率計算完是否比檢查時間大
-                If FsuInstordLevel <> "-1" Then
+                If FsuInstordLevel <> "-1" AndAlso __inObj.HasValue Then
                     Dim fTime As Date = FsuTime
                     If __inObj.Datetime < FsuTime Then
                         __inObj.Datetime = FsuTime
@@ -134,10 +134,11 @@ Namespace CardLog
                 OverTimeObject.InDatetimeObject.SetValue(inObj)
 
                 ' The out-time is only set when a start time exists. It is left empty only when
-                ' Sdatetime is at or after the evening swipe; otherwise it is the evening swipe.
+                ' Sdatetime is at or after the evening swipe; otherwise it is the evening swipe,
+                ' capped at Edatetime.
                 If inObj.HasValue Then
                     If Wkrecord.Pmet >= OverTimeObject.Edatetime Then
-                        OverTimeObject.OutDatetimeObject.SetValue(Wkrecord.Pmet, Wkrecord.PmetSeat)
+                        OverTimeObject.OutDatetimeObject.SetValue(OverTimeObject.Edatetime, Wkrecord.PmetSeat)
                     ElseIf OverTimeObject.Sdatetime >= Wkrecord.Pmet Then
                         OverTimeObject.OutDatetimeObject.SetValue(New DatetimeObject)
                     Else

@@ -377,7 +377,7 @@ Namespace CardLog
                 If inObj.HasValue Then
 
                     If Wkrecord.Pmet >= OverTimeObject.Edatetime Then
-                        OverTimeObject.OutDatetimeObject.SetValue(Wkrecord.Pmet, Wkrecord.PmetSeat)
+                        OverTimeObject.OutDatetimeObject.SetValue(OverTimeObject.Edatetime, Wkrecord.PmetSeat)
                     ElseIf OverTimeObject.Sdatetime >= Wkrecord.Pmet Then
                         OverTimeObject.OutDatetimeObject.SetValue(New DatetimeObject)
                     Else
