@@ -111,14 +111,14 @@ Public Class OvrecordProcessor2_Ellatec
     End Property
 
     ''' <summary>
-    ''' Keeps the latest humnd_sdatetime among leave of types "4|5" overlapping the sign start to
+    ''' Keeps the earliest humnd_sdatetime among leave of types "4|5" overlapping the sign start to
     ''' the shift start. Returns NullDateTime when there are no rows.
     ''' </summary>
     Protected Function GethumndSdatetimeMin() As DateTime
         Dim overlapDt As DataTable = Utility.ProcessUtility.OverlapVacation(Wkrecord.Uid, p_Classset.AmstSignStartDatetime, p_Classset.AmstDatetime, "4|5")
         Dim humndSdatetime As DateTime = Utility.TimeCalculate.NullDateTime
         For Each row As DataRow In overlapDt.Rows
-            If row.Item("humnd_sdatetime") > humndSdatetime Then
+            If humndSdatetime = Utility.TimeCalculate.NullDateTime OrElse CType(row.Item("humnd_sdatetime"), DateTime) < humndSdatetime Then
                 humndSdatetime = CType(row.Item("humnd_sdatetime"), DateTime)
             End If
         Next
