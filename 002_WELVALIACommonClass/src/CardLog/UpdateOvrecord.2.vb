@@ -167,7 +167,7 @@ Namespace CardLog
             gdb.CommandText = "select humnt_vaid,humnt_uid,humnt_sd,humnt_ed,humnt_flag,humnt_sdatetime,humnt_edatetime,humnt_from from humanly.dbo.hum_note where humnt_id=@noteid"
             gdb.ParametersAdd("@noteid", Noteid)
             Dim dt As DataTable = gdb.GetDataTable("")
-            ' Any failure, including a missing note row, returns 0 paid minutes without logging.
+            ' Any failure, including a missing note row, is logged and returns 0 paid minutes.
             Try
                 Dim iVaid, iUid As Integer
                 Dim Sd, Ed As String
@@ -204,7 +204,7 @@ Namespace CardLog
                 ' For vaid 1, type 2 paid minutes from this month are removed from the month total
                 ' before the limit is applied.
                 If iVaid = "1" Then
-                    Dim iPrjMonUsed As Integer = New OvertimeApplied(iUid, 2, New DateTime(d.Year, d.Month, 2), New DateTime(d.Year, d.Month, DateTime.DaysInMonth(d.Year, d.Month)), False).ApplyMinsMoney
+                    Dim iPrjMonUsed As Integer = New OvertimeApplied(iUid, 2, New DateTime(d.Year, d.Month, 1), New DateTime(d.Year, d.Month, DateTime.DaysInMonth(d.Year, d.Month)), False).ApplyMinsMoney
                     EZFn.DeBugWrite("iPrjMonUsed = " & iPrjMonUsed)
                     iMonApplied = iMonApplied - iPrjMonUsed
                 End If
@@ -226,6 +226,7 @@ Namespace CardLog
                 EZFn.DeBugWrite("Ed:" & Ed)
             Catch ex As Exception
 
+                EZFn.DeBugWrite(" GetAddmt(" & Noteid & "," & Addat & ")" & ex.ToString)
             End Try
             Return iAddmt
         End Function
