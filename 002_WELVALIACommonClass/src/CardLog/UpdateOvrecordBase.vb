@@ -9,6 +9,7 @@ Namespace CardLog
     Public MustInherit Class UpdateOvrecordBase
 
         Public Shared Function UpdateOvertime(ByVal obj As HumNoteOvertime) As Integer
+            SyncLock Ht
             If Not Ht.Contains(obj.Flag) Then
                 Dim tp As Type
                 Try
@@ -20,12 +21,14 @@ Namespace CardLog
                 End Try
                 Ht.Add(obj.Flag, Activator.CreateInstance(tp))
             End If
+            End SyncLock
             ' Every call with the same key reuses this one instance.
             Dim instance As UpdateOvrecordBase = Ht(obj.Flag)
             Return instance.Update(obj)
         End Function
 
         Public Shared Function UpdateOvertime(ByVal obj As HumNoteOvertime, ByVal updateOvrecordType As String) As Integer
+            SyncLock Ht
             If Not Ht.Contains(updateOvrecordType) Then
                 Dim tp As Type
                 Try
@@ -35,6 +38,7 @@ Namespace CardLog
                 End Try
                 Ht.Add(updateOvrecordType, Activator.CreateInstance(tp))
             End If
+            End SyncLock
             Dim instance As UpdateOvrecordBase = Ht(updateOvrecordType)
             Return instance.Update(obj)
         End Function
