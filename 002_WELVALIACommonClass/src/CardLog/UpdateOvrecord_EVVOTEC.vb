@@ -204,7 +204,7 @@ Public Class UpdateOvrecord_EVVOTEC
 
             ' Paid minutes follow the approved result only when they matched the original approved
             ' minutes. Otherwise the applied figure is kept and capped in Update.
-            If iAddmt = obj.Addat Then iAddmt = Math.Truncate(iReault / 60) * 60
+            If iAddmt = obj.Addat Then iAddmt = Math.Truncate(Math.Max(iReault, 0) / 60) * 60
 
             Return IIf(iReault < 0, 0, iReault)
         Else
@@ -288,7 +288,7 @@ Public Class UpdateOvrecord_EVVOTEC
             Dim iHolidayReault As Integer = Math.Min(Math.Min(iHolidayDayHr, applyhr), Math.Min(iHolidayMonthHr - iHoliday, applyhr))
             EZFn.DeBugWrite("計算後的最後核發假日時數=" & iHolidayReault)
 
-            If iAddmt = obj.Addat Then iAddmt = Math.Truncate(iHolidayReault / 60) * 60
+            If iAddmt = obj.Addat Then iAddmt = Math.Truncate(Math.Max(iHolidayReault, 0) / 60) * 60
 
             Return IIf(iHolidayReault < 0, 0, iHolidayReault)
         End If
