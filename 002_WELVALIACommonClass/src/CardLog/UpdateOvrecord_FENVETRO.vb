@@ -23,9 +23,9 @@ Namespace CardLog
             Dim iMinAddt As Integer = Math.Min(obj.Addt, obj.ApplyMins)
             iAddat = GetAddat(obj)
             Dim iCappedAddat As Integer = Math.Min(iMinAddt, iAddat)
-            ' Paid minutes are capped by GetAddat's result, not by iCappedAddat; e.g. Addt 300,
-            ' ApplyMins 240, GetAddat 270 and Addmt 300 give addat 240 and addmt 270.
-            iAddmt = Math.Min(obj.Addmt, iAddat)
+            ' Paid minutes are capped by iCappedAddat; e.g. Addt 300,
+            ' ApplyMins 240, GetAddat 270 and Addmt 300 give addat 240 and addmt 240.
+            iAddmt = Math.Min(obj.Addmt, iCappedAddat)
             ' addt goes to the database unchanged; only addat and addmt are capped.
             oDb.ParametersAdd("@__addt", obj.Addt)
             oDb.ParametersAdd("@__addat", iCappedAddat)
