@@ -57,9 +57,8 @@ Public Class UpdateOvrecord_RALMEDEX
         db.CommandText = "select humnt_allow from hum_note where humnt_id=@__noteid"
         db.ParametersAdd("@__noteid", noteid)
         Dim dt = db.GetDataTable("")
-        If dt.Rows.Count > 0 Then
-            ' A null humnt_allow becomes an empty string here, which Integer.Parse rejects with an
-            ' exception.
+        If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0)("humnt_allow")) Then
+            ' A null humnt_allow falls through to 0, which means no cap.
             Return Integer.Parse(dt.Rows(0)("humnt_allow").ToString)
         End If
         Return 0
