@@ -54,8 +54,8 @@ Public Class UpdateOvrecord_ZALVIRIO
             Utility.EZFn.DeBugWrite("當天已核發加班時數oa.ApplyMins=" & oaItem.ApplyMins)
             Utility.EZFn.DeBugWrite("核發加班時數obj.Addat=" & obj.Addat)
             ' Example: 480 scheduled and 120 already applied leave 120, so Addat 180 becomes 120.
-            ' Nothing floors this result at 0.
-            Dim aa = Math.Min(720 - GetInps(obj) - oaItem.ApplyMins, obj.Addat)
+            ' The result is floored at 0.
+            Dim aa = Math.Max(0, Math.Min(720 - GetInps(obj) - oaItem.ApplyMins, obj.Addat))
             Utility.EZFn.DeBugWrite("Min((12-工時-當天已核發的時數),核發加班時數obj.Addat)=" & aa)
             Return aa
         End If
