@@ -33,14 +33,15 @@ Public Class ImportModeDeptZALVIRIO
     End Sub
     ''' <summary>
     ''' Sends the whole roster XML in one procedure call, passing the given admin. It returns True
-    ''' when no result row has err_code &gt; 0.
+    ''' when the procedure answers and no result row has err_code &gt; 0.
     ''' </summary>
     Public Overloads Function Import(ByVal admin As Integer) As Boolean
         Dim IsImportingCrash As Boolean = True
 
         PImportResult = ImportModeDeptZALVIRIO_3(p_XmlParameter.InnerXml, CardNumFrom, admin)
-        ' Errors must be counted before ImportIniitial clears the cached counts.
-        IsImportingCrash = Me.HaveImportError
+        Me.ImportIniitial()
+        ' The cached counts are cleared first, so errors are counted from the result just stored.
+        IsImportingCrash = PImportResult Is Nothing OrElse Me.HaveImportError
         ' This runs even when the import reported errors. Its Boolean result and any failure
         ' inside it do not change the return value.
         Updatewrecord()
@@ -54,7 +55,8 @@ Public Class ImportModeDeptZALVIRIO
 
         ' Passing -1 here is the same as the optional default of ImportModeDeptZALVIRIO_3.
         PImportResult = ImportModeDeptZALVIRIO_3(p_XmlParameter.InnerXml, CardNumFrom, -1)
-        IsImportingCrash = Me.HaveImportError
+        Me.ImportIniitial()
+        IsImportingCrash = PImportResult Is Nothing OrElse Me.HaveImportError
         Updatewrecord()
         Me.ImportIniitial()
         Return Not IsImportingCrash
@@ -241,10 +243,11 @@ Public Class ImportModeDeptZALVIRIO
     End Function
     Private Function Updatewrecord() As Boolean
         Dim dt As DataTable = GetUidDatePairByFile(p_XmlParameter)
+        If dt Is Nothing Then Return False
         Try
             If dt IsNot Nothing Then
                 ' The first failing row stops the loop and returns False, but rows already passed
-                ' to Cardlog2Humwr stay processed. A Nothing table returns True.
+                ' to Cardlog2Humwr stay processed. A Nothing table returns False.
                 For Each row As DataRow In dt.Rows
                     Dim uid As Integer = -1
                     Dim errdate As Date = Nothing

@@ -94,6 +94,20 @@ Namespace Shifts
             Assert.True(roster.Import(5))
         End Sub
 
+        ' S01, ZALVIRIO: importing the same roster again after its counts were read is judged on the
+        ' new answer, not on the counts of the first one.
+        <Fact>
+        Public Sub ZalvirioReimportIsJudgedOnItsOwnAnswer()
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.ClasssetArrange.ImportModeDeptZALVIRIO_3", "err_code INTEGER, msg TEXT, admin INTEGER", {3, "無此班別", 5})
+            Dim roster = CType(ImportModeDeptZALVIRIO.GetInstance(2026, 2), ImportModeDeptZALVIRIO)
+            Assert.True(roster.Load(Csv(RosterFile), 1))
+            Assert.False(roster.Import(5))
+            Assert.Equal(1, roster.CountImportError)
+            StandIn.Exec("humanly", "delete from [WELVALIA.CommonClass.ClasssetArrange.ImportModeDeptZALVIRIO_3]")
+            Assert.True(roster.Import(5))
+            Assert.Equal(0, roster.CountImportError)
+        End Sub
+
         ' S02: a roster manager's department rows and root dn.
         <Fact>
         Public Sub ManagerDataAndRootDn()
