@@ -6,20 +6,39 @@ Imports System.Net.Sockets
 
 Namespace System.Management
     Public Class ManagementObjectSearcher
+        Implements IDisposable
+
         Private ReadOnly query As String
 
         Public Sub New(queryString As String)
             query = queryString
         End Sub
 
-        Public Function [Get]() As IEnumerable(Of ManagementObject)
+        Public Function [Get]() As ManagementObjectCollection
             If Not query.Trim().ToLowerInvariant().EndsWith(" from win32_networkadapterconfiguration") Then
                 Throw New NotSupportedException("WMI stand-in: only win32_networkadapterconfiguration is answered, not " & query)
             End If
-            Return NetworkInterface.GetAllNetworkInterfaces().
+            Return New ManagementObjectCollection(NetworkInterface.GetAllNetworkInterfaces().
                 Where(Function(a) a.NetworkInterfaceType <> NetworkInterfaceType.Loopback).
-                Select(Function(a) New ManagementObject(a)).ToList()
+                Select(Function(a) New ManagementObject(a)).ToList())
         End Function
+
+        ''' <summary>Holds nothing to release: the adapters are read when Get is called.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    ''' <summary>The adapters that one Get returned.</summary>
+    Public Class ManagementObjectCollection
+        Inherits ObjectModel.ReadOnlyCollection(Of ManagementObject)
+        Implements IDisposable
+
+        Friend Sub New(items As IList(Of ManagementObject))
+            MyBase.New(items)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>One adapter's configuration: ipenabled, ipaddress (IPv4 first) and macaddress (00:1A:2B:3C:4D:5E).</summary>

@@ -49,19 +49,22 @@ Public Class CronUtility
     End Sub
     Public Shared Function GetServiceMachineInfo() As String
         ' This WMI query runs on every DebugLog call.
-        Dim mc As New System.Management.ManagementObjectSearcher("select * from win32_networkadapterconfiguration")
+        Using mc As New System.Management.ManagementObjectSearcher("select * from win32_networkadapterconfiguration")
         Dim mo As System.Management.ManagementObject
         Dim builder As New System.Text.StringBuilder
 
-        For Each mo In mc.Get
+        Using moc As System.Management.ManagementObjectCollection = mc.Get
+        For Each mo In moc
             ' Only IP-enabled adapters are listed, and only the first address of each. Entries are
             ' joined with no separator. The result is empty when no adapter is enabled.
             If CBool(mo("ipenabled")) Then
                 builder.Append("ip(" & mo("ipaddress")(0) & ")|mac(" & mo("macaddress") & ")")
             End If
         Next
+        End Using
 
         Return builder.ToString
+        End Using
     End Function
 End Class
 End Namespace
