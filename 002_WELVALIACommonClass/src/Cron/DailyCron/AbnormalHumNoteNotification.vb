@@ -82,6 +82,7 @@ Namespace Cron.DailyCron
             Try
                 tpl = StringTemplated.GetSystemTpl(templateName, Lang)
             Catch ex As Exception
+                CronUtility.Log(Me.GetType.ToString, " templateName = " & templateName & " Lang = " & Lang & " ex.ToString = " & ex.ToString & " ex.StackTrace = " & ex.StackTrace)
                 ' If the system template lookup throws, the template is loaded from a fixed local
                 ' folder with an empty language.
                 tpl = StringTemplated.FromFile("C:\Code\Project\Cron\Tpl", "AnormalHumWkrecordNotification", "")
