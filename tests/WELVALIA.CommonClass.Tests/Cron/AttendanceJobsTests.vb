@@ -35,7 +35,7 @@ Namespace CronJobs
                 New Object() {3, Today.Day = 1, Today.AddMonths(-1).ToString(F) & " ~ " & y.ToString(F), Today.AddMonths(-1).ToString("MM/dd") & "-" & y.ToString("MM/dd")},
                 New Object() {4, Today.Day = 1 AndAlso Today.Month = 1, Today.AddYears(-1).ToString(F) & " ~ " & y.ToString(F), Today.AddYears(-1).ToString("MM/dd") & "-" & y.ToString("MM/dd")},
                 New Object() {5, True, "", ""},
-                New Object() {6, True, Today.Year & "-01-01 ~ " & y.ToString(F), "01/01-" & y.ToString("MM/dd")},
+                New Object() {6, True, y.Year & "-01-01 ~ " & y.ToString(F), "01/01-" & y.ToString("MM/dd")},
                 New Object() {9, True, "", ""}}
             For Each e In expected
                 Assert.Equal(e.Skip(1).ToArray(), New Probe().Check(CInt(e(0))))

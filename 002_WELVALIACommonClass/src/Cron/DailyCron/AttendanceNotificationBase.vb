@@ -104,8 +104,8 @@ Public Class AttendanceNotificationBase
             Case NoticePeriod.Year
                 Return Now.AddYears(-1).ToString("yyyy-MM-dd") + " ~ " + Now.AddDays(-1).ToString("yyyy-MM-dd")
             Case NoticePeriod.YearSum
-                ' The "01-01" in the format is copied literally, so only the year comes from Now.
-                Return Now.ToString("yyyy-01-01") + " ~ " + Now.AddDays(-1).ToString("yyyy-MM-dd")
+                ' The "01-01" in the format is copied literally, so only the year comes from yesterday.
+                Return Now.AddDays(-1).ToString("yyyy-01-01") + " ~ " + Now.AddDays(-1).ToString("yyyy-MM-dd")
             Case Else
                 Return ""
         End Select

@@ -187,13 +187,13 @@ Namespace Cron.DailyCron
                 m_PeriodTable.Add(NoticePeriod.Month, Date.Today.AddMonths(-1))
                 m_PeriodTable.Add(NoticePeriod.Year, Date.Today.AddYears(-1))
                 m_PeriodTable.Add(NoticePeriod.Yesterday, Date.Today.AddDays(-2))
-                m_PeriodTable.Add(NoticePeriod.YearSum, Date.Today.ToString("yyyy-01-01"))
+                m_PeriodTable.Add(NoticePeriod.YearSum, Date.Today.AddDays(-1).ToString("yyyy-01-01"))
 
             End If
 
             ' The table is built once per instance, from the date of its first call, and looked up
             ' by the notice's period. YearSum is stored as a "yyyy-01-01" string and CDate turns
-            ' it into January 1 of the current year.
+            ' it into January 1 of yesterday's year.
             Return CDate(m_PeriodTable(CType(Me.HumdanPeriod, NoticePeriod)))
         End Function
         Private Function InformDate() As Date
