@@ -123,7 +123,7 @@ Namespace CronJobs
             Assert.Contains("<td>A3<br>B4</td>", body)
             Assert.Contains("<td>累計4次合計NT$56000</td>", body)
             Assert.Contains("<td align='center'>2026-06-30</td><td align='center'>first</td><td align='center'>50000</td>", body)
-            Assert.Contains("<td align='center'>(300) Hsinchu)</td><td align='center'>Boss</td><td align='center'>&nbsp;</td>", body)
+            Assert.Contains("<td align='center'>(300) Hsinchu</td><td align='center'>Boss</td><td align='center'>&nbsp;</td>", body)
         End Sub
 
         ' C06: a case due to close goes to each handler or teacher once (the first row of a uid), an empty
@@ -166,6 +166,25 @@ Namespace CronJobs
                     Assert.Contains("「期中報告書/請款」", m.Body)
                     AssertCaseBody(m.Body)
                 Next
+            End Using
+        End Sub
+
+        ' C06 and C09: a sponsor stored without a boss name or contact still goes out, with empty cells.
+        <Fact>
+        Public Sub CooperationMailsShowASponsorWithoutBoss()
+            Using h As New CronHost()
+                h.Folder(CronHost.Cooperation, "Cooperation/Resource")
+                CooperationCase()
+                StandIn.Exec("Cooperation", "update [WELVALIA.CommonControl.Cooperation.Company_1] set cocpy_bossName = null, cocpy_bossContact = null")
+                StandIn.Rows("Cooperation", DC & "CooperationCloseNotification_1", "cocc_id INTEGER", {31})
+                StandIn.Rows("Cooperation", DC & "CooperationCloseNotification_2", "coccId INTEGER, uid INT, teacherEmail TEXT", {31, 7, "lee@example.com"})
+                StandIn.Rows("Cooperation", DC & "CooperationReportNotification_1", "cocc_id INTEGER", {31})
+                StandIn.Rows("Cooperation", DC & "CooperationReportNotification_2", "coccId INTEGER, teacherName TEXT, teacherEmail TEXT, handleName TEXT, handleEmail TEXT", {31, "Prof Lee", "lee@example.com", "Clerk", ""})
+                Call New CooperationCloseNotification().CloseNotification()
+                Call New CooperationReportNotification().ReportNotification()
+                Dim mails = Mailbox.Messages()
+                Assert.Equal({"[產學合作案件即將到期通知]", "[產學合作期中報告書/請款通知]"}, mails.Select(Function(m) m.Subject))
+                Assert.All(mails, Sub(m) Assert.Contains("<td align='center'>(300) Hsinchu</td><td align='center'>&nbsp;</td><td align='center'>&nbsp;</td>", m.Body))
             End Using
         End Sub
 

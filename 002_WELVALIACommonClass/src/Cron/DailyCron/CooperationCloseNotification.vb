@@ -116,13 +116,13 @@ Public Class CooperationCloseNotification
             CompanyRecord.Append(theRow("cocpy_companyName"))
             CompanyRecord.Append("</td>")
             CompanyRecord.Append("<td align='center'>")
-            CompanyRecord.Append("(" & theRow("cocpy_companyZipCode") & ") " & theRow("cocpy_companyAddress") & ")")
+            CompanyRecord.Append("(" & theRow("cocpy_companyZipCode") & ") " & theRow("cocpy_companyAddress"))
             CompanyRecord.Append("</td>")
             CompanyRecord.Append("<td align='center'>")
-            CompanyRecord.Append(EmptyReturnNBSP(theRow("cocpy_bossName")))
+            CompanyRecord.Append(EmptyReturnNBSP(theRow("cocpy_bossName").ToString()))
             CompanyRecord.Append("</td>")
             CompanyRecord.Append("<td align='center'>")
-            CompanyRecord.Append(EmptyReturnNBSP(theRow("cocpy_bossContact")))
+            CompanyRecord.Append(EmptyReturnNBSP(theRow("cocpy_bossContact").ToString()))
             CompanyRecord.Append("</td>")
         Next
 
