@@ -117,16 +117,16 @@ Namespace Cron.DailyCron
                 sbCompany.Append("</td>")
                 '地址
                 sbCompany.Append("<td align='center'>")
-                sbCompany.Append("(" & drCompany("cocpy_companyZipCode") & ") " & drCompany("cocpy_companyAddress") & ")")
+                sbCompany.Append("(" & drCompany("cocpy_companyZipCode") & ") " & drCompany("cocpy_companyAddress"))
                 sbCompany.Append("</td>")
                 '廠商負責人
                 sbCompany.Append("<td align='center'>")
                 ' Empty values become &nbsp;.
-                sbCompany.Append(EmptyReturnNBSP(drCompany("cocpy_bossName")))
+                sbCompany.Append(EmptyReturnNBSP(drCompany("cocpy_bossName").ToString()))
                 sbCompany.Append("</td>")
                 '廠商負責人電話
                 sbCompany.Append("<td align='center'>")
-                sbCompany.Append(EmptyReturnNBSP(drCompany("cocpy_bossContact")))
+                sbCompany.Append(EmptyReturnNBSP(drCompany("cocpy_bossContact").ToString()))
                 sbCompany.Append("</td>")
             Next
 
