@@ -11,6 +11,7 @@ Namespace Cron.DailyCron
             sender.Subject = Date.Today.ToString("yyyy-MM-dd") & "[" & CommonClass.Param.Current.Application("Lorvilix.ClientName") & "]" & "Alive通知"
             sender.MailBody = ""
             sender.Send()
+            Return True
         End Function
 
     End Class
