@@ -217,6 +217,10 @@ Namespace CronJobs
                 Dim judged = New DeptAnomalyHumWkrecordNotification().GetAnomalyHumWkrecordData("ou=it")
                 Assert.Equal({"Amy", d.ToString(F), WELVALIA.CommonClass.humanly.HumanlyUtility.GetMingoWeekDay(d), "點檢異常"},
                              {judged.Rows(0)("name"), judged.Rows(0)("date"), judged.Rows(0)("week"), judged.Rows(0)("examine")})
+                ' The same with a start date given (the yearly mails).
+                Dim yearly = New DeptAnomalyHumWkrecordNotification().GetAnomalyHumWkrecordData("ou=it", d.ToString(F))
+                Assert.Equal({"Amy", d.ToString(F), WELVALIA.CommonClass.humanly.HumanlyUtility.GetMingoWeekDay(d), "點檢異常"},
+                             {yearly.Rows(0)("name"), yearly.Rows(0)("date"), yearly.Rows(0)("week"), yearly.Rows(0)("examine")})
             End Using
         End Sub
 

@@ -242,6 +242,10 @@ Public Class DeptAnomalyHumWkrecordNotification
                         Continue For
                     End If
                 End If
+            Else
+                Dim dt_ As String = humanly.HumanlyUtility.DbAutoDate(Date.Parse(Dt.Rows(i)("humwr_date").ToString()))
+                Dt.Rows(i)("date") = dt_
+                Dt.Rows(i)("week") = humanly.HumanlyUtility.GetMingoWeekDay(dt_)
             End If
             wkrecordClass.Initialize(Dt.Rows(i))
             If wkrecordClass.IsNormal Then
