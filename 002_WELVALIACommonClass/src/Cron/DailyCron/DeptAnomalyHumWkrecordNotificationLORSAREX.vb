@@ -84,11 +84,11 @@ Namespace Cron.DailyCron
                         strProcessInps = GetData(drvWkRecord, "process_inps")
                         strWkrecordtime = GetData(drvWkRecord, "wkrecord_time")
                         strExamine = GetData(drvWkRecord, "examine")
-                        strVacaInfo = GetVacationInfo(CInt(drvWkRecord("uid")), CDate(drvWkRecord("date")))
+                        strVacaInfo = If(String.IsNullOrEmpty(Trim(strDate)), "", GetVacationInfo(CInt(drvWkRecord("uid")), CDate(drvWkRecord("date"))))
                         strPersonEmail = GetData(drvWkRecord, "email")
                         ' Rows dated before 2013-05-01 and rows with every shown field empty never
                         ' reach any mail.
-                        If (CDate(strDate) < CDate("2013-05-01")) OrElse _
+                        If (Not String.IsNullOrEmpty(Trim(strDate)) AndAlso CDate(strDate) < CDate("2013-05-01")) OrElse _
                             (((String.IsNullOrEmpty(strDepname) And String.IsNullOrEmpty(strECPRC_Name) And _
                                         String.IsNullOrEmpty(strName) And String.IsNullOrEmpty(strDate) And _
                                         String.IsNullOrEmpty(strWeek) And String.IsNullOrEmpty(strHumcs_name)) _
@@ -265,7 +265,7 @@ Namespace Cron.DailyCron
                     Dim strProcessInps As String = GetData(drvw, "process_inps")
                     Dim strWkrecordtime As String = GetData(drvw, "wkrecord_time")
                     Dim strExamine As String = GetData(drvw, "examine")
-                    If (CDate(strDate) < CDate("2013-05-01")) OrElse _
+                    If (Not String.IsNullOrEmpty(Trim(strDate)) AndAlso CDate(strDate) < CDate("2013-05-01")) OrElse _
                         (((String.IsNullOrEmpty(strDepname) And String.IsNullOrEmpty(strECPRC_Name) And _
                                     String.IsNullOrEmpty(strName) And String.IsNullOrEmpty(strDate) And _
                                     String.IsNullOrEmpty(strWeek) And String.IsNullOrEmpty(strHumcs_name)) _
