@@ -295,6 +295,7 @@ Namespace Cron.DailyCron
             Catch ex As Exception
                 CronUtility.Log("DeptAnomalyHumWkrecord", "收件者：" & name & "之mail：" & email & "寄送失敗 errmsg:" & ex.Message)
                 body = "此封mail為原收件者：" & name & "之Email，因" & name & "之email：" & email & "無效，故改寄至系統人員" & vbCrLf & body
+                mail = New MailSender(True)
                 mail.SetFrom(Param.Current.PersonnelName, Param.Current.PersonnelEmail)
                 email = Param.Current.PersonnelEmail
                 mail.AddSendTo(email)
