@@ -8,7 +8,11 @@ Namespace Cron.DailyCron
             ' Cards go out one at a time, in the order the procedure returns them.
             Dim dtEcardMainReceiver As DataTable = GetEcardReceiver()
             For i As Integer = 0 To dtEcardMainReceiver.Rows.Count - 1
-                SendOut(dtEcardMainReceiver.Rows(i).Item("ecdsd_receiveMail"), CInt(dtEcardMainReceiver.Rows(i).Item("ecdsd_id")))
+                Try
+                    SendOut(dtEcardMainReceiver.Rows(i).Item("ecdsd_receiveMail"), CInt(dtEcardMainReceiver.Rows(i).Item("ecdsd_id")))
+                Catch ex As Exception
+                    UpdateEcardDetailStatus(2, CInt(dtEcardMainReceiver.Rows(i).Item("ecdsd_id")))
+                End Try
             Next
         End Sub
         '總寄送信件func
@@ -61,7 +65,8 @@ Namespace Cron.DailyCron
             Dim ecardimage As Bitmap = GetEcardBmp(CInt(dtEcard.Rows(0).Item("ecdsm_imageId")), CInt(dtEcard.Rows(0).Item("ecdsm_patternId")), 1, dtEcard.Rows(0).Item("ecdsm_receiver"), dtEcard.Rows(0).Item("ecdsm_content"), dtEcard.Rows(0).Item("ecdsm_sender"), WELVALIA.CommonClass.Param.Current.Application("ApplicationPath") & "image/EcardTemplete.jpg", dtEcard.Rows(0).Item("ecdsm_bodyFontSize"))
             Dim ms As New System.IO.MemoryStream
             ecardimage.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
-            Dim bytes As Byte() = ms.GetBuffer()
+            ecardimage.Dispose()
+            Dim bytes As Byte() = ms.ToArray()
             Dim stream As New System.IO.MemoryStream(bytes)
 
             Dim msl As New WELVALIA.CommonClass.Utility.Mail.MailSender(True)
@@ -73,7 +78,8 @@ Namespace Cron.DailyCron
 
             ' Only sending is guarded. Status 1 means sent and 2 means failed, and a Send that
             ' throws also counts as failed. An error before this point escapes, such as an empty
-            ' data table or a drawing failure, and stops every card after this one.
+            ' data table or a drawing failure; the caller then marks this card as failed and
+            ' goes on with the next one.
             Try
                 If msl.Send() Then
                     UpdateEcardDetailStatus(1, EcardDetailId)
@@ -140,6 +146,7 @@ Namespace Cron.DailyCron
                 If dt.Rows.Count > 0 Then
                     Dim mybinary As Byte() = dt.Rows(0).Item("ecdif_file")
                     Dim stream As New System.IO.MemoryStream(mybinary)
+                    loadimg.Dispose()
                     loadimg = New Bitmap(stream)
                 End If
             End If
@@ -420,6 +427,12 @@ Namespace Cron.DailyCron
 
             End Select
 
+            g.Dispose()
+            fontone.Dispose()
+            fonttwo.Dispose()
+            fontthree.Dispose()
+            loadimg.Dispose()
+            Dim canvas As Bitmap = img
             ' SendMail passes 1, so mailed cards are full size; 2 gives 240 x 320 and 4 gives 120
             ' x 160.
             Select Case templatesize
@@ -430,6 +443,7 @@ Namespace Cron.DailyCron
                 Case Else
                     img = New Bitmap(img, width \ 1, height \ 1)
             End Select
+            canvas.Dispose()
 
             Return img
         End Function
