@@ -12,6 +12,7 @@
 '   record that the first ReadNextRecord returns.
 ' - A record with fewer fields than FieldCount throws, unless MissingFieldAction is ReplaceByEmpty:
 '   then the missing fields read as "". A record with more fields than FieldCount throws.
+' - Dispose closes the TextReader.
 ' - MoveTo(n) reads forward until record n is the current record, so the next ReadNextRecord
 '   returns record n + 1; moving back throws.
 Namespace LumenWorks.Framework.IO.Csv
@@ -23,6 +24,8 @@ Namespace LumenWorks.Framework.IO.Csv
     End Enum
 
     Public Class CsvReader
+        Implements IDisposable
+
         Private Const Quote As Integer = 34
         Private Const Comma As Integer = 44
         Private Const Cr As Integer = 13
@@ -126,6 +129,11 @@ Namespace LumenWorks.Framework.IO.Csv
             Loop
             Return True
         End Function
+
+        ''' <summary>Closes the TextReader that the records are read from.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_Reader.Dispose()
+        End Sub
 
         ''' <summary>Reads the first record: the header row, or the first data record kept for ReadNextRecord.</summary>
         Private Sub Start()

@@ -26,17 +26,18 @@ Public Class UpdateEmailByCsv
             _GenericDb.ParametersAdd("@__email", _datatable.Rows(i)("email").ToString())
             ' Only rows whose procedure call reports affected rows are logged; a workid that
             ' matches nothing is skipped silently.
-            If _GenericDb.ExecuteNonQuery > 0 Then
-                CronUtility.Log("UpdateEmailByCsv", "workid=" & _datatable.Rows(i)("workid").ToString() & ",成功更新email=" & _datatable.Rows(i)("email").ToString & ",共" & _GenericDb.ExecuteNonQuery.ToString & "筆")
+            Dim _Affected As Integer = _GenericDb.ExecuteNonQuery
+            If _Affected > 0 Then
+                CronUtility.Log("UpdateEmailByCsv", "workid=" & _datatable.Rows(i)("workid").ToString() & ",成功更新email=" & _datatable.Rows(i)("email").ToString & ",共" & _Affected.ToString & "筆")
             End If
         Next
     End Sub
     Public Sub Load()
         ' Encoding.Default is the system ANSI code page, so the file must be saved in that code
         ' page.
-        Dim _StreamReader As New System.IO.StreamReader("C:\inetpub\wwwroot\WELVALIA\Resource\email.csv", System.Text.Encoding.Default)
+        Using _StreamReader As New System.IO.StreamReader("C:\inetpub\wwwroot\WELVALIA\Resource\email.csv", System.Text.Encoding.Default)
         ' True means the first line is a header; fields are then looked up by header text.
-        Dim _CsvReader As New LumenWorks.Framework.IO.Csv.CsvReader(_StreamReader, True)
+        Using _CsvReader As New LumenWorks.Framework.IO.Csv.CsvReader(_StreamReader, True)
         ' Short lines yield empty strings instead of throwing.
         _CsvReader.MissingFieldAction = MissingFieldAction.ReplaceByEmpty
 
@@ -47,6 +48,8 @@ Public Class UpdateEmailByCsv
                 m_Array.Add(New UpdateEmailByCsvItem(_CsvReader))
             End While
         End If
+        End Using
+        End Using
     End Sub
     Default Public ReadOnly Property items(ByVal index As Integer) As UpdateEmailByCsvItem
         Get
