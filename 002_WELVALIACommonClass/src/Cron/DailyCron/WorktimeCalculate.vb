@@ -16,6 +16,7 @@ Public Class WorktimeCalculate
         ' A fresh instance per run, so m_Xml starts empty and m_Now is today's date.
         Dim wc As New WorktimeCalculate
         wc.ActionTemplate()
+        Return True
     End Function
     ''' <summary>
     ''' Fixed when the instance is built, so every employee is measured against the same midnight.
