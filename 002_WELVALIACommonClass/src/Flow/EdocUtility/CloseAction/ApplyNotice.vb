@@ -113,7 +113,13 @@ Namespace Flow.EdocUtility.CloseAction
         End Sub
 
         Public Overridable Sub InformSigner()
-            Dim dt As DataTable = GetNoticeSignerList(m_Fid)
+            Dim dt As DataTable = Nothing
+            Try
+                dt = GetNoticeSignerList(m_Fid)
+            Catch ex As Exception
+                CronUtility.Log(Me.GetType().FullName, ex.ToString())
+                Exit Sub
+            End Try
             WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("InformSigner dt.Rows.Count=" & dt.Rows.Count())
             If dt.Rows.Count() = 0 Then Exit Sub
             ' Each row has its own Try, so one bad row or address does not stop the remaining
