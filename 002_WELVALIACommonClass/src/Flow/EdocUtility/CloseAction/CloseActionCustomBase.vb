@@ -18,6 +18,7 @@ Namespace Flow.EdocUtility.CloseAction
         Public Shared Function GetInstance() As CloseActionCustomBase
             ' One instance is cached per organization name, so the type is resolved and
             ' constructed only on first use.
+            SyncLock CloseActionCustomBase.Ht
             If Not CloseActionCustomBase.Ht.Contains(Orgaznize) Then
                 Dim t As Type
                 Try
@@ -30,6 +31,7 @@ Namespace Flow.EdocUtility.CloseAction
 
                 CloseActionCustomBase.Ht.Add(Orgaznize, Activator.CreateInstance(t))
             End If
+            End SyncLock
 
             Return CType(CloseActionCustomBase.Ht.Item(Orgaznize), CloseActionCustomBase)
         End Function
