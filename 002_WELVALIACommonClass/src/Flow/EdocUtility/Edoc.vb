@@ -844,7 +844,7 @@ Public Class Edoc
 
 #Region "debug"
     Private Sub Write(ByVal info As String)
-        If System.Web.HttpContext.Current.Response Is Nothing Then
+        If System.Web.HttpContext.Current Is Nothing OrElse System.Web.HttpContext.Current.Response Is Nothing Then
             Console.WriteLine(info)
             Return
         End If
