@@ -174,6 +174,18 @@ Namespace Workflow
             Assert.False(t.Execute())
         End Sub
 
+        ' F02: after Initialize a variable added since the first use is defined in the script.
+        <Fact>
+        Public Sub PythonTemplateInitializeTakesNewVariables()
+            SeedPython()
+            EdocCondiction.PythonTemplate.Initialize()
+            Assert.True(EdocCondiction.PythonTemplate.Valid("return days == -9", 12))
+            StandIn.Rows("edoc", EU & "EdocCondiction.PythonTemplate_1", "varl_name TEXT", {"hours"})
+            EdocCondiction.PythonTemplate.Initialize()
+            Assert.True(EdocCondiction.PythonTemplate.Valid("return hours == -9 and days == -9", 12))
+            EdocCondiction.PythonTemplate.Initialize()
+        End Sub
+
         Private Shared Sub SeedRules()
             StandIn.Rows("edoc", EU & "DefaultSign_1", "fdfs_uid INTEGER, patternId INTEGER, fdfs_id INTEGER, fdfs_instord INTEGER",
                          {501, 12, 41, 2}, {501, 12, 42, 3}, {501, 12, 43, 4})

@@ -916,8 +916,10 @@ Public Class Edoc
         Get
             If m_PythonTemplate Is Nothing Then
                 m_PythonTemplate = New EdocCondiction.PythonTemplate
-                EdocCondiction.PythonTemplate.PatternId = Me.patternid
-                m_PythonTemplate.AddParam(param_list)
+                SyncLock GetType(EdocCondiction.PythonTemplate)
+                    EdocCondiction.PythonTemplate.PatternId = Me.patternid
+                    m_PythonTemplate.AddParam(param_list)
+                End SyncLock
             End If
             Return m_PythonTemplate
         End Get

@@ -175,8 +175,10 @@ Public Class FlowStateItem
         Get
             If m_PythonTemplate Is Nothing Then
                 m_PythonTemplate = New PythonTemplate()
-                PythonTemplate.PatternId = StateStruct.PatternId
-                m_PythonTemplate.UserLogic = StateStruct.Script
+                SyncLock GetType(PythonTemplate)
+                    PythonTemplate.PatternId = StateStruct.PatternId
+                    m_PythonTemplate.UserLogic = StateStruct.Script
+                End SyncLock
             End If
             Return m_PythonTemplate
         End Get

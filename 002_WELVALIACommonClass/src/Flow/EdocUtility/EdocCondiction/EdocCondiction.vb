@@ -221,6 +221,7 @@ Namespace Flow.EdocUtility.EdocCondiction
         Shared ht As Hashtable
 
         Public Shared Function Op(ByVal op_str As String) As OperatorInterface
+            SyncLock GetType(ConditionOp)
             If ht Is Nothing Then
                 ht = New Hashtable
                 ht.Add(">", New OpGT())
@@ -232,6 +233,7 @@ Namespace Flow.EdocUtility.EdocCondiction
                 ht.Add("=", New OpEQ())
                 ht.Add("!=", New OpNE())
             End If
+            End SyncLock
 
             If ht.ContainsKey(op_str) Then
                 Return CType(ht(op_str), OperatorInterface)
@@ -312,6 +314,7 @@ Namespace Flow.EdocUtility.EdocCondiction
 
         Public Shared Sub Initialize()
             list = Nothing
+            [var] = Nothing
         End Sub
 
         Public Shared Function GetTemplateString() As String
@@ -370,8 +373,10 @@ Namespace Flow.EdocUtility.EdocCondiction
 #Region "测试"
         Public Shared Function Valid(ByVal script As String, ByVal patterIdValue As Integer) As Boolean
             Dim tpl As New PythonTemplate
-            PatternId = patterIdValue
-            tpl.UserLogic = script
+            SyncLock GetType(PythonTemplate)
+                PatternId = patterIdValue
+                tpl.UserLogic = script
+            End SyncLock
 
             Try
                 tpl.Execute()
