@@ -207,10 +207,17 @@ Public Class EdocMultiRole
     End Sub
 
     Public Sub AddFile(ByVal file As System.Web.UI.HtmlControls.HtmlInputFile)
-        ' The buffer is sized from ContentLength, and only one Read call fills it. The file is
-        ' added only when that read returns at least one byte.
+        ' The buffer is sized from ContentLength, and Read is called until it is full or the
+        ' stream ends. The file is added only when at least one byte was read.
         Dim byteFile(file.PostedFile.ContentLength - 1) As Byte
-        If file.PostedFile.InputStream.Read(byteFile, 0, file.PostedFile.ContentLength) > 0 Then
+        Dim totalRead As Integer = 0
+        Dim readCount As Integer
+        Do While totalRead < file.PostedFile.ContentLength
+            readCount = file.PostedFile.InputStream.Read(byteFile, totalRead, file.PostedFile.ContentLength - totalRead)
+            If readCount <= 0 Then Exit Do
+            totalRead += readCount
+        Loop
+        If totalRead > 0 Then
             Me.AddFile(New EdocFile(EZFn.BaseName(file.PostedFile.FileName, Nothing), file.PostedFile.ContentType, file.PostedFile.ContentLength, byteFile))
         End If
     End Sub
