@@ -22,6 +22,7 @@ Public MustInherit Class EdocMultiRoleCustomPropertyBase
     ''' it falls back to the Standard subclass. The instance is created once and then reused.
     ''' </summary>
     Public Shared Function GetInstance() As EdocMultiRoleCustomPropertyBase
+        SyncLock Ht
         If Not Ht.Contains(Orgaznize) Then
             Dim tp As Type
             Try
@@ -32,6 +33,7 @@ Public MustInherit Class EdocMultiRoleCustomPropertyBase
             Dim ins As Object = Activator.CreateInstance(tp)
             Ht.Add(Orgaznize, ins)
         End If
+        End SyncLock
         Return DirectCast(Ht.Item(Orgaznize), EdocMultiRoleCustomPropertyBase)
     End Function
 
