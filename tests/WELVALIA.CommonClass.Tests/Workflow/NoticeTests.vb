@@ -87,6 +87,21 @@ Namespace Workflow
             If email = "" Then Assert.Contains("[原收件者信箱位址未設定]-Dan-", FlowHost.Logged(GetType(EnterNotice).FullName))
         End Sub
 
+        ' F06: with the mail server down the administrators' copy fails too; that is logged and
+        ' the next person of the stage is still told (here by SMS).
+        <Theory>
+        <InlineData(False)>
+        <InlineData(True)>
+        Public Sub MailServerDownStillTellsTheNextPerson(agent As Boolean)
+            StandIn.Settings("EnterNotice.IsSendAdminMailAtException", "1", "Smtp.Server", "127.0.0.2")
+            FlowHost.SeedEntering(Did, 4, 1, 604, "Dan", "dan@example.com")
+            FlowHost.SeedEntering(Did, 4, 2, 604, "Dan", "dan@example.com", "0912345678")
+            Dim notice As EnterNotice = If(agent, New UpdateAgentNotice(Did, 4), New EnterNotice(Did, 4))
+            notice.Action()
+            Assert.Equal("0912345678", FlowHost.Sms().Single()(1))
+            Assert.Contains("[原收件者信箱位址無法寄達]-Dan-dan@example.com", FlowHost.Logged(notice.GetType().FullName))
+        End Sub
+
         ' F07: a closed document's notice goes to the applicant, the earlier and the current signers
         ' (notify number 7) on its own thread, with the sign-off history and absolute links.
         <Fact>

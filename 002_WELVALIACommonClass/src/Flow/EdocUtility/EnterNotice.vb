@@ -162,7 +162,15 @@ Namespace Flow.EdocUtility
                         mS.ClearSendTo()
                         mS.AddSendTo(Param.Current.Application("admin_mail"))
                         mS.AddSendTo(Param.Current.Application("Personnel.Email"))
-                        mS.Send()
+                        Try
+                            mS.Send()
+                        Catch ae As Exception
+                            If Param.Current.Application("Cron.debug") = "1" Then
+                                CronUtility.DebugLog(Me.GetType().FullName, ae.ToString)
+                            Else
+                                CronUtility.Log(Me.GetType().FullName, ae.ToString)
+                            End If
+                        End Try
                     End If
 
                     If Param.Current.Application("Cron.debug") = "1" Then

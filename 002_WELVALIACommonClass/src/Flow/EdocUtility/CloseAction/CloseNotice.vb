@@ -244,9 +244,11 @@ Public Class CloseNotice
                     Mail.ClearSendTo()
                     Mail.AddSendTo(Param.Current.Application("admin_mail"))
                     Mail.AddSendTo(Param.Current.Application("Personnel.Email"))
-                    ' This send is outside any Try. If it fails, the exception leaves
-                    ' InformApplicant and the log below is skipped.
-                    Mail.Send()
+                    Try
+                        Mail.Send()
+                    Catch ae As Exception
+                        CronUtility.Log(Me.GetType.FullName, ae.ToString)
+                    End Try
                 End If
                 CronUtility.Log(Me.GetType.FullName, "[原收件者信箱位址無法寄達]-" & Me.Name & "-" & Me.Email & ex.ToString)
             End Try
@@ -291,9 +293,11 @@ Public Class CloseNotice
                         Mail.ClearSendTo()
                         Mail.AddSendTo(Param.Current.Application("admin_mail"))
                         Mail.AddSendTo(Param.Current.Application("Personnel.Email"))
-                        ' A failure here is not caught. It ends the loop, and the remaining
-                        ' signers get no mail.
-                        Mail.Send()
+                        Try
+                            Mail.Send()
+                        Catch ae As Exception
+                            CronUtility.Log(Me.GetType.FullName, ae.ToString)
+                        End Try
                     End If
                     CronUtility.Log(Me.GetType.FullName, "[原收件者信箱位址無法寄達]-" & Me.Name & "-" & Me.Email & ex.ToString)
                 End Try
@@ -340,9 +344,11 @@ Public Class CloseNotice
                         Mail.ClearSendTo()
                         Mail.AddSendTo(Param.Current.Application("admin_mail"))
                         Mail.AddSendTo(Param.Current.Application("Personnel.Email"))
-                        ' A failure here is not caught. It ends the loop, and the remaining
-                        ' signers get no mail.
-                        Mail.Send()
+                        Try
+                            Mail.Send()
+                        Catch ae As Exception
+                            CronUtility.Log(Me.GetType.FullName, ae.ToString)
+                        End Try
                     End If
                     CronUtility.Log(Me.GetType.FullName, "[原收件者信箱位址無法寄達]-" & Me.Name & "-" & Me.Email & ex.ToString)
                 End Try
