@@ -71,6 +71,7 @@ Namespace Flow.EdocUtility
             ' Logs the recipient, the message text and the service result code for each IM sent.
             If logWriter.WriteLog(54014, CommonClass.Log.ExecType.EmployeeID_Write, "cudSigner.Name=" & cudSigner.Name & "cudSigner.Account=" & cudSigner.Account & "Message:" & Message & "im_result:" & result.im_result1.ToString) = 0 Then
             End If
+            Return True
         End Function
 #End Region
 
