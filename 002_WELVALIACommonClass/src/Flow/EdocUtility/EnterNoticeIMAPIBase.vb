@@ -13,6 +13,7 @@ Namespace Flow.EdocUtility
         ''' this is EnterNoticeIMAPI_RallaVelIM.
         ''' </summary>
         Public Shared Function GetInstance(ByVal IMAPI As String) As EnterNoticeIMAPIBase
+            SyncLock Ht
             If (Not Ht.Contains(IMAPI)) Then
                 Dim T As Type
                 Try
@@ -26,6 +27,7 @@ Namespace Flow.EdocUtility
                 ' each key is resolved only once.
                 Ht.Add(IMAPI, Activator.CreateInstance(T))
             End If
+            End SyncLock
             Return Ht.Item(IMAPI)
         End Function
 #End Region

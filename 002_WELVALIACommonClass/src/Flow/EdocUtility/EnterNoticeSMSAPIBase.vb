@@ -15,6 +15,7 @@ Public MustInherit Class EnterNoticeSMSAPIBase
     Public Shared Function GetInstance() As EnterNoticeSMSAPIBase
         ' One instance per provider name is cached and reused. An unknown name falls back to
         ' HiNetSMS; for example, "X" first tries EnterNoticeSMSAPI_X.
+        SyncLock Ht
         If Not Ht.Contains(SMSAPI) Then
             Dim instance As Type
             Try
@@ -24,6 +25,7 @@ Public MustInherit Class EnterNoticeSMSAPIBase
             End Try
             Ht.Add(SMSAPI, Activator.CreateInstance(instance))
         End If
+        End SyncLock
         Return CType(Ht.Item(SMSAPI), EnterNoticeSMSAPIBase)
     End Function
 
