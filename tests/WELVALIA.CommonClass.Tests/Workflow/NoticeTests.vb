@@ -102,6 +102,18 @@ Namespace Workflow
             Assert.Contains("[原收件者信箱位址無法寄達]-Dan-dan@example.com", FlowHost.Logged(notice.GetType().FullName))
         End Sub
 
+        ' F06: the SMS and IM providers report whether the message went out.
+        <Fact>
+        Public Sub ProvidersReportTheOutcome()
+            FlowHost.StartPortal()
+            FlowHost.SeedEntering(Did, 4, 2, 604, "Dan", "dan@example.com", "0912345678")
+            FlowHost.SeedEntering(Did, 5, 2, 604, "Dan", "dan@example.com", "12-34")
+            Dim rows = FlowHost.Written("edoc", EU & "EnterNotice_1").Rows
+            Assert.True(EnterNoticeSMSAPIBase.GetInstance().SendSMS(rows(0)))
+            Assert.False(EnterNoticeSMSAPIBase.GetInstance().SendSMS(rows(1)))
+            Assert.True(EnterNoticeIMAPIBase.GetInstance("RallaVelIM").SendIM(rows(0)))
+        End Sub
+
         ' F07: a closed document's notice goes to the applicant, the earlier and the current signers
         ' (notify number 7) on its own thread, with the sign-off history and absolute links.
         <Fact>

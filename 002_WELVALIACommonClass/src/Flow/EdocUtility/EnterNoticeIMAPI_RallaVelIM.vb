@@ -51,6 +51,7 @@ Namespace Flow.EdocUtility
         Public Overrides Function SendIM(ByVal row As System.Data.DataRow) As Boolean
             ' Must be set before Message is read, because Message and the properties it uses read
             ' from this row.
+            SyncLock Me
             RowValue = row 'for Message使用
 
             Dim cudSigner As ClassUserData
@@ -72,6 +73,7 @@ Namespace Flow.EdocUtility
             If logWriter.WriteLog(54014, CommonClass.Log.ExecType.EmployeeID_Write, "cudSigner.Name=" & cudSigner.Name & "cudSigner.Account=" & cudSigner.Account & "Message:" & Message & "im_result:" & result.im_result1.ToString) = 0 Then
             End If
             Return True
+            End SyncLock
         End Function
 #End Region
 

@@ -40,6 +40,7 @@ Public Class EnterNoticeSMSAPI_HiNetSMS
     Public Overrides Function SendSMS(ByVal row As DataRow) As Boolean
         ' Set first, because CellPhone and Message read this row. GetInstance hands out one shared
         ' instance, so the row is replaced on each send.
+        SyncLock Me
         RowValue = row
 
         Dim oHiNetSms
@@ -60,8 +61,8 @@ Public Class EnterNoticeSMSAPI_HiNetSMS
 
         '程式說明:此 CASE 程式為單一門號發送範例
         Select Case iStatus
-            ' StartCon returns 0 when connected. The SendMsg status is stored but not tested, so
-            ' True only means the connection opened.
+            ' StartCon returns 0 when connected. The SendMsg status is kept and decides the
+            ' result returned after EndCon.
             Case (0)
                 iStatus = oHiNetSms.SendMsg(CellPhone, Message)
                 ' Both branches log the phone number and the component's last message. The
@@ -79,7 +80,8 @@ Public Class EnterNoticeSMSAPI_HiNetSMS
 
         oHiNetSms.EndCon()
 
-        Return True
+        Return iStatus = 0
+        End SyncLock
 
     End Function
 
