@@ -40,6 +40,7 @@ Public MustInherit Class ActionBase
     ''' it is logged, rethrown and not cached.
     ''' </summary>
     Public Shared Function GetObject(ByVal index As String) As ActionBase
+        SyncLock ActionHash.SyncRoot
         If ActionHash.ContainsKey(index) = False Then
 
             Try
@@ -51,6 +52,7 @@ Public MustInherit Class ActionBase
             End Try
 
         End If
+        End SyncLock
 
         Return ActionHash(index)
     End Function
