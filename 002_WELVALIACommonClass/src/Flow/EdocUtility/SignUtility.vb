@@ -101,6 +101,7 @@ Namespace Flow.EdocUtility
 
         End Sub
         Public Shared Function GetInstance() As DefaultSignInsertBase
+            SyncLock Ht
             If Not (Ht.Contains(Orgaznize)) Then
                 Dim type As Type
                 Try
@@ -117,6 +118,7 @@ Namespace Flow.EdocUtility
                 Ht.Add(Orgaznize, Activator.CreateInstance(type))
             End If
             Return Ht(Orgaznize)
+            End SyncLock
         End Function
 
         Public MustOverride Sub InsertDefaultSign(ByVal applicant As Integer, ByVal chiarManList As ArrayList)
