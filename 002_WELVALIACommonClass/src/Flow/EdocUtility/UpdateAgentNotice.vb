@@ -82,7 +82,15 @@ Public Class UpdateAgentNotice
                     msender.ClearSendTo()
                     msender.AddSendTo(Param.Current.Application("admin_mail")) '管理人員
                     msender.AddSendTo(Param.Current.Application("Personnel.Email"))
-                    msender.Send()
+                    Try
+                        msender.Send()
+                    Catch ex2 As Exception
+                        If Param.Current.Application("Cron.debug") = "1" Then
+                            WELVALIA.CommonClass.Cron.CronUtility.DebugLog(Me.GetType().FullName, ex2.ToString)
+                        Else
+                            WELVALIA.CommonClass.Cron.CronUtility.Log(Me.GetType().FullName, ex2.ToString)
+                        End If
+                    End Try
                 End If
 
                 If Param.Current.Application("Cron.debug") = "1" Then
