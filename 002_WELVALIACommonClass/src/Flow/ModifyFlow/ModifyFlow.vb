@@ -179,11 +179,13 @@ Namespace Flow.ModifyFlow
                 info.Instord = ModifyInfoValue.Instord
                 info.Uid = uid
                 info.OUid = uid
-                FlowInstaceValue.FlowState.Instord(ModifyInfo.Instord).FlowStateUid.Add(info)
+                If FlowInstaceValue.FlowState.Instord(ModifyInfo.Instord).FlowStateUid.Add(info) = False Then
+                    Return False
+                End If
 
             Next
-            ' PostProcess runs once, after both the change and the add steps, and its result alone
-            ' decides the final True.
+            ' PostProcess runs once, after both the change and the add steps succeeded, and its
+            ' result decides the final True.
             If PostProcess(FlowInstaceValue.Did) = False Then
                 Return False
             End If
