@@ -26,11 +26,11 @@ Namespace FlowingSync
         Dim dr As DataRow
 
         ''' <summary>
-        ''' This constructor leaves IdValue at 0, so Id returns "0" when the object is built from a
-        ''' row.
+        ''' This constructor takes IdValue from the row's eipsls_id column.
         ''' </summary>
         Sub New(ByVal dr As DataRow)
             Me.dr = dr
+            IdValue = dr("eipsls_id")
         End Sub
 
         Sub New(ByVal id As Integer)
