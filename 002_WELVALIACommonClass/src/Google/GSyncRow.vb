@@ -62,12 +62,15 @@ Namespace Google
             db.ParametersAdd("@__eipgsh_targetUri", RowTargetUri)
             Dim dt As DataTable = db.GetDataTable()
 
-            ' With no account row, the account and password stay Nothing and are still passed to
-            ' setUserCredentials.
+            ' With no account row, the service stays invalid and SetCalendarNoSync runs for that URI.
             If dt.Rows.Count > 0 Then
                 AccountValue = dt.Rows(0)("eipgsa_account")
                 ' The stored password goes through Base64Decode before use.
                 PasswdValue = Utility.Encrypt.Base64Decode(dt.Rows(0)("eipgsa_passwd"))
+            Else
+                IsServiceValid = False
+                SetCalendarNoSync()
+                Exit Sub
             End If
 
             ServiceValue.setUserCredentials(AccountValue, PasswdValue)
