@@ -170,6 +170,13 @@ Namespace Google.GData.Calendar
                 Return m_Batch
             End Get
         End Property
+
+        ''' <summary>The URI of the feed's next page; Nothing, as a query here returns every entry in one page.</summary>
+        Public ReadOnly Property NextChunk() As String
+            Get
+                Return Nothing
+            End Get
+        End Property
     End Class
 
     Public Class CalendarEntry

@@ -91,7 +91,7 @@ Namespace Google
         Protected Overridable Function SyncDel() As Boolean
             ' The calendar delete runs only when the row has an event id. The database step below
             ' runs either way.
-            If RowEventId IsNot String.Empty Then
+            If Not String.IsNullOrEmpty(RowEventId) Then
                 Dim eq As New EventQuery()
                 eq.Uri = New Uri(RowTargetUri + "/" + RowEventId)
                 Dim ef As EventFeed = ServiceValue.Query(eq)
@@ -123,6 +123,7 @@ Namespace Google
             Dim ef As EventFeed = ServiceValue.Query(eq)
             Dim batchRequest As New AtomFeed(ef)
 
+            Do
             For Each entry As Global.Google.GData.Calendar.EventEntry In ef.Entries
                 If entry.EventId = RowEventId Then
                     Dim batchEntry As Global.Google.GData.Calendar.EventEntry = entry
@@ -143,6 +144,12 @@ Namespace Google
                     batchRequest.Entries.Add(batchEntry)
                 End If
             Next
+            If String.IsNullOrEmpty(ef.NextChunk) Then
+                Exit Do
+            End If
+            eq.Uri = New Uri(ef.NextChunk)
+            ef = ServiceValue.Query(eq)
+            Loop
 
             Dim batchResult As EventFeed = ServiceValue.Batch(batchRequest, New Uri(ef.Batch))
 
