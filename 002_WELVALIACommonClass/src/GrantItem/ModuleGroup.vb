@@ -57,7 +57,7 @@ Namespace GrantItem
             For i As Integer = 0 To subAp.Rows.Count - 1
                 ' Per row: icon, name, a link to subap_frame.aspx with ap_idx, the frame
                 ' subap_frame, and the name again as tooltip.
-                strbuff.Append("['" & subAp.Rows(i)("ap_iconout") & "', '" & subAp.Rows(i)("ap_name") & "', 'subap_frame.aspx?apid=" & subAp.Rows(i)("ap_idx") & "', 'subap_frame', '" & subAp.Rows(i)("ap_name") & "']")
+                strbuff.Append("['" & JsEncode(subAp.Rows(i)("ap_iconout")) & "', '" & JsEncode(subAp.Rows(i)("ap_name")) & "', 'subap_frame.aspx?apid=" & subAp.Rows(i)("ap_idx") & "', 'subap_frame', '" & JsEncode(subAp.Rows(i)("ap_name")) & "']")
 
                 ' Divider only between rows. With no rows, myMenu is an empty array.
                 If i <> (subAp.Rows.Count - 1) Then
@@ -71,6 +71,10 @@ Namespace GrantItem
             strbuff.Append("</script>")
 
             Return strbuff.ToString
+        End Function
+
+        Private Shared Function JsEncode(ByVal value As Object) As String
+            Return System.Web.HttpUtility.JavaScriptStringEncode(Convert.ToString(value))
         End Function
     End Class
 
