@@ -62,7 +62,15 @@ Public Class DirectoryEntryWrap
 
     Public Sub MoveTo(ByVal newParentDn As String)
         Dim l As LdapWrap = New LdapWrap(newParentDn)
-        m_DirectoryEntry.MoveTo(l.DirectoryEntry)
+        Dim parent As DirectoryServices.DirectoryEntry = Nothing
+        Try
+            parent = l.DirectoryEntry
+            m_DirectoryEntry.MoveTo(parent)
+        Finally
+            If parent IsNot Nothing Then
+                parent.Dispose()
+            End If
+        End Try
     End Sub
 
     Public Sub DeleteTree()
