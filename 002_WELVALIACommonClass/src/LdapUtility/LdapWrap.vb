@@ -60,6 +60,7 @@ Public Class LdapWrap
     Public Sub FindOne()
         ' A miss leaves the shared wrap on the entry loaded before. Check IfFoundOne first.
         m_SearchResult = m_Searcher.FindOne
+        m_CurrentIndex = -1
         If Not m_SearchResult Is Nothing Then
             m_DirectoryEntryWrap.SetDirectoryEntry(m_SearchResult.GetDirectoryEntry)
         End If
@@ -75,7 +76,11 @@ Public Class LdapWrap
     End Property
 
     Public Sub FindAll()
+        If Not m_SearchResultCollection Is Nothing Then
+            m_SearchResultCollection.Dispose()
+        End If
         m_SearchResultCollection = m_Searcher.FindAll
+        m_CurrentIndex = -1
     End Sub
 
     ''' <summary>
