@@ -28,10 +28,12 @@ Public MustInherit Class AuthenticationBase
 
 #Region "Instance"
     Public Shared Function GetInstance(ByVal authClassName As String, ByVal authAssemblyName As String) As AuthenticationBase
-        If Not AsmDictionary.ContainsKey(authClassName) Then
-            AsmDictionary.Add(authClassName, System.Reflection.Assembly.Load(authAssemblyName).CreateInstance(authClassName))
-        End If
-        Return AsmDictionary.Item(authClassName)
+        SyncLock AsmDictionary
+            If Not AsmDictionary.ContainsKey(authClassName) Then
+                AsmDictionary.Add(authClassName, System.Reflection.Assembly.Load(authAssemblyName).CreateInstance(authClassName))
+            End If
+            Return AsmDictionary.Item(authClassName)
+        End SyncLock
     End Function
 #End Region
 

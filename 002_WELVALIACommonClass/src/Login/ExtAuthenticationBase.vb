@@ -26,10 +26,12 @@ Public MustInherit Class ExtAuthenticationBase
 #End Region
 
     Public Shared Function GetInstance() As ExtAuthenticationBase
-        If Not AsmDictionary.ContainsKey(AuthClass) Then
-            AsmDictionary.Add(AuthClass, System.Reflection.Assembly.Load(AuthAssembly).CreateInstance(AuthClass))
-        End If
-        Return AsmDictionary.Item(AuthClass)
+        SyncLock AsmDictionary
+            If Not AsmDictionary.ContainsKey(AuthClass) Then
+                AsmDictionary.Add(AuthClass, System.Reflection.Assembly.Load(AuthAssembly).CreateInstance(AuthClass))
+            End If
+            Return AsmDictionary.Item(AuthClass)
+        End SyncLock
     End Function
 
     Private Shared Function InsertAuthorize(ByVal uid As Integer) As Boolean
