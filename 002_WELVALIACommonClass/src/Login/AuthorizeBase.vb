@@ -66,10 +66,12 @@ Public MustInherit Class AuthorizeBase
 #End Region
 
     Public Shared Function GetInstance() As AuthorizeBase
-        If Not AsmDictionary.ContainsKey(AuthClass) Then
-            AsmDictionary.Add(AuthClass, System.Reflection.Assembly.Load(AuthAssembly).CreateInstance(AuthClass))
-        End If
-        Return AsmDictionary.Item(AuthClass)
+        SyncLock AsmDictionary
+            If Not AsmDictionary.ContainsKey(AuthClass) Then
+                AsmDictionary.Add(AuthClass, System.Reflection.Assembly.Load(AuthAssembly).CreateInstance(AuthClass))
+            End If
+            Return AsmDictionary.Item(AuthClass)
+        End SyncLock
     End Function
     Public Sub ActionTemplate(ByVal uid As Integer)
         Dim xml As New XmlParameter("root")
