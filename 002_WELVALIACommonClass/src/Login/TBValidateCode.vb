@@ -53,8 +53,11 @@ Namespace Login
                 ' never requested, every input fails, including an empty one.
                 Return False
             End If
+            Dim storedCode As String = CCStr(Me.Page.Session(SessionKey))
+            ' The stored code is used for one check only and then removed from Session.
+            Me.Page.Session.Remove(SessionKey)
             ' Matching ignores case under the current culture, so "ab12" equals "AB12".
-            If SameText(CCStr(Me.Page.Session(SessionKey)), Code) Then
+            If SameText(storedCode, Code) Then
                 Return True
             Else
                 Return False
