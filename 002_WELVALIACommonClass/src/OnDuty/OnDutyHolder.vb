@@ -34,13 +34,14 @@ Namespace OnDuty
             '這邊要把【代理人填寫的所有人員】篩選出來 並且再從DB撈出【除了代理人其他人審核的】全部記錄濾掉它
             Dim stk As New Stack
             Dim dtAgentOrOrdined As DataTable = GetDataTableShrink(uid, sdate, edate)
-            For Each dr As DataRow In dtAgentOrOrdined.Rows
+            For i As Integer = 0 To Count - 1 Step 1
                 ' Every item is checked for each shrink row, so one humnt_id removes every item
                 ' with that Noteid. The cost is rows × items.
-                For i As Integer = 0 To Count - 1 Step 1
+                For Each dr As DataRow In dtAgentOrOrdined.Rows
                     If Me.Items(i).Noteid = dr("humnt_id") Then
                         stk.Push(i)
                         WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("remove index=" & i.ToString() & " humnt_id=" & dr("humnt_id"))
+                        Exit For
                     End If
                 Next
             Next

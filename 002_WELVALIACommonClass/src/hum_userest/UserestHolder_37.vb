@@ -44,6 +44,7 @@ Public Class UserestHolder_37
                 If Me.Items(index).Noteid = drShrink("humnt_id") Then
                     noRemovestack.Push(index)
                     WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("remove index=" & index.ToString & " humnt_id=" & drShrink("humnt_id"))
+                    Exit For
                 End If
             Next
         Next

@@ -38,6 +38,14 @@ Namespace Shifts
             Dim holder As New OnDuty.OnDutyHolder(5, #3/1/2026#, #3/31/2026#)
             Assert.Equal(1, holder.Count)
             Assert.Equal(12, holder.Items(0).Noteid)
+            ' The shrink rows in another order than the records: just the listed records go.
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.OnDuty.OnDutyHolder_1", columns,
+                         {21, 6, #3/1/2026 8:00:00 PM#, #3/2/2026 8:00:00 AM#, 720, Nothing, Nothing, Nothing, 6},
+                         {22, 6, #3/8/2026 8:00:00 PM#, #3/9/2026 8:00:00 AM#, 720, Nothing, Nothing, Nothing, 6},
+                         {23, 6, #3/15/2026 8:00:00 PM#, #3/16/2026 8:00:00 AM#, 720, Nothing, Nothing, Nothing, 6})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.OnDuty.OnDutyHolder_2", "humnt_id INTEGER, uid INTEGER", {22, 6}, {21, 6})
+            holder = New OnDuty.OnDutyHolder(6, #3/1/2026#, #3/31/2026#)
+            Assert.Equal({23}, Enumerable.Range(0, holder.Count).Select(Function(i) holder.Items(i).Noteid))
             StandIn.Rows("humanly", "WELVALIA.CommonClass.OnDuty.OverlapOnDuty_1", "humnt_id INTEGER, uid INTEGER", {12, 5})
             Assert.Equal(12L, OnDuty.OnDutyUtility.OverlapOnDuty(5, #3/8/2026#, #3/9/2026#).Rows(0)(0))
             StandIn.Rows("humanly", "WELVALIA.CommonClass.HumUnwork.HumUnworkUtility_1", "uid INTEGER, humuw_reason TEXT", {5, "停電"})
