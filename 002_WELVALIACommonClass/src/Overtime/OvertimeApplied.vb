@@ -145,8 +145,10 @@ Public Class OvertimeApplied
                 ' Only for an adjustment with no in or out time and zero granted minutes; the
                 ' labour-law minutes then come from the form total.
                 If dt.Rows(i)("humor_addin") = "" And dt.Rows(i)("humor_addout") = "" And dt.Rows(i)("humor_addat") = 0 Then   '全為請假單
-                    m_ApplyMins += dt.Rows(i)("humor_addat")
-                    m_ApplyMinsLabourLaw += GetApplyMinsLabourLaw(dt.Rows(i))
+                    If m_humntId <> dt.Rows(i)("humnt_id") Then
+                        m_ApplyMins += dt.Rows(i)("humor_addat")
+                        m_ApplyMinsLabourLaw += GetApplyMinsLabourLaw(dt.Rows(i))
+                    End If
                     Dim tf As Boolean
                     Select Case dt.Rows(i)("humnt_flag")
                         Case 0  'flag:0 加班費

@@ -60,6 +60,12 @@ Namespace Overtime
             Dim editing As New OvertimeApplied(5, 1, #3/1/2026#, #3/31/2026#, False, 22)
             Assert.Equal(120, editing.ApplyMins)
             Assert.Equal(0, editing.ApplyMinsMoney)
+            ' An adjustment of the form being edited, with no times and no granted minutes, is left out too.
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.Overtime.OvertimeApplied_2",
+                         "humor_id INTEGER, humor_addin TEXT, humor_addout TEXT, humor_addat INTEGER, humnt_id INTEGER, humnt_uid INTEGER, humnt_total INTEGER, humnt_flag INTEGER, humnt_verify TEXT, humnt_sd DATETIME, humnt_sdatetime DATETIME, humnt_edatetime DATETIME, uid INTEGER",
+                         {Nothing, Nothing, Nothing, Nothing, 21, 5, 120, 0, "1", #3/2/2026#, #3/2/2026 6:00:00 PM#, #3/2/2026 8:00:00 PM#, 5},
+                         {1, "", "", 0, 22, 5, 90, 0, "1", #3/3/2026#, #3/3/2026 6:00:00 PM#, #3/3/2026 7:30:00 PM#, 5})
+            Assert.Equal(120, New OvertimeApplied(5, 1, #3/1/2026#, #3/31/2026#, True, 22).ApplyMinsLabourLaw)
         End Sub
 
         ' O03: labour-law pay of an overtime record: bands A and B at their rates, a holiday's hours
