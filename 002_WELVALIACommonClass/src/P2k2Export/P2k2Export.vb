@@ -65,7 +65,7 @@ Namespace P2k2Export
         ''' because the integer Mod then throws DivideByZeroException.
         ''' </summary>
         Public Shared Function P2k2TotalStr(ByVal totalMins As Integer, ByVal dayMins As Integer) As String
-            Return Fix(totalMins / dayMins) & "." & (totalMins Mod dayMins) / 60
+            Return Fix(totalMins / dayMins) & "." & (totalMins Mod dayMins) \ 60
         End Function
 
     End Class

@@ -78,7 +78,8 @@ Namespace Exports
             Assert.Equal(Csv("B223456789", Pad("林美", 12, False), "B223456789", "5", "1130504", "0900", "1200", "3 ", "  ", "       ", "1130504") & vbCrLf, overtime("", False))
 
             Leave("WELVALIA.humanly.data_transfer.P2k2Export.VacationExport_1",
-                  {"B223456789", "林美", "E002", "06", "產假", #2024-05-07#, "08:00", "17:00", 480, 8, 0, "高雄", 6, 1}, {"C123456789", "陳大", "E002", "20", "陪產", #2024-05-08#, "08:00", "17:00", 480, 7, 1, "", 20, 1})
+                  {"B223456789", "林美", "E002", "06", "產假", #2024-05-07#, "08:00", "17:00", 480, 8, 0, "高雄", 6, 1}, {"C123456789", "陳大", "E002", "20", "陪產", #2024-05-08#, "08:00", "17:00", 480, 7, 1, "", 20, 1},
+                  {"D123456789", "王五", "E002", "03", "特休", #2024-05-09#, "08:00", "17:30", 570, 7, 1, "台北", 3, 0})
             Dim got = Download(
                 Sub()
                     Dim export = P2k2Export.P2k2ExportBase.GetInstance(P2k2Export.ExportType.Vacation, P2k2Export.ExportFileTypes.Csv)
@@ -86,7 +87,8 @@ Namespace Exports
                     export.GetExport(False)
                 End Sub)
             Assert.Equal(Csv("B223456789", Pad("林美", 12, False), "E002      ", "06", Pad("產假", 8, False), "1130507", "1130507", "0800", "1700", "1.1    ", "0", Pad("高雄", 20, False), "1", "0") & vbCrLf &
-                         Csv("C123456789", Pad("陳大", 12, False), "E002      ", "20", Pad("陪產", 8, False), "1130508", "1130508", "0800", "1700", "1.0    ", "1", Space(20), "0", "1") & vbCrLf, got.Text)
+                         Csv("C123456789", Pad("陳大", 12, False), "E002      ", "20", Pad("陪產", 8, False), "1130508", "1130508", "0800", "1700", "1.0    ", "1", Space(20), "0", "1") & vbCrLf &
+                         Csv("D123456789", Pad("王五", 12, False), "E002      ", "03", Pad("特休", 8, False), "1130509", "1130509", "0800", "1730", "1.1    ", "1", Pad("台北", 20, False), "0", "0") & vbCrLf, got.Text)
             Assert.Equal(("text/plain; charset=big5", "attachment;filename=P2k2Export.txt"), (got.Type, got.File))
         End Sub
 
