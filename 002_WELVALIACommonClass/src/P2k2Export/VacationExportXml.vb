@@ -79,16 +79,16 @@ Namespace P2k2Export
                 Write("<CPAPO15M>" + vbCrLf)
                 ' POORG comes from one application setting and is the same on every record.
                 Write("<POORG>" & Param.Current.Application("DataTransfer.NTCardOfficialCode") & "</POORG>" + vbCrLf)
-                Write("<POIDNO>" & logData_Row("id") & "</POIDNO>" + vbCrLf)
-                Write("<PONAME>" & logData_Row("name") & "</PONAME>" + vbCrLf)
-                Write("<POCARD>" & logData_Row("workid") & "</POCARD>" + vbCrLf)
-                Write("<POVTYPE>" & logData_Row("humva_code") & "</POVTYPE>" + vbCrLf)
+                Write("<POIDNO>" & XmlText(logData_Row("id")) & "</POIDNO>" + vbCrLf)
+                Write("<PONAME>" & XmlText(logData_Row("name")) & "</PONAME>" + vbCrLf)
+                Write("<POCARD>" & XmlText(logData_Row("workid")) & "</POCARD>" + vbCrLf)
+                Write("<POVTYPE>" & XmlText(logData_Row("humva_code")) & "</POVTYPE>" + vbCrLf)
                 ' Start and end dates come from the same column, so each record covers a single
                 ' day.
-                Write("<POVDATEB>" & logData_Row("mghumnd_date") & "</POVDATEB>" + vbCrLf)
-                Write("<POVDATEE>" & logData_Row("mghumnd_date") & "</POVDATEE>" + vbCrLf)
-                Write("<POVTIMEB>" & logData_Row("s_humnd_st") & "</POVTIMEB>" + vbCrLf)
-                Write("<POVTIMEE>" & logData_Row("s_humnd_et") & "</POVTIMEE>" + vbCrLf)
+                Write("<POVDATEB>" & XmlText(logData_Row("mghumnd_date")) & "</POVDATEB>" + vbCrLf)
+                Write("<POVDATEE>" & XmlText(logData_Row("mghumnd_date")) & "</POVDATEE>" + vbCrLf)
+                Write("<POVTIMEB>" & XmlText(logData_Row("s_humnd_st")) & "</POVTIMEB>" + vbCrLf)
+                Write("<POVTIMEE>" & XmlText(logData_Row("s_humnd_et")) & "</POVTIMEE>" + vbCrLf)
 
                 ' humnd_total is minutes on an 8-hour day. 630 gives 1.25 days, so "1". 10.5 Mod 8
                 ' is 2.5, so "2". The result is "1.2", and the digit after the dot counts hours,
@@ -111,6 +111,10 @@ Namespace P2k2Export
             Write("</NewDataSet>")
 
         End Sub
+
+        Private Function XmlText(ByVal value As Object) As String
+            Return System.Security.SecurityElement.Escape(String.Empty & value)
+        End Function
 
     End Class
 
