@@ -66,7 +66,7 @@ Public Class DatetypeP2k
     Public Shared Function P2kTotalStr(ByVal totalMins As Integer, ByVal dayMins As Integer) As String
         ' Whole days, a dot, then leftover hours: 600 and 480 give "1.2". A dayMins of zero makes
         ' Mod throw.
-        Return Fix(Convert.ToDouble(totalMins) / Convert.ToDouble(dayMins)) & "." & (totalMins Mod dayMins) / 60
+        Return Fix(Convert.ToDouble(totalMins) / Convert.ToDouble(dayMins)) & "." & (totalMins Mod dayMins) \ 60
     End Function
 
 End Class

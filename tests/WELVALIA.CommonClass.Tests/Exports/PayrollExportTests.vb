@@ -31,11 +31,13 @@ Namespace Exports
             Assert.Equal(Csv("A123456789", "      王大明", "      E001", "5", "1130503", "1130503", "1800", "2000", " 2", "  ", "       ", "") & vbCrLf, got.Text)
             Assert.Equal(("text/plain; charset=big5", "attachment;filename=P2kExport.txt"), (got.Type, got.File))
 
-            ' The leave total in days and hours of each person's own working day.
+            ' The leave total in days and hours of each person's own working day; a part hour is left out.
             Leave("WELVALIA.CommonClass.P2kExport.VacationExport_1", {"A123456789", "王大明", "E001", "03", "特休", #2024-05-06#, "08:30", "17:30", 600, 7, 1, "台北", 3, 0},
-                  {"B223456789", "林美", "E002", "01", "事假", #2024-05-07#, "08:00", "12:00", 600, 8, 0, "高雄", 1, 0})
+                  {"B223456789", "林美", "E002", "01", "事假", #2024-05-07#, "08:00", "12:00", 600, 8, 0, "高雄", 1, 0},
+                  {"C123456789", "陳大", "E003", "03", "特休", #2024-05-08#, "08:30", "18:00", 570, 7, 1, "台北", 3, 0})
             Assert.Equal(Csv("A123456789", Pad("王大明", 12), "      E001", "03", Pad("特休", 8), "1130506", "1130506", "0830", "1730", "    1.2", "1", Pad("台北", 20), "") & vbCrLf &
-                         Csv("B223456789", Pad("林美", 12), "      E002", "01", Pad("事假", 8), "1130507", "1130507", "0800", "1200", "    1.3", "0", Pad("高雄", 20), "") & vbCrLf,
+                         Csv("B223456789", Pad("林美", 12), "      E002", "01", Pad("事假", 8), "1130507", "1130507", "0800", "1200", "    1.3", "0", Pad("高雄", 20), "") & vbCrLf &
+                         Csv("C123456789", Pad("陳大", 12), "      E003", "03", Pad("特休", 8), "1130508", "1130508", "0830", "1800", "    1.1", "1", Pad("台北", 20), "") & vbCrLf,
                          Download(Sub() P2kExportBase.GetInstance(ExportType.Vacation).GetExport()).Text)
 
             ' Whole days, then the rest in hours of an 8-hour day, half an hour rounding to even.
