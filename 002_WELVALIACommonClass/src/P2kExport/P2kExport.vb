@@ -647,20 +647,20 @@ Namespace Param
         ''' </summary>
         Public ReadOnly Property Count() As Integer
             Get
-                Me.__count = 0
+                Dim needed As Integer = 0
                 If Me.NeedAmst Then
-                    Me.__count = Me.__count + 1
+                    needed = needed + 1
                 End If
                 If Me.NeedAmet Then
-                    Me.__count = Me.__count + 1
+                    needed = needed + 1
                 End If
                 If Me.NeedPmst Then
-                    Me.__count = Me.__count + 1
+                    needed = needed + 1
                 End If
                 If Me.NeedPmet Then
-                    Me.__count = Me.__count + 1
+                    needed = needed + 1
                 End If
-                Return Me.__count
+                Return needed
 
             End Get
         End Property
