@@ -39,8 +39,10 @@ Public Class Current
     Public Shared ReadOnly Property Application(ByVal key As String) As Object
 
         Get
-            ' A load failure, or Add throwing because another request stored the same key first,
-            ' is only logged. When nothing was stored, the next access tries the load again.
+            ' A load failure is only logged, and the value reads as 0. When nothing was stored,
+            ' the next access tries the load again.
+            Dim table As Hashtable
+            SyncLock CurrentObjValue.SyncRoot
             Try
                 If Not CurrentObjValue.ContainsKey(GetInstanceKeyName) Then
                     CurrentObjValue.Add(GetInstanceKeyName, InitApplicationParam)
@@ -50,10 +52,16 @@ Public Class Current
                 WELVALIA.CommonClass.Cron.CronUtility.Log("WELVALIA.CommonClass.Param.Current", ex.ToString() & ex.StackTrace.ToString)
 
             End Try
+            table = CType(CurrentObjValue(GetInstanceKeyName()), Hashtable)
+            End SyncLock
 
-            If CurrentObjValue(GetInstanceKeyName()).ContainsKey(key) Then
+            If table Is Nothing Then
+                Return 0
+            End If
 
-                Return CurrentObjValue(GetInstanceKeyName())(key)
+            If table.ContainsKey(key) Then
+
+                Return table(key)
             Else
                 Return 0
             End If
@@ -106,9 +114,11 @@ Public Class Current
     Public Shared Function InitApplicationParam() As Hashtable
 
 
+        SyncLock CurrentObjValue.SyncRoot
         If CurrentObjValue.ContainsKey(GetInstanceKeyName) Then
             CurrentObjValue.Remove(GetInstanceKeyName)
         End If
+        End SyncLock
 
         WELVALIA.CommonClass.Cron.CronUtility.Log("Current", "InitApplicationParam key=" & GetInstanceKeyName)
 
