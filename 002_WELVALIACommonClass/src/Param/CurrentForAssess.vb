@@ -31,6 +31,7 @@ Public Class CurrentForAssess
 
 
     Private Shared ht As Hashtable
+    Private Shared ReadOnly htLock As New Object
 
     ''' <summary>
     ''' Loads the table on first use. An absent key returns the Integer 0, not Nothing or an empty
@@ -40,6 +41,7 @@ Public Class CurrentForAssess
 
 
         Get
+            SyncLock htLock
             If ht Is Nothing Then
                 InitApplicationParam()
             End If
@@ -48,12 +50,14 @@ Public Class CurrentForAssess
             Else
                 Return 0
             End If
+            End SyncLock
 
         End Get
     End Property
 
     Public Shared Sub InitApplicationParam()
 
+        SyncLock htLock
         '清空ht
         ht = New Hashtable
         Dim db As GenericDb = GenericDb.GetDbInstance()
@@ -75,6 +79,7 @@ Public Class CurrentForAssess
                 EZFn.Write(k & "=" & dt.Rows(i).Item("assscf_value").ToString())
             End If
         Next
+        End SyncLock
     End Sub
     Public Shared ReadOnly Property IsDebug() As Boolean
         Get
