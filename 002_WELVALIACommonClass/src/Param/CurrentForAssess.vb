@@ -58,8 +58,8 @@ Public Class CurrentForAssess
     Public Shared Sub InitApplicationParam()
 
         SyncLock htLock
-        '清空ht
-        ht = New Hashtable
+        '重建ht
+        Dim t As New Hashtable
         Dim db As GenericDb = GenericDb.GetDbInstance()
         db.NewCommand("Assess")
         db.CommandText = "[Assess.CommonClass.Param.CurrentForAssess_1]"
@@ -69,16 +69,18 @@ Public Class CurrentForAssess
         For i As Integer = 0 To dt.Rows.Count - 1
             Dim k As String = dt.Rows(i).Item("assscf_key").ToString()
             ' When a key repeats, the later row wins.
-            If ht.ContainsKey(k) Then
-                ht.Item(k) = dt.Rows(i).Item("assscf_value").ToString()
+            If t.ContainsKey(k) Then
+                t.Item(k) = dt.Rows(i).Item("assscf_value").ToString()
             Else
-                ht.Add(k, dt.Rows(i).Item("assscf_value").ToString())
+                t.Add(k, dt.Rows(i).Item("assscf_value").ToString())
             End If
-            ' While loading, "WELVALIA.debug" only counts for rows after its own row.
-            If IsDebug Then
+            ' While loading, "WELVALIA.debug" only counts from its own row on.
+            If ConfigurationManager.AppSettings("debug") = "1" _
+                       Or "1".Equals(t.Item("WELVALIA.debug")) Then
                 EZFn.Write(k & "=" & dt.Rows(i).Item("assscf_value").ToString())
             End If
         Next
+        ht = t
         End SyncLock
     End Sub
     Public Shared ReadOnly Property IsDebug() As Boolean

@@ -53,8 +53,8 @@ Public Class CurrentForPayment
 
     Public Shared Sub InitApplicationParam()
 
-        '清空ht
-        ht = New Hashtable
+        '重建ht
+        Dim t As New Hashtable
         Dim db As GenericDb = GenericDb.GetDbInstance()
         db.NewCommand("Payment")
         db.CommandText = "[WELVALIA.Payment.ConfigSetting_1]"
@@ -64,16 +64,18 @@ Public Class CurrentForPayment
         For i As Integer = 0 To dt.Rows.Count - 1
             Dim k As String = dt.Rows(i).Item("pycfg_key").ToString()
             ' A repeated key keeps the value from the later row.
-            If ht.ContainsKey(k) Then
-                ht.Item(k) = dt.Rows(i).Item("pycfg_value").ToString()
+            If t.ContainsKey(k) Then
+                t.Item(k) = dt.Rows(i).Item("pycfg_value").ToString()
             Else
-                ht.Add(k, dt.Rows(i).Item("pycfg_value").ToString())
+                t.Add(k, dt.Rows(i).Item("pycfg_value").ToString())
             End If
-            ' "WELVALIA.debug" only affects the rows read after it.
-            If IsDebug Then
+            ' "WELVALIA.debug" only affects the rows from its own row on.
+            If ConfigurationManager.AppSettings("debug") = "1" _
+                       Or "1".Equals(t.Item("WELVALIA.debug")) Then
                 EZFn.Write(k & "=" & dt.Rows(i).Item("pycfg_value").ToString())
             End If
         Next
+        ht = t
     End Sub
     Public Shared ReadOnly Property IsDebug() As Boolean
         Get
