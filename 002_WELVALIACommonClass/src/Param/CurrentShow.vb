@@ -31,8 +31,8 @@ Public Class CurrentShow
 
     Public Shared Sub InitApplicationParam()
 
-        '清空ht
-        ht = New Hashtable
+        '重建ht
+        Dim ht As New Hashtable
         Dim db As GenericDb = GenericDb.GetDbInstance()
         db.NewCommand("WELVALIA")
         db.CommandText = "[WELVALIA.CommonClass.Param.CurrentShow_1]"
@@ -84,6 +84,7 @@ Public Class CurrentShow
                 EZFn.Write(k1 & "=" & dt.Rows(i).Item("eipss_zh-TW_value").ToString())
             End If
         Next
+        CurrentShow.ht = ht
     End Sub
 
     Public Shared ReadOnly Property IsDebug() As Boolean
