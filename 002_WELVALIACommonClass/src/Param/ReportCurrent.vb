@@ -35,8 +35,8 @@ Public Class ReportCurrent
 
     Public Shared Sub InitApplicationParam()
 
-        '清空ht
-        ht = New Hashtable
+        '重建ht
+        Dim ht As Hashtable = New Hashtable
         Dim db As GenericDb = GenericDb.GetDbInstance()
         db.NewCommand("Report")
         db.CommandText = "[WELVALIA.Report.ReportCurrent_1]"
@@ -55,6 +55,7 @@ Public Class ReportCurrent
                 EZFn.Write(k & "=" & dt.Rows(i).Item("repcfg_value").ToString())
             End If
         Next
+        ReportCurrent.ht = ht
     End Sub
     Public Shared ReadOnly Property IsDebug() As Boolean
         Get
