@@ -69,7 +69,7 @@ Public Class ExportMonthSalary
                 strSpace.Append(" ")
                 Cron.CronUtility.Log("ExportMonthSalary", "i=" & i.ToString)
             Next
-            Return RemittanceNameValue & strSpace.ToString
+            Return Trim(RemittanceNameValue) & strSpace.ToString
         End Get
     End Property
 

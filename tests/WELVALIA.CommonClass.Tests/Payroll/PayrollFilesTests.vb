@@ -74,6 +74,15 @@ Namespace Payroll
             Assert.False(New ExportMonthSalary(2024, 6, New Date(2024, 6, 10), "004", "0001", "甲公司", "01").ProcessAction(errors))
         End Sub
 
+        ' The remittance name is padded after trimming, so one typed with spaces keeps the header at 180 bytes.
+        <Fact>
+        Public Sub RemittanceNameIsTrimmed()
+            Salaries({2024, 5, "王大明", "004012300001234567890", "004", 35000})
+            Dim export As New ExportMonthSalary(2024, 5, New Date(2024, 5, 10), "004", "0001", " 甲公司 ", "01")
+            Assert.True(export.ProcessAction(New StringBuilder()))
+            Assert.Equal("1004130510000100000130510" & Space(23) & Padded("甲公司", 68) & Space(64), Lines(export.GetResultString())(0))
+        End Sub
+
         ' M03: the tax office's header and one line per person with the year's pay, tax and months.
         <Fact>
         Public Sub IncomeDeclarationFileIsWrittenAndMailed()
