@@ -56,8 +56,8 @@ Public Class PaymentStruct
                     leftString = BankAccount.Substring(0, 7)
                 ElseIf BankAccount.Length = 12 Then
                     leftString = (BankAccount.Substring(0, 5)).PadLeft(7, "0")
-                ElseIf BankAccount IsNot String.Empty Then
-                    leftString = RowValue("eipbc_bank") & BankAccount.Substring(0, 4)
+                ElseIf BankAccount <> String.Empty Then
+                    leftString = RowValue("eipbc_bank") & Left(BankAccount, 4)
                 End If
                 Return leftString
             Else
@@ -164,7 +164,7 @@ Public Class PaymentStruct
             If Not RowValue Is Nothing Then
                 Return (RowValue("pypym_realPay"))
             Else
-                Return String.Empty
+                Return 0
             End If
         End Get
         Set(ByVal value As Integer)
