@@ -141,6 +141,7 @@ Public Class FENREVOCardSync
             Dim crdca_arrdate As DateTime
             Dim crdca_depname_brief As String
             While reader.Read()
+                If Convert.IsDBNull(reader("employeesNo")) Then Continue While
                 em = reader("employeesNo")
                 crdca_cardid = reader("cardSerialHex")
 
