@@ -128,6 +128,10 @@ Namespace Sync
             database.ParametersAdd("@__gender", TransGender(dr("GENDER").ToString()))
             database.ParametersAdd("@__birth", Date.Parse(dr("BIRTHDATE").ToString()).ToString("yyyy-MM-dd HH:mm:ss"))
             database.ParametersAdd("@__unicod", dr("UNICOD").ToString())
+            database.ParametersAdd("@__point", dr("POINT"))
+            database.ParametersAdd("@__salary", dr("SALARY"))
+            database.ParametersAdd("@__manager", dr("MANAGER"))
+            database.ParametersAdd("@__profession", dr("PROFESSION"))
         End Sub
 
         '新增人員為活動自己的員編
@@ -361,7 +365,7 @@ Namespace Sync
             Sql.Append("workid = @__workid, ")
             Sql.Append("name = @__name, ")
             Sql.Append("roleclassid = " & GetRoleClassId(dr("TITLE").ToString()) & ", ")
-            If CrkCode.Item("0").ToString() = GetCrkId(dr("CRKCOD").ToString()) Then
+            If CrkCode.Item("0").ToString() <> GetCrkId(dr("CRKCOD").ToString()) Then
                 Sql.Append("crkcod = " & GetCrkId(dr("CRKCOD").ToString()) & ", ")
             End If
 
@@ -369,10 +373,10 @@ Namespace Sync
             Sql.Append("email = @__email, ")
             Sql.Append("gender = @__gender, ")
             Sql.Append("birth = @__birth, ")
-            Sql.Append("point = " & dr("POINT").ToString & ", ")
-            Sql.Append("monthlySalary = " & dr("SALARY").ToString & ", ")
-            Sql.Append("addManage = " & dr("MANAGER").ToString & ", ")
-            Sql.Append("addProfession = " & dr("PROFESSION").ToString & ", ")
+            Sql.Append("point = @__point, ")
+            Sql.Append("monthlySalary = @__salary, ")
+            Sql.Append("addManage = @__manager, ")
+            Sql.Append("addProfession = @__profession, ")
             Sql.Append("parent_node = @__unicod, ")
             Sql.Append("depid = @__unicod, ")
             Sql.Append("ts = getdate() ")
@@ -393,10 +397,10 @@ Namespace Sync
             Sql.Append("@__email, ")
             Sql.Append("@__gender, ")
             Sql.Append("@__birth, ")
-            Sql.Append(dr("POINT").ToString & ", ")
-            Sql.Append(dr("SALARY").ToString & ", ")
-            Sql.Append(dr("MANAGER").ToString & ", ")
-            Sql.Append(dr("PROFESSION").ToString & ", ")
+            Sql.Append("@__point, ")
+            Sql.Append("@__salary, ")
+            Sql.Append("@__manager, ")
+            Sql.Append("@__profession, ")
             Sql.Append("@__unicod, ")
             Sql.Append("@__unicod, ")
             Sql.Append(CardFreePost(GetPostId(dr("POSTCODE").ToString())) & ", ")

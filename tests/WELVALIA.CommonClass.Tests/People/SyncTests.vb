@@ -50,6 +50,8 @@ Namespace People
             Dim amy = people.Rows(0), bob = people.Rows(2)
             ' Updated: the name and the rest from the source, back at work, dn under the department.
             Assert.Equal({"王小明", "F", "4", "1", "cn=1,ou=U1,o=welvalia"}, {amy("name"), amy("gender"), amy("postid").ToString(), amy("empcode").ToString(), amy("dn")})
+            ' The rank K1 is a known code, so its id is written.
+            Assert.Equal("21", amy("crkcod").ToString())
             ' Inserted: a card-free post, the overtime set named after the post, an unknown unit under the system department.
             Assert.Equal({"6", "0", "5", "1", "cn=4,ou=SYS,o=welvalia"}, {bob("postid").ToString(), bob("ifcardfree").ToString(), bob("overtimeset").ToString(), bob("empcode").ToString(), bob("dn")})
             Dim account = StandIn.Exec("WELVALIA", "SELECT * FROM emp_account").Rows(0)
