@@ -151,24 +151,25 @@ Public Class DataTableUtility
 #Region "private use"
 
     Private Sub AddTerm(ByVal columnName As String, ByVal columnValue As String)
-        ' Only Int32, Decimal and String columns produce a term.
+        ' Int32, Decimal and String columns are listed; other types produce the same parameterized term.
         Select Case TableColumnCollection(columnName).DataType.ToString()
             Case System.Type.GetType("System.Int32").ToString(), System.Type.GetType("System.Decimal").ToString()
                 QueryString.Append(" " & columnName & " = " & AddQueryParam(columnValue) & " ")
             Case System.Type.GetType("System.String").ToString()
                 QueryString.Append(" " & columnName & " = " & AddQueryParam(columnValue) & " ")
-            Case Else : Exit Select
+            Case Else
+                QueryString.Append(" " & columnName & " = " & AddQueryParam(columnValue) & " ")
         End Select
     End Sub
 
     Private Function GetTermValue(ByVal columnName As String, ByVal columnValue As String) As String
         Select Case TableColumnCollection(columnName).DataType.ToString()
-            ' Double and Single are also accepted here, unlike in AddTerm.
+            ' Double and Single are also listed here, unlike in AddTerm.
             Case System.Type.GetType("System.Int32").ToString(), System.Type.GetType("System.Decimal").ToString(), System.Type.GetType("System.Double").ToString(), System.Type.GetType("System.Single").ToString()
                 Return AddQueryParam(columnValue)
             Case System.Type.GetType("System.String").ToString()
                 Return AddQueryParam(columnValue)
-            Case Else : Return ""
+            Case Else : Return AddQueryParam(columnValue)
         End Select
     End Function
 

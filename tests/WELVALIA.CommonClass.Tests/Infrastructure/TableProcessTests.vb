@@ -17,7 +17,7 @@ Namespace Infrastructure
         End Function
 
         ' U07: select, update, delete and insert on a table from a Hashtable of column values; only
-        ' the named columns the table has (of number and text types) become parameters.
+        ' the named columns the table has become parameters.
         <Fact>
         Public Sub TableStatementsFromColumnValues()
             Dim t As New DataTableUtility("humanly", "people")
@@ -33,6 +33,14 @@ Namespace Infrastructure
             Assert.Equal({"2:bob:50000.5", "3:王小美:61000"}, People())
             t.DoDelete(New Hashtable(), "nosuch")
             Assert.Empty(People())
+        End Sub
+
+        ' U07: a date column is inserted and filtered on like the number and text ones.
+        <Fact>
+        Public Sub TableStatementsOnADateColumn()
+            Dim t As New DataTableUtility("humanly", "people")
+            t.DoInsert(New Hashtable From {{"id", 3}, {"name", "carl"}, {"joined", "2024-05-03"}})
+            Assert.Equal("carl", t.DoSelect(New Hashtable From {{"joined", "2024-05-03"}}, "joined").Rows.Cast(Of DataRow).Single()("name"))
         End Sub
 
         ' U07: with a settings name the statements go to that connection string instead of "mssql".
