@@ -3,10 +3,10 @@ Namespace Utility
     Public Shared DateTypeValue As Datetype
     Protected date_str As New System.Text.StringBuilder
     Public Shared Function StripChar(ByVal str As String) As String
-      If str.IndexOf("/") >= 0 Then
+      If str.IndexOf("/") >= 0 AndAlso str.Length > 6 Then
         EZFn.DeBugWrite("str.Substring(7)" & str.Substring(6, 1))
       End If
-      If str.IndexOf(":") >= 0 Then
+      If str.IndexOf(":") >= 0 AndAlso str.Length > 11 Then
         EZFn.DeBugWrite("str.Substring(12)" & str.Substring(11, 1))
       End If
 
@@ -16,7 +16,7 @@ Namespace Utility
           str = str.Insert(str.IndexOfAny("/") + 1, "0")
         End If
 
-        If str.Substring(str.LastIndexOf("/") + 4, 1) = ":" Then
+        If str.Length > str.LastIndexOf("/") + 4 AndAlso str.Substring(str.LastIndexOf("/") + 4, 1) = ":" Then
           str = str.Insert(str.LastIndexOf("/") + 1, "0")
         End If
       End If
@@ -63,6 +63,10 @@ Namespace Utility
     End Property
     Public ReadOnly Property Datetime() As Date
       Get
+        If TypeOf Me Is AnnoDomini Then
+          Dim s As String = date_str.ToString
+          Return New Date(GetADYear(Integer.Parse(s.Substring(0, 3))), Integer.Parse(s.Substring(3, 2)), Integer.Parse(s.Substring(5, 2)))
+        End If
         Return date_str.ToString
       End Get
     End Property

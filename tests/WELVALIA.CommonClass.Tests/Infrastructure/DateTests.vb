@@ -23,6 +23,12 @@ Namespace Infrastructure
             If slashed IsNot Nothing Then Assert.Equal(slashed, changed.DateStr(DateChange.Formats.SplitWithSlash, Datetype.MinGuoYear))
         End Sub
 
+        ' U05: AD text split with slashes, converted and read back as a date.
+        <Fact>
+        Public Sub AdDateWithSlashesReadBack()
+            Assert.Equal(D("2024-05-03"), DateChange.Change("2024/05/03", Datetype.AnnoDomini).Datetime)
+        End Sub
+
         ' U05: the long Minguo forms, in the web server's Taiwan culture; a padded date-time text.
         <Fact>
         Public Sub MinguoFullForms()
