@@ -5,7 +5,7 @@ Namespace Utility.EncryptClass
   ''' <remarks></remarks>
   Public Class Base64
     Private Base64Chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789+/"
-    Private UrlBase64Chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789"
+    Private UrlBase64Chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789-_"
     ''' <summary>
     ''' UrlBase64 加密
     ''' </summary>
