@@ -48,6 +48,14 @@ Namespace Infrastructure
             Assert.Contains("明細", Mailbox.Messages().Last().Body)
         End Sub
 
+        ' U02: a recipient list that ends with a separator.
+        <Fact>
+        Public Sub RecipientListEndingWithASeparator()
+            Dim m As New MailSender(True)
+            m.AddSendTo("amy@example.com;bob@example.com;")
+            Assert.Equal(2, m.MailMessage.To.Count)
+        End Sub
+
         ' U02: address checks: MailSender takes a list joined by , or ; of whole addresses, the
         ' older _MailClass any text holding an address.
         <Theory>

@@ -93,6 +93,8 @@ Public Class MailSender
                 Catch ex As [Exception]
                     Console.WriteLine("Exception is raised. ")
                     Console.WriteLine("Message: {0} ", ex.Message)
+                    _smtpClient.Dispose()
+                    Throw
                 End Try
             End If
             Return _smtpClient
@@ -123,7 +125,9 @@ Public Class MailSender
     End Sub
     Public Function [Send]() As Boolean
         If BCCRecipient <> "" Then AddSendToBCC(BCCRecipient)
-        Smtp.Send(m_Mail)
+        Using _smtpClient As SmtpClient = Smtp
+            _smtpClient.Send(m_Mail)
+        End Using
         Return True
     End Function
 
@@ -149,7 +153,7 @@ Public Class MailSender
 
     Public Sub AddSendTo(ByVal address As String)
         Dim address2 As String = ReplaceSplitChar(address)
-        Dim sendList As String() = address2.Split(New [Char]() {";"c})
+        Dim sendList As String() = address2.Split(New [Char]() {";"c}, StringSplitOptions.RemoveEmptyEntries)
         For index As Integer = 0 To sendList.Length - 1
             m_Mail.[To].Add(sendList(index))
         Next
@@ -157,7 +161,7 @@ Public Class MailSender
 
     Public Sub AddSendToBCC(ByVal address As String)
         Dim address2 As String = ReplaceSplitChar(address)
-        Dim sendList As String() = address2.Split(New [Char]() {";"c})
+        Dim sendList As String() = address2.Split(New [Char]() {";"c}, StringSplitOptions.RemoveEmptyEntries)
         For index As Integer = 0 To sendList.Length - 1
             m_Mail.Bcc.Add(sendList(index))
         Next
@@ -165,7 +169,7 @@ Public Class MailSender
 
     Public Sub AddSendToCC(ByVal address As String)
         Dim address2 As String = ReplaceSplitChar(address)
-        Dim sendList As String() = address2.Split(New [Char]() {";"c})
+        Dim sendList As String() = address2.Split(New [Char]() {";"c}, StringSplitOptions.RemoveEmptyEntries)
         For index As Integer = 0 To sendList.Length - 1
             m_Mail.CC.Add(sendList(index))
         Next
@@ -177,7 +181,7 @@ Public Class MailSender
 
     Public Sub AddSendTo(ByVal displayName As String, ByVal address As String)
         Dim address2 As String = ReplaceSplitChar(address)
-        Dim sendList As String() = address2.Split(New [Char]() {";"c})
+        Dim sendList As String() = address2.Split(New [Char]() {";"c}, StringSplitOptions.RemoveEmptyEntries)
         For index As Integer = 0 To sendList.Length - 1
             m_Mail.[To].Add(New MailAddress(sendList(index), displayName))
         Next
