@@ -190,13 +190,13 @@ Partial Public Class ProcessUtility
         EZFn.DeBugWrite("@__origin=" & origin.ToString)
         EZFn.DeBugWrite("@__from=" & from.ToString)
 
-        ' Any exception from the query is swallowed and reported as 0 minutes. A failing lookup
-        ' therefore looks the same as no leave used.
-        Try
-            Return dbc.ExecuteScalar()
-        Catch ex As Exception
+        ' DBNull counts as 0 minutes used. Any exception from the query is passed on to the
+        ' caller, so a failing lookup is not mistaken for no leave used.
+        Dim result As Object = dbc.ExecuteScalar()
+        If result Is DBNull.Value Then
             Return 0
-        End Try
+        End If
+        Return result
     End Function
 
     Public Shared Function GetUsedMins(vacation_info As ClassVacationData, user_info As ClassUserData, appdate As DateTime) As Int32()
