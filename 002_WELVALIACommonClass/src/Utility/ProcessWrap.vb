@@ -4,6 +4,7 @@ Namespace Utility
 ''' redirected.
 ''' </summary>
 Public Class ProcessWrap
+    Implements IDisposable
     Private m_Process As Process
     Public ReadOnly Property StartInfo() As ProcessStartInfo
         Get
@@ -12,7 +13,10 @@ Public Class ProcessWrap
     End Property
 
     Public Function Start() As Boolean
-        Return m_Process.Start()
+        Dim started As Boolean = m_Process.Start()
+        If started AndAlso m_Process.StartInfo.RedirectStandardInput Then m_Process.StandardInput.Close()
+        If started AndAlso m_Process.StartInfo.RedirectStandardError Then m_Process.BeginErrorReadLine()
+        Return started
     End Function
 
     Public Function ResultString() As String
@@ -50,6 +54,10 @@ Public Class ProcessWrap
         Initialize()
         m_Process.StartInfo.FileName = fileName
         m_Process.StartInfo.Arguments = arguments
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Process.Dispose()
     End Sub
 End Class
 End Namespace
