@@ -81,7 +81,7 @@ Namespace Utility
             Dim decryptCrypt As New CryptoStream(memStream, Trans, CryptoStreamMode.Write)
             decryptCrypt.Write(mDecryptSrcStr, 0, mDecryptSrcStr.Length)
             decryptCrypt = Nothing
-            mDecrypt = Encoding.UTF8.GetString(memStream.ToArray())
+            mDecrypt = Encoding.UTF8.GetString(memStream.ToArray()).TrimEnd(ChrW(0))
             If mDecrypt <> String.Empty Then
                 Return True
             Else

@@ -29,7 +29,7 @@ Namespace Infrastructure
             End Using
         End Sub
 
-        ' U04: Rijndael with a new key and IV each time; zero padding stays on the decrypted text.
+        ' U04: Rijndael with a new key and IV each time; zero padding is removed from the decrypted text.
         ' An empty text can't be encrypted.
         <Fact>
         Public Sub SymmetricRoundTrip()
@@ -37,8 +37,7 @@ Namespace Infrastructure
             Assert.True(enc.EcryptSymmetric())
             Dim dec As New Symmetric() With {.DeSecretKey = enc.SecretKey, .DeSecretIV = enc.SecretIV, .DecryptSrcStr = enc.EncryptedString}
             Assert.True(dec.DecryptSymmetric())
-            Assert.Equal("薪資 52,000", dec.DecryptedString.TrimEnd(ChrW(0)))
-            Assert.Equal(16, Encoding.UTF8.GetByteCount(dec.DecryptedString))
+            Assert.Equal("薪資 52,000", dec.DecryptedString)
             Dim again As New Symmetric() With {.EncryptSrcStr = "薪資 52,000"}
             again.EcryptSymmetric()
             Assert.NotEqual(enc.SecretKey, again.SecretKey)
