@@ -94,6 +94,7 @@ Namespace Utility.TimeUtility
             AddList(-1, m_Sdatetime, ptrSdatetime.AddMinutes(-1))
             AddList(m_AgentUid, ptrSdatetime, ptrEdatetime)
             AddList(-1, ptrEdatetime.AddMinutes(1), m_Edatetime)
+            Return True
         End Function
         Public ReadOnly Property InnerXml() As String
             Get
