@@ -27,20 +27,21 @@ Public Class _MailClass
             Return False
         End If
 
-        Dim mm As New System.Net.Mail.MailMessage(SendFrom, SendTo, Subject, MailBody)
-        mm.IsBodyHtml = True
-        mm.Subject = Subject
-        mm.Body = MailBody
-        mm.From = New System.Net.Mail.MailAddress(SendFrom)
-        mm.BodyEncoding = System.Text.Encoding.UTF8
-        mm.Priority = System.Net.Mail.MailPriority.Normal
-        Dim client As New SmtpClient(SMTPServerName)
-
         Try
-            client.Send(mm)
+            Using mm As New System.Net.Mail.MailMessage(SendFrom, SendTo, Subject, MailBody)
+                mm.IsBodyHtml = True
+                mm.Subject = Subject
+                mm.Body = MailBody
+                mm.From = New System.Net.Mail.MailAddress(SendFrom)
+                mm.BodyEncoding = System.Text.Encoding.UTF8
+                mm.Priority = System.Net.Mail.MailPriority.Normal
+                Using client As New SmtpClient(SMTPServerName)
+                    client.Send(mm)
+                End Using
+            End Using
             Return True
         Catch ex As Exception
-            If Not Message Is Nothing Then Message = ex.Message
+            Message = ex.Message
             Return False
         End Try
     End Function
