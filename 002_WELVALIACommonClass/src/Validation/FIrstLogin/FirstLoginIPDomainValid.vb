@@ -13,7 +13,7 @@ Public Class FirstLoginIPDomainValid
     End Sub
 
     Public Overridable Function IsIPValid() As Boolean
-        If IPValue Is String.Empty Then Return False
+        If String.IsNullOrEmpty(IPValue) Then Return False
         Dim dt As DataTable = GetValidIPDatatable()
         For Each dr As DataRow In dt.Rows
             Dim ip As String = dr("eipflipd_ip")
