@@ -32,6 +32,7 @@ Namespace WebService.Evlalor
         ''' returns Nothing if the type name is not found.
         ''' </summary>
         Public Shared Function GetInstance(ByVal url As String) As CourseServiceBase
+            SyncLock AsmDictionary
             If Not AsmDictionary.ContainsKey(url) Then
                 Dim asmName As String = "WSEvlalor"
                 Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.Load(asmName)
@@ -40,6 +41,7 @@ Namespace WebService.Evlalor
                 AsmDictionary.Add(url, t)
             End If
             Return AsmDictionary.Item(url)
+            End SyncLock
         End Function
 
         Public Shared CodeListSTAEC As New Utility.WELVALIA.CodeList("STAEC")
