@@ -14,6 +14,7 @@ Namespace WebService.Flowing.EdocService
         ''' applied only on the first call for that URL, and later values are ignored.
         ''' </summary>
         Public Shared Function GetInstance(ByVal url As String, ByVal account As String, ByVal passwd As String) As SignActionBase
+            SyncLock AsmDictionary
             If Not AsmDictionary.ContainsKey(url) Then
                 Dim asmName As String = "WSFlowing"
                 Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.Load(asmName)
@@ -25,6 +26,7 @@ Namespace WebService.Flowing.EdocService
                 AsmDictionary.Add(url, t)
             End If
             Return AsmDictionary.Item(url)
+            End SyncLock
         End Function
     End Class
 
