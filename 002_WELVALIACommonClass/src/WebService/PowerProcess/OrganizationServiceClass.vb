@@ -621,6 +621,7 @@ Namespace WebService.PowerProcess
         ''' </summary>
         Public Shared Function GetInstance() As OrganizationServiceBase
 
+            SyncLock AsmDictionary
             If Not AsmDictionary.ContainsKey(BPMOrganizationServiceURL) Then
                 Dim asmName As String = "WSPowerProcess"
                 Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.Load(asmName)
@@ -634,6 +635,7 @@ Namespace WebService.PowerProcess
             End If
 
             Return AsmDictionary.Item(BPMOrganizationServiceURL)
+            End SyncLock
 
         End Function
         Public Shared ReadOnly Property BPMOrganizationServiceURL As String
