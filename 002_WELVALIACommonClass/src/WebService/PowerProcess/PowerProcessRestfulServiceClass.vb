@@ -49,7 +49,7 @@ Namespace WebService.PowerProcess
         ' Every read makes a new request. A failure is logged and returns an empty string, so
         ' callers cannot tell an error from an empty body.
         Dim result As String = ""
-        Dim wClient As New WebClient
+        Using wClient As New WebClient
         ' This encoding decodes the response bytes into the returned string.
         wClient.Encoding = encode
         Try
@@ -58,6 +58,7 @@ Namespace WebService.PowerProcess
         Catch ex As Exception
           DeBugWrite(ex.ToString)
         End Try
+        End Using
         Return result
       End Get
     End Property
