@@ -39,14 +39,16 @@ Namespace WebService.PowerProcess
         ''' resolve, CreateInstance returns Nothing and the SetUrl call throws.
         ''' </summary>
         Public Shared Function GetInstance() As PowerProcessServiceBase
-            If AsmDictionary.ContainsKey(BPMPowerProcessServiceURL) = False Then
-                Dim obj As PowerProcessServiceBase = Assembly.Load("WSPowerProcess").CreateInstance("WELVALIA.WebService.PowerProcess.WSPowerProcess.PowerProcessServiceClass")
-                ' The URL is set before the client is stored, so every cached client already
-                ' points at its engine.
-                obj.SetUrl(BPMPowerProcessServiceURL)
-                AsmDictionary.Add(BPMPowerProcessServiceURL, obj)
-            End If
-            Return AsmDictionary(BPMPowerProcessServiceURL)
+            SyncLock AsmDictionary
+                If AsmDictionary.ContainsKey(BPMPowerProcessServiceURL) = False Then
+                    Dim obj As PowerProcessServiceBase = Assembly.Load("WSPowerProcess").CreateInstance("WELVALIA.WebService.PowerProcess.WSPowerProcess.PowerProcessServiceClass")
+                    ' The URL is set before the client is stored, so every cached client already
+                    ' points at its engine.
+                    obj.SetUrl(BPMPowerProcessServiceURL)
+                    AsmDictionary.Add(BPMPowerProcessServiceURL, obj)
+                End If
+                Return AsmDictionary(BPMPowerProcessServiceURL)
+            End SyncLock
         End Function
 
         ''' <summary>
