@@ -63,6 +63,14 @@ Namespace People
             Assert.Equal({"加入成功", "加入成功"}, Column(result.ResultDataTable, "process_status"))
         End Sub
 
+        ' The batch transfer's import: a department whose parent is unknown does not stop the others.
+        <Fact>
+        Public Sub BatchTransferImportGoesOnPastAnUnknownParent()
+            Stage(New tranDeptCSV(), File("name,depid,parent,tel,fax,email,address", "研發一課,Y,X,,,,", "總公司,A,A,,,,"))
+            Dim result As New data_process.BatchTranDept.DbHtItems(42)
+            Assert.Contains("ou=A,o=welvalia", Column(Inserted(), "dn"))
+        End Sub
+
         ' A department whose parent is neither in the file nor in the database is closed as NoSuchParent
         ' with those under it; the rest of the file is imported.
         <Fact>

@@ -99,6 +99,7 @@ Public Class DbHtItems
         '由parent頭開始process
         For Each key As String In ht.Keys
             If Not Items(key).HaveDn Then
+                execount = 0
                 ProcessNode(key)
             End If
         Next
@@ -109,8 +110,8 @@ Public Class DbHtItems
     ''' <param name="depid"></param>
     ''' <remarks></remarks>
     Private Sub ProcessNode(ByVal depid As String)
-        ' execount is never reset, so the 999 cap counts calls across all departments; a parent
-        ' cycle never resolves and is stopped only by this cap.
+        ' execount is reset for each top-level department, so the 999 cap counts calls per
+        ' department; a parent cycle never resolves and is stopped only by this cap.
         execount += 1
         If execount > 999 Then
             EZFn.Write("over times")
@@ -136,6 +137,9 @@ Public Class DbHtItems
         Else
             ' Me(x) is the default Parent property, so this resolves the parent first and then
             ' retries this node.
+            If Me(depid) Is Nothing Then
+                Exit Sub
+            End If
             ProcessNode(Me(depid).Depid)
             ProcessNode(depid)
         End If
