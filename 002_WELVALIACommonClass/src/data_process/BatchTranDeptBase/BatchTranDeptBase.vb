@@ -16,7 +16,7 @@ Public Class BatchTranDeptBase
     Private m_idnoArray As ArrayList
     Private m_DeptidArray As ArrayList
     ''' <summary>
-    ''' Returns False after writing the exception; rows read before the failure stay in m_Array.
+    ''' Returns False after writing the exception; m_Array is left as it was before the call.
     ''' Loads only once per instance.
     ''' </summary>
     Public Overridable Function Load(ByVal file As IO.Stream) As Boolean
@@ -27,11 +27,12 @@ Public Class BatchTranDeptBase
             _CsvReader.MissingFieldAction = MissingFieldAction.ReplaceByEmpty
 
             If (m_Array Is Nothing) Then
-                m_Array = New ArrayList
+                Dim list As New ArrayList
 
                 While _CsvReader.ReadNextRecord()
-                    m_Array.Add(New BatchTranDept.DeptNode(_CsvReader))
+                    list.Add(New BatchTranDept.DeptNode(_CsvReader))
                 End While
+                m_Array = list
             End If
         Catch ex As Exception
             EZFn.Write(ex.ToString())

@@ -13,7 +13,7 @@ Namespace data_process.OilDataImport
         ''' <summary>
         ''' The list is built only when m_Array is Nothing. A second call reads nothing from the
         ''' stream and still returns True. On an exception the error is logged and False is
-        ''' returned, but records added before the failure stay in m_Array.
+        ''' returned, and m_Array is left as it was before the call.
         ''' </summary>
         Public Overridable Shadows Function Load(ByVal file As Stream) As Boolean
             Try
@@ -21,10 +21,11 @@ Namespace data_process.OilDataImport
                 ' Rows with too few fields yield empty strings instead of throwing.
                 doc.MissingFieldAction = LumenWorks.Framework.IO.Csv.MissingFieldAction.ReplaceByEmpty
                 If m_Array Is Nothing Then
-                    m_Array = New ArrayList
+                    Dim list As New ArrayList
                     While doc.ReadNextRecord()
-                        m_Array.Add(New OilDataNode(doc))
+                        list.Add(New OilDataNode(doc))
                     End While
+                    m_Array = list
                 End If
             Catch ex As Exception
                 Write(ex.ToString())

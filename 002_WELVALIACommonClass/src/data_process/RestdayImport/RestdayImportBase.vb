@@ -12,17 +12,18 @@ Namespace data_process.RestdayImport
 
         ''' <summary>
         ''' This works like the oil import: it builds only once, and on failure it logs, returns
-        ''' False and keeps the records read so far.
+        ''' False and keeps no records.
         ''' </summary>
         Public Overridable Shadows Function Load(ByVal file As Stream) As Boolean
             Try
                 Dim doc As New CsvReader(New StreamReader(file, System.Text.Encoding.Default), True)
                 doc.MissingFieldAction = LumenWorks.Framework.IO.Csv.MissingFieldAction.ReplaceByEmpty
                 If m_Array Is Nothing Then
-                    m_Array = New ArrayList
+                    Dim list As New ArrayList
                     While doc.ReadNextRecord()
-                        m_Array.Add(New RestdayNode(doc))
+                        list.Add(New RestdayNode(doc))
                     End While
+                    m_Array = list
                 End If
             Catch ex As Exception
                 Write(ex.ToString())
