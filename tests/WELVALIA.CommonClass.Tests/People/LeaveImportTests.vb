@@ -31,6 +31,23 @@ Namespace People
             Assert.Equal("2024-05-07 12:00", records(0).GetAttribute("edate"))
         End Sub
 
+        ' A days value that is not "days.hours" in whole numbers is rejected; the other records are still staged.
+        <Fact>
+        Public Sub UnreadableDaysAreRejected()
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_3", "workid TEXT", {"E001"})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_2", "vaid INTEGER", {1})
+            Dim notes As New TranHumNoteBase()
+            Assert.True(notes.Load(File("workid,sdatetime,edatetime,days,vaid",
+                                        "E001,2024-05-06 08:00,2024-05-07 12:00,1.4h,1",
+                                        "E001,2024-05-08 08:00,2024-05-08 17:00,1,1")))
+            notes.Main()
+            Dim xml = New Xml.XmlDocument()
+            xml.LoadXml(CStr(StandIn.Exec("WELVALIA", "SELECT xml FROM [WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_1]").Rows(0)(0)))
+            Dim records = xml.DocumentElement.ChildNodes.Cast(Of Xml.XmlElement)().ToList()
+            Assert.Equal({CInt(TranHumNoteErrorCodes.DaysError).ToString(), CInt(TranHumNoteErrorCodes.Ok).ToString()}, records.Select(Function(r) r.GetAttribute("status")))
+            Assert.Equal({"0", "480"}, records.Select(Function(r) r.GetAttribute("total")))
+        End Sub
+
         ' Each staged normal row becomes a leave record of the person its workid names, its days
         ' worked out from the person's shift; the staged rows are cleared afterwards.
         <Fact>

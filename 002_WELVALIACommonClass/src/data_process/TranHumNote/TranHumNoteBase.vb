@@ -104,7 +104,9 @@ Namespace data_process.TranHumNote
                 Else
                     m_DaysPart(0) = m_Days
                 End If
+                Dim mins As String = TotalMins
             Catch ex As Exception
+                m_DaysPart = New String() {"0", "0"}
                 Return TranHumNoteErrorCodes.DaysError
             End Try
             Return TranHumNoteErrorCodes.Ok
