@@ -304,14 +304,15 @@ Namespace data_process.tranDept
 			' here stays valid.
 			For Each depid As String In ht.Keys
 				If Not Items(depid).HaveDn Then
+					execount = 0
 					Call ProcessNode(depid)
 				End If
 			Next
 		End Sub
 
         Private Sub ProcessNode(ByVal depid As String)
-            ' The cap counts calls across the whole run, not per node. Once it passes 999, every
-            ' remaining node returns without a Dn, and this also ends parent chains that loop.
+            ' The cap counts calls for each top-level node in ParentFirstProcessDn. Once it passes
+            ' 999, that node returns without a Dn, and this also ends parent chains that loop.
             execount += 1
             If execount > 999 Then
                 Write("over times")
