@@ -26,9 +26,9 @@ Public Class tranDeptXML
 End Class
 
 ''' <summary>
-''' Each getter searches again on every call. descendant:: takes the first match at any depth, so a
-''' nested dept's value is read if this one lacks the element. A missing element makes InnerText
-''' throw. For name, depid or parent this happens in the constructor, and Load returns False.
+''' Each getter searches again on every call. descendant:: takes the first match at any depth that is
+''' not inside a nested dept. A missing element makes InnerText throw. For name, depid or parent
+''' this happens in the constructor, and Load returns False.
 ''' </summary>
 Public Class XMLDeptNode
     Inherits DeptNodeBase
@@ -45,37 +45,37 @@ Public Class XMLDeptNode
     End Sub
     Public Overrides ReadOnly Property Name() As String
         Get
-            Return node.SelectSingleNode("descendant::name").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::name[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Depid() As String
         Get
-            Return node.SelectSingleNode("descendant::depid").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::depid[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Parent() As String
         Get
-            Return node.SelectSingleNode("descendant::parent").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::parent[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Tel() As String
         Get
-            Return node.SelectSingleNode("descendant::tel").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::tel[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Fax() As String
         Get
-            Return node.SelectSingleNode("descendant::fax").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::fax[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Email() As String
         Get
-            Return node.SelectSingleNode("descendant::email").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::email[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Address() As String
         Get
-            Return node.SelectSingleNode("descendant::address").InnerText.Trim(space)
+            Return node.SelectSingleNode("descendant::address[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
         End Get
     End Property
 End Class
