@@ -29,6 +29,7 @@ Namespace data_process.tranPerson
                 End If
 
             Catch ex As Exception
+                WELVALIA.CommonClass.Utility.EZFn.Write(ex.ToString)
                 Return False
             End Try
 
