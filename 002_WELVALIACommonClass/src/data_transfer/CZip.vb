@@ -23,19 +23,23 @@ Namespace data_transfer
 		''' logged and returns False.
 		''' </summary>
 		Public Function ZipFile(ByVal SourceFile As String, ByVal TargetFile As String) As Boolean
+			Dim oTarget As IO.FileStream = Nothing
+			Dim ozo As ICSharpCode.SharpZipLib.Zip.ZipOutputStream = Nothing
+			Dim oReader As IO.FileStream = Nothing
 			Try
 				If IO.File.Exists(SourceFile) = False Then
 					WELVALIA.CommonClass.Cron.CronUtility.Log("CZip", "要壓縮的檔案【" & SourceFile & "】不存在")
 					Return False
 				End If
 
-				Dim ozo As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(IO.File.Create(TargetFile))
+				oTarget = IO.File.Create(TargetFile)
+				ozo = New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(oTarget)
 
 
 				ozo.SetLevel(9)
 
 				Dim file2Compress As String = SourceFile
-				Dim oReader As IO.FileStream = IO.File.OpenRead(file2Compress)
+				oReader = IO.File.OpenRead(file2Compress)
 				' The whole file is read into memory. An empty file gives a zero-length buffer. A
 				' file too long for an Integer-sized array throws, and the Catch logs it.
 				Dim bufferContent(oReader.Length - 1) As Byte
@@ -55,6 +59,13 @@ Namespace data_transfer
 			Catch ex As Exception
 				WELVALIA.CommonClass.Cron.CronUtility.Log("CZip", ex.Message)
 				Return False
+			Finally
+				If oReader IsNot Nothing Then oReader.Close()
+				Try
+					If ozo IsNot Nothing Then ozo.Close()
+				Catch
+				End Try
+				If oTarget IsNot Nothing Then oTarget.Close()
 			End Try
 		End Function
 		''' <summary>
