@@ -40,7 +40,7 @@ Namespace data_transfer
 					result = DoUpdateAddmut(fid, Integer.Parse(AddmutHT(fid).ToString()))
 				End While
 
-				If lostTime = 20 Then
+				If result = -1 Then
 					Cron.CronUtility.Log("Hum_Ovrecord.UpdateAddmut()", "fid=" & fid.ToString() & ", addmut=" & AddmutHT(fid).ToString() & ",update fail")
 				End If
 			Next
