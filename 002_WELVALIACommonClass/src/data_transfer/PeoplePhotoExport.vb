@@ -73,7 +73,9 @@ Namespace data_transfer
                     Dim image() As Byte = CType(dt.Rows(0)("photo"), Byte())
                     Dim myMemoryStream As New MemoryStream(image)
 
-                    Me.ImageBmpVal = New Bitmap(myMemoryStream)
+                    Dim photoBmp As New Bitmap(myMemoryStream)
+                    Me.ImageBmpVal.Dispose()
+                    Me.ImageBmpVal = photoBmp
                 End If
             End If
 
