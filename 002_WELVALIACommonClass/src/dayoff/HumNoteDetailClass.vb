@@ -103,17 +103,17 @@ Public Class HumNoteDetailClass
     End Property
     Public ReadOnly Property Vaid() As Integer
         Get
-            If RowValue IsNot Nothing Then Return RowValue("humnd_vaid") Else Return String.Empty
+            If RowValue IsNot Nothing Then Return RowValue("humnd_vaid") Else Return 0
         End Get
     End Property
     Public ReadOnly Property Dated() As Date
         Get
-            If RowValue IsNot Nothing Then Return RowValue("humnd_date") Else Return String.Empty
+            If RowValue IsNot Nothing Then Return RowValue("humnd_date") Else Return Date.MinValue
         End Get
     End Property
     Public ReadOnly Property Verify() As Integer
         Get
-            If RowValue IsNot Nothing Then Return RowValue("humnd_verify") Else Return String.Empty
+            If RowValue IsNot Nothing Then Return RowValue("humnd_verify") Else Return 0
         End Get
     End Property
     Public ReadOnly Property WorkContent() As String
@@ -128,13 +128,13 @@ Public Class HumNoteDetailClass
     End Property
     Public ReadOnly Property Sdatetime() As DateTime
         Get
-            If RowValue IsNot Nothing Then Return RowValue("humnd_sdatetime") Else Return String.Empty
+            If RowValue IsNot Nothing Then Return RowValue("humnd_sdatetime") Else Return DateTime.MinValue
         End Get
     End Property
 
     Public ReadOnly Property Edatetime() As DateTime
         Get
-            If RowValue IsNot Nothing Then Return RowValue("humnd_edatetime") Else Return String.Empty
+            If RowValue IsNot Nothing Then Return RowValue("humnd_edatetime") Else Return DateTime.MinValue
         End Get
     End Property
     Public ReadOnly Property St() As String
