@@ -11,6 +11,9 @@ Public Class HumVacationClass
     Private NameValue As String
     Private SpecialValue As String
     Private StillValue As String
+    Private NeedAgentValue As Integer
+    Private IsdayoffValue As String
+    Private FontColorValue As String
 
     Public Sub New()
     End Sub
@@ -43,16 +46,15 @@ Public Class HumVacationClass
     End Property
 
     ''' <summary>
-    ''' NeedAgent, Isdayoff and FontColor fall back to VaidValue, and their setters and Still's
-    ''' setter write VaidValue. Setting any of them therefore changes what Vaid returns while no row
-    ''' is loaded.
+    ''' NeedAgent, Isdayoff and FontColor fall back to VaidValue, while their setters write
+    ''' their own fields, so setting them does not change what Vaid returns.
     ''' </summary>
     Public Property NeedAgent() As Integer
         Get
             If RowValue IsNot Nothing Then Return RowValue("humva_needAgent") Else Return VaidValue
         End Get
         Set(ByVal value As Integer)
-            VaidValue = value
+            NeedAgentValue = value
         End Set
     End Property
     Public Property Vaid() As Integer
@@ -68,7 +70,7 @@ Public Class HumVacationClass
             If RowValue IsNot Nothing Then Return RowValue("humva_isdayoff") Else Return VaidValue
         End Get
         Set(ByVal value As String)
-            VaidValue = value
+            IsdayoffValue = value
         End Set
     End Property
     ''' <summary>
@@ -95,19 +97,19 @@ Public Class HumVacationClass
             If RowValue IsNot Nothing Then Return RowValue("humva_fontColor") Else Return VaidValue
         End Get
         Set(ByVal value As String)
-            VaidValue = value
+            FontColorValue = value
         End Set
     End Property
 
     ''' <summary>
-    ''' Falls back to StillValue, while the setter writes VaidValue.
+    ''' Falls back to StillValue, which the setter writes.
     ''' </summary>
     Public Property Still() As String
         Get
             If RowValue IsNot Nothing Then Return RowValue("humva_still") Else Return StillValue
         End Get
         Set(ByVal value As String)
-            VaidValue = value
+            StillValue = value
         End Set
     End Property
 End Class
