@@ -8,8 +8,8 @@ Public Class HumVerifyClass
 
     Private RowValue As DataRow
     Private VerifyValue As Integer
-    Private CodeValue As Integer
-    Private NameValue As Integer
+    Private CodeValue As String
+    Private NameValue As String
 
     Public Sub New()
     End Sub
