@@ -82,6 +82,7 @@ Namespace Leave
         <InlineData("Ym", "2023-10-01", 10)>
         <InlineData("Ralvivel", "2023-10-01", 4)>
         <InlineData("Ralvivel", "2024-02-15", 1)>
+        <InlineData("Ralvivel99", "2024-02-15", 1)>
         Public Sub WinterAndSummerLeave(mode As String, arrival As String, days As Integer)
             If mode <> "" Then StandIn.Settings("WinterSummer.Mode", mode)
             LeaveHost.Person(Date.Parse(arrival, Globalization.CultureInfo.InvariantCulture))

@@ -52,10 +52,10 @@ Public Class WinterSummerRalvivel99
         Return False
     End Function
     ''' <summary>
-    ''' This compares the arrival year with Now, not with Edate.
+    ''' This compares the arrival year with Edate, not with Now.
     ''' </summary>
     Protected Function GetSDate(ByVal arrDate As Date) As Date
-        If (arrDate.Year = Now.Year) Then
+        If (arrDate.Year = Edate.Year) Then
             Return arrDate
         End If
 
