@@ -11,6 +11,7 @@ Public Class VacationUtility
     ''' Keys are leave type ids and values are the shared calculator instances.
     ''' </summary>
     Private Shared s_Hashtable As Hashtable 'Hashtable( vaid ) = VacationBase
+    Private Shared ReadOnly s_Lock As New Object()
 
     ''' <summary>
     ''' Finds the calculator for a leave type id by class name, so each Vacation_&lt;n&gt; below
@@ -20,6 +21,7 @@ Public Class VacationUtility
     ''' </summary>
     Public Shared ReadOnly Property Op(ByVal vaid As Integer) As VacationBase
         Get
+            SyncLock s_Lock
             If s_Hashtable Is Nothing Then
                 s_Hashtable = New Hashtable()
                 ' Id 0 is seeded first so the fallback in the Catch below always has an entry to
@@ -43,6 +45,7 @@ Public Class VacationUtility
             ' A class that matches the naming pattern but does not derive from VacationBase gets
             ' past the Try above and throws here on the cast.
             Return DirectCast(s_Hashtable(vaid), VacationBase)
+            End SyncLock
         End Get
     End Property
 
@@ -499,10 +502,10 @@ Public Class Vacation_20
 
         obj.Append("您今日累積尚有 " & obj.RestString & " 休假時數")
 
-        ' The setting is a pipe-separated list of post ids. Every entry must parse as an integer
+        ' The setting is a pipe-separated list of post ids. Every non-empty entry must parse as an integer
         ' or Convert.ToInt32 throws. Posts in the list do not get the pay-days message.
-        Dim usepaydaytext As String = WELVALIA.CommonClass.Param.Current.Application("off_appl.NoShowUsePayDaysPostid").ToString
-        Dim usepaydays() As String = usepaydaytext.Split("|")
+        Dim usepaydaytext As String = Convert.ToString(WELVALIA.CommonClass.Param.Current.Application("off_appl.NoShowUsePayDaysPostid"))
+        Dim usepaydays() As String = usepaydaytext.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
         Dim usepayday As Integer = 0
         For Each t As String In usepaydays
             If Convert.ToInt32(t) = user_info.Postid Then
