@@ -35,6 +35,9 @@ Namespace Leave
             Assert.Equal({3360, 600}, {r.HaveMins, r.UsedMins})
             Assert.Equal("已休：1天2時" & Br & "尚有：5天6時" & Br, r.InfoString())
             Assert.Equal("已休：1天2時" & Br & "尚有：-0天2時" & Br & "超請：0天2時" & Br, Count(17).InfoString())
+            LeaveHost.LeaveType(68, "旅遊假")
+            LeaveHost.Rule(68, 6, RangeType.YearLimit)
+            Assert.Equal("已休：1天2時" & Br & "尚有：4天6時" & Br, Count(68).InfoString())
 
             LeaveHost.LeaveType(18, "家庭照顧假", customize:=1)
             StandIn.Rows("humanly", "WELVALIA.CommonClass.dayoff.range.VacationLimit_1", "vaid INTEGER, uid INTEGER, humvl_sdate DATETIME, humvl_edate DATETIME, humvl_days REAL",
@@ -69,6 +72,19 @@ Namespace Leave
             Dim r = VacationUtility.Op(21).CountVacationYear(New ClassUserData(Uid), New ClassVacationData(21, Uid), Day(3), 2023)
             Assert.Equal("已休：0天4時" & Br & "尚有：3天4時" & Br, r.InfoString())
             Assert.Equal("已休：0天0時" & Br & "尚有：0天0時" & Br, VacationUtility.Op(21).CountVacationYear(New ClassUserData(Uid), New ClassVacationData(21, Uid), Day(3), 2022).InfoString())
+        End Sub
+
+        ' Annual leave of a service year (49) for one who arrived on 29 February: in a year
+        ' without that day the service year starts on 28 February.
+        <Fact>
+        Public Sub AnnualLeaveOfALeapDayArrival()
+            LeaveHost.Person(New Date(2016, 2, 29))
+            LeaveHost.LeaveType(49, "特休")
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.dayoff.DayoffUtility_1", "uid INTEGER, eiprd_year INTEGER, eiprd_days REAL, eiprd_reserv REAL, eiprd_planday REAL, eiprd_usepay REAL",
+                         {Uid, 2025, 14, 3, 5, 2})
+            Used(240)
+            Dim r = VacationUtility.Op(49).CountVacation(New ClassUserData(Uid), New ClassVacationData(49, Uid, #6/2/2025#), #6/2/2025#, New InputArea())
+            Assert.Equal("您已休：0天4時" & Br & "您今日累積尚有 6天4時 休假時數" & Br, r.InfoString())
         End Sub
 
         ' Winter and summer leave (a vacation of 10 days from 2024-01-01 to 2024-03-30 with a

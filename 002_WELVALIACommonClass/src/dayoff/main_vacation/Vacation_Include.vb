@@ -150,12 +150,12 @@ Namespace dayoff.main_vacation
             Dim obj As New VacationReturn(user_info.DayMins)
             ' The service year is the one whose anniversary has already been reached on sdatetime.
             Dim year As Integer = GetAvdayYear(sdatetime, user_info.Arrdate)
-            ' This constructor throws for an arrival date of 29 February when the year is not a
-            ' leap year.
-            Dim sdate As New System.DateTime(year, user_info.Arrdate.Month, user_info.Arrdate.Day)
-            ' Example: anniversary Y-03-15 gives Y-03-15 00:00:00 through (Y+1)-03-15 23:59:59, so
-            ' the next anniversary day is counted in both years.
-            Dim edate As System.DateTime = sdate.AddYears(1).AddDays(1).AddSeconds(-1)
+            ' An arrival date of 29 February falls on 28 February when the year is not a leap
+            ' year.
+            Dim sdate As System.DateTime = user_info.Arrdate.Date.AddYears(year - user_info.Arrdate.Year)
+            ' Example: anniversary Y-03-15 gives Y-03-15 00:00:00 through (Y+1)-03-14 23:59:59, so
+            ' the next anniversary day belongs to the next year only.
+            Dim edate As System.DateTime = user_info.Arrdate.Date.AddYears(year + 1 - user_info.Arrdate.Year).AddSeconds(-1)
 
             obj.UsedMins = ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, sdate, edate)
 
@@ -610,9 +610,8 @@ Namespace dayoff.main_vacation
             If vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0 Then
                 obj.UsedMins = ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, vacation_info.VacationLimit.Sdate, vacation_info.VacationLimit.Edate)
             Else
-                ' Without a personal limit no usage is counted, so the rest always equals the full
-                ' allowance.
-                obj.UsedMins = 0
+                ' Without a personal limit usage is counted over the rule's period.
+                obj.UsedMins = ProcessUtility.GetUsedMins(user_info.Uid, vacation_info.Vacation.Vaid, vacation_info.Rule.Sdate, vacation_info.Rule.Edate)
             End If
 
             If vacation_info.Vacation.HaveCustomize And vacation_info.VacationLimit.Count > 0 Then

@@ -550,8 +550,8 @@ Namespace dayoff.range
             MyBase.New(vacation_info, user_info, Sdatetime, Edatetime, detail, input_from, pg, selectedSigntimeList)
             ' The service year holding the start, as Vacation_49 counts it.
             m_Year = -1
-            m_Sdate = New Date(AvdayYear, user_info.Arrdate.Month, user_info.Arrdate.Day)
-            m_Edate = m_Sdate.AddYears(1).AddDays(1).AddSeconds(-1)
+            m_Sdate = user_info.Arrdate.Date.AddYears(AvdayYear - user_info.Arrdate.Year)
+            m_Edate = user_info.Arrdate.Date.AddYears(AvdayYear + 1 - user_info.Arrdate.Year).AddSeconds(-1)
         End Sub
 
         Public Overrides Function Check() As RangeReturn
