@@ -50,6 +50,8 @@ Namespace Leave
             Assert.Equal("3:09:00-18:30=480", Days(New NoteDetailEllatec(Nothing, Uid, Day(3, 9), Day(3, 18, 30), False, False, 2, 6)))
             Dim restday As New Hashtable From {{Date.Today.AddDays(4).ToString("yyyy-MM-dd"), 1}}
             Assert.Equal("3:10:00-17:00=360 5:08:00-15:00=360", Days(New NoteDetail(restday, Uid, Day(3, 10), Day(5, 15), False, False, 0, 0)))
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_49", "vacation INTEGER, uid INTEGER, sdt DATETIME", {1, Uid, Date.Today.AddDays(4)})
+            Assert.Equal("3:10:00-23:59=839/839 4:00:00-15:00=900H/900", Days(New NoteDetailInsert(Uid, Day(3, 10), Day(4, 15), False)))
         End Sub
 
         ' Check: days of one application that overlap each other are named.

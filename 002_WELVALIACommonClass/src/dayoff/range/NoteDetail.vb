@@ -545,7 +545,7 @@ Namespace dayoff.range
             Dim startComputeDays As Integer = 0
             For i As Integer = startComputeDays To intDateCount
                 '判斷是否有跨日節日
-                tmp_ifholiday = HumanlyUtility.Isvacation(uid, sdatetime.Date.AddDays(-1), sdatetime.Date.AddDays(-1)) Or haveHol
+                tmp_ifholiday = HumanlyUtility.Isvacation(uid, sdatetime.Date.AddDays(i), sdatetime.Date.AddDays(i)) Or haveHol
 
                 ' Index 0 uses the requested start and index intDateCount uses the requested end.
                 ' On a single-day request, both apply to the same pass.
