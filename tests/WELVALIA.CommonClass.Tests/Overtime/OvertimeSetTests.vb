@@ -68,6 +68,19 @@ Namespace Overtime
             Assert.Equal(120, New OvertimeApplied(5, 1, #3/1/2026#, #3/31/2026#, True, 22).ApplyMinsLabourLaw)
         End Sub
 
+        ' Forms paid in proportion (flag 3) are paid half their whole hours; the odd hour left by a
+        ' form is carried to the next form of the same day.
+        <Fact>
+        Public Sub ProportionalPayCarriesTheOddHour()
+            StandIn.Settings("datetype", "0", "dateformat", "yyyy-MM-dd")
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.Overtime.OvertimeApplied_1",
+                         "humor_id INTEGER, humor_addat INTEGER, humnt_id INTEGER, humnt_uid INTEGER, humnt_vaid INTEGER, humnt_total INTEGER, humnt_flag INTEGER, humnt_verify TEXT, humnt_sd DATETIME, humnt_sdatetime DATETIME, humnt_edatetime DATETIME, uid INTEGER",
+                         {Nothing, Nothing, 21, 5, 1, 180, 3, "1", #3/2/2026#, #3/2/2026 6:00:00 PM#, #3/2/2026 9:00:00 PM#, 5},
+                         {Nothing, Nothing, 22, 5, 1, 60, 3, "1", #3/2/2026#, #3/2/2026 9:00:00 PM#, #3/2/2026 10:00:00 PM#, 5})
+            StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, dn TEXT, postid INTEGER, isSchedule TEXT", {5, "ou=ward,o=h", 1, "0"})
+            Assert.Equal(120, New OvertimeApplied(5, 1, #3/1/2026#, #3/31/2026#, False).ApplyMinsMoney)
+        End Sub
+
         ' O03: labour-law pay of an overtime record: bands A and B at their rates, a holiday's hours
         ' (capped, or raised to the statutory hours by LaborLaw.MinHolAt) at rate C.
         <Fact>

@@ -44,6 +44,7 @@ Namespace dayoff.range.OvertimeChargeUtility
         Public Overrides Function Value(ByVal applMins As Integer, ByVal cud As ClassUserData, ByVal sDateTime As DateTime, ByVal vaid As Integer, ByVal mode As OvertimeChargeBase.ApplyStatuss, ByRef htCota As Hashtable, ByVal humntId As Integer) As Integer
             ' The instance is cached and reused, so these fields hold the current call's values.
             ' They must be set before Initialize and the cota helpers read them.
+            SyncLock Me
             UserDataValue = cud
             ApplMinsValue = applMins
             SdateValue = sDateTime
@@ -69,6 +70,7 @@ Namespace dayoff.range.OvertimeChargeUtility
                 EZFn.DeBugWrite("加班單未通過" & SdateValue.ToShortDateString & "AppliedMins=" & appliedMins)
                 Return appliedMins
             End If
+            End SyncLock
         End Function
 
         Private Function GetCotaCheckAppliedMode(ByRef htCota As Hashtable) As Integer
@@ -76,7 +78,7 @@ Namespace dayoff.range.OvertimeChargeUtility
             Dim sameDayCota As Integer = GetSameDayCota(htCota)
             ' IEEERemainder by 2 lies between -1 and 1 because the quotient rounds to even: 5
             ' hours gives 1, but 3 hours gives -1.
-            remainder = CInt(Math.IEEERemainder(ApplMinsValue / 60, 2))
+            remainder = Math.Abs(CInt(Math.IEEERemainder(ApplMinsValue / 60, 2)))
             ' The date's entry is replaced after the earlier carry is read, so the returned carry
             ' covers only requests already in htCota. The caller must pass the same table across a
             ' batch.
@@ -123,7 +125,7 @@ Namespace dayoff.range.OvertimeChargeUtility
                     End If
                 End If
             Next
-            Return CInt(Math.IEEERemainder(cotaHumOvrecord + cotaHumNote, 2) * 60)
+            Return Math.Abs(CInt(Math.IEEERemainder(cotaHumOvrecord + cotaHumNote, 2))) * 60
         End Function
     End Class
 
@@ -136,6 +138,7 @@ Namespace dayoff.range.OvertimeChargeUtility
         Public Shared Function GetOvertimeChargeInstance() As OvertimeChargeBase
             ' Orgaznize is read once, when the type is first used. Ht therefore only ever holds
             ' one instance, and a changed setting takes effect only in a new application domain.
+            SyncLock Ht.SyncRoot
             If Not Ht.Contains(Orgaznize) Then
                 Dim chargeType As Type
                 Try
@@ -148,6 +151,7 @@ Namespace dayoff.range.OvertimeChargeUtility
                 End Try
                 Ht.Add(Orgaznize, Activator.CreateInstance(chargeType))
             End If
+            End SyncLock
             Return CType(Ht(Orgaznize), OvertimeChargeBase)
         End Function
 
