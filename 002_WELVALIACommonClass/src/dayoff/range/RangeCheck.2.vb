@@ -254,8 +254,8 @@ Namespace dayoff.range
             MyBase.New(vacation_info, user_info, Sdatetime, Edatetime, detail, input_from, pg, selectedSigntimeList)
         End Sub
         ''' <summary>
-        ''' Used minutes are counted per uid and vaid for the entered birth date. Any exception from
-        ''' the query yields 0.
+        ''' Used minutes are counted per uid and vaid for the entered birth date. No value counts as
+        ''' 0; any exception from the query is passed to the caller.
         ''' </summary>
         Protected Overrides ReadOnly Property UsedMins() As Integer
             Get
@@ -268,9 +268,10 @@ Namespace dayoff.range
                 sql.ParametersAdd("@__limitdate", input_from.LimitDate)
                 Dim myCount As Integer
                 Try
-                    myCount = sql.ExecuteScalar
+                    Dim result As Object = sql.ExecuteScalar
+                    If Not IsDBNull(result) Then myCount = result
                 Catch ex As Exception
-                    myCount = 0
+                    Throw
                 End Try
                 Return mycount
             End Get
@@ -319,7 +320,7 @@ Namespace dayoff.range
             ' birth-6 and birth+7.
             If sql.ExecuteScalar > 0 Then
                 If Convert.ToDateTime(dt.Rows(0)("MaxEd")) > LimitDate Then
-                    baseValue = Convert.ToDateTime(dt.Rows(0)("MaxEd"))
+                    baseValue = Convert.ToDateTime(dt.Rows(0)("MaxEd")).Date
                     MinValue = baseValue.AddDays(-limitValue)
                 Else
                     MinValue = LimitDate.AddDays(-limitValue)
@@ -547,7 +548,7 @@ Namespace dayoff.range
 
             ''加入第二層檢查       
             Try
-                ' Any exception in this second layer is swallowed, and the request then passes.
+                ' Any exception in this second layer is passed to the caller.
                 Call DeBugWrite("Tester 通用系統規則測試")
                 Dim L_RangeCheck As String
 
@@ -582,7 +583,7 @@ Namespace dayoff.range
 
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
 
 
