@@ -219,7 +219,7 @@ vacation_info.VacationLimit.Count > 0 Then
     Public Overrides Function Check() As RangeReturn
         Dim ResultValue As New RangeReturn
         '2010-01-11 add judgement about vacation_info.rule is null,
-        If vacation_info.Vacation.Haverule = False Or vacation_info.Rule.Count = 0 Then
+        If vacation_info.Vacation.Haverule = False OrElse vacation_info.Rule.Count = 0 Then
             With ResultValue
                 .Flag = RangeReturn.Flags.RuleLost
             End With
@@ -312,7 +312,6 @@ vacation_info.VacationLimit.Count > 0 Then
             If CustomizeChceck() = False Then
                 If vacation_info.Vacation.Still = True Then
                     OverLimitButStill = True
-                    Return True
                 Else
                     EZFn.DeBugWrite("CustomizeCheck超過了")
                     Return False
