@@ -142,7 +142,8 @@ Public Class RangeCheck_26
     Private overlimit_still As Boolean = False
 
     ''' <summary>
-    ''' Minutes from the stored procedure for this user and start date. Any exception yields 0.
+    ''' Minutes from the stored procedure for this user and start date. No value counts as 0; any
+    ''' exception is passed to the caller.
     ''' </summary>
     Public Function IsUsedVaid27() As Integer
         Dim cmd As GenericDb = GenericDb.GetDbInstance()
@@ -156,9 +157,10 @@ Public Class RangeCheck_26
         Dim useRest As Integer
 
         Try
-            useRest = cmd.ExecuteScalar
+            Dim result As Object = cmd.ExecuteScalar
+            If Not IsDBNull(result) Then useRest = result
         Catch ex As Exception
-            useRest = 0
+            Throw
         End Try
 
         Return useRest
