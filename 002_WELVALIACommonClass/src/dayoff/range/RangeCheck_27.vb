@@ -92,7 +92,7 @@ Public Class RangeCheck_27
     Protected Overrides ReadOnly Property UsedMins() As Integer
         Get
             ' Minutes already used of this type, as counted by the procedure for the delivery
-            ' date. Any exception yields 0.
+            ' date. No value counts as 0; a failed query throws.
             Dim cmd As GenericDb = GenericDb.GetDbInstance()
 
             cmd.NewCommand("humanly")
@@ -105,9 +105,11 @@ Public Class RangeCheck_27
             Dim useRest As Integer
 
             Try
-                useRest = cmd.ExecuteScalar
+                Dim result As Object = cmd.ExecuteScalar
+                If result Is Nothing OrElse IsDBNull(result) Then result = 0
+                useRest = CInt(result)
             Catch ex As Exception
-                useRest = 0
+                Throw
             End Try
 
             Return useRest
@@ -116,7 +118,7 @@ Public Class RangeCheck_27
 
     Public ReadOnly Property PreUsedMins() As Integer
         Get
-            ' Minutes used before the delivery date. Any exception yields 0.
+            ' Minutes used before the delivery date. No value counts as 0; a failed query throws.
             Dim cmd As GenericDb = GenericDb.GetDbInstance()
 
             cmd.NewCommand("humanly")
@@ -129,10 +131,12 @@ Public Class RangeCheck_27
             Dim preUseRest As Integer
 
             Try
-                preUseRest = cmd.ExecuteScalar
+                Dim result As Object = cmd.ExecuteScalar
+                If result Is Nothing OrElse IsDBNull(result) Then result = 0
+                preUseRest = CInt(result)
 
             Catch ex As Exception
-                preUseRest = 0
+                Throw
             End Try
 
             Return preUseRest

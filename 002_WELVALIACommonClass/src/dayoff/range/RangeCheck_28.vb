@@ -79,8 +79,8 @@ Public Class RangeCheck_28
     ''' <remarks></remarks>
     Protected Overrides ReadOnly Property UsedMins() As Integer
         Get
-            ' Same procedure as RangeCheck_27, with this type's Vaid and the delivery date. Any
-            ' exception yields 0 used.
+            ' Same procedure as RangeCheck_27, with this type's Vaid and the delivery date. No
+            ' value counts as 0 used; a failed query throws.
             Dim cmd As GenericDb = GenericDb.GetDbInstance()
 
             cmd.NewCommand("humanly")
@@ -93,9 +93,10 @@ Public Class RangeCheck_28
             Dim useRest As Integer
 
             Try
-                useRest = cmd.ExecuteScalar
+                Dim result As Object = cmd.ExecuteScalar
+                If Not IsDBNull(result) Then useRest = result
             Catch ex As Exception
-                useRest = 0
+                Throw
             End Try
 
             Return useRest
