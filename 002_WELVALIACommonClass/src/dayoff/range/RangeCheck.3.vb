@@ -308,6 +308,7 @@ Namespace dayoff.range
                     End If
                 End If
             Catch ex As Exception
+                Throw
             End Try
 
             rReturn.Pass = True

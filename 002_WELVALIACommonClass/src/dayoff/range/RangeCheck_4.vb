@@ -206,6 +206,7 @@ Namespace dayoff.range
                         End If
                     End If
                 Catch ex As Exception
+                    Throw
 
                 End Try
 
