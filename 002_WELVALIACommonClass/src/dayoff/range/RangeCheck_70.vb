@@ -40,9 +40,9 @@ Public Class RangeCheck_70
         End If
 
         '超過額度但申請
-        If Me.OverLimitButStill Then
-            ' Returning here skips the date range check below, so an over-quota request allowed by
-            ' Still is never range-checked.
+        If Me.OverLimitButStill And (Sdatetime.Date >= vacation_info.Rule.Sdate And Edatetime.Date <= vacation_info.Rule.Edate) Then
+            ' Only taken when the request lies inside the rule's date window; otherwise the date
+            ' range check below reports it.
             ResultValue.Flag = 50
             ResultValue.Information = RangeReturn.Message(ResultValue.Flag)
             ResultValue.Pass = True
