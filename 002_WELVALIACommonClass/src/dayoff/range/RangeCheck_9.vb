@@ -131,9 +131,8 @@ Public Class RangeCheck_9
 
                 Case RangeType.Year
                     For Each item As DateTime In selectedSigntimeList
-                        ' The Year type counts items in the same week number and year as the
-                        ' start, not the whole year.
-                        If item.Year = signtime.Year AndAlso DatePart(DateInterval.WeekOfYear, item) = DatePart(DateInterval.WeekOfYear, signtime) Then
+                        ' The Year type counts items in the same calendar year as the start.
+                        If item.Year = signtime.Year Then
                             retVal += 1
                         End If
                     Next
