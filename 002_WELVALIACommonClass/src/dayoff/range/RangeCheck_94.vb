@@ -37,8 +37,12 @@ Public Class RangeCheck_94
             Return r
         End If
         Dim birthday As Date = New Date
-        ' DateTime.Parse throws on text it cannot read, and nothing here catches it.
-        birthday = DateTime.Parse(input_from.LimitDate)
+        ' Text that cannot be read as a date fails with Formatfail.
+        If Not DateTime.TryParse(input_from.LimitDate, birthday) Then
+            r.Flag = RangeReturn.Flags.Formatfail
+            r.Information = "(預定)分娩日期格式錯誤"
+            Return r
+        End If
 
         ' Compared by date only. A leave ending on the birth date is allowed, but any day after it
         ' fails with flag 17.
