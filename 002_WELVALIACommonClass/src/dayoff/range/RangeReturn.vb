@@ -12,6 +12,7 @@ Namespace dayoff.range
         Public Information As String
         Public m_totalHourInfo As String
         Private Shared __ht As Hashtable
+        Private Shared ReadOnly __htLock As New Object
 
         Public Property Flag() As Integer
             Get
@@ -65,15 +66,20 @@ Namespace dayoff.range
         Public Shared ReadOnly Property Message(ByVal index As Integer) As String
             Get
                 If __ht Is Nothing Then
-                    __ht = New Hashtable
-                    Dim gd As GenericDb = GenericDb.GetDbInstance()
-                    gd.NewCommand("humanly")
-                    gd.CommandText = "[WELVALIA.CommonClass.dayoff.range.RangeReturn_1]"
-                    gd.CommandType = CommandType.StoredProcedure
-                    Dim dt As DataTable = gd.GetDataTable("")
-                    For Each dr As DataRow In dt.Rows
-                        __ht.Add(dr("humrs_code"), dr("humrs_name"))
-                    Next
+                    SyncLock __htLock
+                        If __ht Is Nothing Then
+                            Dim ht As New Hashtable
+                            Dim gd As GenericDb = GenericDb.GetDbInstance()
+                            gd.NewCommand("humanly")
+                            gd.CommandText = "[WELVALIA.CommonClass.dayoff.range.RangeReturn_1]"
+                            gd.CommandType = CommandType.StoredProcedure
+                            Dim dt As DataTable = gd.GetDataTable("")
+                            For Each dr As DataRow In dt.Rows
+                                ht.Add(dr("humrs_code"), dr("humrs_name"))
+                            Next
+                            __ht = ht
+                        End If
+                    End SyncLock
                 End If
 
                 ' An unknown code returns a generated "not defined" text instead of throwing.
