@@ -46,7 +46,7 @@ Namespace dayoff.range
                 Return RangeTypeHashtableValue
             End If
 
-            RangeTypeHashtableValue = New Hashtable
+            Dim table As New Hashtable
 
             Dim gd As GenericDb = GenericDb.GetDbInstance()
 
@@ -57,10 +57,11 @@ Namespace dayoff.range
             Dim dt As DataTable = gd.GetDataTable("")
 
             For Each dr As DataRow In dt.Rows
-                RangeTypeHashtableValue.Add(dr("humrt_value"), dr("humrt_name"))
+                table.Add(dr("humrt_value"), dr("humrt_name"))
             Next
 
-            Return RangeTypeHashtableValue
+            RangeTypeHashtableValue = table
+            Return table
         End Function
 
     End Class
