@@ -38,13 +38,13 @@ Namespace dayoff.range
             MyBase.New(restday, uid, sdatetime, edatetime, haveHol, IsNotHandleClassset, IncludeHolidayValue, 0)
 
             Dim hcss As HumClasssetStruct
-            ' The class setting is read once, for the start date. Its NtpmetDatetime is compared
-            ' with the end time of every item, including items on later days.
-            hcss = HumClasssetSingleton.GetHumClassset(uid, sdatetime.Date)
+            ' The class setting is read for each item's own date. Its NtpmetDatetime is compared
+            ' with the end time of that item.
             Dim hcsw As HumClasssetStructWrap
-            hcsw = New HumClasssetStructWrap(hcss, sdatetime.Date)
 
             For Each di As DetailItem In detail_list
+                hcss = HumClasssetSingleton.GetHumClassset(uid, di.dated)
+                hcsw = New HumClasssetStructWrap(hcss, di.dated)
                 EZFn.DeBugWrite("di.Edatetime : " & di.Edatetime)
                 EZFn.DeBugWrite("hcsw.NtpmetDatetime : " & hcsw.NtpmetDatetime)
                 If di.Edatetime >= hcsw.NtpmetDatetime _
