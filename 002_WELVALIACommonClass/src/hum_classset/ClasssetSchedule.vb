@@ -98,11 +98,11 @@ Namespace hum_classset
 					EZFn.DeBugWrite("下半天範圍：Classset.PmstDatetime:" & Classset.PmstDatetime.ToString("yyyy-MM-dd HH:ss") & " Classset.SignendDatetime:" & Classset.SignendDatetime.ToString("yyyy-MM-dd HH:ss"))
 					Select Case hn.Vaid
 						Case 85
-							' Any overlap with a half counts the note's whole length there, so a
-							' note spanning both halves counts in both: 11:00–14:00 with
-							' PmstDatetime 13:00 adds 180 to morning and 180 to afternoon.
-							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.SignstartDatetime, Classset.PmstDatetime) > 0 Then AminpsPlusMinutesValue += TimeCalculate.DateTimeDiff(hn.Sdatetime, hn.Edatetime).TotalMinutes
-							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.PmstDatetime, Classset.SignendDatetime) > 0 Then PminpsPlusMinutesValue += TimeCalculate.DateTimeDiff(hn.Sdatetime, hn.Edatetime).TotalMinutes
+							' Each half counts only the note's overlap with it, so a note
+							' spanning both halves is split between them: 11:00–14:00 with
+							' PmstDatetime 13:00 adds 120 to morning and 60 to afternoon.
+							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.SignstartDatetime, Classset.PmstDatetime) > 0 Then AminpsPlusMinutesValue += TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.SignstartDatetime, Classset.PmstDatetime)
+							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.PmstDatetime, Classset.SignendDatetime) > 0 Then PminpsPlusMinutesValue += TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.PmstDatetime, Classset.SignendDatetime)
 
 							' NullDateTime means not yet set: the first note sets the bound, later
 							' ones keep the earliest start and latest end. Removal notes never
@@ -110,9 +110,9 @@ Namespace hum_classset
 							If PlusHumNoteSdtMinValue <> TimeCalculate.NullDateTime Then PlusHumNoteSdtMinValue = TimeCalculate.Least_datetime(PlusHumNoteSdtMinValue, hn.Sdatetime) Else PlusHumNoteSdtMinValue = hn.Sdatetime
 							If PlusHumNoteEdtMaxValue <> TimeCalculate.NullDateTime Then PlusHumNoteEdtMaxValue = TimeCalculate.Greatest_datetime(PlusHumNoteEdtMaxValue, hn.Edatetime) Else PlusHumNoteEdtMaxValue = hn.Edatetime
 						Case 86
-							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.SignstartDatetime, Classset.PmstDatetime) > 0 Then AminpsMinusMinutesValue += TimeCalculate.DateTimeDiff(hn.Sdatetime, hn.Edatetime).TotalMinutes
-							' The afternoon removal counts only the overlap: 12:00–15:00 with
-							' PmstDatetime 13:00 removes 180 in the morning but 120 in the
+							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.SignstartDatetime, Classset.PmstDatetime) > 0 Then AminpsMinusMinutesValue += TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.SignstartDatetime, Classset.PmstDatetime)
+							' Each half's removal counts only the overlap: 12:00–15:00 with
+							' PmstDatetime 13:00 removes 60 in the morning and 120 in the
 							' afternoon.
 							If TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.PmstDatetime, Classset.SignendDatetime) > 0 Then PminpsMinusMinutesValue += TimeCalculate.GetRangeMinutes(hn.Sdatetime, hn.Edatetime, Classset.PmstDatetime, Classset.SignendDatetime)
 					End Select

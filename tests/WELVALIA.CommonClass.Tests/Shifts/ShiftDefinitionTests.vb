@@ -54,12 +54,24 @@ Namespace Shifts
             StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_classset.ClasssetSchedule_1", "humnt_id INTEGER, uid INTEGER", {31, 5}, {32, 5})
             StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_classset.ClasssetSchedule_2", "humnt_id INTEGER, uid INTEGER", {33, 5})
             Dim schedule As New ClasssetSchedule(5, day)
-            Assert.Equal(180, schedule.AminpsPlusMinutes)
-            Assert.Equal(180, schedule.PminpsPlusMinutes)
+            Assert.Equal(120, schedule.AminpsPlusMinutes)
+            Assert.Equal(60, schedule.PminpsPlusMinutes)
             Assert.Equal(60, schedule.PminpsMinusMinutes)
             Assert.Equal(0, schedule.AminpsMinusMinutes)
             Assert.Equal(#3/4/2026 11:00:00 AM#, schedule.PlusHumNoteSdtMin)
             Assert.Equal(#3/4/2026 8:00:00 PM#, schedule.PlusHumNoteEdtMax)
+        End Sub
+
+        ' A removal note across the noon boundary removes from each half only its own part.
+        <Fact>
+        Public Sub ARemovalAcrossNoonIsSplitBetweenTheHalves()
+            Dim day As New HumClasssetStructWrap(HumClasssetSingleton.GetSingleton()(1), #3/4/2026#)
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumNote_1", "id INTEGER, humnt_vaid INTEGER, humnt_sdatetime DATETIME, humnt_edatetime DATETIME",
+                         {34, 86, #3/4/2026 12:00:00 PM#, #3/4/2026 3:00:00 PM#})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_classset.ClasssetSchedule_1", "humnt_id INTEGER, uid INTEGER", {34, 5})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.hum_classset.ClasssetSchedule_2", "humnt_id INTEGER, uid INTEGER")
+            Dim schedule As New ClasssetSchedule(5, day)
+            Assert.Equal({60, 120}, {schedule.AminpsMinusMinutes, schedule.PminpsMinusMinutes})
         End Sub
     End Class
 End Namespace
