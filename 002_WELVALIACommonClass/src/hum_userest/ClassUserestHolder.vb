@@ -456,10 +456,10 @@ Public Class UserestInfo
             ' Only a setting value of 1 adds the hours per row. For example, 90 minutes is written
             ' as "(1.5)".
             If Param.Current.Application("Hum_userest.EachUseHours") = 1 Then
-                sbCount.Append("(" & (dr("humur_days") / 60) & ")")
-                sbCount.Append(Delimiter)
+                sb.Append("(" & (dr("humur_days") / 60) & ")")
+                sb.Append(Delimiter)
             Else
-                sbCount.Append(Delimiter)
+                sb.Append(Delimiter)
             End If
 
         Next
