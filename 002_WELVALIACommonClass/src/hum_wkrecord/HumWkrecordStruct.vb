@@ -157,9 +157,9 @@ Namespace hum_wkrecord
                     Utility.EZFn.DeBugWrite(nextpwk.Amedt.ToString("yyyy-MM-dd HH:mm:ss"))
                     Utility.EZFn.DeBugWrite(nextpwk.Pmsdt.ToString("yyyy-MM-dd HH:mm:ss"))
                     Utility.EZFn.DeBugWrite(nextpwk.PmedtOvertime.ToString("yyyy-MM-dd HH:mm:ss"))
-                    ' For the next day the morning window starts at the sign-in start (Amsdt)
-                    ' instead of the class start, unlike the two days before.
-                    If theDateRange.IsOverlap(Utility.DateRange.GetDateRange(nextpwk.Amsdt, nextpwk.Amedt), 0) _
+                    ' For the next day the morning window starts at the class start (AmsdtClass),
+                    ' as for the two days before.
+                    If theDateRange.IsOverlap(Utility.DateRange.GetDateRange(nextpwk.AmsdtClass, nextpwk.Amedt), 0) _
                     Or theDateRange.IsOverlap(Utility.DateRange.GetDateRange(nextpwk.Pmsdt, nextpwk.PmedtOvertime), 0) Then
                         Utility.EZFn.DeBugWrite("非例假日nextpwk.WorkDate在上班期間加班")
                         Return True
@@ -493,7 +493,7 @@ Namespace hum_wkrecord
                 Try
                     Return dr("humwr_date")
                 Catch ex As Exception
-                    Return ""
+                    Return Date.MinValue
                 End Try
             End Get
         End Property
