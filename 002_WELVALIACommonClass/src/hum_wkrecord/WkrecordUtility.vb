@@ -77,13 +77,14 @@ Namespace hum_wkrecord
             db.CommandText = "[WELVALIA.CommonClass.hum_wkrecord.WkrecordUtility_3]"
             db.ParametersAdd("@__dated", DateTime.Today)
             db.ParametersAdd("@__leaveEmp", LeaveEmpcode)
-            ' Any database error here is swallowed and reported as False, so GenerateWkrecord goes
+            ' Any database error here is logged and reported as False, so GenerateWkrecord goes
             ' on either way.
             Try
                 If db.ExecuteScalar() > 0 Then
                     Return True
                 End If
             Catch ex As Exception
+                CronUtility.Log("WELVALIA.CommonClass.hum_wkrecord.UpdateLeaveEmpcode", ex.ToString())
             End Try
             Return False
         End Function
@@ -168,11 +169,12 @@ Namespace hum_wkrecord
             dt = db.GetDataTable("")
             For Each dr As DataRow In dt.Rows
                 CronUtility.Log("WELVALIA.CommonClass.hum_wkrecord.GenerateWkrecord", "uid:" & dr("humwr_uid") & "humwr_date:" & DateTime.Parse(dr("humwr_date")).ToString("yyyy-MM-dd"))
-                ' Errors are swallowed per row so one user's failure does not stop the others,
+                ' Errors are logged per row so one user's failure does not stop the others,
                 ' unlike the update jobs above.
                 Try
                     CardLogUtility.Cardlog2Humwr(dr("humwr_uid"), DateTime.Parse(dr("humwr_date")))
                 Catch ex As Exception
+                    CronUtility.Log("WELVALIA.CommonClass.hum_wkrecord.GenerateWkrecord", ex.ToString())
                 End Try
             Next
         End Function
