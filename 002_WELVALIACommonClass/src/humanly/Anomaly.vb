@@ -5,21 +5,22 @@ Namespace humanly
         ''' <summary>
         ''' Loads the code-to-name table on the first call and keeps it for the process lifetime, so
         ''' later table edits are not seen. A code with no row returns Nothing. A duplicate
-        ''' humab_code makes Add throw after __ht is already set, which leaves a partial table
-        ''' cached.
+        ''' humab_code makes Add throw before __ht is set, so nothing is cached and the next call
+        ''' loads again.
         ''' </summary>
         Public Shared ReadOnly Property Message(ByVal index As AbnormalStatus) As String
             Get
                 If __ht Is Nothing Then
-                    __ht = New Hashtable
+                    Dim ht As New Hashtable
                     Dim db As GenericDb = GenericDb.GetDbInstance()
                     db.NewCommand("humanly")
                     db.CommandText = "[WELVALIA.CommonClass.humanly.Anomaly_2]"
                     db.CommandType = CommandType.StoredProcedure
                     Dim dt As DataTable = db.GetDataTable("")
                     For Each dr As DataRow In dt.Rows()
-                        __ht.Add(CType(CInt(dr("humab_code")), AbnormalStatus), dr("humab_name"))
+                        ht.Add(CType(CInt(dr("humab_code")), AbnormalStatus), dr("humab_name"))
                     Next
+                    __ht = ht
 
                 End If
 
