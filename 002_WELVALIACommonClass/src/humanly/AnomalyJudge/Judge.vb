@@ -19,6 +19,7 @@ Namespace humanly.AnomalyJudge
         Private Shared Dictionary As New Dictionary(Of String, JudgeBase)
 
         Private Shared Function GetInstance() As JudgeBase
+            SyncLock Dictionary
             If Not Dictionary.ContainsKey(Mode) Then
                 ' throwOnError is True, so an unknown mode throws instead of returning Nothing.
                 ' The name is not assembly-qualified, so the Judge class must live in this
@@ -26,6 +27,7 @@ Namespace humanly.AnomalyJudge
                 Dictionary.Add(Mode, DirectCast(System.Activator.CreateInstance(System.Type.[GetType]("WELVALIA.CommonClass.humanly.AnomalyJudge.Judge" + Mode, True)), JudgeBase))
             End If
             Return Dictionary(Mode)
+            End SyncLock
         End Function
 
         ''' <summary>
