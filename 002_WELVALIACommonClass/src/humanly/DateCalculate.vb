@@ -31,7 +31,7 @@ Namespace humanly
 
             '第一月開始於非1號,同月異日20110704,20110801
             If Day(date1) <> 1 And Day(date2) <> Day(date2.AddDays(-Day(date2) + 1).AddMonths(1).AddDays(-1)) Then
-                count = count + (MonthPolicy.EndPolicy.GetDatetimeMonth(date2) - MonthPolicy.StartPolicy.GetDatetimeMonth(date1) - 1)
+                count = Math.Max(0, count + (MonthPolicy.EndPolicy.GetDatetimeMonth(date2) - MonthPolicy.StartPolicy.GetDatetimeMonth(date1) - 1))
             ElseIf Day(date1) <> 1 And Day(date2) = Day(date2.AddDays(-Day(date2) + 1).AddMonths(1).AddDays(-1)) Then
                 count = count + (MonthPolicy.EndPolicy.GetDatetimeMonth(date2) - MonthPolicy.StartPolicy.GetDatetimeMonth(date1))
             ElseIf Day(date1) = 1 And Day(date2) <> Day(date2.AddDays(-Day(date2) + 1).AddMonths(1).AddDays(-1)) Then
