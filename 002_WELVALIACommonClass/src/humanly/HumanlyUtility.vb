@@ -250,9 +250,9 @@ Namespace humanly
             Dim str() As String = Split(CStr(WELVALIA.CommonClass.Param.Current.Application("LaborLaw.HolAtPostCode")), "|")
             For i As Integer = 0 To str.Length - 1
                 ' The entry is a String and postid is an Integer, so Visual Basic compares them as
-                ' numbers. That means " 12" matches 12, and an entry that isn't numeric raises a
-                ' cast error instead of being skipped.
-                If str(i) = postid Then
+                ' numbers. That means " 12" matches 12. An empty entry is skipped, and any other
+                ' entry that isn't numeric raises a cast error.
+                If str(i) <> "" AndAlso str(i) = postid Then
                     Return True
                 End If
             Next
@@ -915,9 +915,9 @@ Namespace humanly
             db = GenericDb.GetDbInstance
 
             Dim tmp As Integer = 0
-            ' The schedule flag comes from IsSchedule called with its defaults (mode 0 and
-            ' "1999-01-01"). It does not use sdt. It is passed to the procedure as 1 or 0.
-            If IsSchedule(uid, 0, "1999-01-01") = True Then
+            ' The schedule flag comes from IsSchedule called with mode 0 and the date of sdt as
+            ' yyyy-MM-dd text. It is passed to the procedure as 1 or 0.
+            If IsSchedule(uid, 0, sdt.ToString("yyyy-MM-dd")) = True Then
                 tmp = 1
             End If
 
@@ -1020,8 +1020,8 @@ Namespace humanly
             db.ParametersAdd("@__uid", uid)
             db.ParametersAdd("@__date", QueryDate.Date)
             Dim dt As DataTable = db.GetDataTable()
-            ' The first row is read without a count check, so a day with no matching row raises
-            ' IndexOutOfRangeException. Callers should only ask for days known to have an entry.
+            ' A day with no matching row gives an empty description.
+            If dt.Rows.Count = 0 Then Return ""
             Return dt.Rows(0).Item("humho_desc")
         End Function
 
