@@ -25,6 +25,9 @@ Namespace humanly
 
         Protected m_CheckObj As SpotCheckStatus
 
+        Private m_VaidDetail As DataTable
+        Private m_VaidDetailKey As String
+
 
         Protected __Late As Boolean = False
         Protected __LeaveEarly As Boolean = False
@@ -213,15 +216,15 @@ Namespace humanly
 
         Protected ReadOnly Property HumNoteDetail(ByVal vaid As String) As DataTable
             Get
-                ' This shares the Detail cache with the parameterless overload. Whichever runs
-                ' first fills it, and later calls to either return those rows regardless of vaid
-                ' or time window.
-                If Detail Is Nothing Then
+                ' This keeps its own cache, separate from the Detail cache of the parameterless
+                ' overload, and reloads it when vaid changes.
+                If m_VaidDetail Is Nothing OrElse m_VaidDetailKey <> vaid Then
 
-                    Detail = GetDayDetail(Wkrecord.Uid, Classset.AmstDatetime, Classset.PmetDatetime, vaid)
+                    m_VaidDetail = GetDayDetail(Wkrecord.Uid, Classset.AmstDatetime, Classset.PmetDatetime, vaid)
+                    m_VaidDetailKey = vaid
                     Dim strSdateTime As String = ""
                     Dim strEdateTime As String = ""
-                    For Each r As DataRow In Detail.Rows
+                    For Each r As DataRow In m_VaidDetail.Rows
                         strSdateTime = r.Item("humnd_sdatetime")
                         strEdateTime = r.Item("humnd_edatetime")
                         If String.IsNullOrEmpty(MinSdateTime) Then
@@ -241,14 +244,14 @@ Namespace humanly
                     Next
 
                 End If
-                EZFn.DeBugWrite("出勤範圍內是否有請假記錄-共" & Detail.Rows.Count.ToString & "筆")
+                EZFn.DeBugWrite("出勤範圍內是否有請假記錄-共" & m_VaidDetail.Rows.Count.ToString & "筆")
                 EZFn.DeBugWrite("[WELVALIA.CommonClass.humanly.Anomaly_6]")
 
                 EZFn.DeBugWrite("set @__uid = " & Wkrecord.Uid)
                 EZFn.DeBugWrite("set @__sdatetime = " & Classset.AmstDatetime)
                 EZFn.DeBugWrite("set @__edatetime = " & Classset.PmetDatetime)
                 EZFn.DeBugWrite("set @__vaid = " & vaid)
-                Return Detail
+                Return m_VaidDetail
             End Get
         End Property
 
@@ -271,8 +274,8 @@ Namespace humanly
         End Function
 
         ''' <summary>
-        ''' Loads with vaid only if Detail is still empty. Otherwise it counts the rows already
-        ''' cached.
+        ''' Loads with vaid only if the vaid cache is empty or holds another vaid. Otherwise it
+        ''' counts the rows already cached.
         ''' </summary>
         Private Function IfThereHumNote(ByVal vaid As String) As Boolean
             If HumNoteDetail(vaid).Rows.Count > 0 Then
@@ -299,6 +302,7 @@ Namespace humanly
         ''' </summary>
         Public Overridable Sub Initialize(ByVal dr As DataRow)
             MyBase.Initialize()
+            m_VaidDetail = Nothing
             Me.dr = dr
             UserDataValue = New ClassUserData(CInt(dr("humwr_uid")))
             m_Wkrecord = New HumWkrecordStruct(dr)
@@ -312,6 +316,7 @@ Namespace humanly
         ''' </summary>
         Public Overridable Sub Initialize(ByVal userData As ClassUserData, ByVal wkRecordClassset As HumWkrecordStruct, ByVal hcs As HumClasssetStruct)
             MyBase.Initialize()
+            m_VaidDetail = Nothing
             UserDataValue = userData
             m_Wkrecord = wkRecordClassset
             m_Classset = New HumClasssetStructWrap(hcs, m_Wkrecord.Day)
@@ -929,7 +934,7 @@ Namespace humanly
                 Dim dr As DataRow
                 ' Returns the first Late or LeaveEarly found across the rows. Rows of any other
                 ' humnd_vaid fall through the Select.
-                For Each dr In Detail.Rows
+                For Each dr In HumNoteDetail(vaids).Rows
                     Dim cardnum As Integer = Integer.Parse(dr.Item("cardnum").ToString)
                     Dim dDate As DateTime = DateTime.Parse(dr.Item("humnd_date"))
                     Dim checkdate As String = dDate.ToString("yyyy-MM-dd")
@@ -1032,9 +1037,9 @@ Namespace humanly
 
             '一筆出勤資料 加總判斷異常時數 遲到+請假+加班       
             If Param.Current.Application("CalculateHumWkrecord.ExtraHours") = 1 Then
-                ' When ExtraHours runs, it is the first caller to load the shared Detail table,
-                ' and it loads it with the vaid-filtered rows for the shift. AwayAttend and any
-                ' later HumNoteDetail caller then see those same rows.
+                ' ExtraHours loads the vaid-filtered rows for the shift into their own cache.
+                ' AwayAttend and any later HumNoteDetail caller still see all notes in the sign
+                ' window.
                 Dim ia As Integer = ExtraHours()
                 If ia > 0 Then
                     Return CType(ia, Anomaly.AbnormalStatus)
