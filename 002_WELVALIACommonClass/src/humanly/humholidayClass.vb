@@ -126,8 +126,8 @@ Public Class HumHolidayClass
                         ' row and a post or department row share it. The first matching row for a
                         ' date decides its St.
                         If Not hs.ContainsKey(s.HolidayDate.ToString("yyyyMMdd")) Then
-                            ' The running total goes in as the hour argument, so whether a 13:30
-                            ' holiday counts as a half day depends on the rows already counted.
+                            ' The running total goes in as the hour argument, which does not
+                            ' change the hours counted.
                             Sum = Sum + GetTotalHour(Sum, s.St)
                             hs.Add(s.HolidayDate.ToString("yyyyMMdd"), s)
                         End If
@@ -161,9 +161,8 @@ Public Class HumHolidayClass
 
     Protected Function GetTotalHour(ByVal hour As Integer, ByVal statTime As String) As Integer
         Dim tot As Integer = 0
-        ' A holiday starting at 13:30 counts 4 hours only once the running total has reached 8;
-        ' before that it counts a full 8.
-        If statTime.Equals("13:30") And hour >= 8 Then
+        ' A holiday starting at 13:30 counts 4 hours; any other holiday counts a full 8.
+        If statTime.Equals("13:30") Then
             tot = 4
         Else
             tot = 8

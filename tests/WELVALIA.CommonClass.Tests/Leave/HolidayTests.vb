@@ -14,7 +14,7 @@ Namespace Leave
         ' Holidays count for all (item 1 without a post), for the employee's post, or for a
         ' department above the employee (item 2), each without the lunch break it covers; not for a
         ' leave type that counts holidays, nor on a day the roster already shows. In days, each date
-        ' counts once, an afternoon one as half a day once a full day is counted.
+        ' counts once, an afternoon one as half a day.
         <Fact>
         Public Sub HolidayMinutesOfTheEmployee()
             StandIn.Rows("humanly", Holidays, "sdt DATETIME, edt DATETIME, humho_item INTEGER, humho_postid INTEGER, humho_dn TEXT, humho_date DATETIME, humho_st TEXT",
@@ -32,6 +32,15 @@ Namespace Leave
 
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumHolidayClass_2", "uid INTEGER, sdt DATETIME, edt DATETIME", {Uid, Day(3, 8), Day(3, 17)})
             Assert.Equal({0, 540}, {period.GetHolidayMinsSchedule, New HumHolidayClass(Day(3, 8), Day(3, 17), Uid).GetHolidayMinsSchedule})
+        End Sub
+
+        ' An afternoon holiday counts half a day also when it comes before the full days.
+        <Fact>
+        Public Sub AnAfternoonHolidayFirstStillCountsHalfADay()
+            StandIn.Rows("humanly", Holidays, "sdt DATETIME, edt DATETIME, humho_item INTEGER, humho_postid INTEGER, humho_dn TEXT, humho_date DATETIME, humho_st TEXT",
+                         {Day(3, 8), Day(3, 17), 1, 0, "", Date.Today.AddDays(4), "13:30"},
+                         {Day(3, 8), Day(3, 17), 1, 0, "", Date.Today.AddDays(3), "08:00"})
+            Assert.Equal(1.5, New HumHolidayClass(Day(3, 8), Day(3, 17)).GetHolidayMonth(Uid))
         End Sub
 
         ' Leave notes overlapping a period: the minutes inside it or their totals; overtime notes
