@@ -31,7 +31,7 @@ Namespace humanly
         Shared ReadOnly Property CheckStatusHash(index As CheckStatus) As SpotCheckStatus
             Get
                 If htCheckStatus Is Nothing Then
-                    htCheckStatus = New Hashtable
+                    Dim ht As New Hashtable
 
                     Dim db As GenericDb = GenericDb.GetDbInstance()
                     db.NewCommand("humanly")
@@ -39,10 +39,11 @@ Namespace humanly
                     db.CommandType = CommandType.StoredProcedure
                     Dim dt As DataTable = db.GetDataTable("")
                     For Each row As DataRow In dt.Rows
-                        ' The table is assigned before loading, so if a duplicate humss_id makes
-                        ' Add throw, later calls see the partly filled table and never reload it.
-                        htCheckStatus.Add(CType(row("humss_id"), CheckStatus), New SpotCheckStatus(CType(row("humss_id"), Integer), CType(row("humss_name"), String), CType(row("humss_checkstate"), Integer)))
+                        ' The table is assigned only after loading, so if a duplicate humss_id makes
+                        ' Add throw, nothing is kept and a later call loads it again.
+                        ht.Add(CType(row("humss_id"), CheckStatus), New SpotCheckStatus(CType(row("humss_id"), Integer), CType(row("humss_name"), String), CType(row("humss_checkstate"), Integer)))
                     Next
+                    htCheckStatus = ht
                 End If
 
                 Return CType(htCheckStatus(index), SpotCheckStatus)
