@@ -17,9 +17,9 @@ Namespace setting
             Dim rdays As Double = 0
             Dim nextMonthRestDays As Integer = 0
             Dim diffMonth As Integer = DateCalculate.CountMonths(people.Arrdate, PtrDate2.AddDays(-1))
-            ' Only counts above 12 are reduced, so exactly 12 stays 12, while 24 becomes 0 and 27
+            ' Counts of 12 and above are reduced, so exactly 12 becomes 0, as 24 does, and 27
             ' becomes 3.
-            If diffMonth > 12 Then diffMonth = diffMonth Mod 12
+            If diffMonth >= 12 Then diffMonth = diffMonth Mod 12
             Dim nextMonthRestMonths As Integer = 0
             Dim n As Integer = 0
             ' The scan runs from the last tier down and takes the first whose Type is not above
@@ -297,10 +297,10 @@ Namespace setting
                 Dim totalYears As Integer = Math.Floor((people(AvdayYear) + GetMilitaryValue()) / 12)
                 Dim totalMonths As Integer = (people(AvdayYear) + GetMilitaryValue()) Mod 12
                 Dim yr As Integer
-                ' yr is the distance in years between AvdayYear and the current year and is never
-                ' negative.
+                ' yr is the signed offset in years from the current year to AvdayYear, negative
+                ' for earlier years.
                 If Now.Year >= AvdayYear Then
-                    yr = Now.Year - AvdayYear
+                    yr = AvdayYear - Now.Year
                 Else
                     yr = AvdayYear - Now.Year
                 End If
