@@ -7,9 +7,9 @@ Imports WELVALIA.CommonClassLocale
 
 Namespace setting
     Public MustInherit Class MilitaryJudge
-        Private Shared ht As Hashtable
+        <ThreadStatic()> Private Shared ht As Hashtable
         ''' <summary>
-        ''' Returns one shared instance per index, cached in a Hashtable. The class is found by the
+        ''' Returns one instance per index for each thread, cached in a Hashtable. The class is found by the
         ''' name "MilitaryJudge_" &amp; index in this namespace. Because instances are reused across
         ''' calls, Initialize must run before each new person or year.
         ''' </summary>
@@ -221,6 +221,7 @@ Namespace setting
                 Dim dt As DataTable = db.GetDataTable("")
                 Return dt
             Catch ex As Exception
+                Throw
             End Try
         End Function
         ''' <summary>
@@ -254,6 +255,7 @@ Namespace setting
                 iRange = iRange - iRangeMonth
                 Return iRange
             Catch ex As Exception
+                Throw
             End Try
         End Function
         Public ReadOnly Property RestDays() As Double
