@@ -36,8 +36,8 @@ Public Class RestCalculate
         If Param.Current.Application("CronGroup.PostCodeList") <> "-1" Then
             '  有設定才用指定條件進行
             GetDataByDate()
-            ' This log line is written even when GetDataByDate caught an error, because the catch
-            ' does not rethrow.
+            ' This log line is written only when GetDataByDate succeeds, because the catch
+            ' logs the error and rethrows it.
             CronUtility.Log("RestCalculate", "GetDataByDate")
         Else
             GetData()
@@ -72,6 +72,7 @@ Public Class RestCalculate
             m_Dt = generic.GetDataTable("")
         Catch ex As Exception
             CronUtility.Log("GetDataByDate", "Error")
+            Throw
         End Try
     End Sub
 
