@@ -35,7 +35,7 @@ Namespace CronJobs
                 New Object() {3, Today.Day = 1, Today.AddMonths(-1).ToString(F) & " ~ " & y.ToString(F), Today.AddMonths(-1).ToString("MM/dd") & "-" & y.ToString("MM/dd")},
                 New Object() {4, Today.Day = 1 AndAlso Today.Month = 1, Today.AddYears(-1).ToString(F) & " ~ " & y.ToString(F), Today.AddYears(-1).ToString("MM/dd") & "-" & y.ToString("MM/dd")},
                 New Object() {5, True, "", ""},
-                New Object() {6, True, Today.Year & "-01-01 ~ " & y.ToString(F), "01/01-" & y.ToString("MM/dd")},
+                New Object() {6, True, y.Year & "-01-01 ~ " & y.ToString(F), "01/01-" & y.ToString("MM/dd")},
                 New Object() {9, True, "", ""}}
             For Each e In expected
                 Assert.Equal(e.Skip(1).ToArray(), New Probe().Check(CInt(e(0))))
@@ -217,6 +217,10 @@ Namespace CronJobs
                 Dim judged = New DeptAnomalyHumWkrecordNotification().GetAnomalyHumWkrecordData("ou=it")
                 Assert.Equal({"Amy", d.ToString(F), WELVALIA.CommonClass.humanly.HumanlyUtility.GetMingoWeekDay(d), "點檢異常"},
                              {judged.Rows(0)("name"), judged.Rows(0)("date"), judged.Rows(0)("week"), judged.Rows(0)("examine")})
+                ' The same with a start date given (the yearly mails).
+                Dim yearly = New DeptAnomalyHumWkrecordNotification().GetAnomalyHumWkrecordData("ou=it", d.ToString(F))
+                Assert.Equal({"Amy", d.ToString(F), WELVALIA.CommonClass.humanly.HumanlyUtility.GetMingoWeekDay(d), "點檢異常"},
+                             {yearly.Rows(0)("name"), yearly.Rows(0)("date"), yearly.Rows(0)("week"), yearly.Rows(0)("examine")})
             End Using
         End Sub
 

@@ -844,7 +844,7 @@ Public Class Edoc
 
 #Region "debug"
     Private Sub Write(ByVal info As String)
-        If System.Web.HttpContext.Current.Response Is Nothing Then
+        If System.Web.HttpContext.Current Is Nothing OrElse System.Web.HttpContext.Current.Response Is Nothing Then
             Console.WriteLine(info)
             Return
         End If
@@ -916,8 +916,10 @@ Public Class Edoc
         Get
             If m_PythonTemplate Is Nothing Then
                 m_PythonTemplate = New EdocCondiction.PythonTemplate
-                EdocCondiction.PythonTemplate.PatternId = Me.patternid
-                m_PythonTemplate.AddParam(param_list)
+                SyncLock GetType(EdocCondiction.PythonTemplate)
+                    EdocCondiction.PythonTemplate.PatternId = Me.patternid
+                    m_PythonTemplate.AddParam(param_list)
+                End SyncLock
             End If
             Return m_PythonTemplate
         End Get
