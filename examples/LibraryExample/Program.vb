@@ -1,6 +1,6 @@
 Imports WELVALIA.CommonClass.hum_holiday
 
-' The scheduler's yearly job C21: the holiday calendar of a year, from the holiday definitions
+' The scheduler's yearly job: the holiday calendar of a year, from the holiday definitions
 ' (solar date, lunar date, n-th weekday of a month) that the scheduler reads, to the rows it writes.
 Module Program
     Sub Main()

@@ -1,7 +1,7 @@
 Public Class FormMainTests
     Const Tester As String = "user|tester|secret|A123456789" & vbLf
 
-    ' IM1: the ini beside the program fills the window; "0" hides a field.
+    ' The ini beside the program fills the window; "0" hides a field.
     <Fact>
     Public Sub LoadShowsTheIniValues()
         Using h As New FormHarness(Tester)
@@ -15,7 +15,7 @@ Public Class FormMainTests
         End Using
     End Sub
 
-    ' IM2: a good login writes the ini, starts polling, hides the window and pops the pending message once.
+    ' A good login writes the ini, starts polling, hides the window and pops the pending message once.
     <Fact>
     Public Sub LoginChecksTheAccountAndStartsPolling()
         Using h As New FormHarness(Tester & "message|101|tester|a document to sign" & vbLf, account:="", password:="")
@@ -34,7 +34,7 @@ Public Class FormMainTests
         End Using
     End Sub
 
-    ' IM2 error paths: the fields the login checks, a wrong password, a portal that doesn't answer.
+    ' Error paths: the fields the login checks, a wrong password, a portal that doesn't answer.
     <Fact>
     Public Sub LoginRefusesBadInput()
         Using h As New FormHarness(Tester)
@@ -58,7 +58,7 @@ Public Class FormMainTests
         End Using
     End Sub
 
-    ' IM3, IM4, IM5: a poll pops a new message once, the hourly reset lets it pop again, logout stops polling.
+    ' A poll pops a new message once, the hourly reset lets it pop again, logout stops polling.
     <Fact>
     Public Sub PollPopsEachMessageOncePerHour()
         Using h As New FormHarness(Tester)
@@ -79,7 +79,7 @@ Public Class FormMainTests
         End Using
     End Sub
 
-    ' IM7: minimising hides the window, a double-click on the tray shows it, closing only minimises
+    ' Minimising hides the window, a double-click on the tray shows it, closing only minimises
     ' (the menu's 結束: TrayExitTests).
     <Fact>
     Public Sub TrayKeepsTheProgramRunning()

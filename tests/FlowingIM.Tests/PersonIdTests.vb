@@ -1,5 +1,5 @@
 Public Class PersonIdTests
-    ' IM6: with getPersonID=1 the program asks the portal for the Windows user's id number at start-up
+    ' With getPersonID=1 the program asks the portal for the Windows user's id number at start-up
     ' and writes it to C:\BRIVATOR (a file of that name in the working folder under Mono). It runs as
     ' the Linux account OA\tester, whose name has the Windows form DOMAIN\user, from a copy it can read.
     <Fact>

@@ -1,5 +1,5 @@
 Public Class TrayExitTests
-    ' IM7: 結束 on the tray icon's menu ends the program, with its window shown and with it hidden in the
+    ' 結束 on the tray icon's menu ends the program, with its window shown and with it hidden in the
     ' tray, run after run. The program runs as a process beside a system tray (trayer, top left of the
     ' screen) and is clicked with xdotool, as its user would.
     <Fact>

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.Utility
 
 Public Class EncryptTests
-    ' U04: the library's own Base64 leaves out the "=" padding.
+    ' The library's own Base64 leaves out the "=" padding.
     <Fact>
     Public Sub Base64RoundTripWithoutPadding()
         Assert.Equal("YWI", Encrypt.Base64Encode("ab"))

@@ -6,7 +6,7 @@ Public Class HostTests
         StandIn.Reset()
     End Sub
 
-    ' U01: settings are keyname.varname (or varname alone); a later row wins; a missing key gives 0.
+    ' Settings are keyname.varname (or varname alone); a later row wins; a missing key gives 0.
     <Fact>
     Public Sub SettingsComeFromTheSettingsTable()
         StandIn.Settings("SystemName", "HR", "WELVALIA.debug", "0", "WELVALIA.debug", "1")
@@ -18,7 +18,7 @@ Public Class HostTests
         Assert.Equal(0, Param.Current.ApplicationDB("Smtp.Server"))
     End Sub
 
-    ' L07 and C20: the operation log and the scheduler's log write their rows.
+    ' The operation log and the scheduler's log write their rows.
     <Fact>
     Public Sub LogsWriteTheirRows()
         Assert.Equal(1, New Log.LogWriter().WriteLog(50123, Log.ExecType.Del, "human_id=7"))
@@ -29,7 +29,7 @@ Public Class HostTests
         Assert.Equal("done", StandIn.Exec("WELVALIA", "select info from [WELVALIA.CronService.CronBase_1] where classname = 'Job'").Rows(0)(0))
     End Sub
 
-    ' U02: a message goes out through the mail server with its recipients, subject and body.
+    ' A message goes out through the mail server with its recipients, subject and body.
     <Fact>
     Public Sub MailSenderDeliversAMessage()
         Mailbox.Reset()

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.Utility
 
 Public Class StringUtilityTests
-    ' U06: whole numbers in Chinese numerals (ChineseNum), with the zeros read the way they are said.
+    ' Whole numbers in Chinese numerals (ChineseNum), with the zeros read the way they are said.
     <Theory>
     <InlineData(0, "零")>
     <InlineData(15, "十五")>

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.humanly
 Imports WELVALIA.CommonClass.humanly.AnomalyJudge
 
 Namespace Attendance
-    ' B07: a day's work record judged by the rules WkrecordClassset.Mode picks.
+    ' A day's work record judged by the rules WkrecordClassset.Mode picks.
     Public Class AnomalyJudgeTests
         Private Shared ReadOnly Day As New Date(2026, 12, 7)
 

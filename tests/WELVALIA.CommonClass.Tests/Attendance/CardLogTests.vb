@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.CardLog.DataSync
 Imports WELVALIA.CommonClass.CardLog.SignIn
 
 Namespace Attendance
-    ' B01, B04, B06: storing punches and sign-ins, moving and deleting records, the sync settings row.
+    ' Storing punches and sign-ins, moving and deleting records, the sync settings row.
     Public Class CardLogTests
         Private Const P As String = AttendanceData.Db & "CardLog."
         Private ReadOnly Swipe As New Date(2026, 3, 2, 7, 55, 0)
@@ -13,7 +13,7 @@ Namespace Attendance
             AttendanceData.Settings()
         End Sub
 
-        ' B01: the punch goes to the dcard procedure, whose scalar (the new serial) comes back.
+        ' The punch goes to the dcard procedure, whose scalar (the new serial) comes back.
         ' The stand-in answers an ExecuteScalar procedure as a query, so the test gives its answer
         ' for this uid and time.
         <Fact>
@@ -25,7 +25,7 @@ Namespace Attendance
             Assert.Equal(0, CardLogUtility.InsertCardLog(punch))
         End Sub
 
-        ' B01: a web sign-in writes its duty code and address.
+        ' A web sign-in writes its duty code and address.
         <Fact>
         Public Sub SigninActionWritesTheSignIn()
             Assert.True(SignInUtility.SigninAction(7, 1, Swipe, "10.0.0.5"))
@@ -34,7 +34,7 @@ Namespace Attendance
             Assert.Equal(Swipe, CDate(row("signtime")))
         End Sub
 
-        ' B04: a day's punches move from the old uid to the new; True only when the procedure
+        ' A day's punches move from the old uid to the new; True only when the procedure
         ' reports a moved row. Deleting records sends their XML list.
         <Fact>
         Public Sub CardLogMaintenanceMovesAndDeletes()
@@ -49,7 +49,7 @@ Namespace Attendance
             Assert.Contains("humwr_id=""15""", StandIn.Exec("humanly", "select xml from [" & P & "CardLogUtility_2]").Rows(0)(0).ToString())
         End Sub
 
-        ' B06: the sync row is read when the object is made; Commit sends the values set since.
+        ' The sync row is read when the object is made; Commit sends the values set since.
         <Fact>
         Public Sub CardlogSyncReadsAndCommitsItsRow()
             Assert.Throws(Of Exception)(Function() New CardlogSync().HaveData)

@@ -1,8 +1,8 @@
 Imports WELVALIA.CommonClass.hum_wkrecord
 
 Namespace Attendance
-    ' B08: the daily job that creates and recomputes work records, and the calls it rests on.
-    ' B09: one person's records read back by day, week and range.
+    ' The daily job that creates and recomputes work records, and the calls it rests on.
+    ' One person's records read back by day, week and range.
     Public Class DailyRecordTests
         Private Const P As String = AttendanceData.Db & "hum_wkrecord."
         Private Shared ReadOnly Day As New Date(2026, 12, 7)
@@ -22,7 +22,7 @@ Namespace Attendance
             Return StandIn.Exec("humanly", "select uid from [" & AttendanceData.Db & "CardLog.CardLogProcessorBase_2]").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray()
         End Function
 
-        ' B08 as the scheduler runs it: left staff flagged, today's records created for everyone
+        ' As the scheduler runs it: left staff flagged, today's records created for everyone
         ' the schedule lists (logged), and yesterday's and today's records rebuilt from punches.
         <Fact>
         Public Sub GenerateWkrecordCreatesTodaysRecordsAndRebuildsRecentOnes()
@@ -73,7 +73,7 @@ Namespace Attendance
             Assert.Equal({7L, 7L}, Built())
         End Sub
 
-        ' B09: the day's record with its shift windows: overtime may not overlap working time, a
+        ' The day's record with its shift windows: overtime may not overlap working time, a
         ' time within the sign window is in the shift, the lunch break is the midday window.
         <Fact>
         Public Sub ADaysRecordAndItsShiftWindows()
@@ -93,7 +93,7 @@ Namespace Attendance
             Assert.False(HumWkrecordStruct.InMoon(7, Day.AddHours(14), Day.AddHours(15)))
         End Sub
 
-        ' B09: last week's records, each with its anomaly message and card-free flag.
+        ' Last week's records, each with its anomaly message and card-free flag.
         <Fact>
         Public Sub AWeeksRecordsCarryTheirMessages()
             AttendanceData.Settings()
@@ -111,7 +111,7 @@ Namespace Attendance
             Assert.Equal("False", t.Rows(0)("IfCardFree"))
         End Sub
 
-        ' B09: hours owed over a range: scheduled days and working days count their shift's
+        ' Hours owed over a range: scheduled days and working days count their shift's
         ' minutes, holidays do not; the running total is kept in whole hours.
         <Fact>
         Public Sub WorkHoursCountScheduledAndWorkingDays()

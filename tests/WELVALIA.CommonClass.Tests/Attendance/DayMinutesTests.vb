@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.CardLog
 Imports WELVALIA.CommonClass.hum_classset
 
 Namespace Attendance
-    ' B05: leave minutes within a day's shift and night-allowance minutes, worked by hand for the
+    ' Leave minutes within a day's shift and night-allowance minutes, worked by hand for the
     ' day shift 08:00-12:00 / 13:00-17:00 (DayMins 480).
     Public Class DayMinutesTests
         Public Sub New()

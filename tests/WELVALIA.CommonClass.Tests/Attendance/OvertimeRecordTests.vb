@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.CardLog
 
 Namespace Attendance
-    ' B03: a day's overtime notes get their actual in/out from the work record or the punches,
+    ' A day's overtime notes get their actual in/out from the work record or the punches,
     ' their worked and granted minutes, and are written to the overtime record.
     Public Class OvertimeRecordTests
         Private Const P As String = AttendanceData.Db & "CardLog."

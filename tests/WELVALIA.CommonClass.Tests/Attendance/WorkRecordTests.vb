@@ -2,7 +2,7 @@ Imports System.Text.RegularExpressions
 Imports WELVALIA.CommonClass.CardLog
 
 Namespace Attendance
-    ' B02: a day's punches become the work record's four slots, its minutes and its status.
+    ' A day's punches become the work record's four slots, its minutes and its status.
     Public Class WorkRecordTests
         Private Const P As String = AttendanceData.Db & "CardLog."
         Private Shared ReadOnly Day As New Date(2026, 12, 7)

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.Cron.DailyCron
 
 Namespace CronJobs
-    ' The scheduler's attendance mails C04, C10 and C12 (with its customer variants) and the day
+    ' The scheduler's attendance mails (the department one with its customer variants) and the day
     ' rules they rest on. A rule tied to today's date is checked against the day the test runs.
     Public Class AttendanceJobsTests
         Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
@@ -13,7 +13,7 @@ Namespace CronJobs
         ' The attendance record columns the anomaly rules read, for the staff of CronHost.Staff.
         Private Const Wkrecord As String = "humwr_uid INTEGER, humwr_date DATETIME, humwr_amst TEXT, humwr_amet TEXT, humwr_pmst TEXT, humwr_pmet TEXT, humwr_abnormalstatus INTEGER, humwr_ssid INTEGER, humwr_cardnum INTEGER, humcs_id INTEGER"
 
-        ' The notices (C04, C10) and their receivers as their procedures return them.
+        ' The notices and their receivers as their procedures return them.
         Private Const Notice As String = "human_id INTEGER, human_period INTEGER, human_holiday INTEGER, human_notifytype TEXT, human_notifyrange INTEGER, human_notifycategory INTEGER, human_abnormalOnly INTEGER", NoticeTo As String = "humnr_master INTEGER, plemail TEXT, pllang TEXT"
         Private Const Daily As String = "humdan_id INTEGER, humdan_period INTEGER, humdan_holiday INTEGER, humdan_category INTEGER, humdan_sender TEXT, humdan_template TEXT", DailyTo As String = "humdan_id INTEGER, pluid INTEGER, plname TEXT, plemail TEXT, pllang TEXT"
 
@@ -42,13 +42,13 @@ Namespace CronJobs
             Next
         End Sub
 
-        ' The settings of C04 and C10: stored statuses trusted ("1") or not, no extra leave or sign columns.
+        ' The settings of the notices: stored statuses trusted ("1") or not, no extra leave or sign columns.
         Private Shared Function Notices(isRef As String, ParamArray more As String()) As CronHost
             Return New CronHost({"WkrecordClassset.Mode", "0", "WholeAnomalyNotific.IsRefAbnormalStatus", isRef, "VacationInfo.ShowExtraVaidList", "",
                 "FormLeakInfo.IsShowFormLeakInfo", "0", "AttendanceInform.igoCross", "0"}.Concat(more).ToArray())
         End Function
 
-        ' C04: each configured notice due today is built by its NoticeTemplate class and mailed to its
+        ' Each configured notice due today is built by its NoticeTemplate class and mailed to its
         ' receivers; the subject tells the range (future, past or today) and its unit.
         <Fact>
         Public Sub AttendanceNoticeMailsEachDueNotice()
@@ -85,7 +85,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C10: each notice due today goes to its receivers with the people's records of the period:
+        ' Each notice due today goes to its receivers with the people's records of the period:
         ' abnormal ones only (not status 0/1, not national holidays) or all; the sender falls back to
         ' personnel when unset; receivers without a valid address and notices without receivers are logged.
         <Fact>
@@ -124,8 +124,8 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C04 and C10 without stored statuses (WholeAnomalyNotific.IsRefAbnormalStatus 0): the records'
-        ' judge picks the abnormal ones (here spot checks), C10 also leaves out shifts that hide exceptions.
+        ' The notices without stored statuses (WholeAnomalyNotific.IsRefAbnormalStatus 0): the records'
+        ' judge picks the abnormal ones (here spot checks), the abnormal-only notice also leaves out shifts that hide exceptions.
         <Fact>
         Public Sub AbnormalOnlyNoticesJudgeTheRecords()
             Using h = Notices("0", "DailyNotice.ExtraSubject", "")
@@ -153,7 +153,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' The department anomaly settings the C12 jobs read: 3 days back, level 2, punch times shown,
+        ' The department anomaly settings the department jobs read: 3 days back, level 2, punch times shown,
         ' stored statuses trusted and kept for past days.
         Private Shared Function Dept(ParamArray more As String()) As CronHost
             Return New CronHost({"WkrecordClassset.Mode", "0", "WholeAnomalyNotific.IsRefAbnormalStatus", "1", "WkrecordClassset.IsPastAbnormalStatus", "1",
@@ -176,7 +176,7 @@ Namespace CronJobs
             Return "<td>Clerk" & vbCrLf & "</td><td>" & name & vbCrLf & "</td><td>" & day.ToString(F) & vbCrLf & "</td>"
         End Function
 
-        ' C12: each manager of the level gets the anomalies of the department in the window from
+        ' Each manager of the level gets the anomalies of the department in the window from
         ' AheadDays back to yesterday; an invalid address is logged.
         <Fact>
         Public Sub DeptAnomalyHumWkrecordNotificationMailsEachManager()
@@ -195,7 +195,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C12's row rules: a stored anomaly after the arrival date is kept when past statuses are not
+        ' Row rules: a stored anomaly after the arrival date is kept when past statuses are not
         ' trusted only if the records' judge finds it abnormal (here a spot check); without stored
         ' statuses (procedure _2) the date and weekday come from the record.
         <Fact>
@@ -224,7 +224,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C12 ELLATEC: the window depends on the manager's role: heads of units the week before last,
+        ' ELLATEC: the window depends on the manager's role: heads of units the week before last,
         ' section heads the last days up to yesterday.
         <Fact>
         Public Sub EllatecWindowFollowsTheRole()
@@ -241,7 +241,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C12 LORSAREX: every person under a manager's dn gets their own rows (from May 2013 on, with
+        ' LORSAREX: every person under a manager's dn gets their own rows (from May 2013 on, with
         ' the day's leave), the manager all of them; on the 15th and the last day of the month the
         ' personnel clerks also get each level-4 member's year.
         <Fact>
@@ -274,7 +274,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C12 LORSAREXOutside: only on the 15th and the last day of the month, year-to-date: each
+        ' LORSAREXOutside: only on the 15th and the last day of the month, year-to-date: each
         ' manager gets their rows, the personnel clerks and head all of them in one mail.
         <Fact>
         Public Sub LorsarexOutsideMailsOnReportDaysOnly()
@@ -297,7 +297,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C12 ZALVIRIO: the rows of the last 10 to 4 days go to the shift managers over the
+        ' ZALVIRIO: the rows of the last 10 to 4 days go to the shift managers over the
         ' employee's department (class-set limited ones only for their class sets, the lowest
         ' department level only), one mail per manager; a manager no longer found falls back to personnel.
         <Fact>

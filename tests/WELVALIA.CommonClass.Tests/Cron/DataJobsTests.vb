@@ -3,11 +3,11 @@ Imports WELVALIA.CommonClass.Cron
 Imports WELVALIA.CommonClass.Cron.DailyCron
 
 Namespace CronJobs
-    ' The scheduler's jobs that write data: C13, C18-C21, C23, C24, and C22's time-out reminders.
+    ' The scheduler's jobs that write data, and the time-out reminders.
     Public Class DataJobsTests
         Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
 
-        ' C13: every stored statement runs in turn; a failing one is logged and the rest still run.
+        ' Every stored statement runs in turn; a failing one is logged and the rest still run.
         <Fact>
         Public Sub ExecSqlRunsTheStoredStatements()
             Using h As New CronHost()
@@ -20,7 +20,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C18: each line of the CSV (headers 員工編號, 電子郵件; values trimmed) updates that person's address.
+        ' Each line of the CSV (headers 員工編號, 電子郵件; values trimmed) updates that person's address.
         <Fact>
         Public Sub UpdateEmailByCsvUpdatesEachLine()
             Const csv As String = "C:\inetpub\wwwroot\WELVALIA\Resource\email.csv"
@@ -37,7 +37,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C19: each employee's months of service, both end months counted, in one XML call.
+        ' Each employee's months of service, both end months counted, in one XML call.
         <Fact>
         Public Sub WorktimeCalculateWritesMonthsOfService()
             Using h As New CronHost()
@@ -49,7 +49,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C20: DebugLog writes nothing when Cron.debug is "0".
+        ' DebugLog writes nothing when Cron.debug is "0".
         <Fact>
         Public Sub DebugLogIsOffWithCronDebugZero()
             Using h As New CronHost()
@@ -59,7 +59,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C20: with Cron.debug on, the row starts with the machine's adapters as WMI lists them, then the text.
+        ' With Cron.debug on, the row starts with the machine's adapters as WMI lists them, then the text.
         <Fact>
         Public Sub DebugLogWritesTheMachinesAdapters()
             Using h As New CronHost("Cron.debug", "1")
@@ -74,7 +74,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C21: the holidays of the year as the definitions give them.
+        ' The holidays of the year as the definitions give them.
         Private Shared Function Holidays(year As Integer) As Dictionary(Of String, String)
             Using h As New CronHost()
                 StandIn.Rows("WELVALIA", "WELVALIA.CronService.CronHolidaySpace.DateItem_1", "eiph_type INTEGER, eiph_month INTEGER, eiph_day INTEGER, eiph_week INTEGER, eiph_holiday TEXT",
@@ -86,7 +86,7 @@ Namespace CronJobs
             End Using
         End Function
 
-        ' C21: solar and lunar dates, the n-th weekday of a month, weekends; festivals of one day joined
+        ' Solar and lunar dates, the n-th weekday of a month, weekends; festivals of one day joined
         ' by "-", a festival on a weekend not called weekend; other types ignored.
         <Fact>
         Public Sub GenerateHumHolidayWritesTheYearsHolidays()
@@ -100,7 +100,7 @@ Namespace CronJobs
             Assert.Equal(104 + 2, days.Count)
         End Sub
 
-        ' C21: New Year's Eve (the last day of the 12th lunar month) is the day before the Spring
+        ' New Year's Eve (the last day of the 12th lunar month) is the day before the Spring
         ' Festival, whether that month has 29 or 30 days and whatever the next lunar year's has.
         <Theory>
         <InlineData(2022, "2022-01-31")>
@@ -112,7 +112,7 @@ Namespace CronJobs
             Assert.Contains("春節", days(Date.Parse(eve).AddDays(1).ToString("yyyy-MM-dd")))
         End Sub
 
-        ' C22: each due time-out runs its handler (an unknown type the e-mail one): the signers and/or
+        ' Each due time-out runs its handler (an unknown type the e-mail one): the signers and/or
         ' the applicant in the order of sendtype, in their language; an unknown sendtype stops that
         ' form; then the whole batch is marked once.
         <Fact>
@@ -146,7 +146,7 @@ Namespace CronJobs
                 Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray()
         End Function
 
-        ' C23 by person (UpdateAgent.Mode 0): a pending signature follows deputies and then caretakers
+        ' By person (UpdateAgent.Mode 0): a pending signature follows deputies and then caretakers
         ' until none is left or one repeats; a deputy who owns an agent-type form ends the chain; the
         ' last holder is written when it changed.
         <Fact>
@@ -162,7 +162,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C23 by role (UpdateAgent.Mode 1): the original holder's deputy in the role, else the role's
+        ' By role (UpdateAgent.Mode 1): the original holder's deputy in the role, else the role's
         ' caretaker with its sign type, else the person's caretaker; a form already started is announced
         ' to its new holder.
         <Fact>
@@ -189,7 +189,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C24: the year's leave days of each employee by their rule set (MilitaryJudge_<mode>) and the
+        ' The year's leave days of each employee by their rule set (MilitaryJudge_<mode>) and the
         ' post's tiers: the highest tier reached, under a year prorated (mode 1, rounded down to half
         ' days) or none (mode 10); the staff come from the list chosen by CronGroup.PostCodeList.
         ' CalRestday_2 is called with ExecuteScalar, which the stand-in answers as a query, so the

@@ -2,13 +2,13 @@ Imports System.Drawing
 Imports WELVALIA.CommonClass.Cron.DailyCron
 
 Namespace CronJobs
-    ' The scheduler's daily mail jobs C01-C03, C05-C09, C11, C14-C17: each run from its entry point on
+    ' The scheduler's daily mail jobs: each run from its entry point on
     ' the rows its procedures return; the mail is read back from the mail stand-in.
     Public Class MailJobsTests
         Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
         Private Shared ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
 
-        ' C01: approved flows without a leave record since the checkpoint go to the handler; the
+        ' Approved flows without a leave record since the checkpoint go to the handler; the
         ' checkpoint moves on, so the next run mails only newer flows.
         <Fact>
         Public Sub AbnormalHumNoteNotificationMailsNewFlowsOnce()
@@ -40,7 +40,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C02: trips abroad due within AbroadApplNotify.AheadDays: the applicant and each signer get a mail.
+        ' Trips abroad due within AbroadApplNotify.AheadDays: the applicant and each signer get a mail.
         <Fact>
         Public Sub AbroadApplNotificationMailsApplicantAndSigners()
             Using h As New CronHost("AbroadApplNotify.AheadDays", "3")
@@ -63,7 +63,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C03: one mail per car and language of its keeper; a date inside the month from today is red,
+        ' One mail per car and language of its keeper; a date inside the month from today is red,
         ' a car without an address is skipped.
         <Fact>
         Public Sub AssurenceDeadlineNotificationMarksDatesInTheComingMonth()
@@ -86,7 +86,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C05: last month's fuel use and the year's balance to each receiver with an address.
+        ' Last month's fuel use and the year's balance to each receiver with an address.
         <Fact>
         Public Sub CarOilConsumeNotificationMailsUseAndBalance()
             Using h As New CronHost()
@@ -103,7 +103,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C06 and C09 read the same case details (sender, amounts, payments, sponsors) from the Cooperation database.
+        ' The cooperation mails read the same case details (sender, amounts, payments, sponsors) from the Cooperation database.
         Private Shared Sub CooperationCase()
             StandIn.Rows("Cooperation", DC & "CooperationReportNotification_3", "PersonnelEmail TEXT, PersonnelName TEXT", {"coop@example.com", "Coop Office"})
             StandIn.Rows("Cooperation", "WELVALIA.CommonControl.Cooperation.CoCaseDetail_1", "cocc_id INTEGER, chairManName TEXT, cocc_roleclassName TEXT, projectDeptName TEXT, copf_name TEXT, cocc_name TEXT, cocc_sdate DATETIME, cocc_edate DATETIME, cocc_totalOverheads INTEGER, cocc_totalWages INTEGER, cocc_code1Num INTEGER, cocc_code2Num INTEGER, code1Item TEXT, code2Item TEXT",
@@ -126,7 +126,7 @@ Namespace CronJobs
             Assert.Contains("<td align='center'>(300) Hsinchu</td><td align='center'>Boss</td><td align='center'>&nbsp;</td>", body)
         End Sub
 
-        ' C06: a case due to close goes to each handler or teacher once (the first row of a uid), an empty
+        ' A case due to close goes to each handler or teacher once (the first row of a uid), an empty
         ' teacher address falls back to the office, which is copied on every mail.
         <Fact>
         Public Sub CooperationCloseNotificationMailsEachReceiverOfTheCase()
@@ -148,7 +148,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C09: the mid-term report reminder goes to the teacher and the handler, a name once, rows with
+        ' The mid-term report reminder goes to the teacher and the handler, a name once, rows with
         ' an empty address skipped.
         <Fact>
         Public Sub CooperationReportNotificationMailsTeachersAndHandlers()
@@ -169,7 +169,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C06 and C09: a sponsor stored without a boss name or contact still goes out, with empty cells.
+        ' A sponsor stored without a boss name or contact still goes out, with empty cells.
         <Fact>
         Public Sub CooperationMailsShowASponsorWithoutBoss()
             Using h As New CronHost()
@@ -188,7 +188,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C07: each receiver of a notification's dn gets its meetings, the chairman shown by name.
+        ' Each receiver of a notification's dn gets its meetings, the chairman shown by name.
         <Fact>
         Public Sub CooperationMeetingConclusionNotificationMailsTheMeetings()
             Using h As New CronHost()
@@ -207,7 +207,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C08: one digest of every government-funded case with an installment due, to the office contact.
+        ' One digest of every government-funded case with an installment due, to the office contact.
         <Fact>
         Public Sub CooperationNscInstallmentNotificationSendsOneDigest()
             Using h As New CronHost()
@@ -227,7 +227,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C11: the heartbeat mail to the engineers.
+        ' The heartbeat mail to the engineers.
         <Fact>
         Public Sub DailyNoticeSendsTheAliveMail()
             Using h As New CronHost("Lorvilix.EngineerMail", "eng@example.com")
@@ -238,7 +238,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C14: one mail per receiver row, its role in the subject (an unknown one flagged), the sender
+        ' One mail per receiver row, its role in the subject (an unknown one flagged), the sender
         ' from the Report settings; rows without an address are skipped.
         <Fact>
         Public Sub ReportNotificationMailsOpenRepairs()
@@ -260,7 +260,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C15: the approved-trip reminder (today's, item 0) and the overdue-report reminders (items 1, 2).
+        ' The approved-trip reminder (today's, item 0) and the overdue-report reminders (items 1, 2).
         <Fact>
         Public Sub SeekAbroadReportNoticeRemindsOfReports()
             Using h As New CronHost("AbroadReportMail.CC", "dean@example.com")
@@ -282,7 +282,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C16: the morning pass (procedure 1, "Before" template) runs before the evening pass.
+        ' The morning pass (procedure 1, "Before" template) runs before the evening pass.
         <Fact>
         Public Sub SeekProjectUpdateProgressNotificationRunsBothPasses()
             Using h As New CronHost()
@@ -300,7 +300,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C17: each pending card is drawn on the template picture and mailed with the sender's name.
+        ' Each pending card is drawn on the template picture and mailed with the sender's name.
         ' (Mono's SmtpClient leaves the inline picture of a single-view mail out of the message.)
         <Fact>
         Public Sub SendEcardMailsTheCard()
@@ -317,7 +317,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C17: the card picture: the template centred, the text drawn, the size chosen by templatesize;
+        ' The card picture: the template centred, the text drawn, the size chosen by templatesize;
         ' a stored picture (cardId 0 or more) replaces the template.
         <Fact>
         Public Sub GetEcardBmpDrawsTheCard()
@@ -344,7 +344,7 @@ Namespace CronJobs
             End Using
         End Sub
 
-        ' C17's text layout: a character whose code has two hex digits counts ½, any other 1 (a
+        ' Text layout: a character whose code has two hex digits counts ½, any other 1 (a
         ' full-width one in the server's code page; here a tab); a line keeps what fits with half a unit
         ' to spare, a CRLF within the width ends it.
         <Theory>

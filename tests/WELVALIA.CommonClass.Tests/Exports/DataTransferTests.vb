@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports WELVALIA.CommonClass.data_transfer
 
 Namespace Exports
-    ' X02-X07: the travel-card banks' leave files, uploaded quotas and on-duty and salary files, photos and zips.
+    ' The travel-card banks' leave files, uploaded quotas and on-duty and salary files, photos and zips.
     Public Class DataTransferTests
         Private ReadOnly folder As String
         Private ReadOnly today As String = Date.Today.ToString("yyyyMMdd")
@@ -25,7 +25,7 @@ Namespace Exports
             Return New MemoryStream(StandIn.Big5.GetBytes(String.Join(vbCrLf, lines)))
         End Function
 
-        ' X02: one "D" row per leave day that is not a day off, numbered in turn, and the "T" count of the "D" rows.
+        ' One "D" row per leave day that is not a day off, numbered in turn, and the "T" count of the "D" rows.
         <Fact>
         Public Sub TravelCardLeaveFileIsWrittenAndMailed()
             Mailbox.Reset()
@@ -45,7 +45,7 @@ Namespace Exports
             Assert.False(New DayoffExportProcessor().ProcessAction(9))
         End Sub
 
-        ' X02, the two banks: Cathay's "!"-separated rows to the office and the bank; E.SUN's header, additions, cancellations.
+        ' The two banks: Cathay's "!"-separated rows to the office and the bank; E.SUN's header, additions, cancellations.
         <Fact>
         Public Sub BankVariantsOfTheLeaveFile()
             Mailbox.Reset()
@@ -72,7 +72,7 @@ Namespace Exports
             Assert.Equal(today & "乙鄉公所國旅卡休假匯出", Mailbox.Messages().Last().Subject)
         End Sub
 
-        ' X03: the approved minutes of each note, then the overtime minutes, retried while the procedure reports -1.
+        ' The approved minutes of each note, then the overtime minutes, retried while the procedure reports -1.
         <Fact>
         Public Sub UploadedQuotasAreAppliedAndRetried()
             StandIn.Rows("humanly", "WELVALIA.humanly.data_transfer.VacationDataUpload_8", "result INT, admin INT, fid INT, addat INT", {1, 3, 501, 3})
@@ -84,7 +84,7 @@ Namespace Exports
             Assert.Throws(Of ArgumentNullException)(Sub() Call New Hum_Ovrecord(New Hashtable From {{503, "30"}}, 3, New Hashtable()).UpdateAddmut())
         End Sub
 
-        ' X04: the on-duty file's rows (the line under the column names is passed over) and each row's checks in order.
+        ' The on-duty file's rows (the line under the column names is passed over) and each row's checks in order.
         <Fact>
         Public Sub OnDutyUploadIsParsedAndValidated()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_3", "workId TEXT, uid INT, id TEXT, name TEXT, depdn TEXT, depname TEXT",
@@ -136,7 +136,7 @@ Namespace Exports
             Assert.Equal(1, bad.Count)
         End Sub
 
-        ' X05: the salary file under its title line, with the columns the caller names, marks removed, allowance = (salary + bonus + duty pay) / 240.
+        ' The salary file under its title line, with the columns the caller names, marks removed, allowance = (salary + bonus + duty pay) / 240.
         <Fact>
         Public Sub SalaryUploadIsParsedByTheCallersColumns()
             Dim csv As New SalaryDataUpload.ParseSalaryDataUploadFile()
@@ -149,7 +149,7 @@ Namespace Exports
             Assert.Equal(2, csv.Count)
         End Sub
 
-        ' X06: the person's photo, else the template image, saved under the given path and name.
+        ' The person's photo, else the template image, saved under the given path and name.
         <Fact>
         Public Sub PhotoIsSavedFromTheDatabaseOrTheTemplate()
             Dim photo As New MemoryStream()
@@ -176,7 +176,7 @@ Namespace Exports
             Assert.False(none.SavePhoto())
         End Sub
 
-        ' X07: a folder and a single file zipped, and unzipped again; a missing source is logged.
+        ' A folder and a single file zipped, and unzipped again; a missing source is logged.
         <Fact>
         Public Sub FoldersAndFilesAreZippedAndUnzipped()
             Directory.CreateDirectory(folder & "src/sub")

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass
 Imports WELVALIA.CommonClass.P2kExport
 
 Namespace Exports
-    ' X01: overtime, leave, leave statistics and punches written to the web page's response as the payroll
+    ' Overtime, leave, leave statistics and punches written to the web page's response as the payroll
     ' system's quoted fixed-width text (P2k right-aligns, P2k2 and the statistics left-align) or as XML.
     Public Class PayrollExportTests
         Public Sub New()

@@ -4,16 +4,16 @@ Imports WELVALIA.CommonClass.Utility.EncryptClass
 Imports WELVALIA.CommonClass.Tests.Portal
 
 Namespace Infrastructure
-    ' U04: hashing, the 3DES of the IntegerKey (or of today), Rijndael, images as base64, random codes.
+    ' Hashing, the 3DES of the IntegerKey (or of today), Rijndael, images as base64, random codes.
     Public Class CryptoTests
-        ' U04: MD5 as lower-case hex (the password hash the login compares).
+        ' MD5 as lower-case hex (the password hash the login compares).
         <Fact>
         Public Sub Md5Hash()
             Assert.Equal("900150983cd24fb0d6963f7d28e17f72", Encrypt.MD5hash("abc"))
             Assert.Equal("d41d8cd98f00b204e9800998ecf8427e", Encrypt.MD5hash(""))
         End Sub
 
-        ' U04: 3DES with web.config's IntegerKey, or with today's date (yyyyMMdd) when there is none.
+        ' 3DES with web.config's IntegerKey, or with today's date (yyyyMMdd) when there is none.
         <Fact>
         Public Sub TripleDesRoundTrips()
             Dim today = Date.Today.ToString("yyyyMMdd")
@@ -29,7 +29,7 @@ Namespace Infrastructure
             End Using
         End Sub
 
-        ' U04: Rijndael with a new key and IV each time; zero padding is removed from the decrypted text.
+        ' Rijndael with a new key and IV each time; zero padding is removed from the decrypted text.
         ' An empty text can't be encrypted.
         <Fact>
         Public Sub SymmetricRoundTrip()
@@ -44,7 +44,7 @@ Namespace Infrastructure
             Assert.Throws(Of Exception)(Function() New Symmetric() With {.EncryptSrcStr = ""}.EcryptSymmetric())
         End Sub
 
-        ' U04: an image to base64 and back; random codes of digits and capitals; request values
+        ' An image to base64 and back; random codes of digits and capitals; request values
         ' pass the anti-XSS cleaning as they are, in a request or outside one.
         <Fact>
         Public Sub ImagesCodesAndRequestValues()

@@ -3,13 +3,13 @@ Imports WELVALIA.CommonClass.Utility
 Imports WELVALIA.CommonClass.Utility.TimeUtility
 
 Namespace Infrastructure
-    ' U05: Minguo (ROC) dates, lunar dates, ranges, time arithmetic and week helpers.
+    ' Minguo (ROC) dates, lunar dates, ranges, time arithmetic and week helpers.
     Public Class DateTests
         Private Shared Function D(text As String) As Date
             Return Date.Parse(text, CultureInfo.InvariantCulture)
         End Function
 
-        ' U05: AD text to a Minguo date (year - 1911, three digits; split with slashes), Minguo
+        ' AD text to a Minguo date (year - 1911, three digits; split with slashes), Minguo
         ' text back to AD.
         <Theory>
         <InlineData("2024-05-03", Datetype.AnnoDomini, "1130503", "113/05/03")>
@@ -23,13 +23,13 @@ Namespace Infrastructure
             If slashed IsNot Nothing Then Assert.Equal(slashed, changed.DateStr(DateChange.Formats.SplitWithSlash, Datetype.MinGuoYear))
         End Sub
 
-        ' U05: AD text split with slashes, converted and read back as a date.
+        ' AD text split with slashes, converted and read back as a date.
         <Fact>
         Public Sub AdDateWithSlashesReadBack()
             Assert.Equal(D("2024-05-03"), DateChange.Change("2024/05/03", Datetype.AnnoDomini).Datetime)
         End Sub
 
-        ' U05: the long Minguo forms, in the web server's Taiwan culture; a padded date-time text.
+        ' The long Minguo forms, in the web server's Taiwan culture; a padded date-time text.
         <Fact>
         Public Sub MinguoFullForms()
             Dim culture = Threading.Thread.CurrentThread.CurrentCulture
@@ -45,7 +45,7 @@ Namespace Infrastructure
             Assert.Equal({113, 2024}, {DateChange.GetMinGuoYear(2024), DateChange.GetADYear(113)})
         End Sub
 
-        ' U05: lunar dates (a leap month keeps its number), and the day count back from one.
+        ' Lunar dates (a leap month keeps its number), and the day count back from one.
         <Theory>
         <InlineData("1900-01-31", "1900-1-1")>
         <InlineData("2024-02-09", "2023-12-30")>
@@ -61,14 +61,14 @@ Namespace Infrastructure
             End If
         End Sub
 
-        ' U05: lunar year lengths: 2023 has a 29-day leap 2nd month, 2024 none.
+        ' Lunar year lengths: 2023 has a 29-day leap 2nd month, 2024 none.
         <Fact>
         Public Sub LunarYears()
             Assert.Equal({2, 29, 384}, {Solar2Lunar.GetLunarLeapMonth(2023), Solar2Lunar.GetLunarLeapMonthDays(2023), Solar2Lunar.GetLunarYearDays(2023)})
             Assert.Equal({0, 0, 354}, {Solar2Lunar.GetLunarLeapMonth(2024), Solar2Lunar.GetLunarLeapMonthDays(2024), Solar2Lunar.GetLunarYearDays(2024)})
         End Sub
 
-        ' U05: ranges overlap or include strictly, or with their edges when eq is given.
+        ' Ranges overlap or include strictly, or with their edges when eq is given.
         <Fact>
         Public Sub DateRanges()
             Dim day As New DateRange(D("2024-05-03 08:00"), D("2024-05-03 17:00"))
@@ -81,7 +81,7 @@ Namespace Infrastructure
             Assert.Equal(180, TimeCalculate.GetRangeMinutes(day.StartDate, D("2024-05-03 12:00"), D("2024-05-03 09:00"), D("2024-05-03 13:00")))
         End Sub
 
-        ' U05: spans summed pairwise from the end, overlaps of clock times, minutes inside a range.
+        ' Spans summed pairwise from the end, overlaps of clock times, minutes inside a range.
         <Fact>
         Public Sub TimeSpans()
             Assert.Equal(TimeSpan.FromHours(8.5), TimeCalculate.TimeSpanCount({"08:00", "12:00", "13:00", "17:30"}))
@@ -99,7 +99,7 @@ Namespace Infrastructure
             Assert.Equal(D("2024-05-03 08:30"), TimeCalculate.GetDateTimeByDateAndTimeString(D("2024-05-03 23:00"), "08:30"))
         End Sub
 
-        ' U05: 1900-01-01 stands for no date; text that is no date becomes it; a REST date is
+        ' 1900-01-01 stands for no date; text that is no date becomes it; a REST date is
         ' ticks (18 digits) or y-M-d-H-m-s.
         <Fact>
         Public Sub NullDates()
@@ -112,7 +112,7 @@ Namespace Infrastructure
             Assert.Equal(TimeCalculate.NullDateTime, TimeCalculate.CastRestfulDatetime("no-date"))
         End Sub
 
-        ' U05: the week of the month (calendar rows, or by 7-day blocks), week names, the week
+        ' The week of the month (calendar rows, or by 7-day blocks), week names, the week
         ' of a date Sunday to Saturday, and a time cut into before, the agent's part and after.
         <Fact>
         Public Sub Weeks()
@@ -129,7 +129,7 @@ Namespace Infrastructure
                          "<param agentUid=""-1"" sdatetime=""2024-05-03 12:01:00"" edatetime=""2024-05-03 17:00:00"" /></root>", cut.InnerXml)
         End Sub
 
-        ' U05: applied overtime minutes as hours: exact (two decimals) when OverAppl.RealHoursChop is
+        ' Applied overtime minutes as hours: exact (two decimals) when OverAppl.RealHoursChop is
         ' on, or OverAppl.SpecialRealHoursChop for the special post codes; else whole base times.
         <Theory>
         <InlineData("1", "0", 90, "1.50")>

@@ -4,7 +4,7 @@ Imports WELVALIA.CommonClass.Utility.Mail
 Imports WELVALIA.CommonClass.Tests.Portal
 
 Namespace Infrastructure
-    ' U02, U03: mail through the mail server, and the templates its texts come from.
+    ' Mail through the mail server, and the templates its texts come from.
     Public Class MailTemplateTests
         Private ReadOnly folder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "tpl-test")
 
@@ -15,7 +15,7 @@ Namespace Infrastructure
             Directory.CreateDirectory(Path.Combine(folder, "res"))
         End Sub
 
-        ' U02: a sender with a name, recipients split at "," and ";", copies, the audit BCC from
+        ' A sender with a name, recipients split at "," and ";", copies, the audit BCC from
         ' the settings, an image inside the HTML body; an attached file.
         <Fact>
         Public Sub MailWithEverything()
@@ -48,7 +48,7 @@ Namespace Infrastructure
             Assert.Contains("明細", Mailbox.Messages().Last().Body)
         End Sub
 
-        ' U02: a recipient list that ends with a separator.
+        ' A recipient list that ends with a separator.
         <Fact>
         Public Sub RecipientListEndingWithASeparator()
             Dim m As New MailSender(True)
@@ -56,7 +56,7 @@ Namespace Infrastructure
             Assert.Equal(2, m.MailMessage.To.Count)
         End Sub
 
-        ' U02: address checks: MailSender takes a list joined by , or ; of whole addresses, the
+        ' Address checks: MailSender takes a list joined by , or ; of whole addresses, the
         ' older _MailClass any text holding an address.
         <Theory>
         <InlineData("amy@example.com", True, True)>
@@ -69,7 +69,7 @@ Namespace Infrastructure
             Assert.Equal(legacy, _MailClass.IsAddressValid(address))
         End Sub
 
-        ' U02: the older mail class: an HTML message through the given server or the "smtp"
+        ' The older mail class: an HTML message through the given server or the "smtp"
         ' setting; a bad recipient is refused with a message.
         <Fact>
         Public Sub LegacyMail()
@@ -85,7 +85,7 @@ Namespace Infrastructure
             Assert.Contains("text/html", got(1).Header("Content-Type"))
         End Sub
 
-        ' U03: of the eight candidate files the first present wins: locale resource, resource,
+        ' Of the eight candidate files the first present wins: locale resource, resource,
         ' locale template, plain template, each in the Resource.DirName folder before the root.
         <Fact>
         Public Sub TemplateFileCandidates()
@@ -109,7 +109,7 @@ Namespace Infrastructure
             End Using
         End Sub
 
-        ' U03: a template kept in the database by id, or given as text.
+        ' A template kept in the database by id, or given as text.
         <Fact>
         Public Sub TemplateFromDatabaseOrText()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.humanly.HumanlyUtility_6", "content TEXT, tid INTEGER", {"$row.name$ 您好", 4}, {"其他", 5})

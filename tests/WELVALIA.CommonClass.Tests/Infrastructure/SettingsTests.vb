@@ -2,13 +2,13 @@ Imports WELVALIA.CommonClass.Param
 Imports WELVALIA.CommonClass.Tests.Portal
 
 Namespace Infrastructure
-    ' U01: the settings tables the library reads, their caches and the debug switches.
+    ' The settings tables the library reads, their caches and the debug switches.
     Public Class SettingsTests
         Public Sub New()
             StandIn.Reset()
         End Sub
 
-        ' U01: debug is on for the uids of WELVALIA.DebugUidList logged in ("-1" turns the list
+        ' Debug is on for the uids of WELVALIA.DebugUidList logged in ("-1" turns the list
         ' off, no request means no uid), or for everyone by web.config's debug.
         <Fact>
         Public Sub DebugForListedUsers()
@@ -29,7 +29,7 @@ Namespace Infrastructure
             End Using
         End Sub
 
-        ' U01: one cached table per connection string (its first 30 characters); the request size falls back to 20480.
+        ' One cached table per connection string (its first 30 characters); the request size falls back to 20480.
         <Fact>
         Public Sub SettingsAreCachedPerConnection()
             StandIn.Settings("SystemName", "HR", "SystemUrl", "http://hr/")
@@ -47,7 +47,7 @@ Namespace Infrastructure
             IO.Directory.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "standin-other"), True)
         End Sub
 
-        ' U01: the assessment and payment tables (debug from their own table, for the rows after it)
+        ' The assessment and payment tables (debug from their own table, for the rows after it)
         ' and the report table, each loaded once until InitApplicationParam.
         <Fact>
         Public Sub OtherSettingsTables()
@@ -74,7 +74,7 @@ Namespace Infrastructure
             Assert.Equal("700", CurrentForPayment.Application("Bank"))
         End Sub
 
-        ' U01: display texts in three languages, by keyname.varname or varname alone.
+        ' Display texts in three languages, by keyname.varname or varname alone.
         <Fact>
         Public Sub TextsPerLanguage()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Param.CurrentShow_1",

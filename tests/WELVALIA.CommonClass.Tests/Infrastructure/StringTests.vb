@@ -3,9 +3,9 @@ Imports System.Globalization
 Imports WELVALIA.CommonClass.Utility
 
 Namespace Infrastructure
-    ' U06: text, number and XML-parameter helpers, worked out by hand.
+    ' Text, number and XML-parameter helpers, worked out by hand.
     Public Class StringTests
-        ' U06: Chinese numerals in the plain and formal forms (a 1 in the tens place reads 十, a
+        ' Chinese numerals in the plain and formal forms (a 1 in the tens place reads 十, a
         ' zero inside reads 零), Minguo years, English number words.
         <Fact>
         Public Sub Numerals()
@@ -16,7 +16,7 @@ Namespace Infrastructure
             Assert.Equal({"zero", "nine", "eleven"}, {0, 9, 11}.Select(Function(n) StringUtility.RenderEnglishNumber(n)))
         End Sub
 
-        ' U06: currency text in the web server's Taiwan culture and back; zero padding.
+        ' Currency text in the web server's Taiwan culture and back; zero padding.
         <Fact>
         Public Sub NumbersAsText()
             Dim culture = Threading.Thread.CurrentThread.CurrentCulture
@@ -34,7 +34,7 @@ Namespace Infrastructure
                                                                 StringUtility.GetStringEmptyIfZero(0), StringUtility.GetStringEmptyIfZero(5)})
         End Sub
 
-        ' U06: cutting to an ANSI width from either side and filling up, RTF escapes, brackets,
+        ' Cutting to an ANSI width from either side and filling up, RTF escapes, brackets,
         ' the checks, lists for IronPython and split lists.
         <Fact>
         Public Sub TextHelpers()
@@ -61,14 +61,14 @@ Namespace Infrastructure
             Assert.Equal("1,,3", StringUtility.Datatable2SplitString(dt, ",", "id"))
         End Sub
 
-        ' U06: binary text of a decimal number (fraction to m places, stopping when exact) and back.
+        ' Binary text of a decimal number (fraction to m places, stopping when exact) and back.
         <Fact>
         Public Sub BinaryNumbers()
             Assert.Equal({"101.01", "-101", "0.101", "1010"}, {NumberConvert.Bin(5.25, 4), NumberConvert.Bin(-5, 0), NumberConvert.Bin(0.625, 8), NumberConvert.Bin(10, 3)})
             Assert.Equal({5.25, -5.0, 0.625}, {NumberConvert.Dec("101.01"), NumberConvert.Dec("-101"), NumberConvert.Dec("0.101")})
         End Sub
 
-        ' U06: the XML parameters handed to procedures, in the three element modes, read back;
+        ' The XML parameters handed to procedures, in the three element modes, read back;
         ' a unique id list; the chart colours.
         <Fact>
         Public Sub XmlParameters()

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.Utility
 Imports WELVALIA.CommonClass.Tests.Portal
 
 Namespace Infrastructure
-    ' U07-U09: statements built from a table's columns, the stored-procedure registry, and
+    ' Statements built from a table's columns, the stored-procedure registry, and
     ' external programs.
     Public Class TableProcessTests
         Public Sub New()
@@ -16,7 +16,7 @@ Namespace Infrastructure
                 Select(Function(r) CStr(r("x"))).ToArray()
         End Function
 
-        ' U07: select, update, delete and insert on a table from a Hashtable of column values; only
+        ' Select, update, delete and insert on a table from a Hashtable of column values; only
         ' the named columns the table has become parameters.
         <Fact>
         Public Sub TableStatementsFromColumnValues()
@@ -35,7 +35,7 @@ Namespace Infrastructure
             Assert.Empty(People())
         End Sub
 
-        ' U07: a date column is inserted and filtered on like the number and text ones.
+        ' A date column is inserted and filtered on like the number and text ones.
         <Fact>
         Public Sub TableStatementsOnADateColumn()
             Dim t As New DataTableUtility("humanly", "people")
@@ -43,7 +43,7 @@ Namespace Infrastructure
             Assert.Equal("carl", t.DoSelect(New Hashtable From {{"joined", "2024-05-03"}}, "joined").Rows.Cast(Of DataRow).Single()("name"))
         End Sub
 
-        ' U07: with a settings name the statements go to that connection string instead of "mssql".
+        ' With a settings name the statements go to that connection string instead of "mssql".
         <Fact>
         Public Sub TableStatementsOnANamedConnection()
             Using New AppSetting("hr.db", "Data Source=standin-hr;Initial Catalog=humanly")
@@ -53,7 +53,7 @@ Namespace Infrastructure
             IO.Directory.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "standin-hr"), True)
         End Sub
 
-        ' U08: the stored-procedure registry: an entry deleted by id through its procedure, or by
+        ' The stored-procedure registry: an entry deleted by id through its procedure, or by
         ' class name and serial.
         <Fact>
         Public Sub StoredProcedureRegistry()
@@ -66,7 +66,7 @@ Namespace Infrastructure
             Assert.Equal(0L, StandIn.Exec("StoredProManager", "select count(*) from StoredProcedure where class_name = 'Log.LogWriter' and serial = 1").Rows(0)(0))
         End Sub
 
-        ' U08: SQL run from its text; a procedure created (again, over the first) and dropped, which on
+        ' SQL run from its text; a procedure created (again, over the first) and dropped, which on
         ' the stand-in leaves and removes its table.
         <Fact>
         Public Sub ProceduresAndSqlFromText()
@@ -81,7 +81,7 @@ Namespace Infrastructure
             Assert.Equal(0L, tables())
         End Sub
 
-        ' U09: a program started without a window, its standard output read to the end.
+        ' A program started without a window, its standard output read to the end.
         <Fact>
         Public Sub ExternalProgram()
             Dim p As New ProcessWrap("sh", "-c ""echo out; echo err 1>&2""")

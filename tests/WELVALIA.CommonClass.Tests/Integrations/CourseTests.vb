@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.WebService
 
 Namespace Integrations
-    ' I03: a teacher's lessons from the school's course service, by its REST feeds and by its SOAP client.
+    ' A teacher's lessons from the school's course service, by its REST feeds and by its SOAP client.
     Public Class CourseTests
         Private Shared ReadOnly Monday As New Date(2025, 3, 3)
 
@@ -17,7 +17,7 @@ Namespace Integrations
                 "point|A123456789|12.5")
         End Sub
 
-        ' I03 (REST): the periods a leave from 8:00 to 12:00 takes away, the counts, and the records as rows.
+        ' The periods a leave from 8:00 to 12:00 takes away, the counts, and the records as rows.
         <Fact>
         Public Sub RestFeedsGiveTheLessonsOfTheWindow()
             Dim course As New Belnevo.CourseWCFServiceAlteRioClass()
@@ -39,7 +39,7 @@ Namespace Integrations
             Assert.Throws(Of Xml.XmlException)(Function() New Belnevo.CourseWCFServiceAlteRioClass().GetArrangeCoursePeriodList("T01", Monday, Monday.AddDays(1)))
         End Sub
 
-        ' I03 (SOAP): the counts, with a bound left out when its Specified flag is off, and WebHR points.
+        ' The counts, with a bound left out when its Specified flag is off, and WebHR points.
         <Fact>
         Public Sub SoapClientCountsLessonsAndGivesPoints()
             Dim client = Evlalor.CourseServiceClass.GetInstance(Remote.Url("/acadWCF/Tran.svc"))

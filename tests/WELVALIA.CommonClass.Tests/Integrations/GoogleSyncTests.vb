@@ -2,7 +2,7 @@ Imports Google.GData.Calendar
 Imports WELVALIA.CommonClass.Google
 
 Namespace Integrations
-    ' I06: a leave's event in the person's Google calendar (the GData stand-in), from a sync-history row.
+    ' A leave's event in the person's Google calendar (the GData stand-in), from a sync-history row.
     Public Class GoogleSyncTests
         Private Const Account As String = "amy@example.com"
         Private ReadOnly Target As String
@@ -55,7 +55,7 @@ Namespace Integrations
             Return t.Rows.Add(id, 5, 1, Target, eventId, srcItem, 77, status)
         End Function
 
-        ' I06: a new leave is added to the calendar, and its row set done.
+        ' A new leave is added to the calendar, and its row set done.
         <Fact>
         Public Sub SyncAddsTheLeave()
             OwnCalendar()

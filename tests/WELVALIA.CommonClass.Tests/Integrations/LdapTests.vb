@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.LdapUtility
 
 Namespace Integrations
-    ' I07: the LDAP wrapper on a real directory: OpenLDAP's slapd on 127.0.0.1:3890, started by slapd.sh
+    ' The LDAP wrapper on a real directory: OpenLDAP's slapd on 127.0.0.1:3890, started by slapd.sh
     ' in this folder (suffix dc=welvalia,dc=test). Each test works in an organisational unit of its own.
     ' The settings give no account: the directory takes anonymous writes (see slapd.sh for why).
     Public Class LdapTests
@@ -47,7 +47,7 @@ Namespace Integrations
             Return w
         End Function
 
-        ' I07: entries are added under a base, found one by one or all together, and read by attribute.
+        ' Entries are added under a base, found one by one or all together, and read by attribute.
         <Fact>
         Public Sub AddAndFindEntries()
             ' A wrap's entry is closed once a child is committed (under Mono its connection with it): a new wrap for each entry.

@@ -1,14 +1,14 @@
 Imports WELVALIA.CommonClass.WebService.YM
 
 Namespace Integrations
-    ' I05: a mail account's leave state, through Registration.dll loaded from the Registration module's folder.
+    ' A mail account's leave state, through Registration.dll loaded from the Registration module's folder.
     Public Class MailAccountTests
         Public Sub New()
             StandIn.Reset()
             Remote.MailAccounts("mailbox|A123456789|A")
         End Sub
 
-        ' I05: leaving sends "Y", working again "A"; an unknown person fails.
+        ' Leaving sends "Y", working again "A"; an unknown person fails.
         <Fact>
         Public Sub UpdateEmpcodeMarksTheMailbox()
             Assert.True(WSUtility_YM.UpdateEmpcode("A123456789", WSUtility_YM.EmpcodeTypes.Left))

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.WebService.PowerProcess
 
 Namespace Integrations
-    ' I01: the BPM engine ("Power Process") through the WSPowerProcess clients, its task feeds and its
+    ' The BPM engine ("Power Process") through the WSPowerProcess clients, its task feeds and its
     ' database. The engine's clients run in the web application: its forms' pages are the host.
     Public Class PowerProcessTests
         Implements IDisposable
@@ -87,7 +87,7 @@ Namespace Integrations
             Return tasks.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"executorID", "name", "eiprl_name", "fst_name", "eiprc_name", "fsu_signname", "process_ftime", "stp_name", "fsu_content"}.Select(Function(c) r(c).ToString()))).ToArray()
         End Function
 
-        ' I01: a user's organisation data, managers and units come from the engine; the units run up to the top unit (level 1).
+        ' A user's organisation data, managers and units come from the engine; the units run up to the top unit (level 1).
         <Fact>
         Public Sub OrgUserDataReadsTheOrganisation()
             Dim clerk As New OrgUserData("A05")
@@ -119,7 +119,7 @@ Namespace Integrations
             Assert.False(clerk.IsUnitManager)
         End Sub
 
-        ' I01: a case's approval rows: the applicant, the finished tasks, then the pending ones.
+        ' A case's approval rows: the applicant, the finished tasks, then the pending ones.
         <Fact>
         Public Sub TasksListTheCase()
             Assert.Equal({"A05|張專員(A05)|薪資專員|薪資組|職員|送出|2025-03-03 09:00:00|一般|",

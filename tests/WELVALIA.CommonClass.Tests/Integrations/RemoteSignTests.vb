@@ -1,13 +1,13 @@
 Imports WELVALIA.CommonClass.WebService.Flowing.EdocService
 
 Namespace Integrations
-    ' I04: a sign action on another Flowing server, through the WSFlowing client.
+    ' A sign action on another Flowing server, through the WSFlowing client.
     Public Class RemoteSignTests
         Public Sub New()
             Remote.Data("flowing.tsv", "account|flowadmin|s3cret", "stage|501|2|7", "stage|502|1|7")
         End Sub
 
-        ' I04: the waiting stage is signed once, as the signed-in account; a stage that waits for no one fails.
+        ' The waiting stage is signed once, as the signed-in account; a stage that waits for no one fails.
         <Fact>
         Public Sub DoActionSignsTheWaitingStage()
             Dim remoteServer = SignActionClass.GetInstance(Remote.Url("/Flowing/WebService/EdocService.asmx"), "flowadmin", "s3cret")

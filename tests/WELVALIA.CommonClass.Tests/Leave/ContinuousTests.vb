@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.reporting.continuous_hum_notedetail
 
 Namespace Leave
-    ' D11: leave days grouped into continuous runs per person, for the report of long leave.
+    ' Leave days grouped into continuous runs per person, for the report of long leave.
     Public Class ContinuousTests
         Private ReadOnly Rows As New DataTable()
 

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.humanly
 
 Namespace Leave
-    ' D09: holiday minutes inside a period for the employee, notes overlapping a period, and the
+    ' Holiday minutes inside a period for the employee, notes overlapping a period, and the
     ' month and rounding policies.
     Public Class HolidayTests
         Private Const Holidays As String = "WELVALIA.CommonClass.humanly.HumHolidayClass_1"

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.dayoff
 Imports WELVALIA.CommonClass.dayoff.range
 
 Namespace Leave
-    ' D03: a leave period split into its days on the employee's shift (08:00-12:00, 13:00-17:00).
+    ' A leave period split into its days on the employee's shift (08:00-12:00, 13:00-17:00).
     Public Class NoteDetailTests
         Public Sub New()
             LeaveHost.Reset()

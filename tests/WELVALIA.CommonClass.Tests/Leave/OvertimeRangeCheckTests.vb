@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.dayoff.range
 Imports WELVALIA.CommonClass.Overtime
 
 Namespace Leave
-    ' D02: an overtime application checked against the overtime rules of the employee's overtime set.
+    ' An overtime application checked against the overtime rules of the employee's overtime set.
     Public Class OvertimeRangeCheckTests
         Public Sub New()
             LeaveHost.Reset("OverAppl.DayCountMode", "0", "OverAppl.RealHoursChop", "1", "OverAppl.SpecialRealHoursChop", "0",

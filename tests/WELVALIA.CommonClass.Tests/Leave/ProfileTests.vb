@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.dayoff
 Imports WELVALIA.CommonClass.dayoff.range
 
 Namespace Leave
-    ' D06: the employee, department, leave type and rule rows the leave jobs load, and the levels
+    ' The employee, department, leave type and rule rows the leave jobs load, and the levels
     ' and variables a leave hands to its flow.
     Public Class ProfileTests
         Public Sub New()

@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.dayoff
 Imports WELVALIA.CommonClass.dayoff.range
 
 Namespace Leave
-    ' D01: a leave application checked by its leave type's rules, as the leave form calls them.
+    ' A leave application checked by its leave type's rules, as the leave form calls them.
     Public Class RangeCheckTests
         Public Sub New()
             LeaveHost.Reset()

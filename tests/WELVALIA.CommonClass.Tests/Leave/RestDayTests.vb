@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.RestDayUtility
 
 Namespace Leave
-    ' D10: a person's annual-leave row of a year, the days reserved from it and what is kept.
+    ' A person's annual-leave row of a year, the days reserved from it and what is kept.
     Public Class RestDayTests
         Public Sub New()
             LeaveHost.Reset()

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.dayoff
 Imports WELVALIA.CommonClass.Utility
 
 Namespace Leave
-    ' D05: leave usage in a period, by type or by a list of types, reserved leave, drafts, deferred
+    ' Leave usage in a period, by type or by a list of types, reserved leave, drafts, deferred
     ' usage and whether a sick leave was already used.
     Public Class UsageTests
         Public Sub New()

@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.dayoff.range
 Imports WELVALIA.CommonClass.hum_userest
 
 Namespace Leave
-    ' D07: comp-time leave drawn from the records that earned it, the soonest to expire first.
+    ' Comp-time leave drawn from the records that earned it, the soonest to expire first.
     Public Class UserestTests
         Private Const Overtime As String = "WELVALIA.CommonClass.Overtime.OvrecordHolder_1"
 

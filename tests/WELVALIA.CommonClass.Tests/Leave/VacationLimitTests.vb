@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.VacationLimit
 
 Namespace Leave
-    ' D08: limits on how many of a department may be on leave at once.
+    ' Limits on how many of a department may be on leave at once.
     Public Class VacationLimitTests
         Private Const Hr As String = "<root><param value=""ou=hr,o=co"" /></root>"
 

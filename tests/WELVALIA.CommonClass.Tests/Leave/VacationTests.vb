@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.dayoff.main_vacation
 Imports WELVALIA.CommonClass.dayoff.range
 
 Namespace Leave
-    ' D04: the entitlement and balance of a leave type for the employee, as the leave form shows them.
+    ' The entitlement and balance of a leave type for the employee, as the leave form shows them.
     Public Class VacationTests
         Private Const Br As String = "<br />" & vbCrLf
 

@@ -13,7 +13,7 @@ Namespace Overtime
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, postid INTEGER", {5, 1}, {6, 7})
         End Sub
 
-        ' O02: minutes round down to the overtime unit: the on-duty unit for vaid 3, a special unit
+        ' Minutes round down to the overtime unit: the on-duty unit for vaid 3, a special unit
         ' for the listed posts, whose long spans keep their exact minutes.
         <Theory>
         <InlineData(5, 1, 100, 90)>
@@ -25,7 +25,7 @@ Namespace Overtime
             Assert.Equal(expected, OvertimeUtility.RoundToAddatUnit(minutes, uid, vaid))
         End Sub
 
-        ' O02: the calculations around an overtime: minutes beyond those granted, pay hours by the
+        ' The calculations around an overtime: minutes beyond those granted, pay hours by the
         ' ratio (floored by setting), meal time in units; minutes used in a period.
         <Fact>
         Public Sub OvertimeCalculations()
@@ -47,7 +47,7 @@ Namespace Overtime
             Assert.False(OvertimeUtility.IsOvertimeUsed(12, "rest"))
         End Sub
 
-        ' O04: a day's overtime fills band A, then B, then C; once the running total reaches the
+        ' A day's overtime fills band A, then B, then C; once the running total reaches the
         ' tax-free bound the next band is taxable; a holiday's hours stay apart.
         <Fact>
         Public Sub OvertimeSplitsIntoTaxBands()

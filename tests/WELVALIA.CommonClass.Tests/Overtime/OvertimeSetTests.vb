@@ -21,7 +21,7 @@ Namespace Overtime
             WELVALIA.CommonClass.Param.CurrentShow.InitApplicationParam()
         End Sub
 
-        ' O01: a person's overtime policy on a date, its rule text in the session's language (the
+        ' A person's overtime policy on a date, its rule text in the session's language (the
         ' built-in text where the display table says "0"), the rest due date, running monthly totals.
         <Fact>
         Public Sub PolicyOfAPersonAndItsRules()
@@ -44,7 +44,7 @@ Namespace Overtime
             Assert.Equal(0, totals(2026, 4, 3).TotalAddmt)
         End Sub
 
-        ' O01: applied minutes of a period: forms count their total (paid minutes by flag and the
+        ' Applied minutes of a period: forms count their total (paid minutes by flag and the
         ' CheckAddat setting), the form being edited is left out.
         <Fact>
         Public Sub AppliedMinutesOfAPeriod()
@@ -81,7 +81,7 @@ Namespace Overtime
             Assert.Equal(120, New OvertimeApplied(5, 1, #3/1/2026#, #3/31/2026#, False).ApplyMinsMoney)
         End Sub
 
-        ' O03: labour-law pay of an overtime record: bands A and B at their rates, a holiday's hours
+        ' Labour-law pay of an overtime record: bands A and B at their rates, a holiday's hours
         ' (capped, or raised to the statutory hours by LaborLaw.MinHolAt) at rate C.
         <Fact>
         Public Sub LabourLawPayPerRecord()

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass
 Imports WELVALIA.CommonClass.Payment
 
 Namespace Payroll
-    ' M01: the monthly payroll of the employees listed for the postcode, item by item, saved with their dependants.
+    ' The monthly payroll of the employees listed for the postcode, item by item, saved with their dependants.
     Public Class CountFunctionTests
         Private Const Salary As Integer = 40100
 

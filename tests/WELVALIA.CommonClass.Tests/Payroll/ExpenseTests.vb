@@ -2,13 +2,13 @@ Imports WELVALIA.CommonClass.Expense
 Imports WELVALIA.CommonClass.humanly.Budget
 
 Namespace Payroll
-    ' M04-M07: overpay groups, rest-day money, unit overtime agents and department budgets.
+    ' Overpay groups, rest-day money, unit overtime agents and department budgets.
     Public Class ExpenseTests
         Public Sub New()
             Host("Expense.AutoCheckOverpay", "1")
         End Sub
 
-        ' M04: a group is created, printed and verified by its procedures; the auto-check flag is "1" only.
+        ' A group is created, printed and verified by its procedures; the auto-check flag is "1" only.
         <Fact>
         Public Sub OverpayGroupIsCreatedPrintedAndVerified()
             StandIn.Rows("humanly", "WELVALIA.CommonClass.Expense.Overpay.OverpayUtility_1", "id INT, uid INT, verify INT", {31, 7, 0}, {32, 8, 0})
@@ -28,7 +28,7 @@ Namespace Payroll
             Assert.False(Overpay.OverpayUtility.AutoCheck)
         End Sub
 
-        ' M05: the yearly leave row against the 14 days one must take, and the leave and abroad days above them.
+        ' The yearly leave row against the 14 days one must take, and the leave and abroad days above them.
         <Fact>
         Public Sub RestdayMoneyCountsTheDaysAboveTheMustDays()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Expense.RestdayMoney.AvdayTypeClass_1",
@@ -54,7 +54,7 @@ Namespace Payroll
             Assert.Equal({5.0, 0.0, 0.0, 0.0}, {a.TotalDays, a.C, a.C1, a.C2})
         End Sub
 
-        ' M06: the departments an agent files unit overtime for, and their people.
+        ' The departments an agent files unit overtime for, and their people.
         <Fact>
         Public Sub AgentDepartmentsForUnitOvertime()
             StandIn.Rows("humanly", "WELVALIA.humanly.expense.UnitOvertime_1", "uid INT, depid TEXT, depname TEXT", {7, "D1", "總務處"}, {7, "D2", "會計室"}, {8, "D3", "人事室"})
@@ -64,7 +64,7 @@ Namespace Payroll
             Assert.Equal(0, UnitOvertimeUtil.GetAgentDepartmentsPerson(8).Rows.Count)
         End Sub
 
-        ' M07: budget and used amounts for the given type and source, else those of the department's budget item.
+        ' Budget and used amounts for the given type and source, else those of the department's budget item.
         <Fact>
         Public Sub DepartmentBudgetAndUsage()
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.Budget.BudgetUsedItemClass_1",

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.Payment
 
 Namespace Payroll
-    ' M02 and M03: the fixed-width files for the bank and the tax office, written to the configured folder and mailed.
+    ' The fixed-width files for the bank and the tax office, written to the configured folder and mailed.
     Public Class PayrollFilesTests
         Private ReadOnly folder As String
 
@@ -23,7 +23,7 @@ Namespace Payroll
             Return text & Space(width - Bytes(text))
         End Function
 
-        ' M02: header "1", a "2" detail per salary and the "3" trailer, 180 bytes each, sharing bank, batch and date.
+        ' Header "1", a "2" detail per salary and the "3" trailer, 180 bytes each, sharing bank, batch and date.
         <Fact>
         Public Sub MonthSalaryFileIsWrittenAndMailed()
             Salaries({2024, 5, "王大明", "004012300001234567890", "004", 35000}, {2024, 5, "林峯", "00123451234567", "005", 42000},
@@ -83,7 +83,7 @@ Namespace Payroll
             Assert.Equal("1004130510000100000130510" & Space(23) & Padded("甲公司", 68) & Space(64), Lines(export.GetResultString())(0))
         End Sub
 
-        ' M03: the tax office's header and one line per person with the year's pay, tax and months.
+        ' The tax office's header and one line per person with the year's pay, tax and months.
         <Fact>
         Public Sub IncomeDeclarationFileIsWrittenAndMailed()
             StandIn.Rows("Payment", "WELVALIA.CommonClass.Payment.ExportApplyImcomeData_1", "pypym_year INT, id TEXT, name TEXT, baddresscode TEXT, baddress TEXT",

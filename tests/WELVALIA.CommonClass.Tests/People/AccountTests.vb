@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.ApplyAccount
 Imports WELVALIA.CommonClass.PeopleLdap
 
 Namespace People
-    ' P03: an employee account is checked, created, updated from the stored person, and disabled or
+    ' An employee account is checked, created, updated from the stored person, and disabled or
     ' deleted; person memos are read and saved. Procedures that answer a new id are queries on the
     ' stand-in: their rows, matched on the parameters they name, give that answer.
     Public Class AccountTests

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.data_process.tranDept
 
 Namespace People
-    ' P04: a department file is loaded, its nodes handed on to the staging (the web page's part), and
+    ' A department file is loaded, its nodes handed on to the staging (the web page's part), and
     ' DbHtItems builds each department's dn from its parent chain and inserts it.
     Public Class DeptImportTests
         Private Const Staging As String = "WELVALIA.CommonClass.data_process.tranDept.DeptNodeBase_1"

@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.GroupLeader
 
 Namespace People
-    ' P02: a group leader's responsibility sets (departments, people, posts, role classes, roles).
+    ' A group leader's responsibility sets (departments, people, posts, role classes, roles).
     Public Class LeaderTests
         Private Const G As String = "WELVALIA.CommonClass.GroupLeader.Groups."
 

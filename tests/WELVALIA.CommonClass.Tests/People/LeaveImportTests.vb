@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.data_process.TranHumNote
 
 Namespace People
-    ' P06: leave records are loaded and checked (workid and leave type against the database), staged in
+    ' Leave records are loaded and checked (workid and leave type against the database), staged in
     ' one XML call; DbHtItems then inserts each staged normal row as a leave record.
     Public Class LeaveImportTests
         Public Sub New()

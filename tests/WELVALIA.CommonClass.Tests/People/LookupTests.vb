@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.PeopleLdap
 Imports WELVALIA.CommonClass.Utility
 
 Namespace People
-    ' P01: the people and organisation lookups, one test per kind of lookup with rules of its own.
+    ' The people and organisation lookups, one test per kind of lookup with rules of its own.
     Public Class LookupTests
         Private Const H As String = "WELVALIA.CommonClass.humanly.HumanlyUtility_"
         Private Const HS As String = "WELVALIA.CommonClass.HumanlyUtilitySpace.HumanlyUtility_"

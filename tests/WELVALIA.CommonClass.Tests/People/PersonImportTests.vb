@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.data_process.tranPerson
 
 Namespace People
-    ' P05: a staff file is loaded, its nodes keyed by id and staged (the web page's part), and DbHtItems
+    ' A staff file is loaded, its nodes keyed by id and staged (the web page's part), and DbHtItems
     ' turns the codes into ids and inserts each person under the dn of the department.
     Public Class PersonImportTests
         Private Const Staging As String = "WELVALIA.humanly.data_process.tranPerson_1"

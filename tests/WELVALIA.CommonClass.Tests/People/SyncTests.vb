@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.Sync
 
 Namespace People
-    ' P08: staff from the HR source (the "sync" database) are inserted or updated, given their dn,
+    ' Staff from the HR source (the "sync" database) are inserted or updated, given their dn,
     ' and those not seen for 14 days are set as left; personnel get a summary by mail.
     Public Class PeopleSyncTests
         Public Sub New()
@@ -71,7 +71,7 @@ Namespace People
 End Namespace
 
 Namespace People
-    ' P09: the card sync is started from a page (its constructor reads Session("login_uid")) and reads
+    ' The card sync is started from a page (its constructor reads Session("login_uid")) and reads
     ' openCardData through a SqlConnection of its own, which App.config points at the TDS stand-in.
     Public Class CardSyncTests
         Private Shared database As ServiceStandIn.Tds

@@ -2,7 +2,7 @@ Imports WELVALIA.CommonClass.data_process
 Imports WELVALIA.CommonClass.reward.InitialAuditReward
 
 Namespace People
-    ' P07: the other uploads read into typed rows.
+    ' The other uploads read into typed rows.
     Public Class UploadParserTests
         Public Sub New()
             Host.Reset()

@@ -3,7 +3,7 @@ Imports System.Web
 Imports WELVALIA.CommonClass.Login
 
 Namespace Portal
-    ' L01-L04: the login page of the web application: who may log in, what the session then holds,
+    ' The login page of the web application: who may log in, what the session then holds,
     ' which sub-applications a user may open, the code image and the first-login address check.
     Public Class LoginTests
         Public Sub New()
@@ -30,7 +30,7 @@ Namespace Portal
             Return StandIn.Exec("WELVALIA", "select * from [WELVALIA.CommonClass.Login.AuthorizeBase_1]")
         End Function
 
-        ' L01: the licence check stays in force: with no licence in the settings, a right account and
+        ' The licence check stays in force: with no licence in the settings, a right account and
         ' password open nothing (the attempt ends in the notice to the user), nor does a wrong one.
         <Fact>
         Public Sub LoginStopsAtTheLicenceCheck()
@@ -44,7 +44,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L01: the super code (a master password the test sets) logs in without the password row and
+        ' The super code (a master password the test sets) logs in without the password row and
         ' fills the session and the user's grants; that login only: the next ordinary one is bound by
         ' the licence again. The organisation's super user gets org 0.
         <Fact>
@@ -67,7 +67,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L01: with no super code set, "0" (what a missing setting reads as) and an empty password
+        ' With no super code set, "0" (what a missing setting reads as) and an empty password
         ' are no super code, at the login or by single sign-on; nor is an empty one when the setting is empty.
         <Fact>
         Public Sub NoSuperCodeWithoutTheSetting()
@@ -83,7 +83,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L01: with a session key, only the uid goes into the session under that key.
+        ' With a session key, only the uid goes into the session under that key.
         <Fact>
         Public Sub LoginIntoAGivenSessionKey()
             StandIn.Settings("Login.SuperCode", "s3cret!")
@@ -95,7 +95,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L01: the extra authentication classes are tried after the first; one that can't be made
+        ' The extra authentication classes are tried after the first; one that can't be made
         ' ends the attempt with the notice to the user.
         <Fact>
         Public Sub ExtraAuthenticationAndItsFailure()
@@ -109,7 +109,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L01: single sign-on: the web application's class accepts the super code and the session is filled.
+        ' Single sign-on: the web application's class accepts the super code and the session is filled.
         <Fact>
         Public Sub ExternalLogin()
             StandIn.Settings("Login.SuperCode", "s3cret!")
@@ -123,7 +123,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L01: the login pages named by web.config, and their fallbacks.
+        ' The login pages named by web.config, and their fallbacks.
         <Fact>
         Public Sub LoginPages()
             Assert.Equal("/WELVALIA/login.aspx", LoginBase.HomePage)
@@ -140,7 +140,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L02: the grants of a user for the configured organisation are written as an id list.
+        ' The grants of a user for the configured organisation are written as an id list.
         <Fact>
         Public Sub ActionTemplateWritesTheGrants()
             AuthorizeBase.GetInstance().ActionTemplate(8)
@@ -149,7 +149,7 @@ Namespace Portal
             Assert.Equal("<root><param id=""53"" /></root>", row("xml"))
         End Sub
 
-        ' L02: sub-application 0 is always open; otherwise the grant is checked only when web.config asks.
+        ' Sub-application 0 is always open; otherwise the grant is checked only when web.config asks.
         <Fact>
         Public Sub IsAuthorizedChecksWhenAsked()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Login.AuthorizeBase_2", "n INTEGER, uid INTEGER, subapid INTEGER", {1, 7, 50})
@@ -162,7 +162,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L03: the code image points at its generating page and matches the typed code case-blind.
+        ' The code image points at its generating page and matches the typed code case-blind.
         <Fact>
         Public Sub ValidateCodeImage()
             Using w As New WebHost("http://localhost/Login/login.aspx", "_ValidateCode", "AB12")
@@ -184,7 +184,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L04: an address matches an allowed row exactly or by its prefix before "*"; deleted rows don't count.
+        ' An address matches an allowed row exactly or by its prefix before "*"; deleted rows don't count.
         <Theory>
         <InlineData("10.1.2.3", True)>
         <InlineData("192.168.0.5", True)>

@@ -2,14 +2,14 @@ Imports WELVALIA.CommonClass.GrantItem
 Imports WELVALIA.CommonClass.orgtree
 
 Namespace Portal
-    ' L05-L07: the portal's menus and org-tree pickers, the news board and the operation log.
+    ' The portal's menus and org-tree pickers, the news board and the operation log.
     Public Class MenuTests
         Public Sub New()
             StandIn.Reset()
             StandIn.Settings("WELVALIA.debug", "0", "WELVALIA.DebugUidList", "-1", "sysdepid", "3", "MoffAppl.NameFormat", "{0} ({1})")
         End Sub
 
-        ' L05: the modules granted to a user, drawn as the left menu; the procedure gets the grant list.
+        ' The modules granted to a user, drawn as the left menu; the procedure gets the grant list.
         <Fact>
         Public Sub ModuleMenuOfAUser()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Login.DefaultAuthorize_2", "apid INTEGER, uid INTEGER, sysdepid INTEGER", {5, 7, 3}, {6, 7, 3}, {9, 8, 3})
@@ -25,7 +25,7 @@ Namespace Portal
             Assert.Equal(2, FunctionGroup.GetAllSubapFunction().Rows.Count)
         End Sub
 
-        ' L05: the top menu: leaves close at once, parents list their children; "#" links nowhere
+        ' The top menu: leaves close at once, parents list their children; "#" links nowhere
         ' and a child with showway 2 opens a new window.
         <Fact>
         Public Sub LinkMenu()
@@ -47,7 +47,7 @@ Namespace Portal
             Assert.Equal("登出", menu.GetParentLast().name)
         End Sub
 
-        ' L05: the org-tree picker: the people under a dn (English name by the name format), then its
+        ' The org-tree picker: the people under a dn (English name by the name format), then its
         ' departments as submenus unless the sub-tree is off.
         <Fact>
         Public Sub OrgTreeOfPeopleAndDepartments()
@@ -65,7 +65,7 @@ Namespace Portal
                          MenuTree.GetData("dir_2", "ou=hr", "workid", "depcode", "", 0, "", "True", "0"))
         End Sub
 
-        ' L05: the role picker: roles as items, departments as submenus.
+        ' The role picker: roles as items, departments as submenus.
         <Fact>
         Public Sub OrgTreeOfRoles()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.orgtree.MenuTree_1", "root_dn TEXT, roleid INTEGER, name TEXT", {"ou=hr", 3, "主管"})
@@ -77,7 +77,7 @@ Namespace Portal
                          MenuTree.GetData_role("menu", "ou=hr"))
         End Sub
 
-        ' L06: the announcements of a dn and audience for today, in the order asked; the files of one.
+        ' The announcements of a dn and audience for today, in the order asked; the files of one.
         <Fact>
         Public Sub Announcements()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.Newsboard.NewsboardUtility_1", "title TEXT, dn TEXT, dated DATETIME, IsOrder TEXT, publicTarget INTEGER",
@@ -90,7 +90,7 @@ Namespace Portal
             Assert.Equal({"a.pdf", "b.doc"}, Newsboard.NewsboardUtility.GetFileList("6f9c").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("filename"))))
         End Sub
 
-        ' L07: the writer is the logged-in user, unless the log is not a login log; the description
+        ' The writer is the logged-in user, unless the log is not a login log; the description
         ' is built from key=value pairs.
         <Fact>
         Public Sub OperationLogOfTheLoggedInUser()

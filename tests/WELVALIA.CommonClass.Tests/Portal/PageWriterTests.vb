@@ -6,7 +6,7 @@ Imports WELVALIA.CommonClass.Utility
 Imports WELVALIA.CommonClass.WriteUtility
 
 Namespace Portal
-    ' L08: messages shown on the web page (alert, label, literal, response), EZFn's page helpers
+    ' Messages shown on the web page (alert, label, literal, response), EZFn's page helpers
     ' and the client's address.
     Public Class PageWriterTests
         Public Sub New()
@@ -21,7 +21,7 @@ Namespace Portal
             Return String.Concat(RegularExpressions.Regex.Matches(rendered, "<script type='text/javascript'>\r\n(.*)\r\n</script>").Cast(Of RegularExpressions.Match).Select(Function(m) m.Groups(1).Value))
         End Function
 
-        ' L08: the writers collect text and show it in their target.
+        ' The writers collect text and show it in their target.
         <Fact>
         Public Sub WritersShowTheCollectedText()
             Using w As New WebHost("http://localhost/WELVALIA/humanly/people.aspx")
@@ -51,7 +51,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L08: Appl.showMsg picks how alerts show: 1 always (or once within WELVALIA.oneTimeAlert
+        ' Appl.showMsg picks how alerts show: 1 always (or once within WELVALIA.oneTimeAlert
         ' seconds), 2 except on the leave application pages, anything else never.
         <Fact>
         Public Sub AlertsFollowTheShowMessageSetting()
@@ -86,7 +86,7 @@ Namespace Portal
             End Using
         End Sub
 
-        ' L08: EZFn's page helpers: response writes (debug ones only in debug), file base names,
+        ' EZFn's page helpers: response writes (debug ones only in debug), file base names,
         ' redirect and alert scripts, cookies, text to HTML, URL parameters.
         <Fact>
         Public Sub PageHelpers()
@@ -115,7 +115,7 @@ Namespace Portal
             Assert.Equal("<html><head><title>假單</title><meta http-equiv='Content-Type' content='text/html; charset=utf-8'></head><body><p>1</p></body></html>", doc.RenderHtml())
         End Sub
 
-        ' L08: the client's address is the proxy's X-Forwarded-For when there is one, else REMOTE_ADDR.
+        ' The client's address is the proxy's X-Forwarded-For when there is one, else REMOTE_ADDR.
         <Fact>
         Public Sub ClientAddress()
             Try

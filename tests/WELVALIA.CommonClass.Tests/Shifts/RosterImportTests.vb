@@ -23,7 +23,7 @@ Namespace Shifts
             Return New IO.MemoryStream(StandIn.Big5.GetBytes(content))
         End Function
 
-        ' S01: the roster's days and people reach the checks and the import as the procedures expect
+        ' The roster's days and people reach the checks and the import as the procedures expect
         ' them (each procedure answers only for exactly that input).
         <Fact>
         Public Sub RosterIsCheckedAndImported()
@@ -38,7 +38,7 @@ Namespace Shifts
             Assert.Equal("D", roster("A01", 1))
         End Sub
 
-        ' S01, department variant: the checks need the manager's uid; shift ids in the answers turn
+        ' Department variant: the checks need the manager's uid; shift ids in the answers turn
         ' back into the uploaded codes, an unknown one into the text uploaded at that position.
         <Fact>
         Public Sub DepartmentRosterNamesTheShiftsWithoutRights()
@@ -53,7 +53,7 @@ Namespace Shifts
             Assert.Equal("無此班別排班權限：X(不存在的班別代碼)", answer.Rows(1)(4))
         End Sub
 
-        ' S01: an empty day keeps its position, so an unknown code after it is named from its own cell,
+        ' An empty day keeps its position, so an unknown code after it is named from its own cell,
         ' and the line of "A1" is not the line of "A10".
         <Fact>
         Public Sub UnknownCodeAfterAnEmptyDayIsNamed()
@@ -66,7 +66,7 @@ Namespace Shifts
             Assert.Equal("無此班別排班權限：Q(不存在的班別代碼)", roster.CheckUserPower().Rows(0)(1))
         End Sub
 
-        ' S01, per-date layout (readType 2): a header of shift codes, then one row per day of work ids.
+        ' Per-date layout (readType 2): a header of shift codes, then one row per day of work ids.
         <Fact>
         Public Sub PerDateRosterGivesOneEntryPerWorkId()
             StandIn.Rows("humanly", "WELVALIA.CommonClass.ClasssetArrange.ImportMode1_3", "stored INTEGER, xml TEXT",
@@ -77,7 +77,7 @@ Namespace Shifts
             Assert.True(roster.Import_CampusSecurities())
         End Sub
 
-        ' S01, ZALVIRIO: the import's answer rows count as errors (err_code > 0) or alerts (0); any
+        ' ZALVIRIO: the import's answer rows count as errors (err_code > 0) or alerts (0); any
         ' error fails the import, and the employee-days it names are recomputed.
         <Fact>
         Public Sub ZalvirioImportCountsErrorsAndAlerts()
@@ -94,7 +94,7 @@ Namespace Shifts
             Assert.True(roster.Import(5))
         End Sub
 
-        ' S01, ZALVIRIO: importing the same roster again after its counts were read is judged on the
+        ' ZALVIRIO: importing the same roster again after its counts were read is judged on the
         ' new answer, not on the counts of the first one.
         <Fact>
         Public Sub ZalvirioReimportIsJudgedOnItsOwnAnswer()
@@ -108,7 +108,7 @@ Namespace Shifts
             Assert.Equal(0, roster.CountImportError)
         End Sub
 
-        ' S02: a roster manager's department rows and root dn.
+        ' A roster manager's department rows and root dn.
         <Fact>
         Public Sub ManagerDataAndRootDn()
             StandIn.Rows("humanly", "WELVALIA.CommonClass.ClasssetArrange.ManagerUtility_1", "uid INTEGER, dn TEXT", {9, "ou=ward,o=h"}, {8, "ou=lab,o=h"})

@@ -17,7 +17,7 @@ Namespace Shifts
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_2", "classid INTEGER, uid INTEGER, dated DATETIME", {2, 5, #3/2/2026#})
         End Sub
 
-        ' S03: a person's shift of a day and its time rules: a punch before a crossing sign-end
+        ' A person's shift of a day and its time rules: a punch before a crossing sign-end
         ' belongs to the day before; working windows across midnight; minutes of the day by setting.
         <Fact>
         Public Sub ShiftOfTheDayAndItsWindows()
@@ -39,7 +39,7 @@ Namespace Shifts
             Assert.Throws(Of Exception)(Function() New HumClasssetStruct(9))
         End Sub
 
-        ' S03: leave inside the shift window counts against the day (MinusEl); added (85) and removed
+        ' Leave inside the shift window counts against the day (MinusEl); added (85) and removed
         ' (86) hours of the schedule split into the two halves; overtime widens the bounds (ZALVIRIO).
         <Fact>
         Public Sub ScheduleAddsAndRemovesHours()

@@ -7,7 +7,7 @@ Namespace Shifts
             StandIn.Settings("WELVALIA.debug", "0", "WELVALIA.DebugUidList", "-1")
         End Sub
 
-        ' S04: a swap counts against each rule's limit in the rule's period (the request itself
+        ' A swap counts against each rule's limit in the rule's period (the request itself
         ' included), and a shift the rule lists can't be swapped at all.
         <Fact>
         Public Sub SwapRulesLimitTimesAndShifts()
@@ -26,7 +26,7 @@ Namespace Shifts
             Assert.True(New dayoff.ChangeClassRulesValidation(5, 2).Check(#3/10/2026#, 7, message))
         End Sub
 
-        ' S05: on-duty records of a period less those an agent filled or reviewed; the lookups of
+        ' On-duty records of a period less those an agent filled or reviewed; the lookups of
         ' overlapping on-duty and unwork rows.
         <Fact>
         Public Sub OnDutyRecordsAndLookups()

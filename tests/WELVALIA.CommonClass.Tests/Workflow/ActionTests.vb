@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.Flow.EdocUtility.SignAction
 Imports WELVALIA.CommonClass.Flow.EdocUtility.CloseAction
 
 Namespace Workflow
-    ' F03, F04, F05: acting on a document, the flow's plug-in programmes and the close actions.
+    ' Acting on a document, the flow's plug-in programmes and the close actions.
     Public Class ActionTests
         Implements IDisposable
         Private Const Did As Integer = 9005
@@ -30,7 +30,7 @@ Namespace Workflow
             Return String.Join(",", Mailbox.Messages().Select(Function(m) Text.RegularExpressions.Regex.Match(m.Header("To"), "[\w.]+@[\w.]+").Value))
         End Function
 
-        ' F03 and F05: each action through its procedure; a close runs the close actions with the
+        ' Each action through its procedure; a close runs the close actions with the
         ' action's own close code and tells the people the pattern names for that kind of ending.
         <Theory>
         <InlineData("Action_2", "EdocAction_2", 1, True, "2", "ben@example.com")>
@@ -50,7 +50,7 @@ Namespace Workflow
             Assert.Equal(told, MailedTo())
         End Sub
 
-        ' F03 and F05: the actions that sign (view, agree and its variants) close the document with
+        ' The actions that sign (view, agree and its variants) close the document with
         ' their close code when the procedure says it is closed.
         <Theory>
         <InlineData("Action_0", ED & "EdocAction_1", "1")>
@@ -68,7 +68,7 @@ Namespace Workflow
             Assert.Equal("amy@example.com", MailedTo())
         End Sub
 
-        ' F03 and F06: agreeing signs on through the next stage while it is the same signer's
+        ' Agreeing signs on through the next stage while it is the same signer's
         ' (ReadyForSign.IsSignContinueInstord), then the next approver is mailed (on its own thread).
         <Fact>
         Public Sub AgreeSignsOnAndNotifiesTheNextApprover()
@@ -89,7 +89,7 @@ Namespace Workflow
             Assert.Equal("", Closes())
         End Sub
 
-        ' F03: agreeing is refused when a checked away type's marker ($visa<row>$) is already in the
+        ' Agreeing is refused when a checked away type's marker ($visa<row>$) is already in the
         ' document; a type is checked when all bits of its id are in the form's flag.
         <Theory>
         <InlineData("$visa2$", False)>
@@ -102,7 +102,7 @@ Namespace Workflow
             Assert.Equal(signs, ActionBase.Action_1(Did, 601, 2, "ok"))
         End Sub
 
-        ' F03: when the stage the procedure names is not in a valid state, the document moves on to
+        ' When the stage the procedure names is not in a valid state, the document moves on to
         ' the next valid stage, whose signers alone are told, once each.
         <Theory>
         <InlineData("Action_9", EU & "SignAction.Action_9_1")>
@@ -120,7 +120,7 @@ Namespace Workflow
             Assert.Equal("eve@example.com", MailedTo())
         End Sub
 
-        ' F03: assigning (Action_12) needs a role and acts as the session's logged-in user.
+        ' Assigning (Action_12) needs a role and acts as the session's logged-in user.
         <Fact>
         Public Sub AssignActsAsTheLoggedInUser()
             StandIn.Rows("edoc", ED & "EdocAction_12", "r INTEGER, did INTEGER, assignerUid INTEGER, assignerRoleId INTEGER, uid INTEGER", {1, Did, 601, 70, 777})
@@ -131,7 +131,7 @@ Namespace Workflow
             End Using
         End Sub
 
-        ' F03: batch signing tries the stage's actions in order until one succeeds; an unknown
+        ' Batch signing tries the stage's actions in order until one succeeds; an unknown
         ' action name is logged and thrown; Action(did, actionId) reports the procedure's answer.
         <Fact>
         Public Sub BatchTriesTheStagesActions()
@@ -147,7 +147,7 @@ Namespace Workflow
             Assert.False(ActionBase.Action(Did, 2))
         End Sub
 
-        ' F03: a stage that lists the ratio agree of the same department's role (14) agrees when
+        ' A stage that lists the ratio agree of the same department's role (14) agrees when
         ' its procedure (Action_14_1) allows it, and not otherwise.
         <Theory>
         <InlineData(1, True)>
@@ -159,7 +159,7 @@ Namespace Workflow
             Assert.Equal(agreed, ActionBase.Action_Batch(Did, 601, 2, "ok"))
         End Sub
 
-        ' F03: transfer (EdocAction_7) and added signers (EdocAction_10, or _11 with a serial); signers
+        ' Transfer (EdocAction_7) and added signers (EdocAction_10, or _11 with a serial); signers
         ' added before the current stage are told at once.
         <Fact>
         Public Sub TransferAndAddedSigners()
@@ -178,7 +178,7 @@ Namespace Workflow
             Assert.False(EdocAction.Action_10(Did, 601, 2, 3, uids, New Utility.XmlParameter("root"), New Flow.flow_editor.ExeUrlStruct, "ok"))
         End Sub
 
-        ' F04: the programmes registered for the document run with the signing stage; those marked
+        ' The programmes registered for the document run with the signing stage; those marked
         ' last run only when the document closes; one that fails or cannot be loaded is logged and
         ' the others still run; a document with none reports False.
         <Theory>
@@ -200,7 +200,7 @@ Namespace Workflow
             Assert.False(New FlowExec(Did + 1, 2, isClose, 601).ExecProgramme())
         End Sub
 
-        ' F05 and F06: a close with code 2 on a leave-type pattern (CloseActionVac) runs on its own
+        ' A close with code 2 on a leave-type pattern (CloseActionVac) runs on its own
         ' thread and hands the owner's pending stages to their deputies, who are mailed.
         <Fact>
         Public Sub CloseHandsPendingStagesToDeputies()
@@ -224,7 +224,7 @@ Namespace Workflow
             Assert.Equal("2", Closes())
         End Sub
 
-        ' F05: an approved re-employment moves attendance to the newest employment record: a work
+        ' An approved re-employment moves attendance to the newest employment record: a work
         ' record for each day since its report date, the old record's later days removed;
         ' CloseAction_94 also marks the person working again in the mail system (Registration.dll),
         ' CloseAction_97 leaves the mail account alone.
@@ -248,7 +248,7 @@ Namespace Workflow
             Assert.Contains("出勤資料轉正 cudOld.Uid=501", log)
         End Sub
 
-        ' F05: cancelling a leave (CloseAction_54) runs each annulled document's own close action,
+        ' Cancelling a leave (CloseAction_54) runs each annulled document's own close action,
         ' tells the earlier signers, and clears the annulled notes and note details.
         <Fact>
         Public Sub CancelLeaveClearsTheAnnulledNotes()

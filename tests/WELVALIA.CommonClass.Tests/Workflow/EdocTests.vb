@@ -1,7 +1,7 @@
 Imports WELVALIA.CommonClass.Flow.EdocUtility
 
 Namespace Workflow
-    ' F01, F02, F11, F12: submitting a document into its approval flow, the stage conditions, the
+    ' Submitting a document into its approval flow, the stage conditions, the
     ' default-signer rules and the role lookups.
     Public Class EdocTests
         Implements IDisposable
@@ -32,7 +32,7 @@ Namespace Workflow
             Return "<root>" & String.Concat(params.Select(Function(p) "<param " & p & " />")) & "</root>"
         End Function
 
-        ' F01: the stages of the pattern become the document's state and signer lists: the applicant's
+        ' The stages of the pattern become the document's state and signer lists: the applicant's
         ' own stage, a system role resolved through the applicant's dn (the creator is left out but
         ' counted for the minimum), a stage whose condition fails, the agent's stage, and a deputy
         ' stage with no default-sign rule (closed). The document is then signed first or not, as the
@@ -73,7 +73,7 @@ Namespace Workflow
                          {"def atLeast(n, m):" & vbLf & "    return n >= m", 12})
         End Sub
 
-        ' F01 (multi-role) and F02: a clerk (502) files for the applicant. Each role of the applicant
+        ' A clerk (502) files for the applicant. Each role of the applicant
         ' is checked against the stage's Python condition with that role's variables; only the role
         ' that passes brings its members. The applicant's and the agent's stages take each person
         ' once; a witness stage nobody was set for is closed. The vaid listed in
@@ -108,7 +108,7 @@ Namespace Workflow
             Assert.True(e.SignFirst())
         End Sub
 
-        ' F01: the organisation's hook on a multi-role form (DayoffBasePage.EdocMultiRoleCustomPropertyOrganize,
+        ' The organisation's hook on a multi-role form (DayoffBasePage.EdocMultiRoleCustomPropertyOrganize,
         ' else the standard one); Belnevo checks lessons only for teachers on the leave pages.
         <Theory>
         <InlineData("Belnevo", "EdocMultiRoleCustomProperty_Belnevo")>
@@ -126,7 +126,7 @@ Namespace Workflow
             End Using
         End Sub
 
-        ' F02: the comparison operators of stored conditions; numbers compare as numbers, an unknown
+        ' The comparison operators of stored conditions; numbers compare as numbers, an unknown
         ' operator compares as "=".
         <Theory>
         <InlineData(">", "10", "9", True)>
@@ -140,7 +140,7 @@ Namespace Workflow
             Assert.Equal(expected, EdocCondiction.ConditionOp.Op(op).CheckCondiction(value, limit))
         End Sub
 
-        ' F02: a stage with condition type n needs n checks to hold (a variable the form lacks is not
+        ' A stage with condition type n needs n checks to hold (a variable the form lacks is not
         ' counted); type -1 needs every check of one group to hold (a missing variable fails its group).
         <Fact>
         Public Sub ConditionCountsAndGroups()
@@ -159,7 +159,7 @@ Namespace Workflow
             Assert.True(groups.CheckOut())
         End Sub
 
-        ' F02: the script is the pattern's functions, the variables (unset ones -9, lists [-9]) and
+        ' The script is the pattern's functions, the variables (unset ones -9, lists [-9]) and
         ' the stage's logic, run in IronPython; Valid reports a script that fails.
         <Fact>
         Public Sub PythonTemplateRunsTheStageLogic()
@@ -174,7 +174,7 @@ Namespace Workflow
             Assert.False(t.Execute())
         End Sub
 
-        ' F02: after Initialize a variable added since the first use is defined in the script.
+        ' After Initialize a variable added since the first use is defined in the script.
         <Fact>
         Public Sub PythonTemplateInitializeTakesNewVariables()
             SeedPython()
@@ -194,7 +194,7 @@ Namespace Workflow
                          {41, 0, 701}, {41, 0, 702}, {42, 1, 801}, {42, 1, 802}, {43, 0, 901})
         End Sub
 
-        ' F11: for each default-sign rule of the applicant's pattern whose stage has a signer, the
+        ' For each default-sign rule of the applicant's pattern whose stage has a signer, the
         ' delegates are added after that stage (Action_10) and the first replacement signer takes
         ' the stage; a stage without a signer is skipped.
         <Fact>
@@ -210,7 +210,7 @@ Namespace Workflow
             Assert.True(rules.Action())
         End Sub
 
-        ' F11: when a rule cannot be applied the document is cancelled (Action_2 as the applicant),
+        ' When a rule cannot be applied the document is cancelled (Action_2 as the applicant),
         ' whose close notice goes to the applicant, and Action reports False.
         <Fact>
         Public Sub DefaultSignFailureCancelsTheDocument()
@@ -221,7 +221,7 @@ Namespace Workflow
             Assert.Contains("amy@example.com", Mailbox.Messages().Single().Header("To"))
         End Sub
 
-        ' F11: the department chairmen become the applicant's default signers: the old chains are
+        ' The department chairmen become the applicant's default signers: the old chains are
         ' flagged deleted, one master per form (six in the standard variant, leave and overtime for
         ' Nordevel) with the first chairman as type 1.
         <Theory>
@@ -243,7 +243,7 @@ Namespace Workflow
             Assert.Equal("601:1,602:0", String.Join(",", details.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString() & ":" & r(1).ToString())))
         End Sub
 
-        ' F11: the applicant's department heads by level; heads not flagged as managers are left out.
+        ' The applicant's department heads by level; heads not flagged as managers are left out.
         <Fact>
         Public Sub DeptHeadGroupsManagersByLevel()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", "uid INTEGER, name TEXT", {501, "Amy"})
@@ -255,7 +255,7 @@ Namespace Workflow
             Assert.Empty(heads(3))
         End Sub
 
-        ' F12: a role's members, and the role of a system role class for a dn (its level is the
+        ' A role's members, and the role of a system role class for a dn (its level is the
         ' number of "ou=" in the dn).
         <Fact>
         Public Sub RoleLookups()

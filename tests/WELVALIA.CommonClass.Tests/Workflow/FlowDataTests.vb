@@ -3,8 +3,8 @@ Imports WELVALIA.CommonClass.Flow.ModifyFlow
 Imports WELVALIA.CommonClass.Flow.Sign
 
 Namespace Workflow
-    ' F08 inbox lists and counters, F09 reading a flow instance, F10 changing signers, F13 storing
-    ' requests and drafts, F14 deputies, F15 the Garmenia early end, F16 form statistics.
+    ' Inbox lists and counters, reading a flow instance, changing signers, storing
+    ' requests and drafts, deputies, the Garmenia early end, form statistics.
     Public Class FlowDataTests
         Private Const Did As Integer = 9008
         Private Const FlowRow As String = "did INTEGER, flow_uid INTEGER, flow_creator INTEGER, flow_patternid INTEGER, flow_instord INTEGER, flow_isInsertable TEXT, flow_isModifiable TEXT, flow_createtime DATETIME"
@@ -17,7 +17,7 @@ Namespace Workflow
             Return String.Join(",", t.Rows.Cast(Of DataRow).Select(Function(r) r(name).ToString()))
         End Function
 
-        ' F08: the to-sign list comes from the procedure the agent-visibility setting and the
+        ' The to-sign list comes from the procedure the agent-visibility setting and the
         ' organisation choose; the department list passes the setting on.
         <Theory>
         <InlineData("1", "", "SignUtility_11")>
@@ -38,7 +38,7 @@ Namespace Workflow
             Assert.Equal(Did.ToString(), Col(SignUtility.GetDeptReadyForSign(601), "flow_id"))
         End Sub
 
-        ' F08: across instances, the local list is tagged 0 and each linked server's list is merged
+        ' Across instances, the local list is tagged 0 and each linked server's list is merged
         ' in tagged with its id; the other lists and the portal's counters read their procedures.
         <Fact>
         Public Sub InboxListsAndCounters()
@@ -72,7 +72,7 @@ Namespace Workflow
                          {Did, 2, 31, Did, 2, 601, Nothing}, {Did, 2, 32, Did, 2, 602, "2027-02-21 10:00"})
         End Sub
 
-        ' F09: a document's row, stages and signers, variables (the last value wins), view values,
+        ' A document's row, stages and signers, variables (the last value wins), view values,
         ' people and withdrawal by the applicant.
         <Fact>
         Public Sub FlowInstanceReadsTheDocument()
@@ -105,7 +105,7 @@ Namespace Workflow
             Assert.False(fi.Wihdraw(601))
         End Sub
 
-        ' F09: the small lookups around a document.
+        ' The small lookups around a document.
         <Fact>
         Public Sub DocumentLookups()
             StandIn.Rows("edoc", EU & "VarsUtility_1", "did INTEGER, varName TEXT, var_value TEXT", {Did, "flag", "5"})
@@ -127,7 +127,7 @@ Namespace Workflow
                 .FlowChange = New List(Of FlowChangeStruct) From {New FlowChangeStruct With {.Person = New PersonStruct With {.Uid = change.ToList()}}}}
         End Function
 
-        ' F10: a signer change is checked in order: complete request, stage not passed, some
+        ' A signer change is checked in order: complete request, stage not passed, some
         ' signer, signers known to the procedure, stage changeable and document modifiable, stage
         ' valid and document insertable.
         <Theory>
@@ -148,7 +148,7 @@ Namespace Workflow
             Assert.Equal(expected, New ModifyInstordSigner(Request(instord, ids(add), ids(change))).Check())
         End Sub
 
-        ' F10: changing signers removes the stage's signers who have not signed yet and adds the
+        ' Changing signers removes the stage's signers who have not signed yet and adds the
         ' new ones (ranked by the procedure), then the added ones; a removal or a change that fails
         ' stops with False; the follow-up decides the result. Moving an approval to a new document
         ' happens only for a target stage.
@@ -190,7 +190,7 @@ Namespace Workflow
             Return d
         End Function
 
-        ' F13: a request is stored and gets its new id; the days go as XML (a night shift ends the
+        ' A request is stored and gets its new id; the days go as XML (a night shift ends the
         ' next day); a failed insert gives -1. Drafts: an update without id does nothing and reports
         ' 0 like a success, otherwise 0 when the procedure reports rows and 1 when not.
         <Fact>
@@ -225,7 +225,7 @@ Namespace Workflow
             Assert.Equal(86, HumNoteUtility.InsertOvertimeNoteTemp(New dayoff.HumOvertimeNoteStruct With {.fid = Did, .guid = "g-2"}))
         End Sub
 
-        ' F14: deputies and principals, the agent type's reach by dn, overlapping agencies, and the
+        ' Deputies and principals, the agent type's reach by dn, overlapping agencies, and the
         ' role-agency records of a note.
         <Fact>
         Public Sub DeputyData()
@@ -254,7 +254,7 @@ Namespace Workflow
             Assert.False(list.InsertAgency(7002))
         End Sub
 
-        ' F14: a person's roles for agency (MultiAgent.Mode: 2 adds the person's own role 0 only
+        ' A person's roles for agency (MultiAgent.Mode: 2 adds the person's own role 0 only
         ' when there is no other role, any other mode always first).
         <Theory>
         <InlineData("1", True, "0,70,80")>
@@ -270,7 +270,7 @@ Namespace Workflow
             Assert.Equal("<root>" & expected & "</root>", HumRoleAgency.RoleAgencyXml.GetAgencyXml(501, 601).InnerXml)
         End Sub
 
-        ' F14: choosing deputies in the form: the person's own line (role 0) is checked, and needs
+        ' Choosing deputies in the form: the person's own line (role 0) is checked, and needs
         ' no deputy of its own when a role whose deputy must be filled covers its dn.
         <Theory>
         <InlineData(True, False)>
@@ -285,7 +285,7 @@ Namespace Workflow
             Assert.Equal({True, True, False}, {q(0).Checked, q(1).Checked, q(2).Checked})
         End Sub
 
-        ' F15: a doctor's form ends early when the signer is a doctor of the same department: the
+        ' A doctor's form ends early when the signer is a doctor of the same department: the
         ' form's vaid is listed, the stage is of type 1, both are doctors (by post or role class)
         ' and their departments match.
         <Theory>
@@ -305,7 +305,7 @@ Namespace Workflow
             Assert.Equal(ends, condition(signer, instord))
         End Sub
 
-        ' F16: counts per year, month and dn, each credited to every ancestor dn.
+        ' Counts per year, month and dn, each credited to every ancestor dn.
         <Fact>
         Public Sub FormCountsPerDn()
             Dim h As New Flow.FlowStatistic.Htdn()

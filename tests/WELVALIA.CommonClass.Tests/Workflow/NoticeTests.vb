@@ -4,7 +4,7 @@ Imports WELVALIA.CommonClass.Flow.EdocUtility.CloseAction
 Imports WELVALIA.CommonClass.Flow.EdocUtility.SignAction
 
 Namespace Workflow
-    ' F06 and F07: telling the next approver (mail, SMS, IM) and the closing, filing and
+    ' Telling the next approver (mail, SMS, IM) and the closing, filing and
     ' cancellation notices.
     Public Class NoticeTests
         Implements IDisposable
@@ -31,7 +31,7 @@ Namespace Workflow
             Return String.Join(vbLf, FlowHost.Written("WELVALIA", "WELVALIA.CommonClass.Log.LogWriter_1").Rows.Cast(Of DataRow).Select(Function(r) r("eipel_desc").ToString()))
         End Function
 
-        ' F06: entering a stage tells each of its people the way the stage says: by mail, by SMS
+        ' Entering a stage tells each of its people the way the stage says: by mail, by SMS
         ' through the gateway device, by IM through the portal (to the signer's e-mail account).
         <Fact>
         Public Sub EnteringAStageSendsMailSmsAndIm()
@@ -50,7 +50,7 @@ Namespace Workflow
             Assert.Contains("Message:電子簽核|特休|待簽核通知，申請人：Amy|經理im_result:1", Logs())
         End Sub
 
-        ' F06: the SMS provider is chosen by EnterNotice.SMSAPI (an unknown one falls back to the
+        ' The SMS provider is chosen by EnterNotice.SMSAPI (an unknown one falls back to the
         ' HiNet gateway); a gateway that cannot be reached sends nothing and the attempt is logged;
         ' a person without a phone number gets no SMS.
         <Theory>
@@ -67,7 +67,7 @@ Namespace Workflow
             If logged = "" Then Assert.Equal(0, StandIn.Exec("WELVALIA", "select count(*) from sqlite_master where name like '%LogWriter_1'").Rows(0)(0)) Else Assert.Contains(logged, Logs())
         End Sub
 
-        ' F06: a mail's subject carries the priority when EnterNotice.IsRenderPriority is on; simple
+        ' A mail's subject carries the priority when EnterNotice.IsRenderPriority is on; simple
         ' mail gives the range instead of the form; with no address the administrators are told
         ' (EnterNotice.IsSendAdminMailAtException) and the miss is logged.
         <Theory>
@@ -87,7 +87,7 @@ Namespace Workflow
             If email = "" Then Assert.Contains("[原收件者信箱位址未設定]-Dan-", FlowHost.Logged(GetType(EnterNotice).FullName))
         End Sub
 
-        ' F06: with the mail server down the administrators' copy fails too; that is logged and
+        ' With the mail server down the administrators' copy fails too; that is logged and
         ' the next person of the stage is still told (here by SMS).
         <Theory>
         <InlineData(False)>
@@ -102,7 +102,7 @@ Namespace Workflow
             Assert.Contains("[原收件者信箱位址無法寄達]-Dan-dan@example.com", FlowHost.Logged(notice.GetType().FullName))
         End Sub
 
-        ' F06: the SMS and IM providers report whether the message went out.
+        ' The SMS and IM providers report whether the message went out.
         <Fact>
         Public Sub ProvidersReportTheOutcome()
             FlowHost.StartPortal()
@@ -114,7 +114,7 @@ Namespace Workflow
             Assert.True(EnterNoticeIMAPIBase.GetInstance("RallaVelIM").SendIM(rows(0)))
         End Sub
 
-        ' F07: a closed document's notice goes to the applicant, the earlier and the current signers
+        ' A closed document's notice goes to the applicant, the earlier and the current signers
         ' (notify number 7) on its own thread, with the sign-off history and absolute links.
         <Fact>
         Public Sub ClosingNoticeTellsEveryoneThePatternNames()
@@ -131,7 +131,7 @@ Namespace Workflow
             Assert.Contains("http://hr.example/WELVALIA/common/tmp_file_download.aspx?id=1", body)
         End Sub
 
-        ' F07: when only the signers are told (reject setting 6: earlier and current signers), their
+        ' When only the signers are told (reject setting 6: earlier and current signers), their
         ' mails carry the document's number, period and reason.
         <Fact>
         Public Sub ClosingNoticeToSignersOnly()
@@ -143,7 +143,7 @@ Namespace Workflow
             Assert.All(mails, Sub(m) Assert.Contains("期間：2027-03-01~2027-03-02　事由：旅遊", m.Body))
         End Sub
 
-        ' F07: without an address the applicant's closing notice goes to the administrators
+        ' Without an address the applicant's closing notice goes to the administrators
         ' (CloseNotice.IsSendAdminMailAtException) and the miss is logged; otherwise nobody is mailed.
         <Theory>
         <InlineData("1", "admin@example.com,hr@example.com")>
@@ -157,7 +157,7 @@ Namespace Workflow
             Assert.Contains("[原收件者信箱位址未設定]-Amy-", FlowHost.Logged(GetType(CloseNotice).FullName))
         End Sub
 
-        ' F07: a filed application: the applicant hears who filed it for them and its times, the
+        ' A filed application: the applicant hears who filed it for them and its times, the
         ' co-signers hear of their colleague's request.
         <Fact>
         Public Sub ApplyNoticeTellsApplicantAndCoSigners()
@@ -182,7 +182,7 @@ Namespace Workflow
             Assert.Contains("Amy 申請 特休", mails(1).Body)
         End Sub
 
-        ' F07: a closed leave cancellation tells the earlier signers; with CancelAppl.IsShowCancel
+        ' A closed leave cancellation tells the earlier signers; with CancelAppl.IsShowCancel
         ' the list and the content come from the cancellation flow itself.
         <Theory>
         <InlineData("0", "ben@example.com", "<p>9101</p>")>
