@@ -12,7 +12,7 @@
 '   encoded feed URI if it has no such segment.
 ' - Query(EventQuery) with a feed URI returns copies of all its events; with feedUri + "/" + EventId
 '   it returns that event alone. An unknown calendar or event gives an empty feed. A feed's Batch is
-'   its feed URI + "/batch".
+'   its feed URI + "/batch". All events come in that one feed, so its NextChunk is Nothing.
 ' - EventEntry.Delete() removes a queried or inserted event from the store.
 ' - Batch(feed, feedUri + "/batch") runs each entry's BatchData operation on that calendar: update
 '   replaces the stored event of the same EventId, delete removes it. Each result entry carries its
