@@ -54,16 +54,16 @@ Public Class Portal
 
     ''' <summary>DES-CBC, key = IV = DesKey, PKCS7; text as UTF-8, cipher as uppercase hex.</summary>
     Private Shared Function Des(text As String, encrypt As Boolean) As String
-        Using des1 As New DESCryptoServiceProvider()
-            des1.Key = Encoding.ASCII.GetBytes(DesKey)
-            des1.IV = des1.Key
+        Using cipher As New DESCryptoServiceProvider()
+            cipher.Key = Encoding.ASCII.GetBytes(DesKey)
+            cipher.IV = cipher.Key
             If encrypt Then
                 Dim input = Encoding.UTF8.GetBytes(text)
-                Dim output = des1.CreateEncryptor().TransformFinalBlock(input, 0, input.Length)
+                Dim output = cipher.CreateEncryptor().TransformFinalBlock(input, 0, input.Length)
                 Return String.Concat(output.Select(Function(b) b.ToString("X2")))
             End If
             Dim bytes = Enumerable.Range(0, text.Length \ 2).Select(Function(i) Convert.ToByte(text.Substring(i * 2, 2), 16)).ToArray()
-            Return Encoding.UTF8.GetString(des1.CreateDecryptor().TransformFinalBlock(bytes, 0, bytes.Length))
+            Return Encoding.UTF8.GetString(cipher.CreateDecryptor().TransformFinalBlock(bytes, 0, bytes.Length))
         End Using
     End Function
 End Class
