@@ -18,20 +18,20 @@ Public Class RallaVel
         End Using
         Dim names As New XmlNamespaceManager(doc.NameTable)
         names.AddNamespace("soap", SoapNs)
-        Dim call1 As XmlElement = doc.SelectSingleNode("/soap:Envelope/soap:Body/*", names)
+        Dim operation As XmlElement = doc.SelectSingleNode("/soap:Envelope/soap:Body/*", names)
         Dim args As New Dictionary(Of String, String)
         Dim values As New List(Of String)
-        For Each arg As XmlNode In call1.ChildNodes
+        For Each arg As XmlNode In operation.ChildNodes
             If TypeOf arg Is XmlElement Then
                 args(arg.LocalName) = arg.InnerText
                 values.Add(arg.InnerText)
             End If
         Next
         SyncLock GetType(RallaVel)
-            File.AppendAllText(Path.Combine(dataDir, "rallavel.log"), call1.LocalName & vbTab & String.Join(vbTab, values) & vbLf, Encoding.UTF8)
+            File.AppendAllText(Path.Combine(dataDir, "rallavel.log"), operation.LocalName & vbTab & String.Join(vbTab, values) & vbLf, Encoding.UTF8)
         End SyncLock
 
-        Select Case call1.LocalName
+        Select Case operation.LocalName
             Case "getUserInfo"
                 Return Answer("getUserInfo", "userInfo", UserInfo(dataDir, Arg(args, "session_id"), Nothing))
             Case "getUserInfoExtra"
@@ -47,7 +47,7 @@ Public Class RallaVel
                 Dim ok As Boolean = Integer.TryParse(Arg(args, "flow_closeType"), n) AndAlso Integer.TryParse(Arg(args, "flow_id"), n)
                 Return Answer("updateFlowStat", "flow_result", Element("flow_result", "string", If(ok, "1", "0")))
             Case Else
-                Throw New InvalidOperationException("portal_server.php has no operation " & call1.LocalName)
+                Throw New InvalidOperationException("portal_server.php has no operation " & operation.LocalName)
         End Select
     End Function
 
