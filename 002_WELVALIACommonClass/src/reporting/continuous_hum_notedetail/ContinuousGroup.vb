@@ -5,18 +5,18 @@ Namespace reporting.continuous_hum_notedetail
     ''' without it only the next calendar day continues the run.
     ''' </summary>
     Public Class ContinuousGroup
-        Private arr As New ArrayList
+        Private days As New ArrayList
         Private m_IncludeHoliday As Boolean
         Private m_VacationCount As Integer
 
         Public Sub New(ByVal day As ContinuousDay, ByVal includeHoliday As Boolean)
             m_IncludeHoliday = includeHoliday
-            arr.Add(day)
+            days.Add(day)
         End Sub
 
         Private ReadOnly Property LastDay() As ContinuousDay
             Get
-                Return CType(arr(arr.Count - 1), ContinuousDay)
+                Return CType(days(days.Count - 1), ContinuousDay)
             End Get
         End Property
 
@@ -28,19 +28,19 @@ Namespace reporting.continuous_hum_notedetail
 
         Public Sub AddDay(ByVal day As ContinuousDay)
             m_VacationCount += CInt((day.Dated - LastDay.Dated).TotalDays) - 1
-            arr.Add(day)
+            days.Add(day)
         End Sub
 
         Public ReadOnly Property Uid() As Integer
             Get
-                Return CType(arr(0), ContinuousDay).Uid
+                Return CType(days(0), ContinuousDay).Uid
             End Get
         End Property
 
         ''' <summary>Leave days in the run.</summary>
         Public ReadOnly Property Count() As Integer
             Get
-                Return arr.Count
+                Return days.Count
             End Get
         End Property
 
@@ -53,7 +53,7 @@ Namespace reporting.continuous_hum_notedetail
 
         Default Public ReadOnly Property Item(ByVal index As Integer) As ContinuousDay
             Get
-                Return CType(arr(index), ContinuousDay)
+                Return CType(days(index), ContinuousDay)
             End Get
         End Property
     End Class
