@@ -49,8 +49,7 @@ Public Class StandInCommand
     End Function
 
     Public Overrides Function ExecuteNonQuery() As Integer
-        Dim c As SqliteCommand = Build(True)
-        Dim n As Integer = c.ExecuteNonQuery()
+        Dim n As Integer = Build(True).ExecuteNonQuery()
         Return If(CommandType = CommandType.StoredProcedure, 1, n)
     End Function
 
