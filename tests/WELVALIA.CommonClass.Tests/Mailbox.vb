@@ -73,7 +73,7 @@ Public NotInheritable Class Mailbox
             Dim bytes As New List(Of Byte)
             Dim i = 0
             While i < text.Length
-                If text(i) = "="c AndAlso i + 2 < text.Length + 0 AndAlso Uri.IsHexDigit(text(i + 1)) AndAlso Uri.IsHexDigit(text(i + 2)) Then
+                If text(i) = "="c AndAlso i + 2 < text.Length AndAlso Uri.IsHexDigit(text(i + 1)) AndAlso Uri.IsHexDigit(text(i + 2)) Then
                     bytes.Add(Convert.ToByte(text.Substring(i + 1, 2), 16))
                     i += 3
                 Else
