@@ -5,7 +5,7 @@ Imports WELVALIA.CommonClass.Cron.DailyCron
 Namespace CronJobs
     ' The scheduler's jobs that write data, and the time-out reminders.
     Public Class DataJobsTests
-        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
+        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron."
 
         ' Every stored statement runs in turn; a failing one is logged and the rest still run.
         <Fact>

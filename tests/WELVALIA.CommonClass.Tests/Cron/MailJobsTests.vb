@@ -5,7 +5,7 @@ Namespace CronJobs
     ' The scheduler's daily mail jobs: each run from its entry point on
     ' the rows its procedures return; the mail is read back from the mail stand-in.
     Public Class MailJobsTests
-        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron.", AN As String = "WELVALIA.CommonClass.DailyCron."
+        Private Const DC As String = "WELVALIA.CommonClass.Cron.DailyCron."
         Private Shared ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
 
         ' Approved flows without a leave record since the checkpoint go to the handler; the
