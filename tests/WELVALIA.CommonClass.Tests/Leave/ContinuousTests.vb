@@ -3,7 +3,7 @@ Imports WELVALIA.CommonClass.reporting.continuous_hum_notedetail
 Namespace Leave
     ' Leave days grouped into continuous runs per person, for the report of long leave.
     Public Class ContinuousTests
-        Private ReadOnly Rows As New DataTable()
+        Private ReadOnly Details As New DataTable()
 
         Public Sub New()
             LeaveHost.Reset("ContinuousObj.IsRemoveNotFullDay", "1")
@@ -11,18 +11,18 @@ Namespace Leave
             ' to Wednesday (Tuesday in two half days), Friday after the holiday on Thursday, half of
             ' the next Monday; uid 8 on Monday.
             For Each c In {"humnd_uid", "humnd_noteid", "humnd_total", "humnt_dayMins"}
-                Rows.Columns.Add(c, GetType(Integer))
+                Details.Columns.Add(c, GetType(Integer))
             Next
-            Rows.Columns.Add("humnd_date", GetType(Date))
+            Details.Columns.Add("humnd_date", GetType(Date))
             For Each r In {({7, 1, 480, 480}, 6), ({7, 2, 240, 480}, 7), ({7, 3, 240, 480}, 7), ({7, 4, 480, 480}, 8), ({7, 5, 480, 480}, 10), ({7, 6, 240, 480}, 13), ({8, 7, 480, 480}, 6)}
-                Rows.Rows.Add(r.Item1(0), r.Item1(1), r.Item1(2), r.Item1(3), New Date(2024, 5, r.Item2))
+                Details.Rows.Add(r.Item1(0), r.Item1(1), r.Item1(2), r.Item1(3), New Date(2024, 5, r.Item2))
             Next
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_5", "vacation INTEGER, uid INTEGER, date DATETIME", {1, 7, New Date(2024, 5, 9)})
         End Sub
 
         Private Function Grouped(includeHoliday As Boolean, Optional count As Integer = 0, Optional mode As String = "0") As ContinuousObj
             Dim result As New ContinuousObj(includeHoliday)
-            For Each row As DataRow In Rows.Rows
+            For Each row As DataRow In Details.Rows
                 Dim detail As New DetailObj()
                 detail.SetRow(row)
                 result.AddRow(detail)
