@@ -70,7 +70,7 @@ Namespace People
             Dim row = StandIn.Exec("WELVALIA", "SELECT * FROM [" & A & "AccountObjRegistration_2]").Rows(0)
             Assert.Equal({"7", "cn=7,ou=D1,o=x", "1", "王小明", "E001", "amy@example.com"},
                          {row("uid").ToString(), row("dn"), row("sysdnlevel").ToString(), row("name"), row("workid"), row("email")})
-            Dim period = CType(Xml.Linq.XElement.Parse(CStr(row("xmlInterruptPeriodList"))).Elements().Single(), Xml.Linq.XElement)
+            Dim period = Xml.Linq.XElement.Parse(CStr(row("xmlInterruptPeriodList"))).Elements().Single()
             Assert.Equal({"7", "1", "1"}, {period.Attribute("eipit_uid").Value, period.Attribute("eipit_type").Value, period.Attribute("eipit_leavewithoutpay").Value})
 
             Assert.Equal({"123456789", "123456780"}, {amy.GetCardid("A123456789"), amy.GetCardid("AB12345678")})
