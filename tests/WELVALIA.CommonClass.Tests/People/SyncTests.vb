@@ -87,7 +87,7 @@ Namespace People
             StandIn.Rows("dcard", "cardAccount", "crdca_id INTEGER, crdca_uid INTEGER", {31, 7})
             StandIn.Rows("dcard", "WELVALIA.humanly.FENREVOCardDataSync_2", "crdca_uid INTEGER, id TEXT, uid INTEGER, name TEXT, depname TEXT, eiprc_name TEXT, postid INTEGER, tel TEXT, arrdate DATETIME",
                          {8, "A8", 8, "李四", "人事室", "人事", 3, "1234", New Date(2020, 3, 1)})
-            Using host As New WebHost("http://localhost/dcard/sync.aspx", "login_uid", 5)
+            Using New WebHost("http://localhost/dcard/sync.aspx", "login_uid", 5)
                 Call New FENREVOCardSync().SyncCardAccount()
             End Using
             ' Uid 7 has an account: only its card number changes, with the session's user as admin.
