@@ -37,15 +37,15 @@ Namespace Portal
     Public NotInheritable Class ProxyRequest
         Inherits HttpWorkerRequest
         Public Shared Sub Begin(remote As String, forwardedFor As String)
-            HttpContext.Current = New HttpContext(New ProxyRequest With {.remote0 = remote, .forwarded0 = forwardedFor})
+            HttpContext.Current = New HttpContext(New ProxyRequest With {.m_RemoteAddress = remote, .m_ForwardedFor = forwardedFor})
         End Sub
 
-        Private remote0 As String, forwarded0 As String
+        Private m_RemoteAddress As String, m_ForwardedFor As String
         Public Overrides Function GetRemoteAddress() As String
-            Return remote0
+            Return m_RemoteAddress
         End Function
         Public Overrides Function GetUnknownRequestHeaders() As String()()
-            Return If(forwarded0 Is Nothing, New String(-1)() {}, {New String() {"X-Forwarded-For", forwarded0}})
+            Return If(m_ForwardedFor Is Nothing, New String(-1)() {}, {New String() {"X-Forwarded-For", m_ForwardedFor}})
         End Function
         Public Overrides Function GetUriPath() As String
             Return "/a.aspx"
