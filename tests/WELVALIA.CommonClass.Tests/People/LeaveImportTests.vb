@@ -8,6 +8,13 @@ Namespace People
             Host.Reset()
         End Sub
 
+        ' The records of the one XML call that stages them.
+        Private Shared Function StagedRecords() As List(Of Xml.XmlElement)
+            Dim xml = New Xml.XmlDocument()
+            xml.LoadXml(CStr(StandIn.Exec("WELVALIA", "SELECT xml FROM [WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_1]").Rows(0)(0)))
+            Return xml.DocumentElement.ChildNodes.Cast(Of Xml.XmlElement)().ToList()
+        End Function
+
         <Fact>
         Public Sub LeaveRecordsAreCheckedAndStaged()
             StandIn.Rows("WELVALIA", "WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_3", "workid TEXT", {"E001"}, {"E002"})
@@ -20,9 +27,7 @@ Namespace People
                                         "E002,2024-05-06 08:00,,1,3",
                                         ",2024-05-06 08:00,2024-05-06 17:00,1,3")))
             notes.Main()
-            Dim xml = New Xml.XmlDocument()
-            xml.LoadXml(CStr(StandIn.Exec("WELVALIA", "SELECT xml FROM [WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_1]").Rows(0)(0)))
-            Dim records = xml.DocumentElement.ChildNodes.Cast(Of Xml.XmlElement)().ToList()
+            Dim records = StagedRecords()
             Assert.Equal(New TranHumNoteErrorCodes() {TranHumNoteErrorCodes.Ok, TranHumNoteErrorCodes.NoVacation, TranHumNoteErrorCodes.NoUid,
                                                       TranHumNoteErrorCodes.EdateError, TranHumNoteErrorCodes.EmptyUid}.Select(Function(s) CInt(s).ToString()),
                          records.Select(Function(r) r.GetAttribute("status")))
@@ -41,9 +46,7 @@ Namespace People
                                         "E001,2024-05-06 08:00,2024-05-07 12:00,1.4h,1",
                                         "E001,2024-05-08 08:00,2024-05-08 17:00,1,1")))
             notes.Main()
-            Dim xml = New Xml.XmlDocument()
-            xml.LoadXml(CStr(StandIn.Exec("WELVALIA", "SELECT xml FROM [WELVALIA.CommonClass.data_process.TranHumNote.TranHumNoteBase_1]").Rows(0)(0)))
-            Dim records = xml.DocumentElement.ChildNodes.Cast(Of Xml.XmlElement)().ToList()
+            Dim records = StagedRecords()
             Assert.Equal({CInt(TranHumNoteErrorCodes.DaysError).ToString(), CInt(TranHumNoteErrorCodes.Ok).ToString()}, records.Select(Function(r) r.GetAttribute("status")))
             Assert.Equal({"0", "480"}, records.Select(Function(r) r.GetAttribute("total")))
         End Sub
