@@ -567,8 +567,6 @@ Namespace Param
     Public Class CardnumSingleton
         Private Shared item As CardnumSingleton
 
-        Private __count As Integer
-
         Public Shared ReadOnly Property Cardnum() As CardnumSingleton
             Get
                 If item Is Nothing Then
