@@ -397,7 +397,7 @@ Public Class Html
         Dim sb As New StringBuilder
         Dim sr As New StringReader(inStr)
         While sr.Peek <> -1
-            sb.Append(sr.ReadLine & "<br />")
+            sb.Append(HttpUtility.HtmlEncode(sr.ReadLine) & "<br />")
         End While
         Return sb.ToString
     End Function

@@ -106,6 +106,7 @@ Namespace Portal
             Assert.Equal("<script>top.document.location='/WELVALIA/login.aspx?m=\u0027x\u0027';</script>", Html.Redirect("/WELVALIA/login.aspx?m='x'"))
             Assert.Equal("<script type='text/javascript'>" & vbCrLf & "alert('a\""b');" & vbCrLf & "</script>" & vbCrLf, EZFn.GetClientAlert("a""b"))
             Assert.Equal("a<br />b<br />", Html.Text2Html("a" & vbCrLf & "b"))
+            Assert.Equal("1 &lt; 2 &amp; 3<br />", Html.Text2Html("1 < 2 & 3"))
             Dim param As New HtmlParam()
             param.AddParam("name", "王 a&b")
             param.AddParam("id", "7")
