@@ -17,13 +17,14 @@ Namespace Integrations
                              "PowerProcessService.BPMDbConnectionString", "Data Source=standin-db;Initial Catalog=BPM",
                              "PowerProcessService.BPMDbName", "BPM")
             ' 總公司 U1 > 人事室 U2 > 薪資組 U3 (no manager of its own) and 總務組 U4 (whose manager role R4 is empty).
+            ' A08's primary role and A09's unit are not in the organisation.
             Remote.Data("bpm.tsv", {"engine|engine01:8080",
                 "unit|U1|總公司||1|R1", "unit|U2|人事室|U1|2|R2", "unit|U3|薪資組|U2|3|", "unit|U4|總務組|U2|3|R4",
                 "role|R1|總經理|U1", "role|R2|人事主任|U2", "role|R2d|人事副主任|U2", "role|U2member|人事室成員|U2", "role|R3|薪資專員|U3",
                 "role|R4|總務組長|U4", "role|R4x|總務員|U4",
                 "member|R1|A01", "member|R2|A02", "member|R2d|A03", "member|U2member|A04", "member|R3|A05", "member|R4x|A06", "member|R4x|A07",
                 "user|A01|王總|U1|R1", "user|A02|李主任|U2|R2", "user|A03|陳副|U2|R2d", "user|A04|林員|U2|U2member", "user|A05|張專員|U3|R3",
-                "user|A06|趙員|U4|R4x", "user|A07|錢員|U4|R4x",
+                "user|A06|趙員|U4|R4x", "user|A07|錢員|U4|R4x", "user|A08|孫員|U3|R9", "user|A09|周員|U9|R3",
                 "instance|P100|9001|請假單|A05"}.Concat(Feeds).ToArray())
             ' The engine's own tables, which the library reads directly.
             StandIn.Exec("BPM", "create table UserRoleRelation (RoleID TEXT, UserID TEXT)")
@@ -95,15 +96,19 @@ Namespace Integrations
             Assert.Equal("A02", clerk.UnitManagerUser)
             Assert.Equal("U3,U2,U1", clerk.AllParentUnitId)
             Assert.Equal("U1", New OrgUserData("A01").AllParentUnitId)
+            Assert.Equal("", New OrgUserData("A09").AllParentUnitId)
         End Sub
 
-        ' The manager is looked for upwards: past a unit without one, past the user's own managed unit, past an empty manager role.
+        ' The manager is looked for upwards: past a unit without one, past the user's own managed unit, past an empty manager role;
+        ' a user without a known role still has one, a user without a known unit has none.
         <Theory>
         <InlineData("A05", "A02")>
         <InlineData("A04", "A02")>
         <InlineData("A02", "A01")>
         <InlineData("A06", "A02")>
         <InlineData("A01", "A01")>
+        <InlineData("A08", "A02")>
+        <InlineData("A09", "")>
         Public Sub TheManagerIsFoundUpwards(user As String, manager As String)
             Assert.Equal(manager, New OrgUserData(user).UnitManagerUser)
         End Sub
@@ -117,6 +122,7 @@ Namespace Integrations
             Assert.Equal({"R2", "R1", ""}, {clerk.UnitManagerRoleId(1), clerk.UnitManagerRoleId(2), general.UnitManagerRoleId(0)})
             Assert.True(New OrgUserData("A02").IsUnitManager)
             Assert.False(clerk.IsUnitManager)
+            Assert.False(New OrgUserData("A08").IsUnitManager)
         End Sub
 
         ' A case's approval rows: the applicant, the finished tasks, then the pending ones.

@@ -49,6 +49,7 @@ Namespace WebService.PowerProcess
     Public ReadOnly Property UnitManagerUser() As String
       Get
         Dim currentUnitInfo As UnitInfo = UnitInfoValue
+        If currentUnitInfo Is Nothing Then Return String.Empty
 
         ' Walks up parent units until one has a manager role holding users. It also stops at a
         ' unit at level 1, where the search ends with whatever that unit gives.
@@ -56,8 +57,8 @@ Namespace WebService.PowerProcess
         DeBugWrite("現在處理的部門")
         DeBugWrite("currentUnitInfo.name=" & currentUnitInfo.name)
         ' If the user's own primary role manages this unit, the user is its manager, so the
-        ' parent's manager is used instead.
-        If currentUnitInfo.unitManager = RoleInfoValue.id And currentUnitInfo.unitLevel > 1 Then
+        ' parent's manager is used instead. A user whose role was not found manages no unit.
+        If RoleInfoValue IsNot Nothing AndAlso currentUnitInfo.unitManager = RoleInfoValue.id And currentUnitInfo.unitLevel > 1 Then
           '同級主管        
           currentUnitInfo = OrganizationServiceClass.GetInstance().DoGetUnitInfo(PowerProcessServiceClass.BPMEngineHost, currentUnitInfo.parentUnit)
           GoTo LOOP_POINT
@@ -316,6 +317,7 @@ Namespace WebService.PowerProcess
       Get
         Dim sb As New Text.StringBuilder
         Dim currentUnitInfo As UnitInfo = UnitInfoValue
+        If currentUnitInfo Is Nothing Then Return String.Empty
         Do While currentUnitInfo.unitLevel > 1
           sb.Append(currentUnitInfo.id)
           sb.Append(",")
@@ -358,7 +360,8 @@ Namespace WebService.PowerProcess
     ''' </summary>
     Public ReadOnly Property IsUnitManager() As Boolean
       Get
-        ' Same check using the user's primary role, so RoleInfoValue must be set.
+        ' Same check using the user's primary role; a user whose role was not found is no manager.
+        If RoleInfoValue Is Nothing Then Return False
         Dim db As WELVALIA.CommonClass.Db.GenericDb = WELVALIA.CommonClass.Db.GenericDb.GetDbInstance(PowerProcessServiceClass.BPMDbType, PowerProcessServiceClass.BPMDbConnectionString)
         db.NewCommand(PowerProcessServiceClass.BPMDbName)
         db.CommandText = GetIsUnitManagerSql(RoleInfoValue.id)
