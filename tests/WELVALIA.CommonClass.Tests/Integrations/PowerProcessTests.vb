@@ -45,7 +45,8 @@ Namespace Integrations
             Web.Dispose()
         End Sub
 
-        ''' <summary>The task feeds: each record carries its instance's starter, then its own fields (JSON null when not given).</summary>
+        ''' <summary>The task feeds: each record carries its instance's starter, then its own fields (JSON null when not given;
+        ''' P400's one record leaves the fields it does not give out).</summary>
         Private Shared ReadOnly Property Feeds As String()
             Get
                 Dim p100 = Starter("A05", "A05", "張專員", "薪資專員", "薪資組", #3/3/2025 9:00 AM#)
@@ -61,7 +62,8 @@ Namespace Integrations
                            "customAction=WF_X", "taskEndTime=" & Ms(#3/4/2024 9:00 AM#), "agentedUserID=A03", "agentedUserName=陳副", "agentedRoleName=人事副主任"),
                     Record("history", "P200", p200, "roleID=R2", "taskEndTime=" & Ms(#3/4/2024 9:00 AM#)),
                     Record("task", "P300", p300, "roleID=R4x"),
-                    Record("task", "P300", p300, "userID=A03")}
+                    Record("task", "P300", p300, "userID=A03"),
+                    "task|P400|" & String.Join("|", p100) & "|userID=A01|executorID=A01"}
             End Get
         End Property
 
@@ -125,12 +127,14 @@ Namespace Integrations
             Assert.False(New OrgUserData("A08").IsUnitManager)
         End Sub
 
-        ' A case's approval rows: the applicant, the finished tasks, then the pending ones.
+        ' A case's approval rows: the applicant, the finished tasks, then the pending ones; a record without agent fields names no agent.
         <Fact>
         Public Sub TasksListTheCase()
             Assert.Equal({"A05|張專員(A05)|薪資專員|薪資組|職員|送出|2025-03-03 09:00:00|一般|",
                           "A02|李主任(A02)|人事主任|人事室||同意|2025-03-03 10:30:00|一般|同意",
                           "A01|王總(A01)|總經理|總公司||||一般|"}, Show(New PowerProcessRestfulServiceTasks("P100").Tasks))
+            Assert.Equal({"A05|張專員(A05)|薪資專員|薪資組|職員|送出|2025-03-03 09:00:00|一般|",
+                          "A01|王總(A01)|總經理|總公司||||一般|"}, Show(New PowerProcessRestfulServiceTasks("P400").Tasks))
         End Sub
 
         ' A returned case has no pending tasks: the applicant (here filed by an agent) comes from the history;
