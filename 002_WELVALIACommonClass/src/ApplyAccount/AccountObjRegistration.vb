@@ -159,9 +159,8 @@ Namespace ApplyAccount
         End Sub
 
         ''' <summary>
-        ''' Loads this object from an existing user's data before UpdatePeopleLdap. MonthlySalary,
-        ''' Salary, PointUnit, CellPhone and InterruptPeriod are not copied, so they keep whatever
-        ''' this object already held and are sent as they stand.
+        ''' Loads this object from an existing user's data before UpdatePeopleLdap. MonthlySalary
+        ''' and InterruptPeriod are not copied, so they keep whatever this object already held.
         ''' </summary>
         Public Sub InitializeUpdateData(ByVal cud As dayoff.ClassUserData)
             Me.Uid = cud.Uid
@@ -211,6 +210,9 @@ Namespace ApplyAccount
             Me.InterruptBack = cud.InterruptBack
             Me.DBInstanceName = cud.InsSRC
             Me.Point = cud.Point
+            Me.PointUnit = cud.PointUnit
+            Me.Salary = cud.Salary
+            Me.CellPhone = cud.CellPhone
             Me.AddProfession = cud.AddProfession
             Me.Account = cud.Account
         End Sub

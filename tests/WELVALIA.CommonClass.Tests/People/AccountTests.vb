@@ -60,7 +60,8 @@ Namespace People
                 {"quitdate", "1900-01-01"}, {"email", "amy@example.com"}, {"tel", "1"}, {"phoneExt", "2"}, {"birth", "1990-05-06"}, {"gender", "F"},
                 {"marriage", ""}, {"baddresscode", ""}, {"baddress", ""}, {"addresscode", ""}, {"address", ""}, {"emgname", ""}, {"emgtel", ""},
                 {"photo", Nothing}, {"admin", 1}, {"haveinterrupt", "0"}, {"isSchedule", "0"}, {"eippb_bankCode", Nothing}, {"eippb_bankAccount", Nothing},
-                {"interruptBack", "1900-01-01"}, {"insSRC", "hr1"}, {"point", 3}, {"addProfession", 0}, {"eipea_account", "amy"}}
+                {"interruptBack", "1900-01-01"}, {"insSRC", "hr1"}, {"point", 3}, {"addProfession", 0}, {"eipea_account", "amy"},
+                {"salary", 42000}, {"pointUnit", 2}, {"cellPhone", "0912345678"}}
             StandIn.Rows("WELVALIA", "WELVALIA.CommonControl.dayoff.user_1", String.Join(", ", cols.Keys), cols.Values.ToArray())
             Dim amy As New AccountObjRegistration()
             amy.InitializeUpdateData(New dayoff.ClassUserData(7))
@@ -70,6 +71,8 @@ Namespace People
             Dim row = StandIn.Exec("WELVALIA", "SELECT * FROM [" & A & "AccountObjRegistration_2]").Rows(0)
             Assert.Equal({"7", "cn=7,ou=D1,o=x", "1", "王小明", "E001", "amy@example.com"},
                          {row("uid").ToString(), row("dn"), row("sysdnlevel").ToString(), row("name"), row("workid"), row("email")})
+            ' The stored salary, point unit and cell phone go back as they were.
+            Assert.Equal({"42000", "2", "0912345678"}, {row("salary").ToString(), row("pointUnit").ToString(), row("cellPhone").ToString()})
             Dim period = Xml.Linq.XElement.Parse(CStr(row("xmlInterruptPeriodList"))).Elements().Single()
             Assert.Equal({"7", "1", "1"}, {period.Attribute("eipit_uid").Value, period.Attribute("eipit_type").Value, period.Attribute("eipit_leavewithoutpay").Value})
 
