@@ -35,10 +35,14 @@ Namespace People
             Assert.Equal({"5", "6"}, Written(G & "LeaderPerson_3", "uid"))
             Assert.Equal({"8"}, Written(G & "LeaderPost_3", "pid"))
             Assert.Equal({"3"}, Written(G & "LeaderRoleClass_3", "rcid"))
-            ' An id that is not a number stops the update after the clear.
+            ' An id that is not a number stops the update before the clear.
             Assert.Throws(Of FormatException)(Sub() leader.GetLeaderPerson().DoAllUpdate("7|x"))
-            Assert.Equal({"5", "6", "7"}, Written(G & "LeaderPerson_3", "uid"))
-            Assert.Equal(2, Written(G & "LeaderPerson_2").Length)
+            Assert.Throws(Of FormatException)(Sub() leader.GetLeaderPost().DoAllUpdate("x"))
+            Assert.Throws(Of FormatException)(Sub() leader.GetLeaderRoleClass().DoAllUpdate("4|x"))
+            Assert.Equal({"5", "6"}, Written(G & "LeaderPerson_3", "uid"))
+            For Each proc In {"LeaderPerson_2", "LeaderPost_2", "LeaderRoleClass_2"}
+                Assert.Single(Written(G & proc))
+            Next
         End Sub
 
         ' Deleting a leader clears its four sets before the leader row itself.

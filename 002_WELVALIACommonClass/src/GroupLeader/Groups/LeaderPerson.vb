@@ -78,7 +78,9 @@ Namespace GroupLeader.Groups
         ''' <param name="uids">要設定負責的人員uid所組成的字串陣列</param>
         Public Sub DoAllUpdate(ByVal uids() As String)
             ' Clears first, then inserts each uid in its own call. A failure part way keeps the
-            ' clear and earlier inserts.
+            ' clear and earlier inserts. A non-numeric uid throws FormatException here, before the
+            ' clear.
+            Array.ForEach(uids, Sub(uid) If uid <> String.Empty Then Integer.Parse(uid))
             DoAllDelete()
             For Each uid As String In uids
                 If uid = String.Empty Then
@@ -88,8 +90,6 @@ Namespace GroupLeader.Groups
                 db.NewCommand("humanly")
                 db.CommandType = CommandType.StoredProcedure
                 db.ParametersAdd("@__lid", LeaderId)
-                ' A non-numeric uid throws FormatException here, after the clear and any earlier
-                ' inserts.
                 db.ParametersAdd("@__uid", Integer.Parse(uid))
                 db.CommandText = "[WELVALIA.CommonClass.GroupLeader.Groups.LeaderPerson_3]"
                 db.ExecuteNonQuery_Exception()

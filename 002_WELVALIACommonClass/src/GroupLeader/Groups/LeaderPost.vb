@@ -96,7 +96,9 @@ Namespace GroupLeader.Groups
         ''' <param name="pids">要設定負責的職稱id所組成的字串陣列</param>
         Public Sub DoAllUpdate(ByVal pids() As String)
             ' Clears first, then inserts each post id in its own call. A failure part way keeps
-            ' the clear and earlier inserts.
+            ' the clear and earlier inserts. A non-numeric pid throws FormatException here, before
+            ' the clear.
+            Array.ForEach(pids, Sub(pid) If pid <> String.Empty Then Integer.Parse(pid))
             DoAllDelete()
             For Each pid As String In pids
                 If pid = String.Empty Then
@@ -106,8 +108,6 @@ Namespace GroupLeader.Groups
                 db.NewCommand("humanly")
                 db.CommandType = CommandType.StoredProcedure
                 db.ParametersAdd("@__lid", LeaderId)
-                ' A non-numeric pid throws FormatException here, after the clear and any earlier
-                ' inserts.
                 db.ParametersAdd("@__pid", Integer.Parse(pid))
                 db.CommandText = "[WELVALIA.CommonClass.GroupLeader.Groups.LeaderPost_3]"
                 db.ExecuteNonQuery_Exception()

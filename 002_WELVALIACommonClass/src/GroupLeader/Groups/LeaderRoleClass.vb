@@ -96,9 +96,10 @@ Namespace GroupLeader.Groups
 
         ''' <summary>
         ''' All existing links are deleted first, then one insert runs per id. A non-numeric id
-        ''' makes Integer.Parse throw after the delete and any earlier inserts have run.
+        ''' makes Integer.Parse throw before the delete.
         ''' </summary>
         Public Sub DoAllUpdate(ByVal rcids As String())
+            Array.ForEach(rcids, Sub(id) If id <> String.Empty Then Integer.Parse(id))
             DoAllDelete()
             For Each id As String In rcids
                 ' Empty entries come from leading, trailing or doubled "|" separators.
