@@ -25,7 +25,8 @@ Namespace People
             Assert.Equal("職員<br />", leader.GetLeaderRoleClass().GetAllRoleClassNamesHTML())
             Assert.Equal("", leader.GetLeaderPerson().GetAllPeopleNamesHTML())
 
-            ' Each set is cleared, then every non-empty entry added.
+            ' Each set is cleared, then every non-empty entry added; a leader has a department once.
+            StandIn.Rows("humanly", G & "LeaderDepartment_3", "lid INTEGER, dn TEXT, UNIQUE (lid, dn)")
             leader.GetLeaderDepartment().DoAllUpdate("ou=A,o=x||ou=B,o=x|")
             leader.GetLeaderPerson().DoAllUpdate("5|6")
             leader.GetLeaderPost().DoAllUpdate({"8"})
@@ -35,12 +36,14 @@ Namespace People
             Assert.Equal({"5", "6"}, Written(G & "LeaderPerson_3", "uid"))
             Assert.Equal({"8"}, Written(G & "LeaderPost_3", "pid"))
             Assert.Equal({"3"}, Written(G & "LeaderRoleClass_3", "rcid"))
-            ' An id that is not a number stops the update before the clear.
+            ' An id that is not a number, or a department given twice, stops the update before the clear.
             Assert.Throws(Of FormatException)(Sub() leader.GetLeaderPerson().DoAllUpdate("7|x"))
             Assert.Throws(Of FormatException)(Sub() leader.GetLeaderPost().DoAllUpdate("x"))
             Assert.Throws(Of FormatException)(Sub() leader.GetLeaderRoleClass().DoAllUpdate("4|x"))
+            Assert.ThrowsAny(Of Exception)(Sub() leader.GetLeaderDepartment().DoAllUpdate("ou=C,o=x|ou=C,o=x"))
+            Assert.Equal({"ou=A,o=x", "ou=B,o=x"}, Written(G & "LeaderDepartment_3", "dn"))
             Assert.Equal({"5", "6"}, Written(G & "LeaderPerson_3", "uid"))
-            For Each proc In {"LeaderPerson_2", "LeaderPost_2", "LeaderRoleClass_2"}
+            For Each proc In {"LeaderDepartment_4", "LeaderPerson_2", "LeaderPost_2", "LeaderRoleClass_2"}
                 Assert.Single(Written(G & proc))
             Next
         End Sub

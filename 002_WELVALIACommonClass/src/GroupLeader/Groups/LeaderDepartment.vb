@@ -80,7 +80,10 @@ Namespace GroupLeader.Groups
         ''' <remarks>使用此function時，部門難保不重複！需要自行過濾，否則將失敗</remarks>
         Public Sub DoAllUpdate(ByVal dns() As String)
             ' Clears first, then inserts each department in its own call. An exception part way
-            ' leaves only the departments inserted so far.
+            ' leaves only the departments inserted so far. A department given twice, whose insert
+            ' would fail, throws here before the clear.
+            Dim given = dns.Where(Function(d) d <> String.Empty)
+            If given.Distinct().Count() < given.Count() Then Throw New Exception("部門重複")
             DoAllDelete()
             For Each dn As String In dns
                 ' Empty entries are skipped, so "A||B" or a trailing "|" adds nothing.
