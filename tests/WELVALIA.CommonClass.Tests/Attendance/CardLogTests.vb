@@ -60,9 +60,10 @@ Namespace Attendance
             Assert.Equal("2026-03-01 00:00", sync.VarColumn)
             sync.IntColumn = 1300
             sync.VarColumn = "2026-03-02 00:00"
+            sync.VarColumn2 = "y"
             Assert.Equal(1, sync.Commit())
             Dim row = StandIn.Exec("dcard", "select * from [" & P & "DataSync.CardlogSync_2]").Rows(0)
-            Assert.Equal({"1300", "2026-03-02 00:00"}, {row("intColumn").ToString(), row("varColumn").ToString()})
+            Assert.Equal({"1300", "2026-03-02 00:00", "y"}, {row("intColumn").ToString(), row("varColumn").ToString(), row("varColumn2").ToString()})
         End Sub
     End Class
 End Namespace

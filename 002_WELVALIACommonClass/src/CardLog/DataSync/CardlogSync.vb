@@ -20,8 +20,8 @@ Namespace CardLog.DataSync
         End Sub
 
         ''' <summary>
-        ''' Sends the values last given to the IntColumn and VarColumn setters and returns the
-        ''' ExecuteNonQuery result.
+        ''' Sends the values last given to the IntColumn, VarColumn and VarColumn2 setters and
+        ''' returns the ExecuteNonQuery result.
         ''' </summary>
         Public Function Commit() As Integer
             Dim db As GenericDb = GenericDb.GetDbInstance()
@@ -30,6 +30,7 @@ Namespace CardLog.DataSync
             db.CommandType = CommandType.StoredProcedure
             db.ParametersAdd("@__intColumn", m_IntColumn)
             db.ParametersAdd("@__varColumn", m_VarColumn)
+            db.ParametersAdd("@__varColumn2", m_VarColumn2)
             Return db.ExecuteNonQuery()
         End Function
         ''' <summary>
