@@ -67,13 +67,16 @@ Namespace P2k2Export
             Next
             db.NewCommand("humanly")
             db.CommandType = CommandType.StoredProcedure
-            ' Only sdate, edate, TypeStr and PostCodeStr are passed here; keyword, work id, dn and
-            ' target don't narrow these rows.
+            ' The overtime punches take the same filters as the regular ones.
             db.CommandText = "[WELVALIA.humanly.data_transfer.P2k2Export.WkrecordExport_2]"
             db.ParametersAdd("@__sdate", Sdate)
             db.ParametersAdd("@__edate", Edate)
             db.ParametersAdd("@__typeid_str", TypeStr)
             db.ParametersAdd("@__postid_str", PostCodeStr)
+            db.ParametersAdd("@__keyword", Keyword)
+            db.ParametersAdd("@__workid", WorkId)
+            db.ParametersAdd("@__dn_str", DnStr)
+            db.ParametersAdd("@__target", Mode)
             Dim workdataData2 As DataTable = db.GetDataTable("")
             For Each workdataData_Row As DataRow In workdataData2.Rows
 

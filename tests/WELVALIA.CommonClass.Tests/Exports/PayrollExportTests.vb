@@ -94,7 +94,7 @@ Namespace Exports
             Assert.Equal(("text/plain; charset=big5", "attachment;filename=P2k2Export.txt"), (got.Type, got.File))
         End Sub
 
-        ' The leave as UTF-8 XML, days and hours of an 8-hour day; the monthly statistics; the punches with the id.
+        ' The leave as UTF-8 XML, days and hours of an 8-hour day; the monthly statistics; the chosen employee's punches, overtime too, with the id.
         <Fact>
         Public Sub P2k2XmlStatisticsAndPunches()
             StandIn.Rows("humanly", "WELVALIA.humanly.data_transfer.P2k2Export.VacationExportXml_1", "id TEXT, name TEXT, workid TEXT, humva_code TEXT, mghumnd_date TEXT, s_humnd_st TEXT, s_humnd_et TEXT, humnd_total INT",
@@ -118,7 +118,7 @@ Namespace Exports
             StandIn.Rows("humanly", "WELVALIA.humanly.data_transfer.P2k2Export.WkrecordExport_1", "id TEXT, workid TEXT, name TEXT, humwr_amst TEXT, humwr_amet TEXT, humwr_pmst TEXT, humwr_pmet TEXT",
                          {"A123456789", "E001", "王大明", "2024-05-06 08:01:00", "2024-05-06 12:00:00", "", "2024-05-06 17:35:00"})
             StandIn.Rows("humanly", "WELVALIA.humanly.data_transfer.P2k2Export.WkrecordExport_2", "id TEXT, workid TEXT, name TEXT, humor_addin TEXT, humor_addout TEXT",
-                         {"A123456789", "E001", "王大明", "", "2024-05-06 20:00:00"})
+                         {"A123456789", "E001", "王大明", "", "2024-05-06 20:00:00"}, {"B987654321", "E002", "李小華", "", "2024-05-06 21:00:00"})
             Dim punches = Download(
                 Sub()
                     Dim export = P2k2Export.P2k2ExportBase.GetInstance(P2k2Export.ExportType.Wkrecord, P2k2Export.ExportFileTypes.Csv)
