@@ -197,7 +197,7 @@ Namespace ClasssetArrange
                 Else
                     If Me.ClasssetIDIsExist(headers(i)) Then : tmpClassset = headers(i) : Else : tmpClassset = 999999 : End If
                 End If
-                workidWithClasssets(i - 1, 2) = headers(i)
+                workidWithClasssets(i - 1, 2) = tmpClassset
 
                 ' xmlize
                 Utility.EZFn.DeBugWrite(String.Format("{0} = {1};", headers(i), p_Csv.Item(i)))

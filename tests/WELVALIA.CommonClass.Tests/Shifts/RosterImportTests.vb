@@ -66,12 +66,13 @@ Namespace Shifts
             Assert.Equal("無此班別排班權限：Q(不存在的班別代碼)", roster.CheckUserPower().Rows(0)(1))
         End Sub
 
-        ' Per-date layout (readType 2): a header of shift codes, then one row per day of work ids.
+        ' Per-date layout (readType 2): a header of shift codes, then one row per day of work ids;
+        ' each entry carries the shift id of its column's code.
         <Fact>
         Public Sub PerDateRosterGivesOneEntryPerWorkId()
             StandIn.Rows("humanly", "WELVALIA.CommonClass.ClasssetArrange.ImportMode1_3", "stored INTEGER, xml TEXT",
-                         {2, "<root><param workid=""A01"" dated=""2026-2-5"" classset=""D"" line=""1"" position=""2"" OrginalClassset=""D"" />" &
-                             "<param workid=""A02"" dated=""2026-2-5"" classset=""N"" line=""1"" position=""3"" OrginalClassset=""N"" /></root>"})
+                         {2, "<root><param workid=""A01"" dated=""2026-2-5"" classset=""1"" line=""1"" position=""2"" OrginalClassset=""D"" />" &
+                             "<param workid=""A02"" dated=""2026-2-5"" classset=""2"" line=""1"" position=""3"" OrginalClassset=""N"" /></root>"})
             Dim roster = CType(ImportModeDept.GetInstance(2026, 2), ImportModeDept)
             Assert.True(roster.Load(Csv("day,note,D,N" & vbCrLf & "5,,A01,A02" & vbCrLf), 2))
             Assert.True(roster.Import_CampusSecurities())
