@@ -425,10 +425,10 @@ Namespace CardLog
                 OverTimeObject.InDatetimeObject.SetValue(inObj)
                 If inObj.HasValue Then
 
-                    ' The clock-out is the afternoon punch, unless the overtime starts at or after
-                    ' that punch; then it is cleared.
+                    ' The clock-out is the earlier of the overtime end and the afternoon punch,
+                    ' unless the overtime starts at or after that punch; then it is cleared.
                     If Wkrecord.Pmet >= OverTimeObject.Edatetime Then
-                        OverTimeObject.OutDatetimeObject.SetValue(Wkrecord.Pmet, Wkrecord.PmetSeat)
+                        OverTimeObject.OutDatetimeObject.SetValue(OverTimeObject.Edatetime, Wkrecord.PmetSeat)
                     ElseIf (OverTimeObject.Sdatetime >= Wkrecord.Pmet) Then
                         OverTimeObject.OutDatetimeObject.SetValue(New DatetimeObject)
                     Else

@@ -133,6 +133,18 @@ Namespace Attendance
             Assert.Equal(expected, InOut(Written("UpdateOvrecord_1").Rows(0)))
         End Sub
 
+        ' After the shift, the card rules that follow the request end the overtime at its end
+        ' (19:30) when the evening punch (19:40) comes later.
+        <Theory>
+        <InlineData("OvrecordMethodTemplateCPU")>
+        <InlineData("OvrecordMethodTemplateBase3CardLORSAREX")>
+        Public Sub AfterShiftOvertimeEndsAtTheRequestedEnd(template As String)
+            OvertimeDay({"CardLogProcessor.OvrecordMethodTemplate", template})
+            Punches("07:55#1", "17:25#4", "19:40#5")
+            Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), Failure())
+            Assert.Equal("17:30 19:30 120/120", InOut(Written("UpdateOvrecord_1").Rows(0)))
+        End Sub
+
         ' The grant rules: up to the minutes applied for, in whole units of OverAppl.AddatUnit (30);
         ' with LateLeaveEarlyCheck only the applied window the punches cover; with EatFlag less the
         ' meal minutes; for the BRATAREX organisation nothing when the manager signed after the start.
