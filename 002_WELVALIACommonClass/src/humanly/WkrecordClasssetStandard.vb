@@ -102,17 +102,15 @@ Public Class WkrecordClasssetZALVIRIO
         Dim result As Anomaly.AbnormalStatus = MyBase.GetAbnormalStatus()
         Utility.EZFn.DeBugWrite("標準版核判結果：" & result.ToString())
 
-        ' Late and LackOfNoonSignOut from the standard rules are returned unchanged, even when the
-        ' worked hours are enough.
+        ' Late from the standard rules is returned unchanged, even when the worked hours are
+        ' enough. LackOfNoonSignOut is kept too, for the punch-log checks below.
         If result = Anomaly.AbnormalStatus.Late Then
-            Return result
-        ElseIf result = Anomaly.AbnormalStatus.LackOfNoonSignOut Then
             Return result
         End If
 
         Utility.EZFn.DeBugWrite("工時足的話核判正常 CheckPs=" & CheckPs)
         ' Any other standard status is cleared when the worked hours are enough.
-        If CheckPs Then result = Anomaly.AbnormalStatus.Ok
+        If CheckPs And result <> Anomaly.AbnormalStatus.LackOfNoonSignOut Then result = Anomaly.AbnormalStatus.Ok
 
         '判斷上下班時間是否在工作之緩衝時間內.
         Dim SignstartDatetimeBuf As DateTime = DateAdd(DateInterval.Minute, Classset.AmstExtend * -1, Classset.SignstartDatetime)

@@ -65,6 +65,17 @@ Namespace Attendance
             Assert.Equal(status, WkrecordClassset.GetInstance(Row(punches, aminps, pminps)).AbnormalStatus)
         End Sub
 
+        ' ZALVIRIO: a missing sign-out stays missing, unless the card log holds a punch outside
+        ' the buffered sign window; then the day ran past it.
+        <Fact>
+        Public Sub ZalvirioPunchOutsideTheWindowIsOverflow()
+            AttendanceData.Settings("WkrecordClassset.Mode", "9")
+            Dim record = Row("07:55 12:01 13:00 -", 245, 0)
+            Assert.Equal(Anomaly.AbnormalStatus.LackOfNoonSignOut, WkrecordClassset.GetInstance(record).AbnormalStatus)
+            StandIn.Rows("dcard", AttendanceData.Db & "CardLog.CardLogProcessorWithoutDutycode_1", "uid INTEGER, crdcl_signtime DATETIME, crdcl_doorid TEXT", {7, Day.AddHours(23.5), "D1"})
+            Assert.Equal(Anomaly.AbnormalStatus.WorkTimeOverflow, WkrecordClassset.GetInstance(record).AbnormalStatus)
+        End Sub
+
         ' Days from today on are not judged unless WkrecordClassset.IsFutureJudge is "1".
         <Theory>
         <InlineData("0", Anomaly.AbnormalStatus.Ok)>
