@@ -73,7 +73,8 @@ Namespace Leave
 
         ' What an application meets before the hours: an overtime set, no duty that day, start and
         ' end on one shift day, a unit of half an hour, the filing window, no overlap with the
-        ' shift when the set forbids it, nor with other overtime, leave or duty.
+        ' shift when the set forbids it, nor with other overtime, leave or duty; leave only for the
+        ' overtime types the setting lists, none when it is empty.
         <Fact>
         Public Sub RulesBeforeTheHours()
             Assert.Equal(27, Apply(1, Day(-1, 18), Day(-1, 20)).Flag)
@@ -98,6 +99,8 @@ Namespace Leave
             StandIn.Rows("humanly", "WELVALIA.CommonClass.DayoffUtilitySpace.DayoffUtility_5", "uid INTEGER, vaidStrs TEXT, humva_name TEXT, humnd_sdatetime DATETIME, humnd_edatetime DATETIME",
                          {Uid, "12|21", "特休", Day(-1, 13), Day(-1, 19)})
             Assert.Equal(44, Apply(1, Day(-1, 18), Day(-1, 20)).Flag)
+            StandIn.Settings("RangeCheckOvertime.CheckOverlapDayoffOvertimeVaid", "")
+            Assert.Equal(42, Apply(1, Day(-1, 18), Day(-1, 20)).Flag)
             StandIn.Rows("humanly", "WELVALIA.CommonClass.DayoffUtilitySpace.DayoffUtility_5", "uid INTEGER, vaidStrs TEXT, humva_name TEXT, humnd_sdatetime DATETIME, humnd_edatetime DATETIME",
                          {Uid, "1|2", "加班", Day(-1, 19), Day(-1, 21)})
             Dim r = Apply(1, Day(-1, 18), Day(-1, 20))

@@ -665,9 +665,9 @@ Public MustInherit Class RangeCheckOvertimeBase
   End Property
 
   ''' <summary>
-  ''' The parsed table is cached after the first read. Every "|"-separated piece must convert with
-  ''' CInt, and a repeated id makes Hashtable.Add throw. Keys are stored as Integer so that
-  ''' Contains(Vaid) can match.
+  ''' The parsed table is cached after the first read. Every non-empty "|"-separated piece must
+  ''' convert with CInt, and a repeated id makes Hashtable.Add throw; an empty setting gives an
+  ''' empty table. Keys are stored as Integer so that Contains(Vaid) can match.
   ''' </summary>
   Private ReadOnly Property CheckOverlapDayoffVaidHashTable() As Hashtable
     Get
@@ -690,7 +690,7 @@ Public MustInherit Class RangeCheckOvertimeBase
     End Get
   End Property
   Private Function CheckOverlapDayoffVaidArray() As String()
-    Return me.CheckOverlapDayoffVaid().Split("|")
+    Return me.CheckOverlapDayoffVaid().Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
   End Function
 
   ''' <summary>
