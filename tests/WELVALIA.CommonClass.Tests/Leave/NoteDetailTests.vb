@@ -40,14 +40,15 @@ Namespace Leave
         End Sub
 
         ' The form's other splits: round the clock ignoring shifts, hours scaled to an 8-hour day,
-        ' and ELLATEC's, where a day running past the shift's end counts the whole hours asked
-        ' (at most 8) and business travel adds the hours after the shift as allowance.
+        ' and ELLATEC's, where a day running past the shift's end counts the whole hours asked that
+        ' day (at most 8) and business travel adds the hours after the shift as allowance.
         <Fact>
         Public Sub OtherSplitsOfTheForm()
             Assert.Equal("3:10:00-23:59=839/839 4:00:00-15:00=900/900", Days(New NoteDetailInsert(Uid, Day(3, 10), Day(4, 15), False)))
             Assert.Equal("3:09:00-14:00=240", Days(New HourNoteDetail(Uid, Day(3, 9), Day(3, 14), False, 10)))
             Assert.Equal("3:09:00-18:30=480/60", Days(New NoteDetailEllatec(Nothing, Uid, Day(3, 9), Day(3, 18, 30), False, False, 2, 5)))
             Assert.Equal("3:09:00-18:30=480", Days(New NoteDetailEllatec(Nothing, Uid, Day(3, 9), Day(3, 18, 30), False, False, 2, 6)))
+            Assert.Equal("3:15:00-17:00=120 4:08:00-10:00=120", Days(New NoteDetailEllatec(Nothing, Uid, Day(3, 15), Day(4, 10), False, False, 2, 5)))
             Dim restday As New Hashtable From {{Date.Today.AddDays(4).ToString("yyyy-MM-dd"), 1}}
             Assert.Equal("3:10:00-17:00=360 5:08:00-15:00=360", Days(New NoteDetail(restday, Uid, Day(3, 10), Day(5, 15), False, False, 0, 0)))
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumanlyUtility_49", "vacation INTEGER, uid INTEGER, sdt DATETIME", {1, Uid, Date.Today.AddDays(4)})

@@ -49,10 +49,9 @@ Namespace dayoff.range
                 EZFn.DeBugWrite("hcsw.NtpmetDatetime : " & hcsw.NtpmetDatetime)
                 If di.Edatetime >= hcsw.NtpmetDatetime _
                     And IsVacation(uid, di.Edatetime) = False Then
-                    ' Uses the whole request span, not the item's own span, cut to whole hours and
-                    ' capped at 480. Example: 09:00 to 18:30 is 570 minutes, which becomes 9
-                    ' hours, then 540, capped to 480.
-                    di.total = CInt(Math.Min(480, Math.Floor(CLng((edatetime - sdatetime).TotalMinutes) \ 60) * 60))
+                    ' Uses the item's own span, cut to whole hours and capped at 480. Example:
+                    ' 09:00 to 18:30 is 570 minutes, which becomes 9 hours, then 540, capped to 480.
+                    di.total = CInt(Math.Min(480, Math.Floor(CLng((di.Edatetime - di.Sdatetime).TotalMinutes) \ 60) * 60))
                     EZFn.DeBugWrite("total:" & di.total)
                     If Vaid = 6 Then
                         di.allow = 0
