@@ -94,15 +94,17 @@ Namespace People
             Assert.Equal({"ou=A,o=welvalia"}, Column(Inserted(), "dn"))
         End Sub
 
-        ' XML: a department under one already in department_ldap takes that dn; a record with an empty
-        ' name is closed with NameEmpty; a record without its parent element fails the load.
+        ' XML: a department under one already in department_ldap takes that dn, also one without tel,
+        ' fax, email or address; a record with an empty name is closed with NameEmpty; a record
+        ' without its parent element fails the load.
         <Fact>
         Public Sub XmlDepartmentsJoinExistingParents()
             Dim dept = Function(name As String, depid As String, parent As String) _
                 "<dept><name>" & name & "</name><depid>" & depid & "</depid><parent>" & parent & "</parent><tel>1</tel><fax>2</fax><email>e@example.com</email><address>a</address></dept>"
-            Import(New tranDeptXML(), File(Big5Xml & "<root>" & dept("倉儲課", "W", "HQ") & dept("　", "X", "HQ") & "</root>"),
+            Import(New tranDeptXML(), File(Big5Xml & "<root>" & dept("倉儲課", "W", "HQ") & dept("　", "X", "HQ") &
+                                           "<dept><name>門市課</name><depid>V</depid><parent>HQ</parent></dept></root>"),
                    {New Object() {"HQ", "ou=HQ,o=welvalia"}})
-            Assert.Equal({"ou=W,ou=HQ,o=welvalia"}, Column(Inserted(), "dn"))
+            Assert.Equal({"ou=V,ou=HQ,o=welvalia", "ou=W,ou=HQ,o=welvalia"}, Column(Inserted(), "dn").OrderBy(Function(d) d))
             Assert.Equal(CLng(tranErrorCodeDept.NameEmpty), StandIn.Exec("WELVALIA", "SELECT status FROM [" & Staging & "] WHERE depid = 'X'").Rows(0)(0))
             Assert.False(New tranDeptXML().Load(File("<root><dept><name>n</name><depid>Y</depid></dept></root>")))
         End Sub

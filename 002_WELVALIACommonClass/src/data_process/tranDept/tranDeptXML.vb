@@ -27,8 +27,8 @@ End Class
 
 ''' <summary>
 ''' Each getter searches again on every call. descendant:: takes the first match at any depth that is
-''' not inside a nested dept. A missing element makes InnerText throw. For name, depid or parent
-''' this happens in the constructor, and Load returns False.
+''' not inside a nested dept. A missing tel, fax, email or address reads as "". A missing name,
+''' depid or parent makes InnerText throw in the constructor, and Load returns False.
 ''' </summary>
 Public Class XMLDeptNode
     Inherits DeptNodeBase
@@ -60,22 +60,30 @@ Public Class XMLDeptNode
     End Property
     Public Overrides ReadOnly Property Tel() As String
         Get
-            Return node.SelectSingleNode("descendant::tel[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
+            Dim n As XmlNode = node.SelectSingleNode("descendant::tel[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
+            If n Is Nothing Then Return ""
+            Return n.InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Fax() As String
         Get
-            Return node.SelectSingleNode("descendant::fax[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
+            Dim n As XmlNode = node.SelectSingleNode("descendant::fax[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
+            If n Is Nothing Then Return ""
+            Return n.InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Email() As String
         Get
-            Return node.SelectSingleNode("descendant::email[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
+            Dim n As XmlNode = node.SelectSingleNode("descendant::email[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
+            If n Is Nothing Then Return ""
+            Return n.InnerText.Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Address() As String
         Get
-            Return node.SelectSingleNode("descendant::address[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]").InnerText.Trim(space)
+            Dim n As XmlNode = node.SelectSingleNode("descendant::address[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
+            If n Is Nothing Then Return ""
+            Return n.InnerText.Trim(space)
         End Get
     End Property
 End Class
