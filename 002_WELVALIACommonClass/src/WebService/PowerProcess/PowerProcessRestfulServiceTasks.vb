@@ -609,11 +609,12 @@ Namespace WebService.PowerProcess
             ' InStr is 1-based and the pattern is "key":, so valueStartIndex points at the first
             ' character after the colon. The first match anywhere in the text wins, nested objects
             ' included. A record without the key gives the text null, as a JSON null would.
-            If InStr(1, jsonString, keyStart & key & keyStartEnd) = 0 Then
+            valueStartIndex = InStr(1, jsonString, keyStart & key & keyStartEnd)
+            If valueStartIndex = 0 Then
                 GetJasonKeyValue = "null"
                 Exit Function
             End If
-            valueStartIndex = InStr(1, jsonString, keyStart & key & keyStartEnd) + (keyStart & key & keyStartEnd).Length
+            valueStartIndex += (keyStart & key & keyStartEnd).Length
             DeBugWrite("keytarget length=" & CStr((keyStart & key & keyStartEnd).Length))
             DeBugWrite("valueStartIndex=" & CStr(valueStartIndex))
 

@@ -60,30 +60,22 @@ Public Class XMLDeptNode
     End Property
     Public Overrides ReadOnly Property Tel() As String
         Get
-            Dim n As XmlNode = node.SelectSingleNode("descendant::tel[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
-            If n Is Nothing Then Return ""
-            Return n.InnerText.Trim(space)
+            Return If(node.SelectSingleNode("descendant::tel[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")?.InnerText, "").Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Fax() As String
         Get
-            Dim n As XmlNode = node.SelectSingleNode("descendant::fax[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
-            If n Is Nothing Then Return ""
-            Return n.InnerText.Trim(space)
+            Return If(node.SelectSingleNode("descendant::fax[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")?.InnerText, "").Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Email() As String
         Get
-            Dim n As XmlNode = node.SelectSingleNode("descendant::email[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
-            If n Is Nothing Then Return ""
-            Return n.InnerText.Trim(space)
+            Return If(node.SelectSingleNode("descendant::email[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")?.InnerText, "").Trim(space)
         End Get
     End Property
     Public Overrides ReadOnly Property Address() As String
         Get
-            Dim n As XmlNode = node.SelectSingleNode("descendant::address[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")
-            If n Is Nothing Then Return ""
-            Return n.InnerText.Trim(space)
+            Return If(node.SelectSingleNode("descendant::address[count(ancestor::dept) = " & node.SelectNodes("ancestor-or-self::dept").Count & "]")?.InnerText, "").Trim(space)
         End Get
     End Property
 End Class
