@@ -59,10 +59,8 @@ Namespace Overtime
 
 
                 For Each tmp In SpecialAddatUnitPostcodeArray()
-                    ' Add throws ArgumentException on a repeated key, so a postcode listed twice
-                    ' in the setting makes every lookup through this table fail. Two empty pieces
-                    ' also count as a repeat, as in "A||B|".
-                    ht.Add(tmp, tmp)
+                    ' A postcode listed twice, or two empty pieces as in "A||B|", is kept once.
+                    ht(tmp) = tmp
                 Next
 
                 Return ht

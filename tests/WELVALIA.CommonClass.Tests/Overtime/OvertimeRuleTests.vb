@@ -31,6 +31,8 @@ Namespace Overtime
         Public Sub OvertimeCalculations()
             Assert.Equal(45, OvertimeUtility.GetOddMins(#3/2/2026 6:00:00 PM#, #3/2/2026 8:45:00 PM#, 120))
             Assert.Equal(3.0, OvertimeUtility.GetOvertimeHour(2.5))
+            StandIn.Settings("OverAppl.SpecialAddatUnitPostcode", "7||8|7|")
+            Assert.Equal(500, OvertimeUtility.RoundToAddatUnit(500, 6, 1))
             StandIn.Settings("Expense.OvertimeFloor", "0")
             Assert.Equal(3.75, OvertimeUtility.GetOvertimeHour(2.5))
             Assert.Equal(OvertimeUtility.DiningTimeSpendErrorCodes.ItIsFine, OvertimeUtility.CheckDiningtimeSpend("1.5"))
