@@ -63,7 +63,7 @@ Public Class EZFn
 
 #Region " DateTime "
 
-    Public Shared Function ToHour(ByVal Minute As Integer, Optional ByVal format As String = "hh/mm") As String
+    Public Shared Function ToHour(ByVal Minute As Integer, Optional ByVal format As String = "HH/mm") As String
         Dim tss As TimeSpan = TimeSpan.FromMinutes(Minute)
         Try
             Return (DateTime.Parse(tss.ToString())).ToString(format)

@@ -96,6 +96,7 @@ Namespace Infrastructure
             Assert.Equal({True, False}, {TimeCalculate.TimeSpanOverlap(h(8), h(12), h(12), h(13)), TimeCalculate.TimeSpanOverlapNotEqual(h(8), h(12), h(12), h(13))})
             Assert.Equal({True, False}, {TimeCalculate.TimeSpanBetween(h(12), h(8), h(12)), TimeCalculate.TimeSpanBetweenEdge(h(12), h(8), h(12))})
             Assert.Equal({"01:30", "", "8:05"}, {TimeCalculate.GetFormattedTime(90), TimeCalculate.GetFormattedTime(0), TimeCalculate.GetTimeString(D("2024-05-03 08:05"))})
+            Assert.Equal("13/00", EZFn.ToHour(780))
             Assert.Equal(D("2024-05-03 08:30"), TimeCalculate.GetDateTimeByDateAndTimeString(D("2024-05-03 23:00"), "08:30"))
         End Sub
 
