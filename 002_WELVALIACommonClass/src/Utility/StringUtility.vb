@@ -14,10 +14,10 @@ Public Class StringUtility
     ''' 刪除括號內的所有文字
     ''' </summary>
     Public Shared Function DeleteBrackets(ByVal str As String) As String
-        ' Only the first '(' and the first ')' are used, and both brackets go with the text
-        ' between them: "a(b)c(d)" gives "ac(d)".
+        ' Only the first '(' and the first ')' after it are used, and both brackets go with the
+        ' text between them: "a(b)c(d)" gives "ac(d)".
         Dim beginPos As Integer = str.IndexOf("(")
-        Dim endPos As Integer = str.IndexOf(")")
+        Dim endPos As Integer = str.IndexOf(")", beginPos + 1)
         If (beginPos = -1 Or endPos = -1) Then
             Return str
         Else
@@ -29,7 +29,7 @@ Public Class StringUtility
     ''' 正整數驗證
     ''' </summary>
     Public Shared Function IsPositiveInt(ByVal str As String) As Boolean
-        Dim tempRegex As New Regex("\d+")
+        Dim tempRegex As New Regex("^\d+$")
         Return tempRegex.IsMatch(str)
     End Function
 

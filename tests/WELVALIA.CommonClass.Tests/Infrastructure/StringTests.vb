@@ -41,9 +41,9 @@ Namespace Infrastructure
             Assert.Equal({"abcd", "cdef", "ab****"}, {StringUtility.TransStringLenLimitByAscii("abcdef", 4), StringUtility.TransStringLenLimitByAscii("abcdef", 4, StringDirections.RIGHT),
                                                     StringUtility.TransStringLenLimitFillStrByAscii("*", "ab", 6)})
             Assert.Equal("\'41\'0a", StringUtility.GetRtfCode("A" & vbLf))
-            Assert.Equal({"ac(d)", "abc"}, {StringUtility.DeleteBrackets("a(b)c(d)"), StringUtility.DeleteBrackets("abc")})
-            Assert.Equal({True, False, True, True, False, False, True},
-                         {StringUtility.IsPositiveInt("12"), StringUtility.IsPositiveInt("ab"), StringUtility.VerifyIntegerRange0to100("100"),
+            Assert.Equal({"ac(d)", "abc", ")a"}, {StringUtility.DeleteBrackets("a(b)c(d)"), StringUtility.DeleteBrackets("abc"), StringUtility.DeleteBrackets(")a(b)")})
+            Assert.Equal({True, False, False, True, True, False, False, True},
+                         {StringUtility.IsPositiveInt("12"), StringUtility.IsPositiveInt("ab"), StringUtility.IsPositiveInt("a1"), StringUtility.VerifyIntegerRange0to100("100"),
                           StringUtility.VerifyIntegerRange0to100("0"), StringUtility.VerifyIntegerRange0to100("101"),
                           StringUtility.VerifyIntegerRange0to100("-1"), StringUtility.CheckRegex("A123", "^[A-Z]\d+$")})
             Dim st As New Stack()
