@@ -35,18 +35,20 @@ Namespace Utility.EncryptClass
       Dim D2 As Integer
       Dim d3 As Integer
       Dim D4 As Integer
-      For counter = 1 To Len(strIn) Step 3
-        A = Asc(Mid(strIn, counter, 1))
-        b = Asc(Mid(strIn, counter + 1, 1) + vbNullChar)
-        C = Asc(Mid(strIn, counter + 2, 1) + vbNullChar)
+      ' The text's ANSI bytes are encoded, so a double-byte character gives its two bytes.
+      Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(strIn)
+      For counter = 1 To bytes.Length Step 3
+        A = bytes(counter - 1)
+        b = If(bytes.Length > counter, bytes(counter), 0)
+        C = If(bytes.Length > counter + 1, bytes(counter + 1), 0)
         d1 = Int(A / 4)
         D2 = ((A And 3) * 16) + Int(b / 16)
-        If Len(strIn) >= counter + 1 Then
+        If bytes.Length >= counter + 1 Then
           d3 = ((b And 15) * 4) + Int(C / 64)
         Else
           d3 = -1
         End If
-        If Len(strIn) >= counter + 2 Then
+        If bytes.Length >= counter + 2 Then
           D4 = C And 63
         Else
           D4 = -1
