@@ -233,8 +233,8 @@ Namespace ClasssetArrange
                         mode = "0"
                     End If
                 End If
-                ' True only when the setting reads exactly "1".
-                Return IIf(WELVALIA.CommonClass.Param.Current.Application("ClasssetArrange.ClasssetIsByCode").ToString = "1", True, False)
+                ' True only when the trimmed setting reads "1"; a missing one reads "0".
+                Return IIf(mode = "1", True, False)
             End Get
         End Property
 

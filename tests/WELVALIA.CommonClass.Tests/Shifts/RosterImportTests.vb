@@ -36,6 +36,8 @@ Namespace Shifts
             Assert.Equal("班別不存在", roster.CheckClassset().Rows(0)("msg"))
             Assert.True(roster.Import())
             Assert.Equal("D", roster("A01", 1))
+            StandIn.Settings("ClasssetArrange.ClasssetIsByCode", " 1")
+            Assert.True(ImportBase.SysArgClasssetIsByCode)
         End Sub
 
         ' Department variant: the checks need the manager's uid; shift ids in the answers turn
