@@ -512,9 +512,8 @@ Public MustInherit Class CardLogProcessorBase
         End Get
     End Property
     ''' <summary>
-    ''' If the span between Camst and Camet has leftover seconds, one minute is added before CInt
-    ''' rounds to the nearest whole. Example: 239 min 40 s becomes CInt(240.67) = 241. A negative
-    ''' span gives 0.
+    ''' If the span between Camst and Camet has leftover seconds, it is rounded up to the next
+    ''' whole minute. Example: 239 min 40 s becomes 240. A negative span gives 0.
     ''' </summary>
     Protected Overridable ReadOnly Property AmInps() As Integer
         Get
@@ -526,7 +525,7 @@ Public MustInherit Class CardLogProcessorBase
             WELVALIA.CommonClass.Utility.EZFn.DeBugWrite("<br>Camet=" & Me.Camet)
             Dim tmpInps As Integer = 0
             If Utility.TimeCalculate.DateTimeDiff(Camst, Camet).TotalSeconds Mod 60 <> 0 Then
-                tmpInps = CInt(Utility.TimeCalculate.DateTimeDiff(Camst, Camet).TotalMinutes + 1)
+                tmpInps = CInt(Math.Ceiling(Utility.TimeCalculate.DateTimeDiff(Camst, Camet).TotalMinutes))
                 EZFn.DeBugWrite("除60不為整數 tmpInps=" & tmpInps)
             Else
                 tmpInps = CInt(Utility.TimeCalculate.DateTimeDiff(Camst, Camet).TotalMinutes)

@@ -42,6 +42,14 @@ Namespace Attendance
             Assert.Equal({"1", "245", "240", "D1"}, {r("classset").ToString(), r("aminps").ToString(), r("pminps").ToString(), r("amstseat").ToString()})
             Dim status = StandIn.Exec("humanly", "select abnormalstatus from [" & P & "CardLogProcessorBase_5] where uid = 7").Rows(0)(0)
             Assert.Equal(1L, status)
+
+            ' A clock-in with seconds: 07:55:20 to 12:00 is 244 min 40 s, rounded up to 245.
+            StandIn.Reset()
+            AttendanceData.Settings()
+            AttendanceData.Person(7, Day)
+            Punches("07:55:20", "12:01", "13:00", "17:05")
+            CardLogUtility.Cardlog2Humwr(7, Day)
+            Assert.Equal("245", Written()("aminps").ToString())
         End Sub
 
         ' The batch: every person-day with unprocessed punches, and with IsRefAbnormalStatus the
