@@ -276,10 +276,9 @@ Namespace CardLog
                     Wkrecord.Amst <= p_Classset.ElamstDatetime Then
 
                     DebugPrint("ElseIf signFirstTime > p_Classset.AmstSignStartDatetime AndAlso signFirstTime <= p_Classset.ElamstDatetime")
-                    ' Moves the morning clock-in forward by the shift length in whole hours;
-                    ' minutes are ignored. E.g. clock-in 08:10, shift 08:00 to 17:00, gives 9
-                    ' hours and 17:10.
-                    __inObj.Datetime = Wkrecord.Amst.AddHours(p_Classset.PmetDatetime.Hour - p_Classset.AmstDatetime.Hour)
+                    ' Moves the morning clock-in forward by the whole shift length, minutes
+                    ' included. E.g. clock-in 08:10, shift 08:00 to 17:30, gives 9.5 hours and 17:40.
+                    __inObj.Datetime = Wkrecord.Amst.Add(p_Classset.PmetDatetime - p_Classset.AmstDatetime)
                 Else
                     DebugPrint("Else")
                     __inObj.Datetime = p_Classset.PmetDatetime

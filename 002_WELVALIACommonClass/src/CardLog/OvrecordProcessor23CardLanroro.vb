@@ -41,10 +41,9 @@ Namespace CardLog
                        signFirstTime <= p_Classset.ElamstDatetime Then
                     ' '於08:00~12:00間泰上班, 其加班進時間為實際上班時間 + 8小時
                     DebugPrint("ElseIf")
-                    ' Only whole hours of the class times are used. Example: Pmet 17:00, Amst
-                    ' 08:00 gives 9 hours, so a swipe at 08:20 gives 17:20. With Pmet at 17:30 the
-                    ' result is still 9 hours.
-                    __inObj.Datetime = signFirstTime.AddHours(p_Classset.PmetDatetime.Hour - p_Classset.AmstDatetime.Hour)
+                    ' The whole shift span from Amst to Pmet is added. Example: Pmet 17:30, Amst
+                    ' 08:00 gives 9.5 hours, so a swipe at 08:20 gives 17:50.
+                    __inObj.Datetime = signFirstTime.Add(p_Classset.PmetDatetime - p_Classset.AmstDatetime)
                 Else
                     '17:00
                     DebugPrint("Else")

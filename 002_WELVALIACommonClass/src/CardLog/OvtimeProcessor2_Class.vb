@@ -293,10 +293,9 @@ Namespace CardLog
                     __inObj.Datetime = p_Classset.PmetDatetime
                 ElseIf signFirstTime > p_Classset.AmstSignStartDatetime AndAlso signFirstTime <= p_Classset.ElamstDatetime Then
                     DebugPrint("ElseIf")
-                    ' Adds the shift length in whole hours only, so minutes are dropped. With Amst
-                    ' 08:30 and Pmet 17:00 the shift counts as 9 hours, and a first swipe at 08:40
-                    ' gives 17:40.
-                    __inObj.Datetime = signFirstTime.AddHours(p_Classset.PmetDatetime.Hour - p_Classset.AmstDatetime.Hour)
+                    ' Adds the whole shift length, minutes included. With Amst 08:30 and Pmet
+                    ' 17:00 the shift counts as 8.5 hours, and a first swipe at 08:40 gives 17:10.
+                    __inObj.Datetime = signFirstTime.Add(p_Classset.PmetDatetime - p_Classset.AmstDatetime)
                     If OverTimeObject.Sdatetime > __inObj.Datetime Then
                         __inObj.Datetime = OverTimeObject.Sdatetime
                     End If

@@ -145,6 +145,21 @@ Namespace Attendance
             Assert.Equal("17:30 19:30 120/120", InOut(Written("UpdateOvrecord_1").Rows(0)))
         End Sub
 
+        ' On a shift ending on the half hour (17:30), a clock-in at 08:20 within the flexible start
+        ' lets overtime start no earlier than the clock-in plus the whole 9.5-hour shift: 17:50.
+        <Fact>
+        Public Sub AfterALateClockInOvertimeStartsAfterTheWholeShift()
+            For Each template In {"OvrecordMethodTemplateCPU", "OvrecordMethodTemplateBase3CardLanroro", "OvrecordMethodTemplateBase3CardLORSAREX"}
+                StandIn.Reset()
+                OvertimeDay({"CardLogProcessor.OvrecordMethodTemplate", template})
+                StandIn.Exec("humanly", "update [" & AttendanceData.Db & "hum_classset.HumClasssetStruct_1] set humcs_pmet = '17:30', humcs_elpmet = '18:00'")
+                StandIn.Exec("humanly", "update [" & AttendanceData.Db & "hum_wkrecord.HumWkrecordStruct_1] set humwr_amst = @p0, humwr_aminps = 230, humwr_pminps = 250", "2026-12-07 08:20:00")
+                Punches("08:20#1", "17:35#4", "19:40#5")
+                Assert.True(OvrecordMethodTemplateBase.UpdateOvrecord(7, Day), Failure())
+                Assert.Equal(template & " 17:50 19:30", template & " " & InOut(Written("UpdateOvrecord_1").Rows(0)).Substring(0, 11))
+            Next
+        End Sub
+
         ' The grant rules: up to the minutes applied for, in whole units of OverAppl.AddatUnit (30);
         ' with LateLeaveEarlyCheck only the applied window the punches cover; with EatFlag less the
         ' meal minutes; for the BRATAREX organisation nothing when the manager signed after the start.
