@@ -1819,7 +1819,7 @@ Namespace humanly
         Public Shared Function GetBankDepidByUid(ByVal uid As Integer) As String
             Dim db As GenericDb = GenericDb.GetDbInstance()
             db.NewCommand("WELVALIA")
-            db.CommandText = "[WELVALIA.CommonClass.humanly.HumanlyUtility_79]"
+            db.CommandText = "[WELVALIA.CommonClass.humanly.HumanlyUtility_80]"
             db.CommandType = CommandType.StoredProcedure
             db.ParametersAdd("@__uid", uid)
             Return db.ExecuteScalar
