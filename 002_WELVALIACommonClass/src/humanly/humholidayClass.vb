@@ -291,6 +291,7 @@ Public Class HumNote
     End Sub
     Sub New(ByVal row As DataRow)
         RowValue = row
+        IdValue = CInt(row("humnt_id"))
     End Sub
     Private Sub Initialize()
         InitializeHumNote()

@@ -47,8 +47,8 @@ Namespace Leave
         ' count only the hours granted. A setting says which of the two counts.
         <Fact>
         Public Sub NotesOverlappingAPeriod()
-            StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumNoteList_1", "uid INTEGER, humnt_sdatetime DATETIME, humnt_edatetime DATETIME, humnt_total INTEGER",
-                         {Uid, Day(3, 7), Day(3, 10), 120}, {Uid, Day(3, 16), Day(3, 18), 90})
+            StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumNoteList_1", "uid INTEGER, humnt_id INTEGER, humnt_sdatetime DATETIME, humnt_edatetime DATETIME, humnt_total INTEGER",
+                         {Uid, 70, Day(3, 7), Day(3, 10), 120}, {Uid, 71, Day(3, 16), Day(3, 18), 90})
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumNoteOvertimeList_1", "uid INTEGER, humnt_id INTEGER, humnt_sdatetime DATETIME, humnt_edatetime DATETIME, humor_addat INTEGER, humnt_origin INTEGER, humnt_verify INTEGER",
                          {Uid, 61, Day(3, 16), Day(3, 19), 120, 1, 1}, {Uid, 62, Day(3, 7), Day(3, 9), Nothing, 1, 1})
             Dim notes As New HumNoteList(Day(3, 8), Day(3, 17), Uid, "12", "1")
@@ -59,6 +59,8 @@ Namespace Leave
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumNote_1", "id INTEGER, humnt_sdatetime DATETIME, humnt_total INTEGER", {70, Day(3, 7), 120})
             StandIn.Rows("humanly", "WELVALIA.CommonClass.humanly.HumNote_2", "id INTEGER, humnd_id INTEGER", {70, 701}, {70, 702})
             Assert.Equal({120, 2}, {New HumNote(70).Total, New HumNote(70).HumNoteDetailList.Count})
+            Dim listed = StandIn.Exec("humanly", "select * from [WELVALIA.CommonClass.humanly.HumNoteList_1]").Rows(0)
+            Assert.Equal(2, New HumNote(listed).HumNoteDetailList.Count)   ' a listed note reads the details of its own id
         End Sub
 
         ' The month a start or end date counts for: its own (mode 0), the next when it is fewer
